@@ -52,5 +52,24 @@ Namespace GeoData
             _seed = &HFFFFFFFF
             _table = InitializeTable(_hash)
         End Sub
+
+        ''' <summary>
+        ''' The 256 entries of the table for the reflected polynomial.
+        ''' </summary>
+        Private Shared Function InitializeTable(ByVal polynomial As Integer) As Integer()
+            Dim table(255) As Integer
+            For i As Integer = 0 To 255
+                Dim entry As Integer = i
+                For j As Integer = 0 To 7
+                    If (entry And 1) = 1 Then
+                        entry = ((entry And &HFFFFFFFE) \ 2 And &H7FFFFFFF) Xor polynomial
+                    Else
+                        entry = (entry And &HFFFFFFFE) \ 2 And &H7FFFFFFF
+                    End If
+                Next
+                table(i) = entry
+            Next
+            Return table
+        End Function
     End Class
 End Namespace

@@ -19,5 +19,22 @@ Friend Class FormSingleton
         _dialog.Left = left
         _dialog.Top = top
     End Sub
+
+    ''' <summary>
+    ''' The one progress dialog of the process, made on first use.
+    ''' </summary>
+    Friend Shared ReadOnly Property Instance() As FormSingleton
+        Get
+            If _instance Is Nothing Then _instance = New FormSingleton()
+            Return _instance
+        End Get
+    End Property
+
+    Friend Sub Show(ByVal sMsg As String, ByVal sTitle As String)
+        _dialog.Text = sTitle
+        _dialog.labDesctiption.Text = sMsg
+        If Not _dialog.Visible Then _dialog.Show()
+        System.Windows.Forms.Application.DoEvents()
+    End Sub
 End Class
 End Namespace

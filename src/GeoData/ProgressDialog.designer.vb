@@ -18,6 +18,33 @@ Partial Class ProgressDialog
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
+    'Required by the Windows Form Designer
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.pBar = New System.Windows.Forms.ProgressBar()
+        Me.labProgress = New System.Windows.Forms.Label()
+        Me.labDesctiption = New System.Windows.Forms.Label()
+        Me.cmdCancel = New System.Windows.Forms.Button()
+        Me.SuspendLayout()
+        Me.labDesctiption.Location = New System.Drawing.Point(12, 9)
+        Me.labDesctiption.Size = New System.Drawing.Size(360, 40)
+        Me.pBar.Location = New System.Drawing.Point(12, 56)
+        Me.pBar.Size = New System.Drawing.Size(360, 20)
+        Me.labProgress.Location = New System.Drawing.Point(12, 82)
+        Me.labProgress.Size = New System.Drawing.Size(270, 20)
+        Me.cmdCancel.Location = New System.Drawing.Point(297, 80)
+        Me.cmdCancel.Size = New System.Drawing.Size(75, 23)
+        Me.cmdCancel.Text = "Cancel"
+        Me.ClientSize = New System.Drawing.Size(384, 112)
+        Me.Controls.Add(Me.labDesctiption)
+        Me.Controls.Add(Me.pBar)
+        Me.Controls.Add(Me.labProgress)
+        Me.Controls.Add(Me.cmdCancel)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
+        Me.ResumeLayout(False)
+    End Sub
+
     Friend WithEvents pBar As System.Windows.Forms.ProgressBar
     Friend WithEvents labProgress As System.Windows.Forms.Label
     Friend WithEvents labDesctiption As System.Windows.Forms.Label

@@ -101,5 +101,135 @@ Namespace GeoData
 
         End Sub
 
+        ''' <summary>
+        ''' True when a file or folder already stands at the path, so an output there would be
+        ''' written over.
+        ''' </summary>
+        Friend Shared Function Exists(ByVal sPath As String) As Boolean
+            If String.IsNullOrEmpty(sPath) Then Return False
+            Return IO.File.Exists(sPath) OrElse IO.Directory.Exists(sPath)
+        End Function
+
+        Friend Shared Function aps(ByVal sPath As String) As Boolean
+            Return Exists(sPath)
+        End Function
+
+        Friend Shared Function PathExists(ByVal sPath As String) As Boolean
+            Return Exists(sPath)
+        End Function
+
+        Friend Shared Function CheckExists(ByVal sPath As String) As Boolean
+            Return Exists(sPath)
+        End Function
+
+        Friend Shared Function RasterExists(ByVal sPath As String) As Boolean
+            Return Exists(sPath)
+        End Function
+
+        Friend Shared Function IsFileExist(ByVal sPath As String) As Boolean
+            Return Exists(sPath)
+        End Function
+
+        ''' <summary>
+        ''' Writes what is pending and releases the dataset and its bands.
+        ''' </summary>
+        Friend Function Close() As Boolean
+            If _dataset Is Nothing Then Return False
+            _dataset.FlushCache()
+            _dataset.Dispose()
+            _dataset = Nothing
+            _bands.Clear()
+            Return True
+        End Function
+
+        Friend Function apx() As Boolean
+            Return Close()
+        End Function
+
+        Friend Function CloseDS() As Boolean
+            Return Close()
+        End Function
+
+        Friend Function CloseRasterLayer() As Boolean
+            Return Close()
+        End Function
+
+        Friend Function CloseDataset() As Boolean
+            Return Close()
+        End Function
+
+        Friend Function CloseAndClean() As Boolean
+            Return Close()
+        End Function
+
+        Friend Function ForceCloseAndDelete() As Boolean
+            Return Close()
+        End Function
+
+        ''' <summary>
+        ''' The six GDAL geotransform coefficients: left, cell width, 0, top, 0, minus cell height.
+        ''' </summary>
+        Friend ReadOnly Property GeoTransform() As Double()
+            Get
+                Return _geoTransform
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The raster's extent.
+        ''' </summary>
+        Friend Function GetBounds() As BoundingBox
+            Return New BoundingBox(_geoTransform(0), _geoTransform(0) + _width * _geoTransform(1),
+                                   _geoTransform(3) + _height * _geoTransform(5), _geoTransform(3))
+        End Function
+
+        ''' <summary>
+        ''' All cells of a band (1 for the first), row by row from the top.
+        ''' </summary>
+        Friend Function ReadValues(Optional ByVal iBand As Integer = 1) As Double()
+            Dim values(_width * _height - 1) As Double
+            _bands(iBand - 1).Band.ReadRaster(0, 0, _width, _height, values, _width, _height, 0, 0)
+            Return values
+        End Function
+
+        ''' <summary>
+        ''' The band's no-data value, or Nothing when it has none.
+        ''' </summary>
+        Friend Function NoData(Optional ByVal iBand As Integer = 1) As Double?
+            If _bands(iBand - 1).NoDataFlag = 0 Then Return Nothing
+            Return _bands(iBand - 1).NoDataValue
+        End Function
+
+        ''' <summary>
+        ''' Writes a one-band GeoTIFF of the values (row by row from the top) at sPath, with the
+        ''' geotransform, projection and no-data value given, and opens it.
+        ''' </summary>
+        Friend Shared Function Create(ByVal sPath As String, ByVal width As Integer, ByVal height As Integer,
+                                      ByVal geoTransform As Double(), ByVal sWkt As String, ByVal values As Double(),
+                                      ByVal noData As Double,
+                                      Optional ByVal dataType As OSGeo.GDAL.DataType = OSGeo.GDAL.DataType.GDT_Float32) As RasterFile
+            OSGeo.GDAL.Gdal.AllRegister()
+            Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sPath, width, height, 1, dataType, Nothing)
+            If ds Is Nothing Then Return Nothing
+            ds.SetGeoTransform(geoTransform)
+            If Not String.IsNullOrEmpty(sWkt) Then ds.SetProjection(sWkt)
+            Dim band As OSGeo.GDAL.Band = ds.GetRasterBand(1)
+            band.SetNoDataValue(noData)
+            band.WriteRaster(0, 0, width, height, values, width, height, 0, 0)
+            ds.FlushCache()
+            ds.Dispose()
+            Return New RasterFile(sPath)
+        End Function
+
+        ''' <summary>
+        ''' Create with the size, geotransform and projection of a template raster.
+        ''' </summary>
+        Friend Shared Function CreateLike(ByVal sPath As String, ByVal template As RasterFile, ByVal values As Double(),
+                                          ByVal noData As Double,
+                                          Optional ByVal dataType As OSGeo.GDAL.DataType = OSGeo.GDAL.DataType.GDT_Float32) As RasterFile
+            Return Create(sPath, template.Width, template.Height, template.GeoTransform, template.Dataset.GetProjectionRef(),
+                          values, noData, dataType)
+        End Function
+
     End Class
 End Namespace

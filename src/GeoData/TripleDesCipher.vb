@@ -17,5 +17,15 @@ Partial Friend NotInheritable Class TripleDesCipher
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' The SHA-1 hash of the key, cut or padded with zeros to length bytes.
+    ''' </summary>
+    Private Function TruncateHash(ByVal key As String, ByVal length As Integer) As Byte()
+        Dim sha1 As New System.Security.Cryptography.SHA1CryptoServiceProvider
+        Dim hash() As Byte = sha1.ComputeHash(System.Text.Encoding.Unicode.GetBytes(key))
+        ReDim Preserve hash(length - 1)
+        Return hash
+    End Function
+
 End Class
 End Namespace

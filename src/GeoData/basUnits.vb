@@ -6,6 +6,14 @@ Friend NotInheritable Class DoubleComparer
     ''' </summary>
     Private Sub New()
     End Sub
+
+    ''' <summary>
+    ''' 0 when a and b lie within epsilon of each other, else -1 when a is the smaller, 1 when b is.
+    ''' </summary>
+    Friend Shared Function CompareValues(ByVal a As Double, ByVal b As Double, ByVal epsilon As Double) As Integer
+        If Math.Abs(a - b) <= epsilon Then Return 0
+        Return If(a < b, -1, 1)
+    End Function
 End Class
 
 Friend Class RandomSampler

@@ -290,6 +290,10 @@ Friend Structure PointD
         Return first.IsEqualTo(other)
     End Function
 
+    Public Shared Function AreEqual(first As PointD, other As PointD) As Boolean
+        Return IsEqualTo(first, other)
+    End Function
+
     Public Shared Function IsEqualWithin(first As PointD, other As PointD, tolerance As Double) As Boolean
         ' A per-axis test, so it accepts a square box rather than a circle. (0,0) and (1e-10,
         ' 1e-10) match at tolerance 1e-10 though they are about 1.41e-10 apart. Bounds are

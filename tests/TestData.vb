@@ -1,0 +1,101 @@
+''' <summary>
+''' Makes the tests' small inputs through GDAL and OGR, in a new temp folder each: GeoTIFF rasters,
+''' vector layers from WKT with numeric fields, and reads rasters back.
+''' </summary>
+Public Module TestData
+    Public Const Utm33 As Integer = 32633
+
+    ''' <summary>A new empty folder under the temp folder.</summary>
+    Public Function NewFolder() As String
+        Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "pvtest_" & Guid.NewGuid().ToString("N").Substring(0, 10))
+        IO.Directory.CreateDirectory(sDir)
+        Return sDir
+    End Function
+
+    Public Function Wkt(ByVal epsg As Integer) As String
+        Dim sr As New OSGeo.OSR.SpatialReference("")
+        sr.ImportFromEPSG(epsg)
+        Dim s As String = ""
+        sr.ExportToWkt(s)
+        Return s
+    End Function
+
+    ''' <summary>
+    ''' A one-band Float64 GeoTIFF of values (row by row from the top), with square cells of
+    ''' cellSize whose top-left corner is (left, top).
+    ''' </summary>
+    Public Function MakeRaster(ByVal sPath As String, ByVal width As Integer, ByVal height As Integer, ByVal values As Double(),
+                               Optional ByVal cellSize As Double = 10, Optional ByVal left As Double = 500000,
+                               Optional ByVal top As Double = 4000000, Optional ByVal noData As Double = -9999,
+                               Optional ByVal epsg As Integer = Utm33) As String
+        OSGeo.GDAL.Gdal.AllRegister()
+        Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sPath, width, height, 1, OSGeo.GDAL.DataType.GDT_Float64, Nothing)
+        ds.SetGeoTransform(New Double() {left, cellSize, 0, top, 0, -cellSize})
+        If epsg <> 0 Then ds.SetProjection(Wkt(epsg))
+        Dim band As OSGeo.GDAL.Band = ds.GetRasterBand(1)
+        band.SetNoDataValue(noData)
+        band.WriteRaster(0, 0, width, height, values, width, height, 0, 0)
+        ds.FlushCache()
+        ds.Dispose()
+        Return sPath
+    End Function
+
+    ''' <summary>All cells of band 1, row by row from the top.</summary>
+    Public Function ReadRaster(ByVal sPath As String, Optional ByRef width As Integer = 0, Optional ByRef height As Integer = 0) As Double()
+        OSGeo.GDAL.Gdal.AllRegister()
+        Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.Open(sPath, OSGeo.GDAL.Access.GA_ReadOnly)
+        width = ds.RasterXSize
+        height = ds.RasterYSize
+        Dim values(width * height - 1) As Double
+        ds.GetRasterBand(1).ReadRaster(0, 0, width, height, values, width, height, 0, 0)
+        ds.Dispose()
+        Return values
+    End Function
+
+    ''' <summary>
+    ''' A layer (shapefile unless the extension names another driver) of the WKT geometries, with
+    ''' one Real field per name in fields, each feature taking its row of values.
+    ''' </summary>
+    Public Function MakeLayer(ByVal sPath As String, ByVal geomType As OSGeo.OGR.wkbGeometryType, ByVal wkts As String(),
+                              Optional ByVal fields As String() = Nothing, Optional ByVal values As Double()() = Nothing,
+                              Optional ByVal epsg As Integer = Utm33) As String
+        OSGeo.OGR.Ogr.RegisterAll()
+        Dim info As New OgrLayerInfo()
+        Dim sr As OSGeo.OSR.SpatialReference = Nothing
+        If epsg <> 0 Then sr = New OSGeo.OSR.SpatialReference(Wkt(epsg))
+        info.CreateLayer(sPath, sr, geomType, 0)
+        If fields Is Nothing Then fields = New String() {}
+        For Each name As String In fields
+            info.Layer.CreateField(New OSGeo.OGR.FieldDefn(name, OSGeo.OGR.FieldType.OFTReal), 1)
+        Next
+        For i As Integer = 0 To wkts.Length - 1
+            Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+            f.SetGeometry(OSGeo.OGR.Geometry.CreateFromWkt(wkts(i)))
+            For j As Integer = 0 To fields.Length - 1
+                f.SetField(fields(j), values(i)(j))
+            Next
+            info.Layer.CreateFeature(f)
+            f.Dispose()
+        Next
+        info.DataSource.Dispose()
+        Return sPath
+    End Function
+
+    ''' <summary>The geometries of a layer as WKT, and the named field's values.</summary>
+    Public Function ReadLayer(ByVal sPath As String, Optional ByVal field As String = "", Optional ByRef fieldValues As List(Of Double) = Nothing) As List(Of String)
+        Dim info As OgrLayerInfo = OgrLayerInfo.Open(sPath, "", False)
+        Dim result As New List(Of String)
+        fieldValues = New List(Of Double)
+        info.Layer.ResetReading()
+        Dim f As OSGeo.OGR.Feature = info.Layer.GetNextFeature()
+        While f IsNot Nothing
+            Dim s As String = ""
+            If f.GetGeometryRef() IsNot Nothing Then f.GetGeometryRef().ExportToWkt(s)
+            result.Add(s)
+            If field <> "" Then fieldValues.Add(f.GetFieldAsDouble(field))
+            f = info.Layer.GetNextFeature()
+        End While
+        info.DataSource.Dispose()
+        Return result
+    End Function
+End Module
