@@ -14,5 +14,10 @@ Module AngleTables
   Private FlowAngles As Single() = New Single() {270, 315, 360, 45, 90, 135, 180, 225}
   Private ColumnOffsets As Integer() = New Integer() {1, 1, 0, -1, -1, -1, 0, 1}
   Private RowOffsets As Integer() = New Integer() {0, 1, 1, 1, 0, -1, -1, -1}
+#Region "D-infinity flow direction"
+#End Region
+
+#Region "D-infinity flow accumulation"
+#End Region
 End Module
 End Namespace

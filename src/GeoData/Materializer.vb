@@ -15,5 +15,17 @@ Namespace GeoData
         Friend Function yx(ByVal raster As RasterFile) As Boolean
             Return Materialize(raster)
         End Function
+#Region "TIN copies"
+#End Region
+
+#Region "Band buffers"
+#End Region
+
+#Region "Messages to the analyst"
+#End Region
+
+#Region "Memory outputs"
+#End Region
+
     End Module
 End Namespace
