@@ -20,8 +20,21 @@ Partial Friend Class OgrLayerInfo
             ds.Dispose()
             Return Nothing
         End If
+        info._fieldName = sField
         Return info
     End Function
+
+    Private _fieldName As String = String.Empty
+
+    ''' <summary>
+    ''' The field named when the layer was opened (empty when none was), for the engines that read
+    ''' their values from it.
+    ''' </summary>
+    Friend ReadOnly Property FieldName() As String
+        Get
+            Return _fieldName
+        End Get
+    End Property
 
     Private Sub Fill(ByVal sPath As String, ByVal ds As OSGeo.OGR.DataSource, ByVal lyr As OSGeo.OGR.Layer)
         _path = sPath
