@@ -83,6 +83,7 @@ Namespace OSGeo
         <DllImport(L)> Function OGR_F_Create(defn As IntPtr) As IntPtr : End Function
         <DllImport(L)> Sub OGR_F_Destroy(f As IntPtr) : End Sub
         <DllImport(L)> Function OGR_F_Clone(f As IntPtr) As IntPtr : End Function
+        <DllImport(L)> Function OGR_F_SetFrom(f As IntPtr, src As IntPtr, forgiving As Integer) As Integer : End Function
         <DllImport(L)> Function OGR_F_GetGeometryRef(f As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_F_SetGeometry(f As IntPtr, g As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_F_SetGeometryDirectly(f As IntPtr, g As IntPtr) As Integer : End Function
@@ -897,6 +898,10 @@ Namespace OSGeo.OGR
 
         Public Function Clone() As Feature
             Return Wrap(OGR_F_Clone(Handle))
+        End Function
+
+        Public Function SetFrom(src As Feature, forgiving As Integer) As Integer
+            Return OGR_F_SetFrom(Handle, src.Handle, forgiving)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
