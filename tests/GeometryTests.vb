@@ -171,6 +171,9 @@ Public Class GeometryTests
         Dim pts As Object() = {P(2, 3), P(9, 1), P(1, 3), P(0, 2)}
         Array.Sort(pts, cmp)
         Assert.Equal(New Object() {P(9, 1), P(0, 2), P(1, 3), P(2, 3)}, pts)
+        Dim typed As New List(Of PointD) From {P(2, 3), P(9, 1), P(1, 3), P(0, 2)}
+        typed.Sort(cmp)
+        Assert.Equal(New List(Of PointD) From {P(9, 1), P(0, 2), P(1, 3), P(2, 3)}, typed)
 
         ' Sorted by Y, X swinging between 0 and 10. (0,2.9): the search starts at index
         ' trunc(5 * 2.9 / 4) = 3, (10,3), and finds (0,2) 0.9 away nearer than (0,4) 1.1 away.

@@ -210,7 +210,7 @@ Friend Class PointDComparerY
     End Function
 
     Private Function ComparePoints(x As PointD, y As PointD) As Integer Implements IComparer(Of PointD).Compare
-        Return 0
+        Return CompareWithEpsilon(x, y)
     End Function
 
 End Class
