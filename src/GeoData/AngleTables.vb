@@ -18,6 +18,93 @@ Module AngleTables
 #End Region
 
 #Region "D-infinity flow accumulation"
+  ''' <summary>
+  ''' D-infinity flow accumulation of an angle raster (radians counterclockwise from east, 0 to 2π;
+  ''' no data or a negative angle gives no flow): the number of upstream cells draining to each
+  ''' cell, itself not counted. A cell passes its accumulation plus 1 to the two neighbours bounding
+  ''' its angle's facet, each sharing in proportion to the angle's nearness to it; flow leaving the
+  ''' grid or reaching a cell without data is lost. No data stays -9999.
+  ''' </summary>
+  Friend Function bjk(ByVal inRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
+    Return DinfAccumulation(inRaster, sRasterOut, 0, Nothing)
+  End Function
+
+  ''' <summary>
+  ''' As bjk, but a cell whose accumulation reaches dThreshhold passes all of it to the neighbour of
+  ''' its D8 code (1 east, 2 south-east ... 128 north-east) in d8Raster, which must be as large.
+  ''' </summary>
+  Friend Function bjm(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal dThreshhold As Integer,
+                      ByVal d8Raster As RasterFile) As RasterFile
+    Return DinfAccumulation(inRaster, sRasterOut, dThreshhold, d8Raster)
+  End Function
+
+  ''' <summary>
+  ''' The cell next to i in the direction k (0 east, counterclockwise to 7 south-east), or -1 off the
+  ''' grid. Counterclockwise k is clockwise entry (8 - k) Mod 8 of ColumnOffsets and RowOffsets.
+  ''' </summary>
+  Private Function NeighbourCell(ByVal i As Integer, ByVal k As Integer, ByVal w As Integer, ByVal h As Integer) As Integer
+    Dim t As Integer = (8 - k) Mod 8
+    Dim c As Integer = i Mod w + ColumnOffsets(t), r As Integer = i \ w + RowOffsets(t)
+    If c < 0 OrElse c >= w OrElse r < 0 OrElse r >= h Then Return -1
+    Return r * w + c
+  End Function
+
+  Private Function DinfAccumulation(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal dThreshhold As Integer,
+                                    ByVal d8Raster As RasterFile) As RasterFile
+    Dim w As Integer = inRaster.Width, h As Integer = inRaster.Height, n As Integer = w * h
+    If d8Raster IsNot Nothing AndAlso (d8Raster.Width <> w OrElse d8Raster.Height <> h) Then Return Nothing
+    Dim angles As Double() = inRaster.ReadValues(1)
+    Dim nd As Double? = inRaster.NoData(1)
+    Dim valid(n - 1) As Boolean
+    For i As Integer = 0 To n - 1
+      valid(i) = Not Double.IsNaN(angles(i)) AndAlso Not (nd.HasValue AndAlso angles(i) = nd.Value)
+    Next
+    Dim codes As Double() = If(d8Raster Is Nothing, Nothing, d8Raster.ReadValues(1))
+    ' Receivers 0 and 1 are the D-infinity pair with their shares, 2 the D8 one.
+    Dim rec(n - 1, 2) As Integer, share(n - 1, 1) As Double, inflow(n - 1) As Integer
+    Dim facet As Double = Math.PI / 4
+    For i As Integer = 0 To n - 1
+      rec(i, 0) = -1 : rec(i, 1) = -1 : rec(i, 2) = -1
+      If Not valid(i) Then Continue For
+      If angles(i) >= 0 Then
+        Dim f As Double = (angles(i) Mod (2 * Math.PI)) / facet
+        Dim k As Integer = Math.Min(CInt(Math.Floor(f)), 7)
+        share(i, 1) = f - k : share(i, 0) = 1 - share(i, 1)
+        rec(i, 0) = NeighbourCell(i, k, w, h)
+        rec(i, 1) = NeighbourCell(i, (k + 1) Mod 8, w, h)
+      End If
+      If codes IsNot Nothing Then
+        For k As Integer = 0 To 7
+          If codes(i) = 2 ^ k Then rec(i, 2) = NeighbourCell(i, (8 - k) Mod 8, w, h)
+        Next
+      End If
+      For m As Integer = 0 To 2
+        Dim j As Integer = rec(i, m)
+        If j >= 0 AndAlso valid(j) AndAlso (m = 2 OrElse share(i, Math.Min(m, 1)) > 0) Then inflow(j) += 1 Else rec(i, m) = -1
+      Next
+    Next
+    Dim acc(n - 1) As Double
+    Dim queue As New Queue(Of Integer)
+    For i As Integer = 0 To n - 1
+      If valid(i) AndAlso inflow(i) = 0 Then queue.Enqueue(i)
+    Next
+    While queue.Count > 0
+      Dim i As Integer = queue.Dequeue()
+      Dim useD8 As Boolean = rec(i, 2) >= 0 AndAlso acc(i) >= dThreshhold
+      For m As Integer = 0 To 2
+        Dim j As Integer = rec(i, m)
+        If j < 0 Then Continue For
+        If useD8 AndAlso m = 2 Then acc(j) += acc(i) + 1
+        If Not useD8 AndAlso m < 2 Then acc(j) += (acc(i) + 1) * share(i, m)
+        inflow(j) -= 1
+        If inflow(j) = 0 Then queue.Enqueue(j)
+      Next
+    End While
+    For i As Integer = 0 To n - 1
+      If Not valid(i) Then acc(i) = -9999
+    Next
+    Return RasterFile.CreateLike(sRasterOut, inRaster, acc, -9999)
+  End Function
 #End Region
 End Module
 End Namespace

@@ -19,6 +19,115 @@ Namespace GeoData
 #End Region
 
 #Region "Focal and point statistics"
+        ''' <summary>
+        ''' The values with data in the window of iSize cells across (iSize \ 2 each way) around
+        ''' cell (c, r): a square, or a circle when sShape is "Circle".
+        ''' </summary>
+        Private Function WindowValues(ByVal values As Double(), ByVal nd As Double?, ByVal w As Integer, ByVal h As Integer,
+                                      ByVal c As Integer, ByVal r As Integer, ByVal sShape As String, ByVal iSize As Integer) As List(Of Double)
+            Dim half As Integer = iSize \ 2
+            Dim circle As Boolean = String.Equals(sShape, "Circle", StringComparison.OrdinalIgnoreCase)
+            Dim found As New List(Of Double)
+            For dr As Integer = -half To half
+                For dc As Integer = -half To half
+                    If circle AndAlso dc * dc + dr * dr > half * half Then Continue For
+                    If c + dc < 0 OrElse c + dc >= w OrElse r + dr < 0 OrElse r + dr >= h Then Continue For
+                    Dim v As Double = values((r + dr) * w + c + dc)
+                    If Not Double.IsNaN(v) AndAlso Not (nd.HasValue AndAlso v = nd.Value) Then found.Add(v)
+                Next
+            Next
+            Return found
+        End Function
+
+        ''' <summary>
+        ''' The statistic named (Mean, Minimum, Maximum, Sum, Range or Std, the population standard
+        ''' deviation) of values, at least one; NaN for another name.
+        ''' </summary>
+        Private Function Statistic(ByVal values As List(Of Double), ByVal sStat As String) As Double
+            Select Case sStat.ToLowerInvariant()
+                Case "mean" : Return values.Average()
+                Case "minimum" : Return values.Min()
+                Case "maximum" : Return values.Max()
+                Case "sum" : Return values.Sum()
+                Case "range" : Return values.Max() - values.Min()
+                Case "std"
+                    Dim m As Double = values.Average()
+                    Return Math.Sqrt(values.Sum(Function(v) (v - m) * (v - m)) / values.Count)
+                Case Else : Return Double.NaN
+            End Select
+        End Function
+
+        ''' <summary>
+        ''' Each cell with data takes the statistic sStatsType (see Statistic) of the cells with data
+        ''' in its window of sNeighborhoodType (Square, or Circle) and iSize cells across; cells
+        ''' without data stay -9999. Float32. Nothing for an unknown statistic or iSize below 1.
+        ''' </summary>
+        Friend Function FocalStatistics(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal sStatsType As String,
+                                        ByVal sNeighborhoodType As String, ByVal iSize As Integer) As RasterFile
+            If iSize < 1 OrElse Double.IsNaN(Statistic(New List(Of Double) From {0}, sStatsType)) Then Return Nothing
+            Dim w As Integer = inRaster.Width, h As Integer = inRaster.Height
+            Dim values As Double() = inRaster.ReadValues(1)
+            Dim nd As Double? = inRaster.NoData(1)
+            Dim out(values.Length - 1) As Double
+            For i As Integer = 0 To values.Length - 1
+                out(i) = -9999
+                If Double.IsNaN(values(i)) OrElse (nd.HasValue AndAlso values(i) = nd.Value) Then Continue For
+                out(i) = Statistic(WindowValues(values, nd, w, h, i Mod w, i \ w, sNeighborhoodType, iSize), sStatsType)
+            Next
+            Return RasterFile.CreateLike(sRasterOut, inRaster, out, -9999)
+        End Function
+
+        ''' <summary>
+        ''' A copy of the point layer at sLayerOut (its fields and points) with the fields sPrefix +
+        ''' COUNT, MIN, MAX, MEAN and STD: the cells with data in the window of sKernelType (Square, or
+        ''' Circle) and iSize cells across around the cell under each point. The statistics stay
+        ''' unset where the count is 0. Left open; Nothing when it cannot be made.
+        ''' </summary>
+        Friend Function PointStatistics(ByVal layerIn As OgrLayerInfo, ByVal raster As RasterFile, ByVal sLayerOut As String,
+                                        ByVal sKernelType As String, ByVal iSize As Integer, ByVal sPrefix As String) As OgrLayerInfo
+            Dim w As Integer = raster.Width, h As Integer = raster.Height
+            Dim values As Double() = raster.ReadValues(1)
+            Dim nd As Double? = raster.NoData(1)
+            Dim gt As Double() = raster.GeoTransform
+            Dim ct As OSGeo.OSR.CoordinateTransformation = Nothing
+            CoordinateMatcher.IsSameReference(layerIn.Layer.GetSpatialRef(), raster.SpatialReference, ct)
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sLayerOut, layerIn.Layer.GetSpatialRef(), layerIn.Layer.GetGeomType(), 0) Then Return Nothing
+            Dim defnIn As OSGeo.OGR.FeatureDefn = layerIn.Layer.GetLayerDefn()
+            For k As Integer = 0 To defnIn.GetFieldCount() - 1
+                info.Layer.CreateField(defnIn.GetFieldDefn(k), 1)
+            Next
+            Dim names As String() = {"COUNT", "MIN", "MAX", "MEAN", "STD"}
+            For Each name As String In names
+                info.Layer.CreateField(New OSGeo.OGR.FieldDefn(sPrefix + name, If(name = "COUNT", OSGeo.OGR.FieldType.OFTInteger, OSGeo.OGR.FieldType.OFTReal)), 1)
+            Next
+            layerIn.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = layerIn.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim o As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+                o.SetGeometry(f.GetGeometryRef())
+                For k As Integer = 0 To defnIn.GetFieldCount() - 1
+                    If f.IsFieldSet(k) Then o.SetField(k, f.GetFieldAsString(k))
+                Next
+                Dim p As OSGeo.OGR.Geometry = f.GetGeometryRef().Clone()
+                If ct IsNot Nothing Then p.Transform(ct)
+                Dim c As Integer = CInt(Math.Floor((p.GetX(0) - gt(0)) / gt(1))), r As Integer = CInt(Math.Floor((p.GetY(0) - gt(3)) / gt(5)))
+                Dim found As New List(Of Double)
+                If c >= 0 AndAlso c < w AndAlso r >= 0 AndAlso r < h Then found = WindowValues(values, nd, w, h, c, r, sKernelType, iSize)
+                o.SetField(sPrefix + "COUNT", found.Count)
+                If found.Count > 0 Then
+                    o.SetField(sPrefix + "MIN", Statistic(found, "Minimum"))
+                    o.SetField(sPrefix + "MAX", Statistic(found, "Maximum"))
+                    o.SetField(sPrefix + "MEAN", Statistic(found, "Mean"))
+                    o.SetField(sPrefix + "STD", Statistic(found, "Std"))
+                End If
+                info.Layer.CreateFeature(o)
+                o.Dispose()
+                f.Dispose()
+                f = layerIn.Layer.GetNextFeature()
+            End While
+            Return info
+        End Function
 #End Region
 
 #Region "Zonal statistics"
