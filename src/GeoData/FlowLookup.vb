@@ -411,8 +411,9 @@ Module FlowLookup
   ''' <summary>
   ''' Basins of a D8 direction raster: without an outlet layer, every cell where flow ends (see
   ''' bjt) starts a basin, numbered 1, 2 ... in row order; with one, each feature's point (the
-  ''' centroid of other geometries) is an outlet numbered by its place in the layer, 1, 2 ...
-  ''' Each cell takes the basin of the first outlet on its downstream path, 0 (no data) for none.
+  ''' centroid of other geometries) is an outlet numbered by the integer value of the field the
+  ''' layer was opened with, or else by its place in the layer, 1, 2 ... Each cell takes the basin
+  ''' of the first outlet on its downstream path, 0 (no data) for none.
   ''' </summary>
   Friend Function CreateWatershed(ByVal dirRaster As RasterFile, ByVal sRasterOut As String, ByVal outlets As OgrLayerInfo) As RasterFile
     Dim valid As Boolean() = Nothing
@@ -430,7 +431,7 @@ Module FlowLookup
         id += 1
         Dim p As OSGeo.OGR.Geometry = f.GetGeometryRef().Centroid()
         Dim cell As Integer = CellAt(dirRaster, p.GetX(0), p.GetY(0))
-        If cell >= 0 AndAlso valid(cell) Then labels(cell) = id
+        If cell >= 0 AndAlso valid(cell) Then labels(cell) = If(outlets.FieldName = "", id, f.GetFieldAsInteger(outlets.FieldName))
         f.Dispose()
         f = outlets.Layer.GetNextFeature()
       End While
