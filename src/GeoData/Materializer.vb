@@ -16,6 +16,13 @@ Namespace GeoData
             Return Materialize(raster)
         End Function
 #Region "TIN copies"
+        ''' <summary>
+        ''' Finishes a raster made from a TIN on the limited path: it is marked as the limited output
+        ''' (Materialize) while still open.
+        ''' </summary>
+        Friend Function SaveTinCopyInMemory(ByVal raster As RasterFile) As Boolean
+            Return Materialize(raster)
+        End Function
 #End Region
 
 #Region "Band buffers"

@@ -202,6 +202,266 @@ Namespace GeoData
 #End Region
 
 #Region "Products"
+        ''' <summary>
+        ''' The edges of the TIN, each once: {node a, node b, triangle on one side, triangle on the
+        ''' other or -1 on the hull}.
+        ''' </summary>
+        Friend Function TinEdges(ByVal tin As GridSettings) As List(Of Integer())
+            Dim found As New Dictionary(Of Long, Integer())
+            Dim n As Long = tin.Samples.Count
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                For k As Integer = 0 To 2
+                    Dim a As Integer = tin.Indices(3 * t + k)
+                    Dim b As Integer = tin.Indices(3 * t + (k + 1) Mod 3)
+                    Dim key As Long = Math.Min(a, b) * n + Math.Max(a, b)
+                    If found.ContainsKey(key) Then found(key)(3) = t Else found(key) = New Integer() {a, b, t, -1}
+                Next
+            Next
+            Return found.Values.ToList()
+        End Function
+
+        ''' <summary>
+        ''' True when the edge is Delaunay: on the hull, or the node of the second triangle opposite
+        ''' the edge lies outside the circumcircle of the first.
+        ''' </summary>
+        Private Function IsDelaunayEdge(ByVal tin As GridSettings, ByVal e As Integer()) As Boolean
+            If e(3) < 0 Then Return True
+            Dim d As Integer = Enumerable.Range(0, 3).Select(Function(k) tin.Indices(3 * e(3) + k)).First(Function(i) i <> e(0) AndAlso i <> e(1))
+            Dim p As Point = tin.Samples(d)
+            Dim q(2) As Point
+            For k As Integer = 0 To 2
+                q(k) = tin.Samples(tin.Indices(3 * e(2) + k))
+            Next
+            Dim ax As Double = q(0).X - p.X, ay As Double = q(0).Y - p.Y
+            Dim bx As Double = q(1).X - p.X, by As Double = q(1).Y - p.Y
+            Dim cx As Double = q(2).X - p.X, cy As Double = q(2).Y - p.Y
+            Dim det As Double = (ax * ax + ay * ay) * (bx * cy - cx * by) - (bx * bx + by * by) * (ax * cy - cx * ay) + (cx * cx + cy * cy) * (ax * by - bx * ay)
+            Return det <= 0.000000001 * (ax * ax + ay * ay + bx * bx + by * by + cx * cx + cy * cy) ^ 2
+        End Function
+
+        ''' <summary>
+        ''' Writes the TIN's edges as lines (LineStringZ when bZ) to a new layer. sOption "All" writes
+        ''' every edge, "Delaunay" those that meet the empty-circle rule, "NonDelaunay" the others.
+        ''' </summary>
+        Friend Function ExtractTinEdges(ByVal tin As GridSettings, ByVal sOutFeatureName As String, ByVal bZ As Boolean, ByVal sOption As String) As OgrLayerInfo
+            Dim gType As OSGeo.OGR.wkbGeometryType = If(bZ, OSGeo.OGR.wkbGeometryType.wkbLineString25D, OSGeo.OGR.wkbGeometryType.wkbLineString)
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOutFeatureName, tin.SpatialReference, gType, 0) Then Return Nothing
+            For Each e As Integer() In TinEdges(tin)
+                If sOption = "Delaunay" AndAlso Not IsDelaunayEdge(tin, e) Then Continue For
+                If sOption = "NonDelaunay" AndAlso IsDelaunayEdge(tin, e) Then Continue For
+                Dim g As New OSGeo.OGR.Geometry(gType)
+                For k As Integer = 0 To 1
+                    Dim p As Point = tin.Samples(e(k))
+                    If bZ Then g.AddPoint(p.X, p.Y, p.Elevation) Else g.AddPoint_2D(p.X, p.Y)
+                Next
+                AddFeature(info, g, Nothing)
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' Adds a feature of the geometry to the layer, setting the named fields to the values.
+        ''' </summary>
+        Private Sub AddFeature(ByVal info As OgrLayerInfo, ByVal g As OSGeo.OGR.Geometry, ByVal values As Dictionary(Of String, Object))
+            Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+            f.SetGeometry(g)
+            If values IsNot Nothing Then
+                For Each kv As KeyValuePair(Of String, Object) In values
+                    f.SetField(kv.Key, kv.Value)
+                Next
+            End If
+            info.Layer.CreateFeature(f)
+            f.Dispose()
+        End Sub
+
+        ''' <summary>
+        ''' Writes the peaks (nodes higher than all their neighbours) and sinks (lower than all) to a
+        ''' new point layer (PointZ when bZ), field TYPE "Peak" or "Sink". With bNoFlat a neighbour at
+        ''' the same height rules the node out; without, it does not (a node level with all its
+        ''' neighbours is neither).
+        ''' </summary>
+        Friend Function ExtractTinPeaksAndSinks(ByVal tin As GridSettings, ByVal sOutFeatureName As String, ByVal bZ As Boolean, ByVal bNoFlat As Boolean) As OgrLayerInfo
+            Dim gType As OSGeo.OGR.wkbGeometryType = If(bZ, OSGeo.OGR.wkbGeometryType.wkbPoint25D, OSGeo.OGR.wkbGeometryType.wkbPoint)
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOutFeatureName, tin.SpatialReference, gType, 0) Then Return Nothing
+            info.Layer.CreateField(New OSGeo.OGR.FieldDefn("TYPE", OSGeo.OGR.FieldType.OFTString), 1)
+            Dim neighbours As New Dictionary(Of Integer, List(Of Integer))
+            For Each e As Integer() In TinEdges(tin)
+                For k As Integer = 0 To 1
+                    If Not neighbours.ContainsKey(e(k)) Then neighbours(e(k)) = New List(Of Integer)
+                    neighbours(e(k)).Add(e(1 - k))
+                Next
+            Next
+            For Each kv As KeyValuePair(Of Integer, List(Of Integer)) In neighbours
+                Dim p As Point = tin.Samples(kv.Key)
+                Dim higher As Integer = kv.Value.Where(Function(i) tin.Samples(i).Elevation > p.Elevation).Count()
+                Dim lower As Integer = kv.Value.Where(Function(i) tin.Samples(i).Elevation < p.Elevation).Count()
+                Dim sType As String = Nothing
+                If higher = 0 AndAlso lower > 0 AndAlso (lower = kv.Value.Count OrElse Not bNoFlat) Then sType = "Peak"
+                If lower = 0 AndAlso higher > 0 AndAlso (higher = kv.Value.Count OrElse Not bNoFlat) Then sType = "Sink"
+                If sType Is Nothing Then Continue For
+                Dim g As New OSGeo.OGR.Geometry(gType)
+                If bZ Then g.AddPoint(p.X, p.Y, p.Elevation) Else g.AddPoint_2D(p.X, p.Y)
+                AddFeature(info, g, New Dictionary(Of String, Object) From {{"TYPE", sType}})
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' A Float32 GeoTIFF over the TIN's bounds with cells of dCellSize, each holding the height
+        ''' at its centre, linear in the triangle there; -9999 (no data) outside the TIN.
+        ''' </summary>
+        Friend Function NewFdoRaster(ByVal tin As GridSettings, ByVal sOutRasterName As String, ByVal dCellSize As Double) As RasterFile
+            If dCellSize <= 0 OrElse tin.Indices.Count = 0 Then Return Nothing
+            tin.UpdateBounds()
+            Dim w As Integer = Math.Max(1, CInt(Math.Ceiling((tin.MaxX - tin.MinX) / dCellSize)))
+            Dim h As Integer = Math.Max(1, CInt(Math.Ceiling((tin.MaxY - tin.MinY) / dCellSize)))
+            Dim values(w * h - 1) As Double
+            For i As Integer = 0 To values.Length - 1
+                values(i) = -9999
+            Next
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                Dim xs As Double() = Enumerable.Range(0, 3).Select(Function(k) tin.Samples(tin.Indices(3 * t + k)).X).ToArray()
+                Dim ys As Double() = Enumerable.Range(0, 3).Select(Function(k) tin.Samples(tin.Indices(3 * t + k)).Y).ToArray()
+                Dim c0 As Integer = Math.Max(0, CInt(Math.Floor((xs.Min() - tin.MinX) / dCellSize - 0.5)))
+                Dim c1 As Integer = Math.Min(w - 1, CInt(Math.Ceiling((xs.Max() - tin.MinX) / dCellSize - 0.5)))
+                Dim r0 As Integer = Math.Max(0, CInt(Math.Floor((tin.MaxY - ys.Max()) / dCellSize - 0.5)))
+                Dim r1 As Integer = Math.Min(h - 1, CInt(Math.Ceiling((tin.MaxY - ys.Min()) / dCellSize - 0.5)))
+                For r As Integer = r0 To r1
+                    For c As Integer = c0 To c1
+                        Dim wt As Double() = tin.Barycentric(t, tin.MinX + (c + 0.5) * dCellSize, tin.MaxY - (r + 0.5) * dCellSize)
+                        If wt(0) < -0.000000001 OrElse wt(1) < -0.000000001 OrElse wt(2) < -0.000000001 Then Continue For
+                        values(r * w + c) = Enumerable.Range(0, 3).Sum(Function(k) wt(k) * tin.Samples(tin.Indices(3 * t + k)).Elevation)
+                    Next
+                Next
+            Next
+            Return RasterFile.Create(sOutRasterName, w, h, New Double() {tin.MinX, dCellSize, 0, tin.MaxY, 0, -dCellSize}, tin.Wkt, values, -9999)
+        End Function
+
+        ''' <summary>
+        ''' Loads the TIN at sInTINName and drops its nodes one by one, in order, wherever the TIN
+        ''' left after the drop still holds the heights of every dropped node within dTolerance; saves
+        ''' the rest, triangulated, at sOutTinName. Nothing when the input does not load.
+        ''' </summary>
+        Friend Function Decimate(ByVal sInTINName As String, ByVal sOutTinName As String, ByVal dTolerance As Double) As GridSettings
+            Dim tin As New GridSettings()
+            If Not tin.Load(sInTINName) Then Return Nothing
+            Dim dropped As New List(Of Point)
+            Dim i As Integer = 0
+            While i < tin.Samples.Count
+                Dim trial As New GridSettings()
+                trial.Samples = tin.Samples.Where(Function(p, j) j <> i).ToList()
+                trial.Triangulate()
+                Dim tests As List(Of Point) = dropped.Concat(New Point() {tin.Samples(i)}).ToList()
+                If trial.Indices.Count > 0 AndAlso tests.All(Function(p) Math.Abs(trial.HeightAt(p.X, p.Y) - p.Elevation) <= dTolerance) Then
+                    dropped.Add(tin.Samples(i))
+                    tin.Samples = trial.Samples
+                Else
+                    i += 1
+                End If
+            End While
+            Return SaveNew(tin, sOutTinName)
+        End Function
+
+        ''' <summary>
+        ''' Loads the TIN at sInTINName and removes, again and again, the triangles that have a hull
+        ''' edge longer than dTolerance, so the TIN keeps the area the data cover; saves it at
+        ''' sOutTinName. Nothing when the input does not load or no triangle is left.
+        ''' </summary>
+        Friend Function Delineate(ByVal sInTINName As String, ByVal sOutTinName As String, ByVal dTolerance As Double) As GridSettings
+            Dim tin As New GridSettings()
+            If Not tin.Load(sInTINName) Then Return Nothing
+            Dim keep(tin.Indices.Count \ 3 - 1) As Boolean
+            For t As Integer = 0 To keep.Length - 1
+                keep(t) = True
+            Next
+            Dim changed As Boolean = True
+            While changed
+                changed = False
+                Dim kept As New GridSettings()
+                kept.Samples = tin.Samples
+                For t As Integer = 0 To keep.Length - 1
+                    If keep(t) Then kept.Indices.AddRange(tin.Indices.GetRange(3 * t, 3))
+                Next
+                Dim place As List(Of Integer) = Enumerable.Range(0, keep.Length).Where(Function(t) keep(t)).ToList()
+                For Each e As Integer() In TinEdges(kept)
+                    Dim a As Point = tin.Samples(e(0)), b As Point = tin.Samples(e(1))
+                    If e(3) < 0 AndAlso Math.Sqrt((a.X - b.X) ^ 2 + (a.Y - b.Y) ^ 2) > dTolerance Then
+                        keep(place(e(2))) = False
+                        changed = True
+                    End If
+                Next
+            End While
+            Return KeepTriangles(tin, keep, sOutTinName)
+        End Function
+
+        ''' <summary>
+        ''' Writes each triangle as a PolygonZ to a new layer with fields SLOPE (degrees), ASPECT
+        ''' (degrees clockwise from north the face looks to, -1 when flat) and HILLSHADE (0 to 255,
+        ''' the light from dAzimuth clockwise from north at dAltitude degrees above the horizon).
+        ''' </summary>
+        Friend Function TinToPolygonZTin(ByVal tin As GridSettings, ByVal sOutFeatureName As String, ByVal dAzimuth As Double, ByVal dAltitude As Double) As OgrLayerInfo
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOutFeatureName, tin.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPolygon25D, 0) Then Return Nothing
+            For Each sName As String In New String() {"SLOPE", "ASPECT", "HILLSHADE"}
+                info.Layer.CreateField(New OSGeo.OGR.FieldDefn(sName, OSGeo.OGR.FieldType.OFTReal), 1)
+            Next
+            Dim az As Double = dAzimuth * Math.PI / 180, alt As Double = dAltitude * Math.PI / 180
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                Dim a As Point = tin.Samples(tin.Indices(3 * t)), b As Point = tin.Samples(tin.Indices(3 * t + 1)), c As Point = tin.Samples(tin.Indices(3 * t + 2))
+                Dim area2 As Double = SignedArea(tin, t)
+                ' The plane's gradient (dz/dx, dz/dy).
+                Dim p As Double = ((b.Elevation - a.Elevation) * (c.Y - a.Y) - (c.Elevation - a.Elevation) * (b.Y - a.Y)) / area2
+                Dim q As Double = ((b.X - a.X) * (c.Elevation - a.Elevation) - (c.X - a.X) * (b.Elevation - a.Elevation)) / area2
+                Dim aspect As Double = -1
+                If p <> 0 OrElse q <> 0 Then aspect = (Math.Atan2(-p, -q) * 180 / Math.PI + 360) Mod 360
+                Dim shade As Double = 255 * (-p * Math.Sin(az) * Math.Cos(alt) - q * Math.Cos(az) * Math.Cos(alt) + Math.Sin(alt)) / Math.Sqrt(p * p + q * q + 1)
+                Dim ring As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
+                For Each v As Point In New Point() {a, b, c, a}
+                    ring.AddPoint(v.X, v.Y, v.Elevation)
+                Next
+                Dim g As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPolygon25D)
+                g.AddGeometry(ring)
+                AddFeature(info, g, New Dictionary(Of String, Object) From {{"SLOPE", Math.Atan(Math.Sqrt(p * p + q * q)) * 180 / Math.PI}, {"ASPECT", aspect}, {"HILLSHADE", Math.Max(0, shade)}})
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' Rebuilds a TIN from a PolygonZ layer of triangles (as TinToPolygonZTin writes them): each
+        ''' polygon of three corners is a triangle, heights from the corners' Z; corners at the same
+        ''' place are one node. sField, sTag and bLimited are not read. Saved at sOutTinName.
+        ''' </summary>
+        Friend Function NewFdoTin(ByVal layer As OgrLayerInfo, ByVal sOutTinName As String, ByVal sField As String, ByVal sTag As String, ByVal bLimited As Boolean) As GridSettings
+            Dim tin As New GridSettings()
+            tin.SpatialReference = layer.SpatialReference
+            tin.Wkt = layer.Projection
+            Dim nodes As New Dictionary(Of String, Integer)
+            layer.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = layer.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                If g IsNot Nothing AndAlso g.GetGeometryCount() > 0 AndAlso g.GetGeometryRef(0).GetPointCount() = 4 Then
+                    Dim ring As OSGeo.OGR.Geometry = g.GetGeometryRef(0)
+                    For k As Integer = 0 To 2
+                        Dim sKey As String = ring.GetX(k).ToString("R") & " " & ring.GetY(k).ToString("R")
+                        If Not nodes.ContainsKey(sKey) Then
+                            nodes(sKey) = tin.Samples.Count
+                            tin.Samples.Add(New Point(ring.GetX(k), ring.GetY(k), CSng(ring.GetZ(k)), 0))
+                        End If
+                        tin.Indices.Add(nodes(sKey))
+                    Next
+                    Dim t As Integer = tin.Indices.Count \ 3 - 1
+                    If SignedArea(tin, t) < 0 Then tin.Indices.Reverse(3 * t, 3)
+                End If
+                f.Dispose()
+                f = layer.Layer.GetNextFeature()
+            End While
+            tin.UpdateBounds()
+            If tin.Indices.Count = 0 OrElse Not tin.Save(sOutTinName) Then Return Nothing
+            Return tin
+        End Function
 #End Region
 
 #Region "Slope, aspect, volume, visibility"
