@@ -34,6 +34,7 @@ Namespace OSGeo
         <DllImport(L)> Function GDALSetProjection(ds As IntPtr, wkt As String) As Integer : End Function
         <DllImport(L)> Sub GDALFlushCache(ds As IntPtr) : End Sub
         <DllImport(L)> Function GDALGetDatasetDriver(ds As IntPtr) As IntPtr : End Function
+        <DllImport(L)> Function GDALGetDescription(obj As IntPtr) As IntPtr : End Function
         <DllImport(L)> Sub GDALClose(ds As IntPtr) : End Sub
         <DllImport(L)> Function GDALGetRasterDataType(b As IntPtr) As Integer : End Function
         <DllImport(L)> Function GDALGetRasterBandXSize(b As IntPtr) As Integer : End Function
@@ -413,6 +414,10 @@ Namespace OSGeo.GDAL
         Public Function GetDriver() As Driver
             Dim h = GDALGetDatasetDriver(Handle)
             Return If(h = IntPtr.Zero, Nothing, New Driver(h))
+        End Function
+
+        Public Function GetDescription() As String
+            Return PtrToStr(GDALGetDescription(Handle))
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

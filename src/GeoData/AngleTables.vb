@@ -15,6 +15,64 @@ Module AngleTables
   Private ColumnOffsets As Integer() = New Integer() {1, 1, 0, -1, -1, -1, 0, 1}
   Private RowOffsets As Integer() = New Integer() {0, 1, 1, 1, 0, -1, -1, -1}
 #Region "D-infinity flow direction"
+  ''' <summary>
+  ''' The eight triangular facets of D-infinity, counter-clockwise from east: the cardinal and the
+  ''' diagonal neighbour of each, as indices into NeighborColumns and NeighborRows.
+  ''' </summary>
+  Private FacetCardinal As Integer() = New Integer() {1, 7, 7, 5, 5, 3, 3, 1}
+  Private FacetDiagonal As Integer() = New Integer() {0, 0, 6, 6, 4, 4, 2, 2}
+
+  ''' <summary>
+  ''' D-infinity flow direction: the direction of steepest descent over the eight triangular facets
+  ''' around each cell, in radians counter-clockwise from east (0 up to but not 2 pi; pi / 2 is
+  ''' north). No data (-9999) where the cell has no data or no facet falls away from it; a facet
+  ''' needs both of its neighbours on the grid and with data.
+  ''' </summary>
+  Friend Function bji(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
+      Dim w As Integer = raster.Width
+      Dim h As Integer = raster.Height
+      Dim d As Double = raster.GeoTransform(1)
+      Dim z As Double() = GridConstants.ReadGrid(raster)
+      Dim angles(z.Length - 1) As Double
+      For i As Integer = 0 To z.Length - 1
+          angles(i) = Double.NaN
+          If Double.IsNaN(z(i)) Then Continue For
+          Dim best As Double = 0
+          For k As Integer = 0 To 7
+              Dim e1 As Double = NeighborZ(z, w, h, i, FacetCardinal(k))
+              Dim e2 As Double = NeighborZ(z, w, h, i, FacetDiagonal(k))
+              If Double.IsNaN(e1) OrElse Double.IsNaN(e2) Then Continue For
+              Dim s1 As Double = (z(i) - e1) / d
+              Dim s2 As Double = (e1 - e2) / d
+              Dim r As Double = Math.Atan2(s2, s1)
+              Dim s As Double = Math.Sqrt(s1 * s1 + s2 * s2)
+              If r < 0 Then
+                  r = 0
+                  s = s1
+              ElseIf r > Math.PI / 4 Then
+                  r = Math.PI / 4
+                  s = (z(i) - e2) / (d * Math.Sqrt(2))
+              End If
+              If s > best Then
+                  best = s
+                  ' Facet k turns by (k + 1) \ 2 quarters; on the odd facets r runs clockwise.
+                  angles(i) = ((k + 1) \ 2) * Math.PI / 2 + If(k Mod 2 = 0, r, -r)
+              End If
+          Next
+          If angles(i) >= 2 * Math.PI Then angles(i) -= 2 * Math.PI
+      Next
+      Return GridConstants.WriteGrid(sOutPath, w, h, raster.GeoTransform, raster.Dataset.GetProjectionRef(), angles)
+  End Function
+
+  ''' <summary>
+  ''' The elevation of neighbour j (NeighborColumns, NeighborRows) of cell i; NaN off the grid.
+  ''' </summary>
+  Private Function NeighborZ(ByVal z As Double(), ByVal w As Integer, ByVal h As Integer, ByVal i As Integer, ByVal j As Integer) As Double
+      Dim r As Integer = i \ w + NeighborRows(j)
+      Dim c As Integer = i Mod w + NeighborColumns(j)
+      If r < 0 OrElse r >= h OrElse c < 0 OrElse c >= w Then Return Double.NaN
+      Return z(r * w + c)
+  End Function
 #End Region
 
 #Region "D-infinity flow accumulation"

@@ -10,6 +10,49 @@ Namespace GeoData
 #End Region
 
 #Region "Weighted Voronoi allocation"
+        ''' <summary>
+        ''' Weighted Voronoi allocation over the layer's extent in cells of dCellSize
+        ''' (EuclideanTools.FeatureGrid, SourceCells): each cell gets the value, in the field the
+        ''' layer was opened with (its FID when none), of the feature of least weighted distance,
+        ''' the straight-line distance to its nearest cell divided by its sWeightField value.
+        ''' Features of weight 0 or less take no cells. With dCutoff above 0, cells whose least
+        ''' weighted distance is beyond it get no data (-9999).
+        ''' </summary>
+        Friend Function WeightedVoronoiAllocation(ByVal layer As OgrLayerInfo, ByVal sOutPath As String, ByVal sWeightField As String,
+                                                  ByVal dCellSize As Double, ByVal dCutoff As Double) As RasterFile
+            Dim w, h As Integer
+            Dim gt As Double() = EuclideanTools.FeatureGrid(layer, dCellSize, w, h)
+            Dim owner As Integer() = EuclideanTools.SourceCells(layer, gt, w, h)
+            Dim values As List(Of Double) = EuclideanTools.FeatureValues(layer, layer.FieldName)
+            Dim weights As List(Of Double) = EuclideanTools.FeatureValues(layer, sWeightField)
+            Dim best(owner.Length - 1) As Double
+            Dim result(owner.Length - 1) As Double
+            For i As Integer = 0 To owner.Length - 1
+                best(i) = Double.PositiveInfinity
+                result(i) = Double.NaN
+            Next
+            For f As Integer = 0 To values.Count - 1
+                If weights(f) <= 0 OrElse Array.IndexOf(owner, f) < 0 Then Continue For
+                Dim isSource(owner.Length - 1) As Boolean
+                For i As Integer = 0 To owner.Length - 1
+                    isSource(i) = owner(i) = f
+                Next
+                Dim nearest As Integer() = EuclideanTools.NearestSource(isSource, w, h)
+                For i As Integer = 0 To owner.Length - 1
+                    Dim dr As Double = nearest(i) \ w - i \ w
+                    Dim dc As Double = nearest(i) Mod w - i Mod w
+                    Dim d As Double = dCellSize * Math.Sqrt(dr * dr + dc * dc) / weights(f)
+                    If d < best(i) Then
+                        best(i) = d
+                        result(i) = values(f)
+                    End If
+                Next
+            Next
+            For i As Integer = 0 To owner.Length - 1
+                If dCutoff > 0 AndAlso best(i) > dCutoff Then result(i) = Double.NaN
+            Next
+            Return GridConstants.WriteGrid(sOutPath, w, h, gt, layer.Projection, result)
+        End Function
 #End Region
 
 #Region "Projection of features"

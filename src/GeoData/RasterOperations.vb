@@ -16,6 +16,51 @@ Namespace GeoData
 #End Region
 
 #Region "Profile and general curvature"
+        ''' <summary>
+        ''' Profile or general curvature (sKind "Profile" or "General", in any case; Nothing for any
+        ''' other) of an elevation raster, from the 3 x 3 window of each cell (Zevenbergen and
+        ''' Thorne, z1 top left to z9 bottom right, L the cell size): D = ((z4 + z6) / 2 - z5) / L^2,
+        ''' E = ((z2 + z8) / 2 - z5) / L^2, F = (z3 + z7 - z1 - z9) / (4 L^2), G = (z6 - z4) / (2 L),
+        ''' H = (z2 - z8) / (2 L). General: -2 (D + E) * 100. Profile, in the direction of maximum
+        ''' slope: -2 (D G^2 + E H^2 + F G H) / (G^2 + H^2) * 100, 0 where flat. Both are positive
+        ''' where the surface is convex upward. Cells at the edge of the grid or of the data get no
+        ''' data (-9999).
+        ''' </summary>
+        Friend Function Curvature(ByVal raster As RasterFile, ByVal sOutPath As String, ByVal sKind As String) As RasterFile
+            Dim bProfile As Boolean = String.Equals(sKind, "Profile", StringComparison.OrdinalIgnoreCase)
+            If Not bProfile AndAlso Not String.Equals(sKind, "General", StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            Dim w As Integer = raster.Width
+            Dim h As Integer = raster.Height
+            Dim L As Double = raster.GeoTransform(1)
+            Dim z As Double() = GridConstants.ReadGrid(raster)
+            Dim values(z.Length - 1) As Double
+            For i As Integer = 0 To z.Length - 1
+                values(i) = Double.NaN
+                Dim r As Integer = i \ w
+                Dim c As Integer = i Mod w
+                If r = 0 OrElse c = 0 OrElse r = h - 1 OrElse c = w - 1 Then Continue For
+                Dim zz(8) As Double
+                Dim bGap As Boolean = False
+                For j As Integer = 0 To 8
+                    zz(j) = z((r + j \ 3 - 1) * w + c + j Mod 3 - 1)
+                    If Double.IsNaN(zz(j)) Then bGap = True
+                Next
+                If bGap Then Continue For
+                Dim D As Double = ((zz(3) + zz(5)) / 2 - zz(4)) / (L * L)
+                Dim E As Double = ((zz(1) + zz(7)) / 2 - zz(4)) / (L * L)
+                Dim F As Double = (zz(2) + zz(6) - zz(0) - zz(8)) / (4 * L * L)
+                Dim G As Double = (zz(5) - zz(3)) / (2 * L)
+                Dim H2 As Double = (zz(1) - zz(7)) / (2 * L)
+                If Not bProfile Then
+                    values(i) = -2 * (D + E) * 100
+                ElseIf G * G + H2 * H2 = 0 Then
+                    values(i) = 0
+                Else
+                    values(i) = -2 * (D * G * G + E * H2 * H2 + F * G * H2) / (G * G + H2 * H2) * 100
+                End If
+            Next
+            Return GridConstants.WriteGrid(sOutPath, w, h, raster.GeoTransform, raster.Dataset.GetProjectionRef(), values)
+        End Function
 #End Region
 
 #Region "Focal and point statistics"
