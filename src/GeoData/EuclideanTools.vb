@@ -34,7 +34,7 @@ Namespace GeoData
         ''' For each cell of the grid (row by row from the top) the number, in reading order, of the
         ''' first feature on it, -1 for none. A point is on the cell it lies in (the last row or
         ''' column for a point on the grid's right or bottom side); other geometries are on every
-        ''' cell they touch.
+        ''' cell whose inside they share, not on cells they only touch at the side.
         ''' </summary>
         Friend Function SourceCells(ByVal layer As OgrLayerInfo, ByVal gt As Double(), ByVal w As Integer, ByVal h As Integer) As Integer()
             Dim cs As Double = gt(1)
@@ -51,24 +51,28 @@ Namespace GeoData
                 If g IsNot Nothing Then
                     Dim env As New OSGeo.OGR.Envelope()
                     g.GetEnvelope(env)
-                    Dim c0 As Integer = Math.Max(0, CInt(Math.Floor((env.MinX - gt(0)) / cs)))
-                    Dim c1 As Integer = Math.Min(w - 1, CInt(Math.Floor((env.MaxX - gt(0)) / cs)))
-                    Dim r0 As Integer = Math.Max(0, CInt(Math.Floor((gt(3) - env.MaxY) / cs)))
-                    Dim r1 As Integer = Math.Min(h - 1, CInt(Math.Floor((gt(3) - env.MinY) / cs)))
-                    Dim bPoint As Boolean = (CInt(g.GetGeometryType()) And &HFF) = 1
-                    For r As Integer = r0 To r1
-                        For c As Integer = c0 To c1
-                            If owner(r * w + c) >= 0 Then Continue For
-                            If Not bPoint Then
+                    If (CInt(g.GetGeometryType()) And &HFF) = 1 Then
+                        Dim c As Integer = CInt(Math.Floor((env.MinX - gt(0)) / cs))
+                        Dim r As Integer = CInt(Math.Floor((gt(3) - env.MaxY) / cs))
+                        If c = w AndAlso env.MinX <= gt(0) + w * cs Then c = w - 1
+                        If r = h AndAlso env.MaxY >= gt(3) - h * cs Then r = h - 1
+                        If c >= 0 AndAlso c < w AndAlso r >= 0 AndAlso r < h AndAlso owner(r * w + c) < 0 Then owner(r * w + c) = iFeature
+                    Else
+                        Dim c0 As Integer = Math.Max(0, CInt(Math.Floor((env.MinX - gt(0)) / cs)))
+                        Dim c1 As Integer = Math.Min(w - 1, CInt(Math.Floor((env.MaxX - gt(0)) / cs)))
+                        Dim r0 As Integer = Math.Max(0, CInt(Math.Floor((gt(3) - env.MaxY) / cs)))
+                        Dim r1 As Integer = Math.Min(h - 1, CInt(Math.Floor((gt(3) - env.MinY) / cs)))
+                        For r As Integer = r0 To r1
+                            For c As Integer = c0 To c1
+                                If owner(r * w + c) >= 0 Then Continue For
                                 Dim x0 As Double = gt(0) + c * cs
                                 Dim y0 As Double = gt(3) - r * cs
                                 Dim cell As OSGeo.OGR.Geometry = OSGeo.OGR.Geometry.CreateFromWkt(String.Format(inv,
                                     "POLYGON(({0} {1},{2} {1},{2} {3},{0} {3},{0} {1}))", x0, y0, x0 + cs, y0 - cs))
-                                If Not g.Intersects(cell) Then Continue For
-                            End If
-                            owner(r * w + c) = iFeature
+                                If g.Intersects(cell) AndAlso Not g.Touches(cell) Then owner(r * w + c) = iFeature
+                            Next
                         Next
-                    Next
+                    End If
                 End If
                 f.Dispose()
                 iFeature += 1

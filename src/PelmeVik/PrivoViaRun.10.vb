@@ -757,7 +757,6 @@ Partial Public Class PrivoViaRun
                 End If
             End If
 
-            bPrereqError = True
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then

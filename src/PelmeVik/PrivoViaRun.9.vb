@@ -1,5 +1,4 @@
 Option Explicit On
-Imports System.ComponentModel
 Imports System.Text
 Imports ETSCommonApp
 Imports OSGeo.OGR
