@@ -28,6 +28,12 @@ Public Class TinTests
     Private ReadOnly Square As Double(,) = {{0, 0}, {10, 0}, {10, 10}, {0, 10}}
     Private ReadOnly Grid As Double(,) = {{0, 0}, {10, 0}, {20, 0}, {0, 10}, {10, 10}, {20, 10}, {0, 20}, {10, 20}, {20, 20}}
 
+    ''' <summary>The area the TIN's triangles cover; each must be counterclockwise.</summary>
+    Private Function Area(ByVal tin As GridSettings) As Double
+        Assert.True(Enumerable.Range(0, tin.Indices.Count \ 3).All(Function(t) TinOperations.SignedArea(tin, t) > 0))
+        Return Enumerable.Range(0, tin.Indices.Count \ 3).Sum(Function(t) TinOperations.SignedArea(tin, t)) / 2
+    End Function
+
     Private Function Loaded(ByVal sPath As String) As GridSettings
         Dim tin As New GridSettings()
         Assert.True(tin.Load(sPath))
@@ -156,6 +162,25 @@ Public Class TinTests
         Assert.True(Double.IsNaN(Loaded(sClip).HeightAt(15, 10)))
         Assert.Equal(35.0, Loaded(sErase).HeightAt(15, 10), 5)
         Assert.True(Double.IsNaN(Loaded(sErase).HeightAt(5, 10)))
+        ' Polygon edges through triangles cut them; new corners take the plane's height z = x + 2 y.
+        Dim sHalf As String = TestData.MakeLayer(IO.Path.Combine(sDir, "half.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, New String() {"POLYGON ((-1 -1,5 -1,5 21,-1 21,-1 -1))"})
+        Dim left As GridSettings = TinOperations.ClipWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "left.tin"), OgrLayerInfo.Open(sHalf, "", False))
+        Dim right As GridSettings = TinOperations.EraseWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "right.tin"), OgrLayerInfo.Open(sHalf, "", False))
+        Assert.Equal(100.0, Area(left), 6)
+        Assert.Equal(300.0, Area(right), 6)
+        Assert.Equal(30.9, Loaded(IO.Path.Combine(sDir, "left.tin")).HeightAt(4.9, 13), 4)
+        Assert.True(Double.IsNaN(left.HeightAt(5.1, 13)))
+        Assert.Equal(31.1, right.HeightAt(5.1, 13), 4)
+        Assert.Equal(25.0, right.HeightAt(5, 10), 4)
+        ' A hole (11..12 x 15..17) inside one triangle is left out by the clip and is all the erase keeps.
+        Dim sDonut As String = TestData.MakeLayer(IO.Path.Combine(sDir, "donut.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, New String() {"POLYGON ((0 0,20 0,20 20,0 20,0 0),(11 15,12 15,12 17,11 17,11 15))"})
+        Dim ring As GridSettings = TinOperations.ClipWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "ring.tin"), OgrLayerInfo.Open(sDonut, "", False))
+        Dim hole As GridSettings = TinOperations.EraseWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "hole.tin"), OgrLayerInfo.Open(sDonut, "", False))
+        Assert.Equal(398.0, Area(ring), 6)
+        Assert.True(Double.IsNaN(ring.HeightAt(11.5, 16)))
+        Assert.Equal(39.0, ring.HeightAt(13, 13), 4)
+        Assert.Equal(2.0, Area(hole), 6)
+        Assert.Equal(43.5, hole.HeightAt(11.5, 16), 4)
     End Sub
 
     <Fact>

@@ -67,37 +67,163 @@ Namespace GeoData
         End Function
 
         ''' <summary>
-        ''' Keeps the triangles whose centroid lies inside a polygon of the layer, saved at sOutTinName.
+        ''' Keeps the TIN's part inside the polygons of the layer, saved at sOutTinName: each triangle
+        ''' is cut along the polygons' edges, and the new corners take their heights from its plane.
         ''' </summary>
         Friend Function ClipWithPolygons(ByVal tin As GridSettings, ByVal sOutTinName As String, ByVal polygons As OgrLayerInfo) As GridSettings
-            Return SelectByPolygons(tin, sOutTinName, polygons, True)
+            Return CutByPolygons(tin, sOutTinName, polygons, True)
         End Function
 
         ''' <summary>
-        ''' Keeps the triangles whose centroid lies outside every polygon of the layer, saved at sOutTinName.
+        ''' Keeps the TIN's part outside the polygons of the layer, cut as in ClipWithPolygons, saved at
+        ''' sOutTinName.
         ''' </summary>
         Friend Function EraseWithPolygons(ByVal tin As GridSettings, ByVal sOutTinName As String, ByVal polygons As OgrLayerInfo) As GridSettings
-            Return SelectByPolygons(tin, sOutTinName, polygons, False)
+            Return CutByPolygons(tin, sOutTinName, polygons, False)
         End Function
 
-        Private Function SelectByPolygons(ByVal tin As GridSettings, ByVal sOutTinName As String, ByVal polygons As OgrLayerInfo, ByVal bInside As Boolean) As GridSettings
-            Dim shapes As New List(Of OSGeo.OGR.Geometry)
+        ''' <summary>
+        ''' Intersects (bInside) or differences each triangle with the union of the polygons and splits
+        ''' the pieces into triangles (ear clipping); corners within ToleranceValue are one node.
+        ''' </summary>
+        Private Function CutByPolygons(ByVal tin As GridSettings, ByVal sOutTinName As String, ByVal polygons As OgrLayerInfo, ByVal bInside As Boolean) As GridSettings
+            Dim area As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPolygon)
             polygons.Layer.ResetReading()
             Dim f As OSGeo.OGR.Feature = polygons.Layer.GetNextFeature()
             While f IsNot Nothing
-                If f.GetGeometryRef() IsNot Nothing Then shapes.Add(f.GetGeometryRef().Clone())
+                If f.GetGeometryRef() IsNot Nothing Then area = area.Union(f.GetGeometryRef())
                 f.Dispose()
                 f = polygons.Layer.GetNextFeature()
             End While
-            Dim nTri As Integer = tin.Indices.Count \ 3
-            Dim keep(nTri - 1) As Boolean
-            For t As Integer = 0 To nTri - 1
-                Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint)
-                pt.AddPoint_2D((tin.Samples(tin.Indices(3 * t)).X + tin.Samples(tin.Indices(3 * t + 1)).X + tin.Samples(tin.Indices(3 * t + 2)).X) / 3,
-                               (tin.Samples(tin.Indices(3 * t)).Y + tin.Samples(tin.Indices(3 * t + 1)).Y + tin.Samples(tin.Indices(3 * t + 2)).Y) / 3)
-                keep(t) = (shapes.Any(Function(s) s.Contains(pt)) = bInside)
+            Dim outTin As New GridSettings()
+            outTin.SpatialReference = tin.SpatialReference
+            outTin.Wkt = tin.Wkt
+            Dim nodes As New Dictionary(Of String, Integer)
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                Dim ring As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
+                For Each k As Integer In New Integer() {0, 1, 2, 0}
+                    ring.AddPoint_2D(tin.Samples(tin.Indices(3 * t + k)).X, tin.Samples(tin.Indices(3 * t + k)).Y)
+                Next
+                Dim tri As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPolygon)
+                tri.AddGeometry(ring)
+                Dim piece As OSGeo.OGR.Geometry = If(bInside, tri.Intersection(area), tri.Difference(area))
+                For Each corner As Double() In EarClip(Polygons2D(piece))
+                    Dim w As Double() = tin.Barycentric(t, corner(0), corner(1))
+                    Dim z As Double = Enumerable.Range(0, 3).Sum(Function(k) w(k) * tin.Samples(tin.Indices(3 * t + k)).Elevation)
+                    Dim sKey As String = Math.Round(corner(0) / tin.ToleranceValue) & " " & Math.Round(corner(1) / tin.ToleranceValue)
+                    If Not nodes.ContainsKey(sKey) Then
+                        nodes(sKey) = outTin.Samples.Count
+                        outTin.Samples.Add(New Point(corner(0), corner(1), CSng(z), 0))
+                    End If
+                    outTin.Indices.Add(nodes(sKey))
+                Next
             Next
-            Return KeepTriangles(tin, keep, sOutTinName)
+            outTin.UpdateBounds()
+            If outTin.Indices.Count = 0 OrElse Not outTin.Save(sOutTinName) Then Return Nothing
+            Return outTin
+        End Function
+
+        ''' <summary>
+        ''' The polygons in a geometry (searching collections), each as its rings: lists of x, y
+        ''' corners without the closing one.
+        ''' </summary>
+        Private Function Polygons2D(ByVal g As OSGeo.OGR.Geometry) As List(Of List(Of List(Of Double())))
+            Dim result As New List(Of List(Of List(Of Double())))
+            If g Is Nothing OrElse g.IsEmpty() Then Return result
+            If g.GetGeometryType() = OSGeo.OGR.wkbGeometryType.wkbPolygon Then
+                Dim rings As New List(Of List(Of Double()))
+                For r As Integer = 0 To g.GetGeometryCount() - 1
+                    Dim ring As OSGeo.OGR.Geometry = g.GetGeometryRef(r)
+                    rings.Add(Enumerable.Range(0, ring.GetPointCount() - 1).Select(Function(i) New Double() {ring.GetX(i), ring.GetY(i)}).ToList())
+                Next
+                result.Add(rings)
+            ElseIf g.GetGeometryType() = OSGeo.OGR.wkbGeometryType.wkbMultiPolygon OrElse g.GetGeometryType() = OSGeo.OGR.wkbGeometryType.wkbGeometryCollection Then
+                For i As Integer = 0 To g.GetGeometryCount() - 1
+                    result.AddRange(Polygons2D(g.GetGeometryRef(i)))
+                Next
+            End If
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Splits polygons into counterclockwise triangles, three corners each in turn. A polygon with
+        ''' holes first has each hole joined to its outer ring by a cut from the hole's rightmost corner
+        ''' to the nearest outer corner it sees.
+        ''' </summary>
+        Private Function EarClip(ByVal polys As List(Of List(Of List(Of Double())))) As List(Of Double())
+            Dim result As New List(Of Double())
+            For Each rings As List(Of List(Of Double())) In polys
+                Dim outer As List(Of Double()) = Oriented(rings(0), True)
+                For Each hole As List(Of Double()) In rings.Skip(1).OrderByDescending(Function(h) h.Max(Function(p) p(0)))
+                    Dim h As List(Of Double()) = Oriented(hole, False)
+                    Dim hi As Integer = Enumerable.Range(0, h.Count).OrderByDescending(Function(i) h(i)(0)).First()
+                    Dim best As Integer = -1
+                    For i As Integer = 0 To outer.Count - 1
+                        If Not SeesCut(outer, rings, h(hi), outer(i)) Then Continue For
+                        If best < 0 OrElse Dist2(outer(i), h(hi)) < Dist2(outer(best), h(hi)) Then best = i
+                    Next
+                    If best < 0 Then Continue For
+                    Dim joined As New List(Of Double())
+                    joined.AddRange(outer.Take(best + 1))
+                    For k As Integer = 0 To h.Count
+                        joined.Add(h((hi + k) Mod h.Count))
+                    Next
+                    joined.AddRange(outer.Skip(best))
+                    outer = joined
+                Next
+                Dim v As List(Of Double()) = outer
+                While v.Count >= 3
+                    Dim found As Integer = -1
+                    For i As Integer = 0 To v.Count - 1
+                        Dim a As Double() = v((i + v.Count - 1) Mod v.Count), b As Double() = v(i), c As Double() = v((i + 1) Mod v.Count)
+                        If Cross(a, b, c) <= 0 Then Continue For
+                        If v.Any(Function(p) Not SamePlace(p, a) AndAlso Not SamePlace(p, b) AndAlso Not SamePlace(p, c) AndAlso Cross(a, b, p) >= 0 AndAlso Cross(b, c, p) >= 0 AndAlso Cross(c, a, p) >= 0) Then Continue For
+                        found = i
+                        Exit For
+                    Next
+                    If found < 0 Then Exit While
+                    result.Add(v((found + v.Count - 1) Mod v.Count))
+                    result.Add(v(found))
+                    result.Add(v((found + 1) Mod v.Count))
+                    v.RemoveAt(found)
+                End While
+            Next
+            Return result
+        End Function
+
+        Private Function Cross(ByVal a As Double(), ByVal b As Double(), ByVal c As Double()) As Double
+            Return (b(0) - a(0)) * (c(1) - a(1)) - (c(0) - a(0)) * (b(1) - a(1))
+        End Function
+
+        Private Function SamePlace(ByVal a As Double(), ByVal b As Double()) As Boolean
+            Return a(0) = b(0) AndAlso a(1) = b(1)
+        End Function
+
+        Private Function Dist2(ByVal a As Double(), ByVal b As Double()) As Double
+            Return (a(0) - b(0)) ^ 2 + (a(1) - b(1)) ^ 2
+        End Function
+
+        ''' <summary>
+        ''' The ring turned counterclockwise (bCcw) or clockwise.
+        ''' </summary>
+        Private Function Oriented(ByVal ring As List(Of Double()), ByVal bCcw As Boolean) As List(Of Double())
+            Dim area As Double = Enumerable.Range(0, ring.Count).Sum(Function(i) ring(i)(0) * ring((i + 1) Mod ring.Count)(1) - ring((i + 1) Mod ring.Count)(0) * ring(i)(1))
+            If (area > 0) = bCcw Then Return New List(Of Double())(ring)
+            Return Enumerable.Reverse(ring).ToList()
+        End Function
+
+        ''' <summary>
+        ''' True when the cut from p to q crosses no edge of the outer ring or of any ring.
+        ''' </summary>
+        Private Function SeesCut(ByVal outer As List(Of Double()), ByVal rings As List(Of List(Of Double())), ByVal p As Double(), ByVal q As Double()) As Boolean
+            For Each r As List(Of Double()) In rings.Skip(1).Concat(New List(Of Double())() {outer})
+                For i As Integer = 0 To r.Count - 1
+                    Dim a As Double() = r(i), b As Double() = r((i + 1) Mod r.Count)
+                    If SamePlace(a, p) OrElse SamePlace(b, p) OrElse SamePlace(a, q) OrElse SamePlace(b, q) Then Continue For
+                    If Cross(p, q, a) * Cross(p, q, b) < 0 AndAlso Cross(a, b, p) * Cross(a, b, q) < 0 Then Return False
+                Next
+            Next
+            Return True
         End Function
 
         ''' <summary>
