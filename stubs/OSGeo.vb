@@ -48,6 +48,7 @@ Namespace OSGeo
         <DllImport(L)> Function GDALGetMetadata(obj As IntPtr, domain As String) As IntPtr : End Function
         <DllImport(L)> Function GDALRasterIO(b As IntPtr, rw As Integer, xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buf As IntPtr, bufX As Integer, bufY As Integer, dt As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer : End Function
         <DllImport(L)> Function GDALFlushRasterCache(b As IntPtr) As Integer : End Function
+        <DllImport(L)> Function GDALRasterizeGeometries(ds As IntPtr, nBands As Integer, bands As Integer(), nGeoms As Integer, geoms As IntPtr(), transformer As IntPtr, transformArg As IntPtr, burn As Double(), opts As IntPtr, progress As IntPtr, progressArg As IntPtr) As Integer : End Function
 
         ' --- OGR data sources, layers, features ---
         <DllImport(L)> Sub OGRRegisterAll() : End Sub
@@ -307,6 +308,20 @@ Namespace OSGeo.GDAL
 
         Public Shared Function GetDataTypeSize(dt As DataType) As Integer
             Return GDALGetDataTypeSizeBits(dt)
+        End Function
+
+        ' Burns each geometry with its value into band iBand of a georeferenced dataset.
+        Public Shared Function RasterizeGeometries(ds As Dataset, iBand As Integer, geoms As OGR.Geometry(), burnValues As Double(), options As String()) As Integer
+            Dim hGeoms(geoms.Length - 1) As IntPtr
+            For i = 0 To geoms.Length - 1
+                hGeoms(i) = geoms(i).Handle
+            Next
+            Dim opts = ToCsl(options)
+            Try
+                Return GDALRasterizeGeometries(ds.Handle, 1, New Integer() {iBand}, geoms.Length, hGeoms, IntPtr.Zero, IntPtr.Zero, burnValues, opts, IntPtr.Zero, IntPtr.Zero)
+            Finally
+                FreeCsl(opts)
+            End Try
         End Function
     End Class
 
