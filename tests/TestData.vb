@@ -98,4 +98,19 @@ Public Module TestData
         info.DataSource.Dispose()
         Return result
     End Function
+
+    ''' <summary>A TIN file of the nodes {x, y, z}, triangulated, in the reference of epsg (none when 0).</summary>
+    Public Function MakeTin(ByVal sPath As String, ByVal nodes As Double()(), Optional ByVal epsg As Integer = Utm33) As String
+        Dim tin As New GridSettings()
+        For Each p As Double() In nodes
+            tin.Samples.Add(New Point(p(0), p(1), CSng(p(2)), 0))
+        Next
+        If epsg <> 0 Then
+            tin.Wkt = Wkt(epsg)
+            tin.SpatialReference = New OSGeo.OSR.SpatialReference(tin.Wkt)
+        End If
+        tin.Triangulate()
+        tin.Save(sPath)
+        Return sPath
+    End Function
 End Module

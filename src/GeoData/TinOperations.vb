@@ -591,9 +591,565 @@ Namespace GeoData
 #End Region
 
 #Region "Slope, aspect, volume, visibility"
+        ''' <summary>
+        ''' Each triangle of the TIN as a polygon in a new layer at sOutFeatureName, with its slope in
+        ''' field SLOPE: degrees, or percent (rise over run times 100) when bPercent. When
+        ''' sClassBreakFile is named, five classes of equal width from the least to the greatest slope
+        ''' are written there (see WriteClassBreaks).
+        ''' </summary>
+        Friend Function SlopeToPolygons(ByVal tin As GridSettings, ByVal sOutFeatureName As String, ByVal bPercent As Boolean, ByVal sClassBreakFile As String) As OgrLayerInfo
+            Dim values As New List(Of Double)
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                Dim g As Double() = Gradient(tin, t)
+                Dim dRise As Double = Math.Sqrt(g(0) * g(0) + g(1) * g(1))
+                values.Add(If(bPercent, 100 * dRise, Math.Atan(dRise) * 180 / Math.PI))
+            Next
+            Dim info As OgrLayerInfo = TrianglesWithValues(tin, sOutFeatureName, "SLOPE", values)
+            If info IsNot Nothing AndAlso sClassBreakFile <> "" AndAlso values.Count > 0 Then
+                Dim dMin As Double = values.Min(), dStep As Double = (values.Max() - values.Min()) / 5
+                WriteClassBreaks(sClassBreakFile, Enumerable.Range(0, 5).Select(Function(i) New Double() {dMin + i * dStep, dMin + (i + 1) * dStep}).ToList())
+            End If
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' Each triangle of the TIN as a polygon in a new layer at sOutFeatureName, with its aspect in
+        ''' field ASPECT: the compass direction the triangle faces downhill, degrees clockwise from
+        ''' north (0 up to 360); -1 for a flat triangle. When sClassBreakFile is named, the flat class
+        ''' and the eight compass sectors of 45 degrees (north from 337.5 to 22.5) are written there.
+        ''' </summary>
+        Friend Function AspectToPolygons(ByVal tin As GridSettings, ByVal sOutFeatureName As String, ByVal sClassBreakFile As String) As OgrLayerInfo
+            Dim values As New List(Of Double)
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                Dim g As Double() = Gradient(tin, t)
+                If g(0) = 0 AndAlso g(1) = 0 Then
+                    values.Add(-1)
+                Else
+                    values.Add((Math.Atan2(-g(0), -g(1)) * 180 / Math.PI + 360) Mod 360)
+                End If
+            Next
+            Dim info As OgrLayerInfo = TrianglesWithValues(tin, sOutFeatureName, "ASPECT", values)
+            If info IsNot Nothing AndAlso sClassBreakFile <> "" Then
+                Dim breaks As New List(Of Double()) From {New Double() {-1, -1}, New Double() {337.5, 22.5}}
+                For i As Integer = 1 To 7
+                    breaks.Add(New Double() {i * 45 - 22.5, i * 45 + 22.5})
+                Next
+                WriteClassBreaks(sClassBreakFile, breaks)
+            End If
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' Writes the classes as tab-separated lines "class, from, to", classes numbered from 1,
+        ''' under a heading line.
+        ''' </summary>
+        Private Sub WriteClassBreaks(ByVal sPath As String, ByVal breaks As List(Of Double()))
+            Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            Dim lines As New List(Of String) From {"CLASS" & vbTab & "FROM" & vbTab & "TO"}
+            For i As Integer = 0 To breaks.Count - 1
+                lines.Add((i + 1).ToString() & vbTab & breaks(i)(0).ToString(inv) & vbTab & breaks(i)(1).ToString(inv))
+            Next
+            IO.File.WriteAllLines(sPath, lines)
+        End Sub
+
+        ''' <summary>
+        ''' The triangles as polygons in a new layer at sOut, each with its value in the field.
+        ''' </summary>
+        Private Function TrianglesWithValues(ByVal tin As GridSettings, ByVal sOut As String, ByVal sField As String, ByVal values As List(Of Double)) As OgrLayerInfo
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOut, tin.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPolygon, 0) Then Return Nothing
+            info.Layer.CreateField(New OSGeo.OGR.FieldDefn(sField, OSGeo.OGR.FieldType.OFTReal), 1)
+            For t As Integer = 0 To values.Count - 1
+                Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+                f.SetGeometry(TrianglePolygon(tin, t))
+                f.SetField(sField, values(t))
+                info.Layer.CreateFeature(f)
+                f.Dispose()
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' The TIN against the level dLevel: Coefficient1 the volume between the surface and the
+        ''' level where the surface lies below it, Coefficient2 that part's surface area, Coefficient3
+        ''' its area in plan; Coefficient4 to 6 the same where the surface lies above the level.
+        ''' </summary>
+        Friend Function ComputeVolume(ByVal tin As GridSettings, ByVal dLevel As Double) As AffineParameters
+            Dim below As Double() = LevelParts(tin, dLevel, True, Nothing)
+            Dim above As Double() = LevelParts(tin, dLevel, False, Nothing)
+            Dim result As New AffineParameters()
+            result.Coefficient1 = below(2) : result.Coefficient2 = below(1) : result.Coefficient3 = below(0)
+            result.Coefficient4 = above(2) : result.Coefficient5 = above(1) : result.Coefficient6 = above(0)
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' For the part of the TIN below (bBelow) or above dLevel, inside oClip when one is given:
+        ''' {area in plan, surface area, volume between the surface and the level}.
+        ''' </summary>
+        Friend Function LevelParts(ByVal tin As GridSettings, ByVal dLevel As Double, ByVal bBelow As Boolean, ByVal oClip As OSGeo.OGR.Geometry) As Double()
+            Dim result As Double() = {0, 0, 0}
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                ' Where the plane is below the level is a half-plane, so that part of the triangle is
+                ' a convex polygon; cut it at the level edge by edge.
+                Dim ring As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
+                For k As Integer = 0 To 2
+                    Dim a As Point = tin.Samples(tin.Indices(3 * t + k)), b As Point = tin.Samples(tin.Indices(3 * t + (k + 1) Mod 3))
+                    Dim bA As Boolean = (a.Elevation <= dLevel) = bBelow OrElse a.Elevation = dLevel
+                    Dim bB As Boolean = (b.Elevation <= dLevel) = bBelow OrElse b.Elevation = dLevel
+                    If bA Then ring.AddPoint_2D(a.X, a.Y)
+                    If bA <> bB Then
+                        Dim s As Double = (dLevel - a.Elevation) / (b.Elevation - a.Elevation)
+                        ring.AddPoint_2D(a.X + s * (b.X - a.X), a.Y + s * (b.Y - a.Y))
+                    End If
+                Next
+                If ring.GetPointCount() < 3 Then Continue For
+                ring.AddPoint_2D(ring.GetX(0), ring.GetY(0))
+                Dim piece As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPolygon)
+                piece.AddGeometry(ring)
+                If oClip IsNot Nothing Then piece = piece.Intersection(oClip)
+                If piece Is Nothing OrElse piece.IsEmpty() Then Continue For
+                Dim dArea As Double = piece.Area()
+                If dArea <= 0 Then Continue For
+                Dim g As Double() = Gradient(tin, t)
+                Dim c As OSGeo.OGR.Geometry = piece.Centroid()
+                result(0) += dArea
+                result(1) += dArea * Math.Sqrt(1 + g(0) * g(0) + g(1) * g(1))
+                ' The height is linear over the piece, so its mean is the height at the centroid.
+                result(2) += dArea * Math.Abs(dLevel - PlaneZ(tin, t, c.GetX(0), c.GetY(0)))
+            Next
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' The polygons in a new layer at sOutFeatureName, fields kept, each with its level (the
+        ''' sLevelField value, or dLevel when no field is named) in LEVEL and the volume between the
+        ''' TIN and that level, where the TIN lies below it inside the polygon, in VOLUME.
+        ''' </summary>
+        Friend Function PolygonVolume(ByVal oFC As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal tin As GridSettings, ByVal sLevelField As String, ByVal dLevel As Double) As OgrLayerInfo
+            Return PolygonLevels(oFC, sOutFeatureName, tin, sLevelField, dLevel, False)
+        End Function
+
+        ''' <summary>
+        ''' The polygons in a new layer at sOutFeatureName, fields kept, each with its level (as in
+        ''' PolygonVolume) in LEVEL, the volume of the TIN above the level inside the polygon in CUT
+        ''' and the volume between the TIN and the level where it lies below in FILL.
+        ''' </summary>
+        Friend Function PolygonCutFill(ByVal oFC As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal tin As GridSettings, ByVal sLevelField As String, ByVal dLevel As Double) As OgrLayerInfo
+            Return PolygonLevels(oFC, sOutFeatureName, tin, sLevelField, dLevel, True)
+        End Function
+
+        Private Function PolygonLevels(ByVal oFC As OgrLayerInfo, ByVal sOut As String, ByVal tin As GridSettings, ByVal sLevelField As String,
+                                       ByVal dLevel As Double, ByVal bCutFill As Boolean) As OgrLayerInfo
+            Dim info As OgrLayerInfo = NewLayerLike(oFC, sOut, oFC.Layer.GetGeomType())
+            If info Is Nothing Then Return Nothing
+            Dim names As String() = If(bCutFill, New String() {"LEVEL", "CUT", "FILL"}, New String() {"LEVEL", "VOLUME"})
+            For Each s As String In names
+                info.Layer.CreateField(New OSGeo.OGR.FieldDefn(s, OSGeo.OGR.FieldType.OFTReal), 1)
+            Next
+            oFC.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oFC.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                Dim dLev As Double = If(sLevelField <> "", f.GetFieldAsDouble(sLevelField), dLevel)
+                Dim dFill As Double = If(g Is Nothing, 0, LevelParts(tin, dLev, True, g)(2))
+                Dim fOut As OSGeo.OGR.Feature = WriteFeature(info, f, g, False)
+                fOut.SetField("LEVEL", dLev)
+                If bCutFill Then
+                    fOut.SetField("CUT", If(g Is Nothing, 0, LevelParts(tin, dLev, False, g)(2)))
+                    fOut.SetField("FILL", dFill)
+                Else
+                    fOut.SetField("VOLUME", dFill)
+                End If
+                info.Layer.CreateFeature(fOut)
+                fOut.Dispose()
+                f = oFC.Layer.GetNextFeature()
+            End While
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' A line from each observer to each target, both on the TIN, in a new line layer at
+        ''' sOutFeatureName with OBSERVER and TARGET (the feature ids) and VISIBLE (1 or 0). The eye
+        ''' and the target stand sObserverField and sTargetField above the surface (0 when no field
+        ''' is named). The target is visible when no point of the surface where the line crosses a TIN
+        ''' edge rises above the sight line. With bCurv the surface at distance d drops by
+        ''' d * d * (1 - dRefraction) / 12740000 / dRadio, the earth's diameter in metres times
+        ''' dRadio (map units per metre). Pairs with an end off the TIN are left out.
+        ''' </summary>
+        Friend Function LineOfSight(ByVal oObservers As OgrLayerInfo, ByVal oTargets As OgrLayerInfo, ByVal tin As GridSettings, ByVal sOutFeatureName As String,
+                                    ByVal sObserverField As String, ByVal sTargetField As String, ByVal bCurv As Boolean,
+                                    ByVal dRefraction As Double, ByVal dRadio As Double) As OgrLayerInfo
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOutFeatureName, tin.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbLineString25D, 0) Then Return Nothing
+            For Each s As String In {"OBSERVER", "TARGET", "VISIBLE"}
+                info.Layer.CreateField(New OSGeo.OGR.FieldDefn(s, OSGeo.OGR.FieldType.OFTInteger), 1)
+            Next
+            Dim observers As List(Of Double()) = EyePoints(oObservers, tin, sObserverField)
+            Dim targets As List(Of Double()) = EyePoints(oTargets, tin, sTargetField)
+            Dim edges As List(Of Integer()) = TinEdges(tin)
+            Dim dDrop As Double = If(bCurv, (1 - dRefraction) / (12740000.0 * dRadio), 0)
+            For Each o As Double() In observers
+                For Each tg As Double() In targets
+                    Dim dLength As Double = Math.Sqrt((tg(0) - o(0)) ^ 2 + (tg(1) - o(1)) ^ 2)
+                    Dim dTarget As Double = tg(2) - dDrop * dLength * dLength
+                    Dim bVisible As Boolean = True
+                    For Each c As Double() In EdgeCrossings(tin, edges, o(0), o(1), tg(0), tg(1))
+                        If c(0) <= 0.000000001 OrElse c(0) >= 1 - 0.000000001 Then Continue For
+                        Dim d As Double = c(0) * dLength
+                        Dim dSight As Double = o(2) + c(0) * (dTarget - o(2))
+                        If c(3) - dDrop * d * d > dSight + 0.000000001 Then bVisible = False : Exit For
+                    Next
+                    Dim g As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLineString25D)
+                    g.AddPoint(o(0), o(1), o(2))
+                    g.AddPoint(tg(0), tg(1), tg(2))
+                    Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+                    f.SetGeometry(g)
+                    f.SetField("OBSERVER", CInt(o(3)))
+                    f.SetField("TARGET", CInt(tg(3)))
+                    f.SetField("VISIBLE", If(bVisible, 1, 0))
+                    info.Layer.CreateFeature(f)
+                    f.Dispose()
+                Next
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' The first vertex of each feature on the TIN as {x, y, surface height plus the field's
+        ''' offset, feature id}.
+        ''' </summary>
+        Private Function EyePoints(ByVal oFC As OgrLayerInfo, ByVal tin As GridSettings, ByVal sField As String) As List(Of Double())
+            Dim result As New List(Of Double())
+            oFC.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oFC.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                If g IsNot Nothing Then
+                    Dim p As Double() = Vertices(g)(0)
+                    Dim z As Double = tin.HeightAt(p(0), p(1))
+                    If Not Double.IsNaN(z) Then result.Add(New Double() {p(0), p(1), z + If(sField <> "", f.GetFieldAsDouble(sField), 0), f.GetFID()})
+                End If
+                f = oFC.Layer.GetNextFeature()
+            End While
+            Return result
+        End Function
 #End Region
 
 #Region "Features, contours and polygons on the TIN"
+        ''' <summary>
+        ''' Writes the features to a new layer at sOutFeatureName with heights from the TIN, fields
+        ''' kept. With bVertex only the vertices get heights; otherwise a vertex is also added
+        ''' wherever a segment crosses a TIN edge, so the lines follow the surface. Vertices off the
+        ''' TIN get height 0.
+        ''' </summary>
+        Friend Function FeaturesTo3D(ByVal oFC As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal tin As GridSettings, ByVal bVertex As Boolean) As OgrLayerInfo
+            Dim gType As OSGeo.OGR.wkbGeometryType = CType(CInt(oFC.Layer.GetGeomType()) Or &H80000000, OSGeo.OGR.wkbGeometryType)
+            Dim info As OgrLayerInfo = NewLayerLike(oFC, sOutFeatureName, gType)
+            If info Is Nothing Then Return Nothing
+            Dim edges As List(Of Integer()) = If(bVertex, New List(Of Integer()), TinEdges(tin))
+            oFC.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oFC.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                WriteFeature(info, f, If(g Is Nothing, Nothing, Drape(g, tin, edges)))
+                f = oFC.Layer.GetNextFeature()
+            End While
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' The geometry rebuilt in 3D on the TIN, with the crossings of the edges given added to its
+        ''' segments.
+        ''' </summary>
+        Private Function Drape(ByVal g As OSGeo.OGR.Geometry, ByVal tin As GridSettings, ByVal edges As List(Of Integer())) As OSGeo.OGR.Geometry
+            Dim flat As OSGeo.OGR.wkbGeometryType = CType(CInt(g.GetGeometryType()) And &H7FFFFFFF, OSGeo.OGR.wkbGeometryType)
+            Dim result As New OSGeo.OGR.Geometry(flat)
+            If g.GetGeometryCount() > 0 Then
+                For i As Integer = 0 To g.GetGeometryCount() - 1
+                    result.AddGeometry(Drape(g.GetGeometryRef(i), tin, edges))
+                Next
+                Return result
+            End If
+            Dim n As Integer = g.GetPointCount()
+            For i As Integer = 0 To n - 1
+                Dim x As Double = g.GetX(i), y As Double = g.GetY(i)
+                result.AddPoint(x, y, HeightOrZero(tin, x, y))
+                If i = n - 1 Then Exit For
+                Dim dLast As Double = 0
+                For Each c As Double() In EdgeCrossings(tin, edges, x, y, g.GetX(i + 1), g.GetY(i + 1))
+                    ' Edges that meet at a node on the segment cross it at one place: it is added once.
+                    If c(0) > dLast + 0.000000001 AndAlso c(0) < 1 - 0.000000001 Then result.AddPoint(c(1), c(2), c(3)) : dLast = c(0)
+                Next
+            Next
+            Return result
+        End Function
+
+        Private Function HeightOrZero(ByVal tin As GridSettings, ByVal x As Double, ByVal y As Double) As Double
+            Dim z As Double = tin.HeightAt(x, y)
+            Return If(Double.IsNaN(z), 0, z)
+        End Function
+
+        ''' <summary>
+        ''' Each edge of the TIN once, as its two node indexes, lower first.
+        ''' </summary>
+        Friend Function TinEdges(ByVal tin As GridSettings) As List(Of Integer())
+            Dim seen As New HashSet(Of Long)
+            Dim result As New List(Of Integer())
+            For i As Integer = 0 To tin.Indices.Count - 1
+                Dim a As Integer = tin.Indices(i)
+                Dim b As Integer = tin.Indices(If(i Mod 3 = 2, i - 2, i + 1))
+                If seen.Add(CLng(Math.Min(a, b)) * tin.Samples.Count + Math.Max(a, b)) Then result.Add(New Integer() {Math.Min(a, b), Math.Max(a, b)})
+            Next
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Where the segment (x1, y1)-(x2, y2) crosses the edges, in order along it: {place 0..1 on
+        ''' the segment, x, y, height on the edge}.
+        ''' </summary>
+        Friend Function EdgeCrossings(ByVal tin As GridSettings, ByVal edges As List(Of Integer()), ByVal x1 As Double, ByVal y1 As Double,
+                                      ByVal x2 As Double, ByVal y2 As Double) As List(Of Double())
+            Dim result As New List(Of Double())
+            Dim dx As Double = x2 - x1, dy As Double = y2 - y1
+            For Each e As Integer() In edges
+                Dim a As Point = tin.Samples(e(0)), b As Point = tin.Samples(e(1))
+                Dim ex As Double = b.X - a.X, ey As Double = b.Y - a.Y
+                Dim den As Double = dx * ey - dy * ex
+                If den = 0 Then Continue For
+                Dim t As Double = ((a.X - x1) * ey - (a.Y - y1) * ex) / den
+                Dim s As Double = ((a.X - x1) * dy - (a.Y - y1) * dx) / den
+                If t >= 0 AndAlso t <= 1 AndAlso s >= 0 AndAlso s <= 1 Then
+                    result.Add(New Double() {t, a.X + s * ex, a.Y + s * ey, a.Elevation + s * (b.Elevation - a.Elevation)})
+                End If
+            Next
+            result.Sort(Function(p, q) p(0).CompareTo(q(0)))
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Contour lines of the TIN at dBaseValue + k * dInterval, in a new line layer at
+        ''' sOutFeatureName with the height in field CONTOUR, as 3D lines at that height when bZ.
+        ''' Each line is smoothed iSmooth times: every inner vertex moves to the mean of itself and its
+        ''' two neighbours (all vertices of a closed line).
+        ''' </summary>
+        Friend Function CreateContours(ByVal tin As GridSettings, ByVal sOutFeatureName As String, ByVal dBaseValue As Double, ByVal dInterval As Double,
+                                       ByVal bZ As Boolean, ByVal iSmooth As Integer) As OgrLayerInfo
+            If dInterval <= 0 OrElse tin.Samples.Count = 0 Then Return Nothing
+            Dim gType As OSGeo.OGR.wkbGeometryType = If(bZ, OSGeo.OGR.wkbGeometryType.wkbLineString25D, OSGeo.OGR.wkbGeometryType.wkbLineString)
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOutFeatureName, tin.SpatialReference, gType, 0) Then Return Nothing
+            info.Layer.CreateField(New OSGeo.OGR.FieldDefn("CONTOUR", OSGeo.OGR.FieldType.OFTReal), 1)
+            Dim zMin As Double = tin.Samples.Min(Function(p) CDbl(p.Elevation))
+            Dim zMax As Double = tin.Samples.Max(Function(p) CDbl(p.Elevation))
+            For k As Long = CLng(Math.Ceiling((zMin - dBaseValue) / dInterval)) To CLng(Math.Floor((zMax - dBaseValue) / dInterval))
+                Dim dLevel As Double = dBaseValue + k * dInterval
+                For Each line As List(Of Double()) In ContourLines(tin, dLevel)
+                    Dim bClosed As Boolean = line.Count > 2 AndAlso line(0) Is line(line.Count - 1)
+                    If bClosed Then line.RemoveAt(line.Count - 1)
+                    For s As Integer = 1 To iSmooth
+                        Dim prev As List(Of Double()) = line.Select(Function(p) CType(p.Clone(), Double())).ToList()
+                        For i As Integer = If(bClosed, 0, 1) To If(bClosed, line.Count - 1, line.Count - 2)
+                            Dim a As Double() = prev((i + line.Count - 1) Mod line.Count), b As Double() = prev((i + 1) Mod line.Count)
+                            line(i) = New Double() {(a(0) + prev(i)(0) + b(0)) / 3, (a(1) + prev(i)(1) + b(1)) / 3}
+                        Next
+                    Next
+                    If bClosed Then line.Add(line(0))
+                    Dim g As New OSGeo.OGR.Geometry(gType)
+                    For Each p As Double() In line
+                        If bZ Then g.AddPoint(p(0), p(1), dLevel) Else g.AddPoint_2D(p(0), p(1))
+                    Next
+                    Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+                    f.SetGeometry(g)
+                    f.SetField("CONTOUR", dLevel)
+                    info.Layer.CreateFeature(f)
+                    f.Dispose()
+                Next
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' The contour lines at dLevel as lists of points {x, y}; a closed line ends with the same
+        ''' point object it starts with. A node at the level counts as above it.
+        ''' </summary>
+        Private Function ContourLines(ByVal tin As GridSettings, ByVal dLevel As Double) As List(Of List(Of Double()))
+            ' The crossing on each edge is made once, keyed by the edge, so that the two triangles of
+            ' an edge share it; each triangle gives one segment between two edge keys.
+            Dim points As New Dictionary(Of Long, Double())
+            Dim links As New Dictionary(Of Long, List(Of Long))
+            Dim n As Long = tin.Samples.Count
+            For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                Dim keys As New List(Of Long)
+                For k As Integer = 0 To 2
+                    Dim i As Integer = Math.Min(tin.Indices(3 * t + k), tin.Indices(3 * t + (k + 1) Mod 3))
+                    Dim j As Integer = Math.Max(tin.Indices(3 * t + k), tin.Indices(3 * t + (k + 1) Mod 3))
+                    Dim a As Point = tin.Samples(i), b As Point = tin.Samples(j)
+                    If (a.Elevation >= dLevel) = (b.Elevation >= dLevel) Then Continue For
+                    Dim key As Long = i * n + j
+                    If Not points.ContainsKey(key) Then
+                        Dim s As Double = (dLevel - a.Elevation) / (b.Elevation - a.Elevation)
+                        points(key) = New Double() {a.X + s * (b.X - a.X), a.Y + s * (b.Y - a.Y)}
+                        links(key) = New List(Of Long)
+                    End If
+                    keys.Add(key)
+                Next
+                If keys.Count = 2 Then
+                    links(keys(0)).Add(keys(1))
+                    links(keys(1)).Add(keys(0))
+                End If
+            Next
+            Dim lines As New List(Of List(Of Double()))
+            Dim used As New HashSet(Of Long)
+            ' Open lines start at an end (one link); what is left afterwards are closed loops.
+            For Each bEnds As Boolean In {True, False}
+                For Each start As Long In links.Keys
+                    If used.Contains(start) OrElse (bEnds AndAlso links(start).Count <> 1) Then Continue For
+                    Dim line As New List(Of Double())
+                    Dim cur As Long = start
+                    Do
+                        used.Add(cur)
+                        line.Add(points(cur))
+                        Dim nextKey As Long = -1
+                        For Each k As Long In links(cur)
+                            If Not used.Contains(k) Then nextKey = k : Exit For
+                        Next
+                        If nextKey < 0 Then
+                            If Not bEnds AndAlso line.Count > 2 Then line.Add(points(start))
+                            Exit Do
+                        End If
+                        cur = nextKey
+                    Loop
+                    If line.Count > 1 Then lines.Add(line)
+                Next
+            Next
+            Return lines
+        End Function
+
+        ''' <summary>
+        ''' Writes the polygons to a new layer at sOutFeatureName, fields kept, with what the TIN
+        ''' holds inside each: SURF_AREA (area on the surface), PLAN_AREA (area in plan), MIN_Z, MAX_Z
+        ''' and MEAN_Z (the area-weighted mean height). All are 0 for a polygon off the TIN.
+        ''' </summary>
+        Friend Function PolygonCharacteristics(ByVal oFC As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal tin As GridSettings) As OgrLayerInfo
+            Dim info As OgrLayerInfo = NewLayerLike(oFC, sOutFeatureName, oFC.Layer.GetGeomType())
+            If info Is Nothing Then Return Nothing
+            Dim names As String() = {"SURF_AREA", "PLAN_AREA", "MIN_Z", "MAX_Z", "MEAN_Z"}
+            For Each s As String In names
+                info.Layer.CreateField(New OSGeo.OGR.FieldDefn(s, OSGeo.OGR.FieldType.OFTReal), 1)
+            Next
+            oFC.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oFC.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                Dim dSurf As Double = 0, dPlan As Double = 0, dSumZ As Double = 0
+                Dim zMin As Double = Double.MaxValue, zMax As Double = Double.MinValue
+                For t As Integer = 0 To tin.Indices.Count \ 3 - 1
+                    If g Is Nothing Then Exit For
+                    Dim piece As OSGeo.OGR.Geometry = TrianglePolygon(tin, t).Intersection(g)
+                    If piece Is Nothing OrElse piece.IsEmpty() Then Continue For
+                    Dim dArea As Double = piece.Area()
+                    If dArea <= 0 Then Continue For
+                    Dim gr As Double() = Gradient(tin, t)
+                    dPlan += dArea
+                    dSurf += dArea * Math.Sqrt(1 + gr(0) * gr(0) + gr(1) * gr(1))
+                    Dim c As OSGeo.OGR.Geometry = piece.Centroid()
+                    dSumZ += dArea * PlaneZ(tin, t, c.GetX(0), c.GetY(0))
+                    For Each p As Double() In Vertices(piece)
+                        Dim z As Double = PlaneZ(tin, t, p(0), p(1))
+                        zMin = Math.Min(zMin, z) : zMax = Math.Max(zMax, z)
+                    Next
+                Next
+                Dim values As Double() = If(dPlan > 0, New Double() {dSurf, dPlan, zMin, zMax, dSumZ / dPlan}, New Double() {0, 0, 0, 0, 0})
+                Dim fOut As OSGeo.OGR.Feature = WriteFeature(info, f, g, False)
+                For i As Integer = 0 To names.Length - 1
+                    fOut.SetField(names(i), values(i))
+                Next
+                info.Layer.CreateFeature(fOut)
+                fOut.Dispose()
+                f = oFC.Layer.GetNextFeature()
+            End While
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' A new layer at sOut of the geometry type, in the source layer's reference, with its
+        ''' fields; Nothing when it cannot be made.
+        ''' </summary>
+        Friend Function NewLayerLike(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal gType As OSGeo.OGR.wkbGeometryType) As OgrLayerInfo
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOut, src.SpatialReference, gType, 0) Then Return Nothing
+            Dim defn As OSGeo.OGR.FeatureDefn = src.Layer.GetLayerDefn()
+            For i As Integer = 0 To defn.GetFieldCount() - 1
+                info.Layer.CreateField(defn.GetFieldDefn(i), 1)
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' A feature of the layer with the geometry and the source feature's fields (the source
+        ''' fields come first in the layer), written at once unless bWrite is False.
+        ''' </summary>
+        Friend Function WriteFeature(ByVal info As OgrLayerInfo, ByVal src As OSGeo.OGR.Feature, ByVal g As OSGeo.OGR.Geometry,
+                                     Optional ByVal bWrite As Boolean = True) As OSGeo.OGR.Feature
+            Dim fOut As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+            For i As Integer = 0 To src.GetFieldCount() - 1
+                fOut.SetField(i, src.GetFieldAsString(i))
+            Next
+            If g IsNot Nothing Then fOut.SetGeometry(g)
+            If bWrite Then
+                info.Layer.CreateFeature(fOut)
+                fOut.Dispose()
+            End If
+            Return fOut
+        End Function
+
+        ''' <summary>
+        ''' Triangle t as a 2D polygon.
+        ''' </summary>
+        Friend Function TrianglePolygon(ByVal tin As GridSettings, ByVal t As Integer) As OSGeo.OGR.Geometry
+            Dim ring As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
+            For k As Integer = 0 To 3
+                Dim p As Point = tin.Samples(tin.Indices(3 * t + k Mod 3))
+                ring.AddPoint_2D(p.X, p.Y)
+            Next
+            Dim poly As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPolygon)
+            poly.AddGeometry(ring)
+            Return poly
+        End Function
+
+        ''' <summary>
+        ''' The height of triangle t's plane at (x, y).
+        ''' </summary>
+        Friend Function PlaneZ(ByVal tin As GridSettings, ByVal t As Integer, ByVal x As Double, ByVal y As Double) As Double
+            Dim w As Double() = tin.Barycentric(t, x, y)
+            Return w(0) * tin.Samples(tin.Indices(3 * t)).Elevation + w(1) * tin.Samples(tin.Indices(3 * t + 1)).Elevation + w(2) * tin.Samples(tin.Indices(3 * t + 2)).Elevation
+        End Function
+
+        ''' <summary>
+        ''' The rise of triangle t's plane per unit of x and of y: {dz/dx, dz/dy}.
+        ''' </summary>
+        Friend Function Gradient(ByVal tin As GridSettings, ByVal t As Integer) As Double()
+            Dim a As Point = tin.Samples(tin.Indices(3 * t)), b As Point = tin.Samples(tin.Indices(3 * t + 1)), c As Point = tin.Samples(tin.Indices(3 * t + 2))
+            Dim ux As Double = b.X - a.X, uy As Double = b.Y - a.Y, uz As Double = b.Elevation - a.Elevation
+            Dim vx As Double = c.X - a.X, vy As Double = c.Y - a.Y, vz As Double = c.Elevation - a.Elevation
+            Dim det As Double = ux * vy - vx * uy
+            Return New Double() {(uz * vy - vz * uy) / det, (vz * ux - uz * vx) / det}
+        End Function
+
+        ''' <summary>
+        ''' Every vertex {x, y} of the geometry and its parts.
+        ''' </summary>
+        Friend Function Vertices(ByVal g As OSGeo.OGR.Geometry) As List(Of Double())
+            Dim result As New List(Of Double())
+            For i As Integer = 0 To g.GetGeometryCount() - 1
+                result.AddRange(Vertices(g.GetGeometryRef(i)))
+            Next
+            For i As Integer = 0 To g.GetPointCount() - 1
+                result.Add(New Double() {g.GetX(i), g.GetY(i)})
+            Next
+            Return result
+        End Function
 #End Region
 
     End Module
