@@ -891,20 +891,6 @@ Namespace GeoData
         End Function
 
         ''' <summary>
-        ''' Each edge of the TIN once, as its two node indexes, lower first.
-        ''' </summary>
-        Friend Function TinEdges(ByVal tin As GridSettings) As List(Of Integer())
-            Dim seen As New HashSet(Of Long)
-            Dim result As New List(Of Integer())
-            For i As Integer = 0 To tin.Indices.Count - 1
-                Dim a As Integer = tin.Indices(i)
-                Dim b As Integer = tin.Indices(If(i Mod 3 = 2, i - 2, i + 1))
-                If seen.Add(CLng(Math.Min(a, b)) * tin.Samples.Count + Math.Max(a, b)) Then result.Add(New Integer() {Math.Min(a, b), Math.Max(a, b)})
-            Next
-            Return result
-        End Function
-
-        ''' <summary>
         ''' Where the segment (x1, y1)-(x2, y2) crosses the edges, in order along it: {place 0..1 on
         ''' the segment, x, y, height on the edge}.
         ''' </summary>
