@@ -48,6 +48,14 @@ Namespace OSGeo
         <DllImport(L)> Function GDALGetMetadata(obj As IntPtr, domain As String) As IntPtr : End Function
         <DllImport(L)> Function GDALRasterIO(b As IntPtr, rw As Integer, xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buf As IntPtr, bufX As Integer, bufY As Integer, dt As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer : End Function
         <DllImport(L)> Function GDALFlushRasterCache(b As IntPtr) As Integer : End Function
+        <DllImport(L)> Function GDALGetBandDataset(b As IntPtr) As IntPtr : End Function
+        <DllImport(L)> Function GDALGetMaskBand(b As IntPtr) As IntPtr : End Function
+        <DllImport(L)> Function GDALPolygonize(b As IntPtr, mask As IntPtr, lyr As IntPtr, field As Integer, opts As IntPtr, progress As IntPtr, progressData As IntPtr) As Integer : End Function
+        <DllImport(L)> Function GDALFPolygonize(b As IntPtr, mask As IntPtr, lyr As IntPtr, field As Integer, opts As IntPtr, progress As IntPtr, progressData As IntPtr) As Integer : End Function
+        <DllImport(L)> Function GDALContourGenerate(b As IntPtr, interval As Double, base As Double, nFixed As Integer, fixedLevels As IntPtr, useNoData As Integer, noData As Double, lyr As IntPtr, idField As Integer, elevField As Integer, progress As IntPtr, progressData As IntPtr) As Integer : End Function
+        <DllImport(L)> Function GDALDEMProcessingOptionsNew(argv As IntPtr, forBinary As IntPtr) As IntPtr : End Function
+        <DllImport(L)> Sub GDALDEMProcessingOptionsFree(opts As IntPtr) : End Sub
+        <DllImport(L)> Function GDALDEMProcessing(dest As String, src As IntPtr, processing As String, colorFile As String, opts As IntPtr, ByRef usageError As Integer) As IntPtr : End Function
         <DllImport(L)> Function GDALRasterizeGeometries(ds As IntPtr, nBands As Integer, bands As Integer(), nGeoms As Integer, geoms As IntPtr(), transformer As IntPtr, transformArg As IntPtr, burn As Double(), opts As IntPtr, progress As IntPtr, progressArg As IntPtr) As Integer : End Function
 
         ' --- OGR data sources, layers, features ---
@@ -310,6 +318,45 @@ Namespace OSGeo.GDAL
             Return GDALGetDataTypeSizeBits(dt)
         End Function
 
+        ' GDALPolygonize: polygons of connected cells of one (integer) value into outLayer's field iPixValField.
+        Public Shared Function Polygonize(srcBand As Band, maskBand As Band, outLayer As OGR.Layer, iPixValField As Integer, options As String()) As Integer
+            Dim opts = ToCsl(options)
+            Try
+                Return GDALPolygonize(srcBand.Handle, If(maskBand Is Nothing, IntPtr.Zero, maskBand.Handle), outLayer.Handle, iPixValField, opts, IntPtr.Zero, IntPtr.Zero)
+            Finally
+                FreeCsl(opts)
+            End Try
+        End Function
+
+        ' GDALFPolygonize: as Polygonize, for floating point values.
+        Public Shared Function FPolygonize(srcBand As Band, maskBand As Band, outLayer As OGR.Layer, iPixValField As Integer, options As String()) As Integer
+            Dim opts = ToCsl(options)
+            Try
+                Return GDALFPolygonize(srcBand.Handle, If(maskBand Is Nothing, IntPtr.Zero, maskBand.Handle), outLayer.Handle, iPixValField, opts, IntPtr.Zero, IntPtr.Zero)
+            Finally
+                FreeCsl(opts)
+            End Try
+        End Function
+
+        ' GDALContourGenerate: contour lines every interval from base into outLayer (ID and elevation fields).
+        Public Shared Function ContourGenerate(srcBand As Band, interval As Double, base As Double, useNoData As Integer, noData As Double, outLayer As OGR.Layer, idField As Integer, elevField As Integer) As Integer
+            Return GDALContourGenerate(srcBand.Handle, interval, base, 0, IntPtr.Zero, useNoData, noData, outLayer.Handle, idField, elevField, IntPtr.Zero, IntPtr.Zero)
+        End Function
+
+        ' GDALDEMProcessing (slope, aspect, hillshade ...) of src into a new dataset at dest, with gdaldem's options.
+        Public Shared Function DEMProcessing(dest As String, src As Dataset, processing As String, options As String()) As Dataset
+            Dim argv = ToCsl(options)
+            Dim opts = GDALDEMProcessingOptionsNew(argv, IntPtr.Zero)
+            FreeCsl(argv)
+            Try
+                Dim usageError As Integer
+                Dim h = GDALDEMProcessing(dest, src.Handle, processing, Nothing, opts, usageError)
+                Return If(h = IntPtr.Zero, Nothing, New Dataset(h))
+            Finally
+                GDALDEMProcessingOptionsFree(opts)
+            End Try
+        End Function
+
         ' Burns each geometry with its value into band iBand of a georeferenced dataset.
         Public Shared Function RasterizeGeometries(ds As Dataset, iBand As Integer, geoms As OGR.Geometry(), burnValues As Double(), options As String()) As Integer
             Dim hGeoms(geoms.Length - 1) As IntPtr
@@ -498,6 +545,17 @@ Namespace OSGeo.GDAL
         Public Sub FlushCache()
             GDALFlushRasterCache(Handle)
         End Sub
+
+        ' The dataset that owns the band (not owned by the wrapper: do not dispose it).
+        Public Function GetDataset() As Dataset
+            Dim h = GDALGetBandDataset(Handle)
+            Return If(h = IntPtr.Zero, Nothing, New Dataset(h))
+        End Function
+
+        Public Function GetMaskBand() As Band
+            Dim h = GDALGetMaskBand(Handle)
+            Return If(h = IntPtr.Zero, Nothing, New Band(h))
+        End Function
 
         ' GDALRasterIO on a pinned managed buffer.
         Private Function IO(rw As Integer, xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Array, bufXSize As Integer, bufYSize As Integer, dt As DataType, pixelSpace As Integer, lineSpace As Integer) As Integer

@@ -49,7 +49,7 @@ Namespace GeoData
         Friend Const InputDataSizeMessage As String = _
             "The input data exceeds the size allowed for the unregistered software!!! To check the capabilities of the function send sample data to support@symelia.com "
 
-        Public _supportedDataTypes() As OSGeo.GDAL.DataType
+        Public _supportedDataTypes() As OSGeo.GDAL.DataType = {OSGeo.GDAL.DataType.GDT_Byte, OSGeo.GDAL.DataType.GDT_UInt16, OSGeo.GDAL.DataType.GDT_Int16, OSGeo.GDAL.DataType.GDT_UInt32, OSGeo.GDAL.DataType.GDT_Int32, OSGeo.GDAL.DataType.GDT_Float32, OSGeo.GDAL.DataType.GDT_Float64}
 
         Public _scaleFactor As Single
         ''' <summary>

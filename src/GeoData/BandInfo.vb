@@ -11,5 +11,16 @@ Partial Friend Class BandInfo
             Return minMax(0)
         End Get
     End Property
+
+    ''' <summary>
+    ''' The cell width of the raster that holds the band (geotransform coefficient 1).
+    ''' </summary>
+    Friend ReadOnly Property dXCellSize() As Double
+        Get
+            Dim gt(5) As Double
+            _band.GetDataset().GetGeoTransform(gt)
+            Return gt(1)
+        End Get
+    End Property
 End Class
 End Namespace

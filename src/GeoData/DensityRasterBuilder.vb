@@ -205,6 +205,68 @@ Namespace GeoData
             If dx <> 0 OrElse dy <> 0 Then t = Math.Max(0, Math.Min(1, ((x - s(0)) * dx + (y - s(1)) * dy) / (dx * dx + dy * dy)))
             Return Math.Sqrt((s(0) + t * dx - x) ^ 2 + (s(1) + t * dy - y) ^ 2)
         End Function
+        ''' <summary>
+        ''' A new 3D point layer at sOut of points along the features every dStep (from each line's
+        ''' or ring's start, plus its end point; a point feature gives itself), each with Z from the
+        ''' raster cell under it. Points off the raster or on no-data are left out. The layer is held
+        ''' open. Nothing when dStep is not positive or the layer cannot be made.
+        ''' </summary>
+        Friend Function FeaturesToIPointFeatures(ByVal features As OgrLayerInfo, ByVal sOut As String, ByVal raster As RasterFile,
+                                                 ByVal dStep As Double) As OgrLayerInfo
+            If dStep <= 0 Then Return Nothing
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOut, features.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPoint25D, 0) Then Return Nothing
+            Dim values As Double() = raster.ReadValues(1)
+            Dim xy As New List(Of Double())
+            features.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = features.Layer.GetNextFeature()
+            While f IsNot Nothing
+                If f.GetGeometryRef() IsNot Nothing Then SamplePointsAlong(f.GetGeometryRef(), dStep, xy)
+                f.Dispose()
+                f = features.Layer.GetNextFeature()
+            End While
+            For Each p As Double() In xy
+                Dim z As Double = RasterOperations.TerrainCellValue(raster, values, p(0), p(1))
+                If Double.IsNaN(z) Then Continue For
+                Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint25D)
+                pt.AddPoint(p(0), p(1), z)
+                Dim fOut As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
+                fOut.SetGeometry(pt)
+                info.Layer.CreateFeature(fOut)
+                fOut.Dispose()
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' Adds to xy the points every dStep along each line or ring of the geometry (and its end
+        ''' point), or the geometry's point.
+        ''' </summary>
+        Private Sub SamplePointsAlong(ByVal g As OSGeo.OGR.Geometry, ByVal dStep As Double, ByVal xy As List(Of Double()))
+            If g.GetGeometryCount() > 0 Then
+                For i As Integer = 0 To g.GetGeometryCount() - 1
+                    SamplePointsAlong(g.GetGeometryRef(i), dStep, xy)
+                Next
+                Return
+            End If
+            Dim n As Integer = g.GetPointCount()
+            If n = 0 Then Return
+            xy.Add(New Double() {g.GetX(0), g.GetY(0)})
+            Dim dNext As Double = dStep
+            Dim dDone As Double = 0
+            For i As Integer = 1 To n - 1
+                Dim x0 As Double = g.GetX(i - 1)
+                Dim y0 As Double = g.GetY(i - 1)
+                Dim dLen As Double = Math.Sqrt((g.GetX(i) - x0) ^ 2 + (g.GetY(i) - y0) ^ 2)
+                While dNext <= dDone + dLen
+                    Dim t As Double = (dNext - dDone) / dLen
+                    xy.Add(New Double() {x0 + t * (g.GetX(i) - x0), y0 + t * (g.GetY(i) - y0)})
+                    dNext += dStep
+                End While
+                dDone += dLen
+            Next
+            If n > 1 AndAlso dNext - dStep < dDone Then xy.Add(New Double() {g.GetX(n - 1), g.GetY(n - 1)})
+        End Sub
 #End Region
 
 #Region "Density"

@@ -29,6 +29,14 @@ Namespace GeoData
 #End Region
 
 #Region "Messages to the analyst"
+        ''' <summary>
+        ''' Tells the analyst that the output is the limited output of the unregistered software, and
+        ''' marks the raster so (Materialize).
+        ''' </summary>
+        Friend Function MsgToAnalyst(ByVal raster As RasterFile) As Boolean
+            Win32Helper.ShowMessage(AppConstants.NotLicensedLabel, "", False)
+            Return Materialize(raster)
+        End Function
 #End Region
 
 #Region "Memory outputs"

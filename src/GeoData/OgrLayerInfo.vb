@@ -76,6 +76,10 @@ Partial Friend Class OgrLayerInfo
         Return Open(sPath, sField, bUpdate)
     End Function
 
+    Friend Shared Function OpenLayerAndGetPoint(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
+        Return Open(sPath, sField, bUpdate)
+    End Function
+
     ''' <summary>
     ''' True when something already stands at sPath (a file, a folder or a data source OGR opens),
     ''' so an output there would be written over. The driver name is not needed for the test.

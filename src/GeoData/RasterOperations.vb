@@ -10,9 +10,276 @@ Namespace GeoData
 #End Region
 
 #Region "Reclassification, cell values, polygons, slope, aspect, hillshade"
+        ''' <summary>
+        ''' The no-data value of the raster's first band, or -9999 when it has none: the no-data value
+        ''' of the outputs made from it.
+        ''' </summary>
+        Friend Function TerrainNoData(ByVal raster As RasterFile) As Double
+            Dim nd As Double? = raster.NoData(1)
+            Return If(nd.HasValue, nd.Value, -9999.0)
+        End Function
+
+        ''' <summary>
+        ''' The value of the cell that holds (x, y), from the band's values read row by row from the
+        ''' top; NaN outside the raster and on no-data cells.
+        ''' </summary>
+        Friend Function TerrainCellValue(ByVal raster As RasterFile, ByVal values As Double(), ByVal x As Double, ByVal y As Double) As Double
+            Dim gt As Double() = raster.GeoTransform
+            Dim col As Integer = CInt(Math.Floor((x - gt(0)) / gt(1)))
+            Dim row As Integer = CInt(Math.Floor((y - gt(3)) / gt(5)))
+            If col < 0 OrElse row < 0 OrElse col >= raster.Width OrElse row >= raster.Height Then Return Double.NaN
+            Dim v As Double = values(row * raster.Width + col)
+            Dim nd As Double? = raster.NoData(1)
+            If nd.HasValue AndAlso v = nd.Value Then Return Double.NaN
+            Return v
+        End Function
+
+        ''' <summary>
+        ''' A new raster at sOut where each cell takes the new value of the first range that holds it
+        ''' (single values first, then the spans by their low end). A cell no range holds becomes
+        ''' no-data when bNoData is True and keeps its value otherwise; no-data stays no-data.
+        ''' Nothing when there are no ranges.
+        ''' </summary>
+        Friend Function ReclassRasterByRanges(ByVal raster As RasterFile, ByVal sOut As String, ByVal bins As IntervalCollection,
+                                              ByVal bNoData As Boolean) As RasterFile
+            If bins.Entries.Count = 0 Then Return Nothing
+            Dim values As Double() = raster.ReadValues(1)
+            Dim nd As Double? = raster.NoData(1)
+            Dim outNd As Double = TerrainNoData(raster)
+            For i As Integer = 0 To values.Length - 1
+                If nd.HasValue AndAlso values(i) = nd.Value Then values(i) = outNd : Continue For
+                Dim hit As RangeEntry = Nothing
+                For Each entry As RangeEntry In bins.Entries
+                    If values(i) >= entry.Low AndAlso values(i) <= entry.High Then hit = entry : Exit For
+                Next
+                If hit IsNot Nothing Then
+                    values(i) = hit.FillValue
+                ElseIf bNoData Then
+                    values(i) = outNd
+                End If
+            Next
+            Return RasterFile.CreateLike(sOut, raster, values, outNd)
+        End Function
+
+        ''' <summary>
+        ''' Writes the value of the cell under each feature's (first) point into the field sField,
+        ''' which is made (Real) when the layer lacks it. Points outside the raster or on no-data get
+        ''' the raster's no-data value. False when the field cannot be made or a feature not written.
+        ''' </summary>
+        Friend Function ExtractRasterCellValue(ByVal layer As OgrLayerInfo, ByVal raster As RasterFile, ByVal sField As String) As Boolean
+            Dim lyr As OSGeo.OGR.Layer = layer.Layer
+            If lyr.GetLayerDefn().GetFieldIndex(sField) < 0 Then
+                If lyr.CreateField(New OSGeo.OGR.FieldDefn(sField, OSGeo.OGR.FieldType.OFTReal), 1) <> 0 Then Return False
+            End If
+            Dim values As Double() = raster.ReadValues(1)
+            Dim outNd As Double = TerrainNoData(raster)
+            lyr.ResetReading()
+            Dim f As OSGeo.OGR.Feature = lyr.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                Dim v As Double = Double.NaN
+                If g IsNot Nothing Then v = TerrainCellValue(raster, values, g.GetX(0), g.GetY(0))
+                f.SetField(sField, If(Double.IsNaN(v), outNd, v))
+                If lyr.SetFeature(f) <> 0 Then Return False
+                f.Dispose()
+                f = lyr.GetNextFeature()
+            End While
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' A new polygon layer at sOut of the connected cells (edges touching) of one value, with the
+        ''' value in the field Value (Integer, Real for floating point rasters); no-data cells make no
+        ''' polygon. The layer is held open. Nothing when it cannot be made.
+        ''' </summary>
+        Friend Function RasterToPolygons(ByVal raster As RasterFile, ByVal sOut As String) As OgrLayerInfo
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOut, raster.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPolygon, 0) Then Return Nothing
+            Dim bFloat As Boolean = raster.DataType = OSGeo.GDAL.DataType.GDT_Float32 OrElse raster.DataType = OSGeo.GDAL.DataType.GDT_Float64
+            info.Layer.CreateField(New OSGeo.OGR.FieldDefn("Value", If(bFloat, OSGeo.OGR.FieldType.OFTReal, OSGeo.OGR.FieldType.OFTInteger)), 1)
+            Dim band As OSGeo.GDAL.Band = raster.Bands(0).Band
+            Dim iErr As Integer
+            If bFloat Then
+                iErr = OSGeo.GDAL.Gdal.FPolygonize(band, band.GetMaskBand(), info.Layer, 0, Nothing)
+            Else
+                iErr = OSGeo.GDAL.Gdal.Polygonize(band, band.GetMaskBand(), info.Layer, 0, Nothing)
+            End If
+            If iErr <> 0 Then
+                info.DeleteDataSource()
+                Return Nothing
+            End If
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' Slope of the surface (GDAL's DEM slope, Horn's 3 x 3 method, edge cells included) in
+        ''' degrees, or in percent when bDegrees is False.
+        ''' </summary>
+        Friend Function SlopeRasterToDisk(ByVal raster As RasterFile, ByVal sOut As String, ByVal bDegrees As Boolean) As RasterFile
+            Return TerrainDerivative(raster, sOut, "slope", If(bDegrees, New String() {}, New String() {"-p"}))
+        End Function
+
+        ''' <summary>
+        ''' Aspect in degrees clockwise from north (0 to 360), the direction the slope faces; flat
+        ''' cells get no-data (GDAL's DEM aspect, -9999).
+        ''' </summary>
+        Friend Function AspectRasterToDisk(ByVal raster As RasterFile, ByVal sOut As String) As RasterFile
+            Return TerrainDerivative(raster, sOut, "aspect", New String() {})
+        End Function
+
+        ''' <summary>
+        ''' Hillshade (0 to 255, Byte) lit from the azimuth dAz (degrees clockwise from north) at the
+        ''' altitude dAlt (degrees above the horizon).
+        ''' </summary>
+        Friend Function HillShadeRasterToDisk(ByVal raster As RasterFile, ByVal sOut As String, ByVal dAz As Double, ByVal dAlt As Double) As RasterFile
+            Return TerrainDerivative(raster, sOut, "hillshade", New String() {"-az", dAz.ToString(Globalization.CultureInfo.InvariantCulture),
+                                                                              "-alt", dAlt.ToString(Globalization.CultureInfo.InvariantCulture)})
+        End Function
+
+        ''' <summary>
+        ''' Runs GDAL's DEM processing of band 1 into a GeoTIFF at sOut (edges computed too) and opens it.
+        ''' </summary>
+        Private Function TerrainDerivative(ByVal raster As RasterFile, ByVal sOut As String, ByVal sProcessing As String, ByVal options As String()) As RasterFile
+            Dim args As New List(Of String) From {"-of", "GTiff", "-b", "1", "-compute_edges"}
+            args.AddRange(options)
+            Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.DEMProcessing(sOut, raster.Dataset, sProcessing, args.ToArray())
+            If ds Is Nothing Then Return Nothing
+            ds.Dispose()
+            Return New RasterFile(sOut)
+        End Function
 #End Region
 
 #Region "Volume, cut and fill, plan curvature"
+        ''' <summary>
+        ''' A new raster at sOut of the volume of each cell between the surface and a reference: the
+        ''' level dLevel, or the after raster's cell under the cell's centre when one is given (then
+        ''' dLevel is not read). The volume is (z - reference) x cell area, so positive above the
+        ''' reference; sOption "Above" keeps only the volume above (others 0), "Below" only the volume
+        ''' below (as positive values), any other name both. The totals above and below go into the
+        ''' metadata items VOLUME_ABOVE and VOLUME_BELOW and to the analyst.
+        ''' </summary>
+        Friend Function RasterMgrToVolume(ByVal raster As RasterFile, ByVal sOut As String, ByVal sOption As String,
+                                          ByVal dLevel As Double, ByVal after As RasterFile) As RasterFile
+            Dim values As Double() = raster.ReadValues(1)
+            Dim afterValues As Double() = If(after Is Nothing, Nothing, after.ReadValues(1))
+            Dim nd As Double? = raster.NoData(1)
+            Dim outNd As Double = TerrainNoData(raster)
+            Dim gt As Double() = raster.GeoTransform
+            Dim dArea As Double = Math.Abs(gt(1) * gt(5))
+            Dim dAbove As Double = 0
+            Dim dBelow As Double = 0
+            For i As Integer = 0 To values.Length - 1
+                If nd.HasValue AndAlso values(i) = nd.Value Then values(i) = outNd : Continue For
+                Dim dRef As Double = dLevel
+                If after IsNot Nothing Then
+                    dRef = TerrainCellValue(after, afterValues, gt(0) + (i Mod raster.Width + 0.5) * gt(1), gt(3) + (i \ raster.Width + 0.5) * gt(5))
+                    If Double.IsNaN(dRef) Then values(i) = outNd : Continue For
+                End If
+                Dim dVol As Double = (values(i) - dRef) * dArea
+                If dVol > 0 Then dAbove += dVol Else dBelow -= dVol
+                Select Case sOption.ToUpperInvariant()
+                    Case "ABOVE" : values(i) = Math.Max(dVol, 0)
+                    Case "BELOW" : values(i) = Math.Max(-dVol, 0)
+                    Case Else : values(i) = dVol
+                End Select
+            Next
+            Return TerrainWithTotals(RasterFile.CreateLike(sOut, raster, values, outNd), "VOLUME_ABOVE", dAbove, "VOLUME_BELOW", dBelow)
+        End Function
+
+        ''' <summary>
+        ''' A new raster at sOut of the cut (positive) or fill (negative) depth of each cell: its
+        ''' height minus the level (field sElField) of the nearest point of the layer. The total cut
+        ''' and fill volumes (depth x cell area) go into the metadata items CUT and FILL and to the
+        ''' analyst. Nothing when the layer gives no point.
+        ''' </summary>
+        Friend Function RasterMgrToCutFill(ByVal raster As RasterFile, ByVal sOut As String, ByVal points As OgrLayerInfo,
+                                           ByVal sElField As String) As RasterFile
+            Dim pts As New List(Of Double())
+            points.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = points.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                If g IsNot Nothing Then pts.Add(New Double() {g.GetX(0), g.GetY(0), f.GetFieldAsDouble(sElField)})
+                f.Dispose()
+                f = points.Layer.GetNextFeature()
+            End While
+            If pts.Count = 0 Then Return Nothing
+            Dim values As Double() = raster.ReadValues(1)
+            Dim nd As Double? = raster.NoData(1)
+            Dim outNd As Double = TerrainNoData(raster)
+            Dim gt As Double() = raster.GeoTransform
+            Dim dArea As Double = Math.Abs(gt(1) * gt(5))
+            Dim dCut As Double = 0
+            Dim dFill As Double = 0
+            For i As Integer = 0 To values.Length - 1
+                If nd.HasValue AndAlso values(i) = nd.Value Then values(i) = outNd : Continue For
+                Dim x As Double = gt(0) + (i Mod raster.Width + 0.5) * gt(1)
+                Dim y As Double = gt(3) + (i \ raster.Width + 0.5) * gt(5)
+                Dim nearest As Double() = pts(0)
+                For Each p As Double() In pts
+                    If (p(0) - x) ^ 2 + (p(1) - y) ^ 2 < (nearest(0) - x) ^ 2 + (nearest(1) - y) ^ 2 Then nearest = p
+                Next
+                values(i) -= nearest(2)
+                If values(i) > 0 Then dCut += values(i) * dArea Else dFill -= values(i) * dArea
+            Next
+            Return TerrainWithTotals(RasterFile.CreateLike(sOut, raster, values, outNd), "CUT", dCut, "FILL", dFill)
+        End Function
+
+        ''' <summary>
+        ''' Writes two totals into the raster's metadata and tells them to the analyst.
+        ''' </summary>
+        Private Function TerrainWithTotals(ByVal result As RasterFile, ByVal sName1 As String, ByVal d1 As Double,
+                                           ByVal sName2 As String, ByVal d2 As Double) As RasterFile
+            If result Is Nothing Then Return Nothing
+            Dim ci As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            result.Dataset.SetMetadataItem(sName1, d1.ToString("R", ci), "")
+            result.Dataset.SetMetadataItem(sName2, d2.ToString("R", ci), "")
+            Win32Helper.ShowMessage(sName1 & " " & d1.ToString(ci) & ", " & sName2 & " " & d2.ToString(ci), "", False)
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' A new raster at sOut of the plan curvature (across the slope, in 1/100 z units per distance
+        ''' unit; positive where the surface is convex across the slope, as on a ridge, negative where
+        ''' concave, as in a valley) by Zevenbergen and Thorne's 3 x 3 method; 0 on flat cells. Edge and no-data neighbours take the centre
+        ''' cell's height. sOption names the curvature: "Plan" (any case); Nothing for another name.
+        ''' </summary>
+        Friend Function RasterMgrToPlanCurvature(ByVal raster As RasterFile, ByVal sOut As String, ByVal sOption As String) As RasterFile
+            If Not String.Equals(sOption, "Plan", StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            Dim w As Integer = raster.Width
+            Dim h As Integer = raster.Height
+            Dim values As Double() = raster.ReadValues(1)
+            Dim nd As Double? = raster.NoData(1)
+            Dim outNd As Double = TerrainNoData(raster)
+            Dim dL As Double = Math.Abs(raster.GeoTransform(1))
+            Dim result(values.Length - 1) As Double
+            For r As Integer = 0 To h - 1
+                For c As Integer = 0 To w - 1
+                    Dim z5 As Double = values(r * w + c)
+                    If nd.HasValue AndAlso z5 = nd.Value Then result(r * w + c) = outNd : Continue For
+                    ' z(dr, dc): the neighbour's height, or the centre's off the edge or on no-data.
+                    Dim z = Function(dr As Integer, dc As Integer) As Double
+                                Dim rr As Integer = r + dr
+                                Dim cc As Integer = c + dc
+                                If rr < 0 OrElse cc < 0 OrElse rr >= h OrElse cc >= w Then Return z5
+                                Dim v As Double = values(rr * w + cc)
+                                If nd.HasValue AndAlso v = nd.Value Then Return z5
+                                Return v
+                            End Function
+                    Dim dD As Double = ((z(0, -1) + z(0, 1)) / 2 - z5) / (dL * dL)
+                    Dim dE As Double = ((z(-1, 0) + z(1, 0)) / 2 - z5) / (dL * dL)
+                    Dim dF As Double = (-z(-1, -1) + z(-1, 1) + z(1, -1) - z(1, 1)) / (4 * dL * dL)
+                    Dim dG As Double = (-z(0, -1) + z(0, 1)) / (2 * dL)
+                    Dim dH As Double = (z(-1, 0) - z(1, 0)) / (2 * dL)
+                    If dG = 0 AndAlso dH = 0 Then
+                        result(r * w + c) = 0
+                    Else
+                        result(r * w + c) = -200 * (dD * dH * dH + dE * dG * dG - dF * dG * dH) / (dG * dG + dH * dH)
+                    End If
+                Next
+            Next
+            Return RasterFile.CreateLike(sOut, raster, result, outNd)
+        End Function
 #End Region
 
 #Region "Profile and general curvature"
