@@ -112,8 +112,9 @@ Namespace GeoData
         End Function
 
         ''' <summary>
-        ''' Slope of the surface (GDAL's DEM slope, Horn's 3 x 3 method, edge cells included) in
-        ''' degrees, or in percent when bDegrees is False.
+        ''' Slope of the surface (GDAL's DEM slope, Horn's 3 x 3 method) in degrees, or in percent
+        ''' when bDegrees is False. Edge cells are worked out too, their missing neighbours carried on
+        ''' from the cells there are; no-data stays no-data.
         ''' </summary>
         Friend Function SlopeRasterToDisk(ByVal raster As RasterFile, ByVal sOut As String, ByVal bDegrees As Boolean) As RasterFile
             Return TerrainDerivative(raster, sOut, "slope", If(bDegrees, New String() {}, New String() {"-p"}))
