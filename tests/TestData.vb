@@ -1,3 +1,7 @@
+' The tests share one GDAL in one process: run them one at a time (test classes in parallel
+' have crashed the runner now and then).
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Makes the tests' small inputs through GDAL and OGR, in a new temp folder each: GeoTIFF rasters,
 ''' vector layers from WKT with numeric fields, and reads rasters back.
