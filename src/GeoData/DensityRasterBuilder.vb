@@ -270,6 +270,52 @@ Namespace GeoData
 #End Region
 
 #Region "Density"
+        ''' <summary>
+        ''' The density raster of the polygons over their extent, in cells of dCellSize and their
+        ''' spatial reference. Each polygon's value (the field the layer was opened with) is spread
+        ''' evenly over its area; a cell holds the value that falls within dRadius of its centre,
+        ''' divided by that circle's area in square map units times dAreaFactor (area units per
+        ''' square map unit).
+        ''' </summary>
+        Friend Function Build(ByVal oPolygons As OgrLayerInfo, ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal dRadius As Double,
+                              ByVal dAreaFactor As Double) As RasterFile
+            Dim shapes As New List(Of OSGeo.OGR.Geometry)
+            Dim weights As New List(Of Double)
+            oPolygons.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oPolygons.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                If g IsNot Nothing AndAlso g.Area() > 0 Then
+                    shapes.Add(g.Clone())
+                    weights.Add(f.GetFieldAsDouble(oPolygons.FieldName) / g.Area())
+                End If
+                f.Dispose()
+                f = oPolygons.Layer.GetNextFeature()
+            End While
+            Dim iWidth, iHeight As Integer
+            Dim gt As Double() = RasterOperations.GridOver(oPolygons.GetExtent(), dCellSize, iWidth, iHeight)
+            Dim values(iWidth * iHeight - 1) As Double
+            Dim centre As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint)
+            centre.AddPoint_2D(0, 0)
+            For r As Integer = 0 To iHeight - 1
+                For c As Integer = 0 To iWidth - 1
+                    centre.SetPoint_2D(0, gt(0) + (c + 0.5) * dCellSize, gt(3) - (r + 0.5) * dCellSize)
+                    Dim circle As OSGeo.OGR.Geometry = centre.Buffer(dRadius, 30)
+                    Dim dSum As Double = 0
+                    For k As Integer = 0 To shapes.Count - 1
+                        If Not circle.Intersects(shapes(k)) Then Continue For
+                        Dim part As OSGeo.OGR.Geometry = circle.Intersection(shapes(k))
+                        If part IsNot Nothing Then dSum += weights(k) * part.Area() : part.Dispose()
+                    Next
+                    values(r * iWidth + c) = dSum / (circle.Area() * dAreaFactor)
+                    circle.Dispose()
+                Next
+            Next
+            centre.Dispose()
+            Dim sWkt As String = ""
+            If oPolygons.SpatialReference IsNot Nothing Then oPolygons.SpatialReference.ExportToWkt(sWkt)
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, sWkt, values, RasterOperations.CreatedNoData)
+        End Function
 #End Region
 
 #Region "Weighted Voronoi allocation"
@@ -360,6 +406,325 @@ Namespace GeoData
 #End Region
 
 #Region "Z offset and multiply, polyline Z tools, contour gaps"
+        ''' <summary>
+        ''' A new layer at sOut of the geometry type, in the source layer's spatial reference, with
+        ''' the source layer's fields. Nothing when it cannot be made.
+        ''' </summary>
+        Friend Function NewLayerLike(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal geomType As OSGeo.OGR.wkbGeometryType) As OgrLayerInfo
+            Dim info As New OgrLayerInfo()
+            If Not info.CreateLayer(sOut, src.SpatialReference, geomType, 0) Then Return Nothing
+            Dim defn As OSGeo.OGR.FeatureDefn = src.Layer.GetLayerDefn()
+            For i As Integer = 0 To defn.GetFieldCount() - 1
+                Dim fd As OSGeo.OGR.FieldDefn = defn.GetFieldDefn(i)
+                Dim nf As New OSGeo.OGR.FieldDefn(fd.GetName(), fd.GetFieldType())
+                nf.SetWidth(fd.GetWidth())
+                nf.SetPrecision(fd.GetPrecision())
+                info.Layer.CreateField(nf, 1)
+            Next
+            Return info
+        End Function
+
+        ''' <summary>
+        ''' A new feature of the output layer with the source feature's field values and the
+        ''' geometry (copied).
+        ''' </summary>
+        Friend Function CopyFeature(ByVal f As OSGeo.OGR.Feature, ByVal outInfo As OgrLayerInfo, ByVal geom As OSGeo.OGR.Geometry) As OSGeo.OGR.Feature
+            Dim nf As New OSGeo.OGR.Feature(outInfo.Layer.GetLayerDefn())
+            For i As Integer = 0 To f.GetFieldCount() - 1
+                If f.IsFieldSet(i) Then nf.SetField(i, f.GetFieldAsString(i))
+            Next
+            If geom IsNot Nothing Then nf.SetGeometry(geom)
+            Return nf
+        End Function
+
+        ''' <summary>
+        ''' A copy of the layer with every vertex Z raised by dOffset (lowered when negative).
+        ''' </summary>
+        Friend Function OffsetFeatureZs(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal dOffset As Double) As OgrLayerInfo
+            Return ChangeFeatureZs(src, sOut, 1, dOffset)
+        End Function
+
+        ''' <summary>
+        ''' A copy of the layer with every vertex Z multiplied by dFactor.
+        ''' </summary>
+        Friend Function MultiplyFeatureZs(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal dFactor As Double) As OgrLayerInfo
+            Return ChangeFeatureZs(src, sOut, dFactor, 0)
+        End Function
+
+        Private Function ChangeFeatureZs(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal dFactor As Double, ByVal dOffset As Double) As OgrLayerInfo
+            Dim outInfo As OgrLayerInfo = NewLayerLike(src, sOut, src.Layer.GetGeomType())
+            If outInfo Is Nothing Then Return Nothing
+            src.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = src.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef()
+                If g IsNot Nothing Then
+                    g = g.Clone()
+                    ChangeZ(g, dFactor, dOffset)
+                End If
+                Dim nf As OSGeo.OGR.Feature = CopyFeature(f, outInfo, g)
+                outInfo.Layer.CreateFeature(nf)
+                nf.Dispose()
+                f.Dispose()
+                f = src.Layer.GetNextFeature()
+            End While
+            Return outInfo
+        End Function
+
+        ''' <summary>
+        ''' Sets every vertex Z of the geometry and its parts to Z * dFactor + dOffset.
+        ''' </summary>
+        Private Sub ChangeZ(ByVal g As OSGeo.OGR.Geometry, ByVal dFactor As Double, ByVal dOffset As Double)
+            For i As Integer = 0 To g.GetGeometryCount() - 1
+                ChangeZ(g.GetGeometryRef(i), dFactor, dOffset)
+            Next
+            For i As Integer = 0 To g.GetPointCount() - 1
+                g.SetPoint(i, g.GetX(i), g.GetY(i), g.GetZ(i) * dFactor + dOffset)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The vertices (x, y, z) of each line part of a line or multi-line geometry.
+        ''' </summary>
+        Private Function LineParts(ByVal g As OSGeo.OGR.Geometry) As List(Of List(Of Double()))
+            Dim parts As New List(Of List(Of Double()))
+            If g Is Nothing Then Return parts
+            Dim lines As New List(Of OSGeo.OGR.Geometry)
+            If g.GetGeometryCount() = 0 Then lines.Add(g)
+            For i As Integer = 0 To g.GetGeometryCount() - 1
+                lines.Add(g.GetGeometryRef(i))
+            Next
+            For Each line As OSGeo.OGR.Geometry In lines
+                Dim pts As New List(Of Double())
+                For i As Integer = 0 To line.GetPointCount() - 1
+                    pts.Add(New Double() {line.GetX(i), line.GetY(i), line.GetZ(i)})
+                Next
+                parts.Add(pts)
+            Next
+            Return parts
+        End Function
+
+        Private Function NewLine(ByVal pts As List(Of Double())) As OSGeo.OGR.Geometry
+            Dim line As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLineString25D)
+            For Each p As Double() In pts
+                line.AddPoint(p(0), p(1), p(2))
+            Next
+            Return line
+        End Function
+
+        Private Function Length2D(ByVal a As Double(), ByVal b As Double()) As Double
+            Return Math.Sqrt((b(0) - a(0)) ^ 2 + (b(1) - a(1)) ^ 2)
+        End Function
+
+        ''' <summary>
+        ''' Per polyline, with its fields: LENGTH2D, LENGTH3D, MIN_Z, MAX_Z and the least, greatest
+        ''' and length-weighted mean slope of its segments in degrees (MIN_SLOPE, MAX_SLOPE,
+        ''' AVG_SLOPE). Vertices whose Z is dNodata have no Z: they are left out of the Z figures,
+        ''' and their segments count flat in LENGTH3D and not in the slopes. A figure with nothing
+        ''' to take it from is dNodata. Lengths and Z are rounded to iLinear decimals, slopes to
+        ''' iAngular.
+        ''' </summary>
+        Friend Function PolylineZCharacteristics(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal iLinear As Integer,
+                                                 ByVal iAngular As Integer, ByVal dNodata As Double) As OgrLayerInfo
+            Dim outInfo As OgrLayerInfo = NewLayerLike(src, sOut, src.Layer.GetGeomType())
+            If outInfo Is Nothing Then Return Nothing
+            For Each sName As String In {"LENGTH2D", "LENGTH3D", "MIN_Z", "MAX_Z", "MIN_SLOPE", "MAX_SLOPE", "AVG_SLOPE"}
+                outInfo.Layer.CreateField(New OSGeo.OGR.FieldDefn(sName, OSGeo.OGR.FieldType.OFTReal), 1)
+            Next
+            src.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = src.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim d2, d3, dSlopeSum, dSlopeLength As Double
+                Dim zs As New List(Of Double)
+                Dim slopes As New List(Of Double)
+                For Each pts As List(Of Double()) In LineParts(f.GetGeometryRef())
+                    For i As Integer = 0 To pts.Count - 1
+                        If pts(i)(2) <> dNodata Then zs.Add(pts(i)(2))
+                        If i = 0 Then Continue For
+                        Dim dFlat As Double = Length2D(pts(i - 1), pts(i))
+                        Dim bZ As Boolean = pts(i - 1)(2) <> dNodata AndAlso pts(i)(2) <> dNodata
+                        Dim dz As Double = If(bZ, pts(i)(2) - pts(i - 1)(2), 0)
+                        d2 += dFlat
+                        d3 += Math.Sqrt(dFlat * dFlat + dz * dz)
+                        If bZ AndAlso dFlat > 0 Then
+                            Dim dSlope As Double = Math.Atan(Math.Abs(dz) / dFlat) * 180 / Math.PI
+                            slopes.Add(dSlope)
+                            dSlopeSum += dSlope * dFlat
+                            dSlopeLength += dFlat
+                        End If
+                    Next
+                Next
+                Dim nf As OSGeo.OGR.Feature = CopyFeature(f, outInfo, f.GetGeometryRef())
+                nf.SetField("LENGTH2D", Math.Round(d2, iLinear))
+                nf.SetField("LENGTH3D", Math.Round(d3, iLinear))
+                nf.SetField("MIN_Z", If(zs.Count > 0, Math.Round(zs.Min(), iLinear), dNodata))
+                nf.SetField("MAX_Z", If(zs.Count > 0, Math.Round(zs.Max(), iLinear), dNodata))
+                nf.SetField("MIN_SLOPE", If(slopes.Count > 0, Math.Round(slopes.Min(), iAngular), dNodata))
+                nf.SetField("MAX_SLOPE", If(slopes.Count > 0, Math.Round(slopes.Max(), iAngular), dNodata))
+                nf.SetField("AVG_SLOPE", If(slopes.Count > 0, Math.Round(dSlopeSum / dSlopeLength, iAngular), dNodata))
+                outInfo.Layer.CreateFeature(nf)
+                nf.Dispose()
+                f.Dispose()
+                f = src.Layer.GetNextFeature()
+            End While
+            Return outInfo
+        End Function
+
+        ''' <summary>
+        ''' The polylines cut at their ridge and valley vertices, so that Z only rises or only falls
+        ''' along each piece (flat steps keep the trend before them; vertices whose Z is dNodata are
+        ''' passed over). Each piece keeps its line's fields and gets LENGTH2D, LENGTH3D, START_Z,
+        ''' END_Z (rounded to iLinear decimals) and SLOPE, its grade from start to end, signed, in
+        ''' degrees or, with bPercent, in percent (rounded to iAngular); dNodata where an end has no
+        ''' Z or the piece no length. When sOutRidgePoints is named, the cut vertices are written
+        ''' there too as points Z with TYPE RIDGE or VALLEY.
+        ''' </summary>
+        Friend Function SplitPolylineZ(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal iLinear As Integer, ByVal iAngular As Integer,
+                                       ByVal dNodata As Double, ByVal bPercent As Boolean, ByVal sOutRidgePoints As String) As OgrLayerInfo
+            Dim outInfo As OgrLayerInfo = NewLayerLike(src, sOut, src.Layer.GetGeomType())
+            If outInfo Is Nothing Then Return Nothing
+            For Each sName As String In {"LENGTH2D", "LENGTH3D", "START_Z", "END_Z", "SLOPE"}
+                outInfo.Layer.CreateField(New OSGeo.OGR.FieldDefn(sName, OSGeo.OGR.FieldType.OFTReal), 1)
+            Next
+            Dim ridges As OgrLayerInfo = Nothing
+            If sOutRidgePoints <> "" Then
+                ridges = New OgrLayerInfo()
+                If Not ridges.CreateLayer(sOutRidgePoints, src.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPoint25D, 0) Then Return Nothing
+                ridges.Layer.CreateField(New OSGeo.OGR.FieldDefn("TYPE", OSGeo.OGR.FieldType.OFTString), 1)
+            End If
+            src.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = src.Layer.GetNextFeature()
+            While f IsNot Nothing
+                For Each pts As List(Of Double()) In LineParts(f.GetGeometryRef())
+                    Dim iStart As Integer = 0
+                    Dim iLast As Integer = -1
+                    Dim iTrend As Integer = 0
+                    For i As Integer = 0 To pts.Count - 1
+                        If pts(i)(2) = dNodata Then Continue For
+                        If iLast >= 0 Then
+                            Dim iStep As Integer = Math.Sign(pts(i)(2) - pts(iLast)(2))
+                            If iStep <> 0 AndAlso iStep = -iTrend Then
+                                WritePiece(outInfo, f, pts.GetRange(iStart, iLast - iStart + 1), iLinear, iAngular, dNodata, bPercent)
+                                If ridges IsNot Nothing Then WriteTurn(ridges, pts(iLast), If(iTrend > 0, "RIDGE", "VALLEY"))
+                                iStart = iLast
+                            End If
+                            If iStep <> 0 Then iTrend = iStep
+                        End If
+                        iLast = i
+                    Next
+                    If pts.Count - iStart > 1 Then WritePiece(outInfo, f, pts.GetRange(iStart, pts.Count - iStart), iLinear, iAngular, dNodata, bPercent)
+                Next
+                f.Dispose()
+                f = src.Layer.GetNextFeature()
+            End While
+            If ridges IsNot Nothing Then ridges.DataSource.Dispose()
+            Return outInfo
+        End Function
+
+        Private Sub WritePiece(ByVal outInfo As OgrLayerInfo, ByVal f As OSGeo.OGR.Feature, ByVal pts As List(Of Double()), ByVal iLinear As Integer,
+                               ByVal iAngular As Integer, ByVal dNodata As Double, ByVal bPercent As Boolean)
+            Dim d2, d3 As Double
+            For i As Integer = 1 To pts.Count - 1
+                Dim dFlat As Double = Length2D(pts(i - 1), pts(i))
+                Dim dz As Double = If(pts(i - 1)(2) <> dNodata AndAlso pts(i)(2) <> dNodata, pts(i)(2) - pts(i - 1)(2), 0)
+                d2 += dFlat
+                d3 += Math.Sqrt(dFlat * dFlat + dz * dz)
+            Next
+            Dim z0 As Double = pts(0)(2)
+            Dim z1 As Double = pts(pts.Count - 1)(2)
+            Dim dSlope As Double = dNodata
+            If z0 <> dNodata AndAlso z1 <> dNodata AndAlso d2 > 0 Then
+                dSlope = If(bPercent, (z1 - z0) / d2 * 100, Math.Atan((z1 - z0) / d2) * 180 / Math.PI)
+                dSlope = Math.Round(dSlope, iAngular)
+            End If
+            Dim line As OSGeo.OGR.Geometry = NewLine(pts)
+            Dim nf As OSGeo.OGR.Feature = CopyFeature(f, outInfo, line)
+            nf.SetField("LENGTH2D", Math.Round(d2, iLinear))
+            nf.SetField("LENGTH3D", Math.Round(d3, iLinear))
+            nf.SetField("START_Z", If(z0 <> dNodata, Math.Round(z0, iLinear), dNodata))
+            nf.SetField("END_Z", If(z1 <> dNodata, Math.Round(z1, iLinear), dNodata))
+            nf.SetField("SLOPE", dSlope)
+            outInfo.Layer.CreateFeature(nf)
+            nf.Dispose()
+            line.Dispose()
+        End Sub
+
+        Private Sub WriteTurn(ByVal ridges As OgrLayerInfo, ByVal p As Double(), ByVal sType As String)
+            Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint25D)
+            pt.AddPoint(p(0), p(1), p(2))
+            Dim nf As New OSGeo.OGR.Feature(ridges.Layer.GetLayerDefn())
+            nf.SetGeometry(pt)
+            nf.SetField("TYPE", sType)
+            ridges.Layer.CreateFeature(nf)
+            nf.Dispose()
+            pt.Dispose()
+        End Sub
+
+        ''' <summary>
+        ''' The contour lines with their ends joined, nearest first, where two ends of lines whose
+        ''' sLinkField values agree lie less than dTolerance apart (2D); a line whose own two ends
+        ''' lie so close is closed instead. A joined line keeps the fields of its first line.
+        ''' Nothing when the layer has no such field.
+        ''' </summary>
+        Friend Function CleanContourGaps(ByVal src As OgrLayerInfo, ByVal sOut As String, ByVal sLinkField As String, ByVal dTolerance As Double) As OgrLayerInfo
+            Dim iLink As Integer = src.Layer.GetLayerDefn().GetFieldIndex(sLinkField)
+            If iLink < 0 Then Return Nothing
+            Dim outInfo As OgrLayerInfo = NewLayerLike(src, sOut, src.Layer.GetGeomType())
+            If outInfo Is Nothing Then Return Nothing
+            Dim lines As New List(Of List(Of Double()))
+            Dim owners As New List(Of OSGeo.OGR.Feature)
+            Dim closed As New List(Of Boolean)
+            src.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = src.Layer.GetNextFeature()
+            While f IsNot Nothing
+                For Each pts As List(Of Double()) In LineParts(f.GetGeometryRef())
+                    If pts.Count < 2 Then Continue For
+                    lines.Add(pts)
+                    owners.Add(f)
+                    closed.Add(Length2D(pts(0), pts(pts.Count - 1)) = 0)
+                Next
+                f = src.Layer.GetNextFeature()
+            End While
+            Do
+                Dim a, b, endA, endB As Integer
+                Dim dBest As Double = dTolerance
+                a = -1
+                For i As Integer = 0 To lines.Count - 1
+                    If closed(i) Then Continue For
+                    For j As Integer = i To lines.Count - 1
+                        If closed(j) OrElse owners(i).GetFieldAsString(iLink) <> owners(j).GetFieldAsString(iLink) Then Continue For
+                        For ei As Integer = 0 To 1
+                            For ej As Integer = 0 To 1
+                                If i = j AndAlso (ej <= ei OrElse lines(i).Count < 3) Then Continue For
+                                Dim d As Double = Length2D(lines(i)(ei * (lines(i).Count - 1)), lines(j)(ej * (lines(j).Count - 1)))
+                                If d < dBest Then dBest = d : a = i : b = j : endA = ei : endB = ej
+                            Next
+                        Next
+                    Next
+                Next
+                If a < 0 Then Exit Do
+                If a = b Then
+                    lines(a).Add(lines(a)(0))
+                    closed(a) = True
+                Else
+                    If endA = 0 Then lines(a).Reverse()
+                    If endB = 1 Then lines(b).Reverse()
+                    If dBest = 0 Then lines(b).RemoveAt(0)
+                    lines(a).AddRange(lines(b))
+                    lines.RemoveAt(b)
+                    owners.RemoveAt(b)
+                    closed.RemoveAt(b)
+                End If
+            Loop
+            For i As Integer = 0 To lines.Count - 1
+                Dim line As OSGeo.OGR.Geometry = NewLine(lines(i))
+                Dim nf As OSGeo.OGR.Feature = CopyFeature(owners(i), outInfo, line)
+                outInfo.Layer.CreateFeature(nf)
+                nf.Dispose()
+                line.Dispose()
+            Next
+            Return outInfo
+        End Function
 #End Region
 
     End Module

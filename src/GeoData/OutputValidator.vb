@@ -63,5 +63,25 @@ Namespace GeoData
             If f Is Nothing OrElse f.GetGeometryRef() Is Nothing Then Return False
             Return f.GetGeometryRef().GetCoordinateDimension() = 3
         End Function
+
+        ''' <summary>
+        ''' How many square map units of the spatial reference (metres when it is Nothing) one area
+        ''' unit holds: SquareMeters, SquareKilometers, Hectares, Acres, SquareFeet or SquareMiles
+        ''' (case and spaces ignored). 0 for any other name.
+        ''' </summary>
+        Friend Function GetAreaUnitFactor(ByVal sr As OSGeo.OSR.SpatialReference, ByVal sUnits As String) As Double
+            Dim dSquareMeters As Double
+            Select Case sUnits.Replace(" ", "").ToLowerInvariant()
+                Case "squaremeters" : dSquareMeters = 1
+                Case "squarekilometers" : dSquareMeters = 1000000
+                Case "hectares" : dSquareMeters = 10000
+                Case "acres" : dSquareMeters = 4046.8564224
+                Case "squarefeet" : dSquareMeters = 0.09290304
+                Case "squaremiles" : dSquareMeters = 2589988.110336
+                Case Else : Return 0
+            End Select
+            Dim dMeters As Double = If(sr Is Nothing, 1, sr.GetLinearUnits())
+            Return dSquareMeters / (dMeters * dMeters)
+        End Function
     End Module
 End Namespace

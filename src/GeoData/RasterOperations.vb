@@ -4,6 +4,194 @@ Namespace GeoData
     ''' </summary>
     Friend Module RasterOperations
 #Region "Constant, random and plane rasters, clipping"
+        ''' <summary>
+        ''' The no-data value written by the constant, plane and clip rasters (a clip keeps the
+        ''' input's own when it has one).
+        ''' </summary>
+        Friend Const CreatedNoData As Double = -9999
+
+        ''' <summary>
+        ''' The grid of square cells of dCellSize over the extent: its top-left corner is the
+        ''' extent's (xmin, ymax), width and height rounded up to whole cells. Returns the
+        ''' geotransform.
+        ''' </summary>
+        Friend Function GridOver(ByVal oExtent As BoundingBox, ByVal dCellSize As Double, ByRef iWidth As Integer, ByRef iHeight As Integer) As Double()
+            iWidth = Math.Max(1, CInt(Math.Ceiling((oExtent.MaxX - oExtent.MinX) / dCellSize - 0.000001)))
+            iHeight = Math.Max(1, CInt(Math.Ceiling((oExtent.MaxY - oExtent.MinY) / dCellSize - 0.000001)))
+            Return New Double() {oExtent.MinX, dCellSize, 0, oExtent.MaxY, 0, -dCellSize}
+        End Function
+
+        ''' <summary>
+        ''' The WKT of the reference dataset's spatial reference; empty when none is named or it has
+        ''' none.
+        ''' </summary>
+        Private Function ReferenceWkt(ByVal sRefPath As String) As String
+            Dim sWkt As String = ""
+            If sRefPath = "" Then Return sWkt
+            Dim info As LayerInfo = LayerInfo.Open(sRefPath)
+            If info IsNot Nothing AndAlso info.SpatialReference IsNot Nothing Then info.SpatialReference.ExportToWkt(sWkt)
+            Return sWkt
+        End Function
+
+        ''' <summary>
+        ''' The GDAL data type of a plain name (Byte, Int16, UInt16, Int32, UInt32, Float32,
+        ''' Float64); Float32 for any other.
+        ''' </summary>
+        Friend Function DataTypeByName(ByVal sDataType As String) As OSGeo.GDAL.DataType
+            Dim dt As OSGeo.GDAL.DataType
+            If [Enum].TryParse("GDT_" & sDataType, True, dt) AndAlso dt <> OSGeo.GDAL.DataType.GDT_Unknown Then Return dt
+            Return OSGeo.GDAL.DataType.GDT_Float32
+        End Function
+
+        ''' <summary>
+        ''' A raster of dValue in every cell, of the named data type, over the extent, in the
+        ''' spatial reference of the dataset at sExtent (none when empty). Nothing without an extent.
+        ''' </summary>
+        Friend Function CreateConstantRaster(ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal dValue As Double,
+                                             ByVal sDataType As String, ByVal oExtent As BoundingBox, ByVal sExtent As String) As RasterFile
+            If oExtent Is Nothing Then Return Nothing
+            Dim iWidth, iHeight As Integer
+            Dim gt As Double() = GridOver(oExtent, dCellSize, iWidth, iHeight)
+            Dim values(iWidth * iHeight - 1) As Double
+            For i As Integer = 0 To values.Length - 1
+                values(i) = dValue
+            Next
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, CreatedNoData, DataTypeByName(sDataType))
+        End Function
+
+        ''' <summary>
+        ''' An Int32 raster of random whole numbers from iMin to iMax (both included) over the
+        ''' extent, as CreateConstantRaster; its no-data value is iMin - 1.
+        ''' </summary>
+        Friend Function CreateRandomRaster(ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal iMin As Integer, ByVal iMax As Integer,
+                                           ByVal oExtent As BoundingBox, ByVal sExtent As String) As RasterFile
+            If oExtent Is Nothing Then Return Nothing
+            Dim iWidth, iHeight As Integer
+            Dim gt As Double() = GridOver(oExtent, dCellSize, iWidth, iHeight)
+            Dim rnd As New Random()
+            Dim values(iWidth * iHeight - 1) As Double
+            For i As Integer = 0 To values.Length - 1
+                values(i) = rnd.Next(iMin, iMax + 1)
+            Next
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, CDbl(iMin) - 1, OSGeo.GDAL.DataType.GDT_Int32)
+        End Function
+
+        ''' <summary>
+        ''' A Float32 raster of the plane through (x, y, z) that falls dSlope degrees toward dAzimuth
+        ''' (degrees clockwise from north), valued at the cell centres, over the extent as
+        ''' CreateConstantRaster.
+        ''' </summary>
+        Friend Function CreatePlaneRaster(ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal x As Double, ByVal y As Double, ByVal z As Double,
+                                          ByVal dSlope As Double, ByVal dAzimuth As Double, ByVal oExtent As BoundingBox, ByVal sExtent As String) As RasterFile
+            If oExtent Is Nothing Then Return Nothing
+            Dim iWidth, iHeight As Integer
+            Dim gt As Double() = GridOver(oExtent, dCellSize, iWidth, iHeight)
+            Dim dGrade As Double = Math.Tan(dSlope * Math.PI / 180)
+            Dim dEast As Double = Math.Sin(dAzimuth * Math.PI / 180)
+            Dim dNorth As Double = Math.Cos(dAzimuth * Math.PI / 180)
+            Dim values(iWidth * iHeight - 1) As Double
+            For r As Integer = 0 To iHeight - 1
+                For c As Integer = 0 To iWidth - 1
+                    Dim cx As Double = gt(0) + (c + 0.5) * dCellSize
+                    Dim cy As Double = gt(3) - (r + 0.5) * dCellSize
+                    values(r * iWidth + c) = z - dGrade * ((cx - x) * dEast + (cy - y) * dNorth)
+                Next
+            Next
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, CreatedNoData)
+        End Function
+
+        ''' <summary>
+        ''' The cells of the raster that the envelope touches, on the raster's own grid, with its
+        ''' values, data type, no-data value and spatial reference. Nothing when none is touched.
+        ''' </summary>
+        Friend Function ClipToEnvelope(ByVal oRaster As RasterFile, ByVal sRasterOut As String, ByVal oEnv As BoundingBox) As RasterFile
+            Dim gt As Double() = oRaster.GeoTransform
+            Dim c0 As Integer = Math.Max(0, CInt(Math.Floor((oEnv.MinX - gt(0)) / gt(1) + 0.000001)))
+            Dim c1 As Integer = Math.Min(oRaster.Width, CInt(Math.Ceiling((oEnv.MaxX - gt(0)) / gt(1) - 0.000001)))
+            Dim r0 As Integer = Math.Max(0, CInt(Math.Floor((oEnv.MaxY - gt(3)) / gt(5) + 0.000001)))
+            Dim r1 As Integer = Math.Min(oRaster.Height, CInt(Math.Ceiling((oEnv.MinY - gt(3)) / gt(5) - 0.000001)))
+            If c1 <= c0 OrElse r1 <= r0 Then Return Nothing
+            Dim iWidth As Integer = c1 - c0
+            Dim iHeight As Integer = r1 - r0
+            Dim values(iWidth * iHeight - 1) As Double
+            oRaster.Dataset.GetRasterBand(1).ReadRaster(c0, r0, iWidth, iHeight, values, iWidth, iHeight, 0, 0)
+            Dim noData As Double? = oRaster.NoData()
+            Dim gtOut As Double() = {gt(0) + c0 * gt(1), gt(1), 0, gt(3) + r0 * gt(5), 0, gt(5)}
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gtOut, oRaster.Dataset.GetProjectionRef(), values,
+                                     If(noData.HasValue, noData.Value, CreatedNoData), oRaster.DataType)
+        End Function
+
+        ''' <summary>
+        ''' The raster with its cells whose centres lie outside every polygon of the layer set to
+        ''' no-data; same grid, data type and spatial reference.
+        ''' </summary>
+        Friend Function ClipToPolygons(ByVal oRaster As RasterFile, ByVal sRasterOut As String, ByVal oClipLayer As OgrLayerInfo) As RasterFile
+            Dim noData As Double? = oRaster.NoData()
+            Dim dNoData As Double = If(noData.HasValue, noData.Value, CreatedNoData)
+            Dim values As Double() = oRaster.ReadValues()
+            Dim inside(values.Length - 1) As Boolean
+            Dim ct As OSGeo.OSR.CoordinateTransformation = ToRasterReference(oClipLayer, oRaster)
+            oClipLayer.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oClipLayer.Layer.GetNextFeature()
+            While f IsNot Nothing
+                For Each i As Integer In CellsInside(oRaster, ZoneGeometry(f, ct))
+                    inside(i) = True
+                Next
+                f.Dispose()
+                f = oClipLayer.Layer.GetNextFeature()
+            End While
+            For i As Integer = 0 To values.Length - 1
+                If Not inside(i) Then values(i) = dNoData
+            Next
+            Return RasterFile.CreateLike(sRasterOut, oRaster, values, dNoData, oRaster.DataType)
+        End Function
+
+        ''' <summary>
+        ''' The transformation from the layer's spatial reference to the raster's; Nothing when they
+        ''' are the same or none can be made.
+        ''' </summary>
+        Friend Function ToRasterReference(ByVal oLayer As OgrLayerInfo, ByVal oRaster As RasterFile) As OSGeo.OSR.CoordinateTransformation
+            Dim ct As OSGeo.OSR.CoordinateTransformation = Nothing
+            CoordinateMatcher.IsSameReference(oLayer.SpatialReference, oRaster.SpatialReference, ct)
+            Return ct
+        End Function
+
+        ''' <summary>
+        ''' A copy of the feature's geometry, transformed by ct when it is given; Nothing without a
+        ''' geometry.
+        ''' </summary>
+        Friend Function ZoneGeometry(ByVal f As OSGeo.OGR.Feature, ByVal ct As OSGeo.OSR.CoordinateTransformation) As OSGeo.OGR.Geometry
+            If f.GetGeometryRef() Is Nothing Then Return Nothing
+            Dim g As OSGeo.OGR.Geometry = f.GetGeometryRef().Clone()
+            If ct IsNot Nothing Then g.Transform(ct)
+            Return g
+        End Function
+
+        ''' <summary>
+        ''' The indexes (row * width + column) of the raster's cells whose centres lie inside the
+        ''' polygon, in reading order; none when it is Nothing.
+        ''' </summary>
+        Friend Function CellsInside(ByVal oRaster As RasterFile, ByVal geom As OSGeo.OGR.Geometry) As List(Of Integer)
+            Dim cells As New List(Of Integer)
+            If geom Is Nothing Then Return cells
+            Dim gt As Double() = oRaster.GeoTransform
+            Dim env As New OSGeo.OGR.Envelope()
+            geom.GetEnvelope(env)
+            Dim c0 As Integer = CInt(Math.Max(0, Math.Floor((env.MinX - gt(0)) / gt(1))))
+            Dim c1 As Integer = CInt(Math.Min(oRaster.Width - 1, Math.Floor((env.MaxX - gt(0)) / gt(1))))
+            Dim r0 As Integer = CInt(Math.Max(0, Math.Floor((env.MaxY - gt(3)) / gt(5))))
+            Dim r1 As Integer = CInt(Math.Min(oRaster.Height - 1, Math.Floor((env.MinY - gt(3)) / gt(5))))
+            Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint)
+            pt.AddPoint_2D(0, 0)
+            For r As Integer = r0 To r1
+                For c As Integer = c0 To c1
+                    pt.SetPoint_2D(0, gt(0) + (c + 0.5) * gt(1), gt(3) + (r + 0.5) * gt(5))
+                    If geom.Contains(pt) Then cells.Add(r * oRaster.Width + c)
+                Next
+            Next
+            pt.Dispose()
+            Return cells
+        End Function
 #End Region
 
 #Region "Erasing, smoothing, inverting, cleaning, type change, projection, resampling"
@@ -444,6 +632,108 @@ Namespace GeoData
 #End Region
 
 #Region "Zonal statistics"
+        ''' <summary>
+        ''' A copy of the zone polygons with their fields and, per zone, the count, minimum, maximum,
+        ''' mean, population standard deviation and sum of the raster cells whose centres lie inside
+        ''' it (no-data cells left out), in fields named sPrefix followed by COUNT, MIN, MAX, MEAN,
+        ''' STD and SUM. A zone without cells has COUNT 0 and the others unset.
+        ''' </summary>
+        Friend Function ZonalStatistics(ByVal oZones As OgrLayerInfo, ByVal sLayerOut As String, ByVal oRaster As RasterFile,
+                                        ByVal sPrefix As String) As OgrLayerInfo
+            Dim outInfo As OgrLayerInfo = DensityRasterBuilder.NewLayerLike(oZones, sLayerOut, oZones.Layer.GetGeomType())
+            If outInfo Is Nothing Then Return Nothing
+            Dim names As String() = {"COUNT", "MIN", "MAX", "MEAN", "STD", "SUM"}
+            For Each sName As String In names
+                outInfo.Layer.CreateField(New OSGeo.OGR.FieldDefn(sPrefix & sName, OSGeo.OGR.FieldType.OFTReal), 1)
+            Next
+            Dim values As Double() = oRaster.ReadValues()
+            Dim noData As Double? = oRaster.NoData()
+            Dim ct As OSGeo.OSR.CoordinateTransformation = ToRasterReference(oZones, oRaster)
+            oZones.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oZones.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim n As Integer = 0
+                Dim dSum, dSquares As Double
+                Dim dMin As Double = Double.MaxValue
+                Dim dMax As Double = Double.MinValue
+                For Each i As Integer In CellsInside(oRaster, ZoneGeometry(f, ct))
+                    Dim v As Double = values(i)
+                    If Double.IsNaN(v) OrElse (noData.HasValue AndAlso v = noData.Value) Then Continue For
+                    n += 1
+                    dSum += v
+                    dSquares += v * v
+                    dMin = Math.Min(dMin, v)
+                    dMax = Math.Max(dMax, v)
+                Next
+                Dim outF As OSGeo.OGR.Feature = DensityRasterBuilder.CopyFeature(f, outInfo, f.GetGeometryRef())
+                outF.SetField(sPrefix & "COUNT", CDbl(n))
+                If n > 0 Then
+                    Dim dMean As Double = dSum / n
+                    outF.SetField(sPrefix & "MIN", dMin)
+                    outF.SetField(sPrefix & "MAX", dMax)
+                    outF.SetField(sPrefix & "MEAN", dMean)
+                    outF.SetField(sPrefix & "STD", Math.Sqrt(Math.Max(0, dSquares / n - dMean * dMean)))
+                    outF.SetField(sPrefix & "SUM", dSum)
+                End If
+                outInfo.Layer.CreateFeature(outF)
+                outF.Dispose()
+                f.Dispose()
+                f = oZones.Layer.GetNextFeature()
+            End While
+            Return outInfo
+        End Function
+
+        ''' <summary>
+        ''' A point Z layer, in the raster's spatial reference, of the lowest and highest cell of
+        ''' each zone (the first in reading order on ties) at the cell centre with the cell value as
+        ''' Z, with fields ZONE (the zone's feature id), TYPE (MIN or MAX) and VALUE. sOption "Min"
+        ''' or "Max" writes only that one; any other writes both.
+        ''' </summary>
+        Friend Function ZonalMinMaxPoints(ByVal oZones As OgrLayerInfo, ByVal sLayerOut As String, ByVal oRaster As RasterFile,
+                                          ByVal sOption As String) As OgrLayerInfo
+            Dim outInfo As New OgrLayerInfo()
+            If Not outInfo.CreateLayer(sLayerOut, oRaster.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPoint25D, 0) Then Return Nothing
+            outInfo.Layer.CreateField(New OSGeo.OGR.FieldDefn("ZONE", OSGeo.OGR.FieldType.OFTInteger), 1)
+            outInfo.Layer.CreateField(New OSGeo.OGR.FieldDefn("TYPE", OSGeo.OGR.FieldType.OFTString), 1)
+            outInfo.Layer.CreateField(New OSGeo.OGR.FieldDefn("VALUE", OSGeo.OGR.FieldType.OFTReal), 1)
+            Dim bMin As Boolean = Not String.Equals(sOption, "Max", StringComparison.OrdinalIgnoreCase)
+            Dim bMax As Boolean = Not String.Equals(sOption, "Min", StringComparison.OrdinalIgnoreCase)
+            Dim values As Double() = oRaster.ReadValues()
+            Dim noData As Double? = oRaster.NoData()
+            Dim ct As OSGeo.OSR.CoordinateTransformation = ToRasterReference(oZones, oRaster)
+            oZones.Layer.ResetReading()
+            Dim f As OSGeo.OGR.Feature = oZones.Layer.GetNextFeature()
+            While f IsNot Nothing
+                Dim iLow As Integer = -1
+                Dim iHigh As Integer = -1
+                For Each i As Integer In CellsInside(oRaster, ZoneGeometry(f, ct))
+                    Dim v As Double = values(i)
+                    If Double.IsNaN(v) OrElse (noData.HasValue AndAlso v = noData.Value) Then Continue For
+                    If iLow < 0 OrElse v < values(iLow) Then iLow = i
+                    If iHigh < 0 OrElse v > values(iHigh) Then iHigh = i
+                Next
+                If iLow >= 0 AndAlso bMin Then WriteCellPoint(outInfo, oRaster, iLow, values(iLow), CInt(f.GetFID()), "MIN")
+                If iHigh >= 0 AndAlso bMax Then WriteCellPoint(outInfo, oRaster, iHigh, values(iHigh), CInt(f.GetFID()), "MAX")
+                f.Dispose()
+                f = oZones.Layer.GetNextFeature()
+            End While
+            Return outInfo
+        End Function
+
+        Private Sub WriteCellPoint(ByVal outInfo As OgrLayerInfo, ByVal oRaster As RasterFile, ByVal iCell As Integer, ByVal dValue As Double,
+                                   ByVal iZone As Integer, ByVal sType As String)
+            Dim gt As Double() = oRaster.GeoTransform
+            Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint25D)
+            pt.AddPoint(gt(0) + (iCell Mod oRaster.Width + 0.5) * gt(1), gt(3) + (iCell \ oRaster.Width + 0.5) * gt(5), dValue)
+            Dim outF As New OSGeo.OGR.Feature(outInfo.Layer.GetLayerDefn())
+            outF.SetGeometry(pt)
+            outF.SetField("ZONE", iZone)
+            outF.SetField("TYPE", sType)
+            outF.SetField("VALUE", dValue)
+            outInfo.Layer.CreateFeature(outF)
+            outF.Dispose()
+            pt.Dispose()
+        End Sub
 #End Region
 
     End Module
