@@ -534,7 +534,10 @@ Namespace GeoData
             src.Layer.ResetReading()
             Dim f As OSGeo.OGR.Feature = src.Layer.GetNextFeature()
             While f IsNot Nothing
-                Dim d2, d3, dSlopeSum, dSlopeLength As Double
+                Dim d2 As Double = 0
+                Dim d3 As Double = 0
+                Dim dSlopeSum As Double = 0
+                Dim dSlopeLength As Double = 0
                 Dim zs As New List(Of Double)
                 Dim slopes As New List(Of Double)
                 For Each pts As List(Of Double()) In LineParts(f.GetGeometryRef())

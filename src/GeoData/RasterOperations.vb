@@ -653,7 +653,8 @@ Namespace GeoData
             Dim f As OSGeo.OGR.Feature = oZones.Layer.GetNextFeature()
             While f IsNot Nothing
                 Dim n As Integer = 0
-                Dim dSum, dSquares As Double
+                Dim dSum As Double = 0
+                Dim dSquares As Double = 0
                 Dim dMin As Double = Double.MaxValue
                 Dim dMax As Double = Double.MinValue
                 For Each i As Integer In CellsInside(oRaster, ZoneGeometry(f, ct))
