@@ -10,6 +10,12 @@ Public Class RasterCreationTests
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
     End Function
 
+    ''' <summary>The job refuses valid inputs behind the licence and writes nothing.</summary>
+    Private Shared Sub Refused(ByVal result As Integer, ByVal sOut As String)
+        Assert.Equal(1, result)
+        Assert.False(IO.File.Exists(sOut))
+    End Sub
+
     Private Shared Function Seq(ByVal n As Integer) As Double()
         Return Enumerable.Range(1, n).Select(Function(i) CDbl(i)).ToArray()
     End Function
@@ -19,8 +25,17 @@ Public Class RasterCreationTests
         Dim sDir As String = NewFolder()
         Dim sPoly As String = MakeLayer(IO.Path.Combine(sDir, "poly.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon,
                                         {Box(0, 0, 100, 100), Box(200, 0, 210, 10)}, {"VAL"}, {({500.0}), ({100.0})})
-        Dim oIn As OgrLayerInfo = OgrLayerInfo.Open(sPoly, "VAL", False)
+        Dim sEmpty As String = MakeLayer(IO.Path.Combine(sDir, "empty.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, New String() {}, {"VAL"})
+        Dim sExisting As String = MakeRaster(IO.Path.Combine(sDir, "exists.tif"), 1, 1, {0})
         Dim sOut As String = IO.Path.Combine(sDir, "density.tif")
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.DensityRaster(IO.Path.Combine(sDir, "none.shp"), sOut, 10, "VAL", 20))
+        Assert.Equal(1, p.DensityRaster(sPoly, sOut, 10, "NOPE", 20))
+        Assert.Equal(1, p.DensityRaster(sEmpty, sOut, 10, "VAL", 20))
+        Assert.Equal(1, p.DensityRaster(sPoly, sExisting, 10, "VAL", 20))
+        Refused(p.DensityRaster(sPoly, sOut, 10, "VAL", 20, "Hectares"), sOut)
+
+        Dim oIn As OgrLayerInfo = OgrLayerInfo.Open(sPoly, "VAL", False)
         Dim oOut As RasterFile = DensityRasterBuilder.Build(oIn, sOut, 10, 20, 1 / OutputValidator.GetAreaUnitFactor(oIn.SpatialReference, "Hectares"))
         oOut.Close()
         Dim w, h As Integer
@@ -51,6 +66,12 @@ Public Class RasterCreationTests
     Public Sub CreateConstantRaster()
         Dim sDir As String = NewFolder()
         Dim sOut As String = IO.Path.Combine(sDir, "const.tif")
+        Dim sRef As String = MakeRaster(IO.Path.Combine(sDir, "ref.tif"), 3, 2, Seq(6))
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.CreateConstantRaster(sRef, "Byte", 7, 10, False, "", X0, X0 + 35, Y0, Y0 + 20))
+        Refused(p.CreateConstantRaster(sOut, "Byte", 7, 10, False, "", X0, X0 + 35, Y0, Y0 + 20), sOut)
+        Refused(p.CreateConstantRaster(sOut, "Float64", -1.5, 5, True, sRef), sOut)
+
         RasterOperations.CreateConstantRaster(sOut, 10, 7, "Byte", New BoundingBox(X0, X0 + 35, Y0, Y0 + 20), "").Close()
         Dim oOut As New RasterFile(sOut)
         Assert.Equal(OSGeo.GDAL.DataType.GDT_Byte, oOut.DataType)
@@ -61,7 +82,6 @@ Public Class RasterCreationTests
         Assert.Equal(Enumerable.Repeat(7.0, 8), ReadRaster(sOut, w, h))
         Assert.Equal(4, w)
         ' Extent and spatial reference from a reference raster.
-        Dim sRef As String = MakeRaster(IO.Path.Combine(sDir, "ref.tif"), 3, 2, Seq(6))
         Dim oRef As LayerInfo = LayerInfo.Open(sRef)
         Dim sOut2 As String = IO.Path.Combine(sDir, "const2.tif")
         RasterOperations.CreateConstantRaster(sOut2, 5, -1.5, "Float64", oRef.Bounds, oRef.FilePath).Close()
@@ -76,6 +96,11 @@ Public Class RasterCreationTests
     Public Sub CreateRandomRaster()
         Dim sDir As String = NewFolder()
         Dim sOut As String = IO.Path.Combine(sDir, "random.tif")
+        Dim sExisting As String = MakeRaster(IO.Path.Combine(sDir, "exists.tif"), 1, 1, {0})
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.CreateRandomRaster(sExisting, 3, 5, 1, False, "", X0, X0 + 10, Y0, Y0 + 10))
+        Refused(p.CreateRandomRaster(sOut, 3, 5, 1, False, "", X0, X0 + 10, Y0, Y0 + 10), sOut)
+
         Dim oOut As RasterFile = RasterOperations.CreateRandomRaster(sOut, 1, 3, 5, New BoundingBox(X0, X0 + 10, Y0, Y0 + 10), "")
         Assert.Equal(OSGeo.GDAL.DataType.GDT_Int32, oOut.DataType)
         Assert.Equal(2, oOut.NoData().Value)
@@ -92,6 +117,11 @@ Public Class RasterCreationTests
         Dim oExtent As New BoundingBox(X0, X0 + 40, Y0, Y0 + 30)
         ' 45 degrees falling east through (15, 15): each column 10 lower.
         Dim sOut As String = IO.Path.Combine(sDir, "east.tif")
+        Dim sExisting As String = MakeRaster(IO.Path.Combine(sDir, "exists.tif"), 1, 1, {0})
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.CreateRasterPlane(sExisting, 10, X0 + 15, Y0 + 15, 100, 45, 90, False, "", X0, X0 + 40, Y0, Y0 + 30))
+        Refused(p.CreateRasterPlane(sOut, 10, X0 + 15, Y0 + 15, 100, 45, 90, False, "", X0, X0 + 40, Y0, Y0 + 30), sOut)
+
         RasterOperations.CreatePlaneRaster(sOut, 10, X0 + 15, Y0 + 15, 100, 45, 90, oExtent, "").Close()
         Dim w, h As Integer
         Dim v As Double() = ReadRaster(sOut, w, h)
@@ -116,6 +146,12 @@ Public Class RasterCreationTests
         values(7) = -9999
         Dim sIn As String = MakeRaster(IO.Path.Combine(sDir, "in.tif"), 5, 4, values)
         Dim sOut As String = IO.Path.Combine(sDir, "clip.tif")
+        Dim p As New PelmeVik.PrivoViaRun()
+        ' A missing raster fails inside RasterFile's constructor: the exception code.
+        Assert.Equal(1000098, p.ClipRasterWithEnvelope(IO.Path.Combine(sDir, "none.tif"), sOut, False, "", X0 + 12, X0 + 100, Y0 - 25, Y0 - 5))
+        Assert.Equal(1, p.ClipRasterWithEnvelope(sIn, sIn, False, "", X0 + 12, X0 + 100, Y0 - 25, Y0 - 5))
+        Refused(p.ClipRasterWithEnvelope(sIn, sOut, False, "", X0 + 12, X0 + 100, Y0 - 25, Y0 - 5), sOut)
+
         Dim oIn As New RasterFile(sIn)
         ' The job clips to the overlap of the raster and the extent; the cells it touches are kept.
         Dim oEnv As BoundingBox = oIn.GetBounds().Intersect(New BoundingBox(X0 + 12, X0 + 100, Y0 - 25, Y0 - 5))
@@ -136,8 +172,15 @@ Public Class RasterCreationTests
         Dim sIn As String = MakeRaster(IO.Path.Combine(sDir, "in.tif"), 4, 4, Seq(16))
         Dim sClip As String = MakeLayer(IO.Path.Combine(sDir, "clip.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon,
                                         {Box(10, -30, 30, -10), Box(32, -8, 38, -2)})
-        Dim oIn As New RasterFile(sIn)
         Dim sOut As String = IO.Path.Combine(sDir, "clip.tif")
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1000098, p.ClipRasterWithPolygons(IO.Path.Combine(sDir, "none.tif"), sOut, sClip))
+        Assert.Equal(1, p.ClipRasterWithPolygons(sIn, sOut, IO.Path.Combine(sDir, "none.shp")))
+        ' The clip layer's driver must equal a hidden string, which no driver name does: refused
+        ' before the licence is asked.
+        Refused(p.ClipRasterWithPolygons(sIn, sOut, sClip), sOut)
+
+        Dim oIn As New RasterFile(sIn)
         RasterOperations.ClipToPolygons(oIn, sOut, OgrLayerInfo.Open(sClip, "", False)).Close()
         oIn.Close()
         Dim n As Double = -9999

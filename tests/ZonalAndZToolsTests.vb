@@ -12,6 +12,12 @@ Public Class ZonalAndZToolsTests
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
     End Function
 
+    ''' <summary>The job refuses valid inputs behind the licence and writes nothing.</summary>
+    Private Shared Sub Refused(ByVal result As Integer, ByVal sOut As String)
+        Assert.Equal(1, result)
+        Assert.False(IO.File.Exists(sOut))
+    End Sub
+
     ''' <summary>
     ''' A 4 x 4 raster of 1..16 (cell 6 no-data) and three zones: the two left columns, the lower
     ''' right 2 x 2 cells, and one off the raster.
@@ -30,6 +36,14 @@ Public Class ZonalAndZToolsTests
         Dim sRaster As String = Nothing
         Dim sZones As String = MakeZones(sDir, sRaster)
         Dim sOut As String = IO.Path.Combine(sDir, "stats.shp")
+        Dim sEmpty As String = MakeLayer(IO.Path.Combine(sDir, "empty.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, New String() {})
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.ZonalStatistics(IO.Path.Combine(sDir, "none.shp"), sOut, sRaster))
+        Assert.Equal(1, p.ZonalStatistics(sEmpty, sOut, sRaster))
+        Assert.Equal(1000098, p.ZonalStatistics(sZones, sOut, IO.Path.Combine(sDir, "none.tif")))
+        Assert.Equal(1, p.ZonalStatistics(sZones, sEmpty, sRaster))
+        Refused(p.ZonalStatistics(sZones, sOut, sRaster, "Z_"), sOut)
+
         Dim oRaster As New RasterFile(sRaster)
         Dim oOut As OgrLayerInfo = RasterOperations.ZonalStatistics(OgrLayerInfo.ReturnLayerParams(sZones, "", False), sOut, oRaster, "Z_")
         oRaster.ForceCloseAndDelete()
@@ -65,8 +79,12 @@ Public Class ZonalAndZToolsTests
         Dim sDir As String = NewFolder()
         Dim sRaster As String = Nothing
         Dim sZones As String = MakeZones(sDir, sRaster)
-        Dim oRaster As New RasterFile(sRaster)
         Dim sOut As String = IO.Path.Combine(sDir, "minmax.shp")
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.ZonalMinMaxPoints(sZones, sZones, sRaster))
+        Refused(p.ZonalMinMaxPoints(sZones, sOut, sRaster), sOut)
+
+        Dim oRaster As New RasterFile(sRaster)
         RasterOperations.ZonalMinMaxPoints(OgrLayerInfo.ReturnLayerParams(sZones, "", False), sOut, oRaster, "").DataSource.Dispose()
         Dim sMax As String = IO.Path.Combine(sDir, "max.shp")
         RasterOperations.ZonalMinMaxPoints(OgrLayerInfo.ReturnLayerParams(sZones, "", False), sMax, oRaster, "Max").DataSource.Dispose()
@@ -84,6 +102,15 @@ Public Class ZonalAndZToolsTests
         Dim sIn As String = MakeLayer(IO.Path.Combine(sDir, "lines.shp"), Line3D,
                                       {"LINESTRING Z (0 0 10,10 0 20)", "LINESTRING Z (0 5 -1,5 5 0,10 5 1)"}, {"ID"}, {({1.0}), ({2.0})})
         Dim sOut As String = IO.Path.Combine(sDir, "offset.shp")
+        Dim sFlat As String = MakeLayer(IO.Path.Combine(sDir, "flat.shp"), OSGeo.OGR.wkbGeometryType.wkbLineString, {"LINESTRING (0 0,1 1)"})
+        Dim sEmpty As String = MakeLayer(IO.Path.Combine(sDir, "empty.shp"), Line3D, New String() {})
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.OffsetFeatureZs(IO.Path.Combine(sDir, "none.shp"), sOut, -2.5))
+        Assert.Equal(1, p.OffsetFeatureZs(sFlat, sOut, -2.5))
+        Assert.Equal(1, p.OffsetFeatureZs(sEmpty, sOut, -2.5))
+        Assert.Equal(1, p.OffsetFeatureZs(sIn, sFlat, -2.5))
+        Refused(p.OffsetFeatureZs(sIn, sOut, -2.5), sOut)
+
         DensityRasterBuilder.OffsetFeatureZs(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, -2.5).DataSource.Dispose()
         Dim ids As List(Of Double) = Nothing
         Assert.Equal({"LINESTRING (0 0 7.5,10 0 17.5)", "LINESTRING (0 5 -3.5,5 5 -2.5,10 5 -1.5)"}, ReadLayer(sOut, "ID", ids))
@@ -96,6 +123,10 @@ Public Class ZonalAndZToolsTests
         Dim sIn As String = MakeLayer(IO.Path.Combine(sDir, "poly.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon25D,
                                       {"POLYGON Z ((0 0 1,0 10 2,10 10 3,0 0 1))"})
         Dim sOut As String = IO.Path.Combine(sDir, "times.shp")
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.MultiplyFeatureZs(MakeLayer(IO.Path.Combine(sDir, "flat.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, {"POLYGON ((0 0,0 1,1 1,0 0))"}), sOut, 2))
+        Refused(p.MultiplyFeatureZs(sIn, sOut, 2), sOut)
+
         DensityRasterBuilder.MultiplyFeatureZs(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, 2).DataSource.Dispose()
         Assert.Equal({"POLYGON ((0 0 2,0 10 4,10 10 6,0 0 2))"}, ReadLayer(sOut))
     End Sub
@@ -108,6 +139,17 @@ Public Class ZonalAndZToolsTests
                                       {"LINESTRING Z (0 0 0,10 0 10,20 0 5,30 0 5,40 0 8,50 0 -1000000000,60 0 12)"}, {"ID"}, {({7.0})})
         Dim sOut As String = IO.Path.Combine(sDir, "split.shp")
         Dim sRidges As String = IO.Path.Combine(sDir, "ridges.shp")
+        Dim sJson As String = MakeLayer(IO.Path.Combine(sDir, "line.geojson"), Line3D, {"LINESTRING Z (0 0 0,10 0 10)"})
+        Dim sEmpty As String = MakeLayer(IO.Path.Combine(sDir, "empty.shp"), Line3D, New String() {})
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.SplitPolylineZ(IO.Path.Combine(sDir, "none.shp"), sOut))
+        ' Only the shapefile driver is taken as a polyline Z source.
+        Assert.Equal(1, p.SplitPolylineZ(sJson, sOut))
+        Assert.Equal(1, p.SplitPolylineZ(sEmpty, sOut))
+        Assert.Equal(1, p.SplitPolylineZ(sIn, sEmpty))
+        Refused(p.SplitPolylineZ(sIn, sOut, 2, 2, -1000000000, True, sRidges), sOut)
+        Assert.False(IO.File.Exists(sRidges))
+
         DensityRasterBuilder.SplitPolylineZ(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, 2, 2, -1000000000, True, sRidges).DataSource.Dispose()
         Dim ids, len2, len3, z0, z1, slopes As List(Of Double)
         Assert.Equal({"LINESTRING (0 0 0,10 0 10)", "LINESTRING (10 0 10,20 0 5,30 0 5)", "LINESTRING (30 0 5,40 0 8,50 0 -1000000000,60 0 12)"},
@@ -142,6 +184,10 @@ Public Class ZonalAndZToolsTests
         Dim sIn As String = MakeLayer(IO.Path.Combine(sDir, "lines.shp"), Line3D,
                                       {"LINESTRING Z (0 0 0,3 4 0,6 8 4,6 8 9)", "LINESTRING Z (0 0 -1000000000,10 0 -1000000000)"})
         Dim sOut As String = IO.Path.Combine(sDir, "stats.shp")
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.PolylineZCharacteristics(sIn, sIn))
+        Refused(p.PolylineZCharacteristics(sIn, sOut), sOut)
+
         DensityRasterBuilder.PolylineZCharacteristics(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, 2, 2, -1000000000).DataSource.Dispose()
         Dim len2, len3, zMin, zMax, sMin, sMax, sAvg As List(Of Double)
         Assert.Equal(2, ReadLayer(sOut, "LENGTH2D", len2).Count)
@@ -169,6 +215,11 @@ Public Class ZonalAndZToolsTests
                                        "LINESTRING Z (0 50 300,10 50 300,10 60 300,0 60 300,0 51 300)", "LINESTRING Z (30 0 100,40 0 100)"},
                                       {"ELEV"}, {({100.0}), ({100.0}), ({200.0}), ({300.0}), ({100.0})})
         Dim sOut As String = IO.Path.Combine(sDir, "clean.shp")
+        Dim p As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, p.CleanContourGaps(IO.Path.Combine(sDir, "none.shp"), sOut, "ELEV", 2))
+        Assert.Equal(1, p.CleanContourGaps(sIn, sIn, "ELEV", 2))
+        Refused(p.CleanContourGaps(sIn, sOut, "ELEV", 2), sOut)
+
         DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, "ELEV", 2).DataSource.Dispose()
         Dim elev As List(Of Double) = Nothing
         ' The first two join across their 1 m gap; the 200 line nearby does not agree; the 300 line
