@@ -127,9 +127,6 @@ Partial Public Class PrivoViaRun
             Dim objRasterIn As New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             If RasterFile.Exists(sRasterOut) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
-            ' This is set before the licence test, so an invalid key always leads to limited mode
-            ' here. The True value also carries over to the other methods on this instance.
-            _allowOverwrite = True
             LicenseManager.Initialize()
             If Not (2 * LookupTables._secondaryIndexes(5) + LookupTables._secondaryIndexes(2) + LookupTables._secondaryIndexes(9)) = 10 Then
                 Dim bSetEnv As Boolean = LicenseManager.Notify(ResourceLoader.GetString(11074))
@@ -196,9 +193,6 @@ Partial Public Class PrivoViaRun
             Dim objRasterIn As New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             If RasterFile.Exists(sRasterOut) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
-            ' As in FlowTrace, this switches the instance into limited handling for an invalid
-            ' key, and the switch persists for later calls.
-            _allowOverwrite = True
             LicenseManager.Initialize()
             If Not (2 * LookupTables._secondaryIndexes(5) + LookupTables._secondaryIndexes(2) + LookupTables._secondaryIndexes(9)) = 10 Then
                 Dim bSetEnv As Boolean = LicenseManager.Notify(ResourceLoader.GetString(11074))
