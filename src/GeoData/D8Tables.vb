@@ -13,7 +13,7 @@ Module D8Tables
   ''' 128 NE, towards the neighbour of steepest descent (drop over distance, the first in table
   ''' order on a tie). A cell with no lower neighbour drains off the grid, through its first
   ''' neighbour that is outside the grid or has no data; when it has none such it gets 0 (a sink
-  ''' or a flat). The code of the way towards neighbour k is DirectionCodes(k + 4), since
+  ''' or a flat). The code of the way towards neighbour k is DirectionCodes((k + 4) Mod 8), since
   ''' DirectionCodes(k) is the code with which neighbour k drains into the cell.
   ''' </summary>
   Friend Function D8Codes(ByVal z As Double(), ByVal w As Integer, ByVal h As Integer) As Integer()
