@@ -57,6 +57,7 @@ Namespace OSGeo
         <DllImport(L)> Sub GDALDEMProcessingOptionsFree(opts As IntPtr) : End Sub
         <DllImport(L)> Function GDALDEMProcessing(dest As String, src As IntPtr, processing As String, colorFile As String, opts As IntPtr, ByRef usageError As Integer) As IntPtr : End Function
         <DllImport(L)> Function GDALRasterizeGeometries(ds As IntPtr, nBands As Integer, bands As Integer(), nGeoms As Integer, geoms As IntPtr(), transformer As IntPtr, transformArg As IntPtr, burn As Double(), opts As IntPtr, progress As IntPtr, progressArg As IntPtr) As Integer : End Function
+        <DllImport(L)> Function GDALRasterizeLayers(ds As IntPtr, nBands As Integer, bandList As Integer(), nLayers As Integer, layers As IntPtr(), transformer As IntPtr, transformArg As IntPtr, burnValues As Double(), opts As IntPtr, progress As IntPtr, progressData As IntPtr) As Integer : End Function
 
         ' --- OGR data sources, layers, features ---
         <DllImport(L)> Sub OGRRegisterAll() : End Sub
@@ -366,6 +367,16 @@ Namespace OSGeo.GDAL
             Dim opts = ToCsl(options)
             Try
                 Return GDALRasterizeGeometries(ds.Handle, 1, New Integer() {iBand}, geoms.Length, hGeoms, IntPtr.Zero, IntPtr.Zero, burnValues, opts, IntPtr.Zero, IntPtr.Zero)
+            Finally
+                FreeCsl(opts)
+            End Try
+        End Function
+
+        ' Burns the layer's geometries into the listed bands (no transformer, no progress).
+        Public Shared Function RasterizeLayer(ds As Dataset, bands As Integer, bandList As Integer(), layer As OGR.Layer, burnValues As Double(), options As String()) As Integer
+            Dim opts = ToCsl(options)
+            Try
+                Return GDALRasterizeLayers(ds.Handle, bands, bandList, 1, {layer.Handle}, IntPtr.Zero, IntPtr.Zero, burnValues, opts, IntPtr.Zero, IntPtr.Zero)
             Finally
                 FreeCsl(opts)
             End Try

@@ -26,6 +26,15 @@ Namespace GeoData
 #End Region
 
 #Region "Band buffers"
+        ''' <summary>
+        ''' Writes what the raster's band buffers hold to its file and marks it as the limited
+        ''' output (Materialize). False when there is no open raster.
+        ''' </summary>
+        Friend Function BufferToOutput(ByVal raster As RasterFile) As Boolean
+            If raster Is Nothing OrElse raster.Dataset Is Nothing Then Return False
+            raster.Dataset.FlushCache()
+            Return Materialize(raster)
+        End Function
 #End Region
 
 #Region "Messages to the analyst"

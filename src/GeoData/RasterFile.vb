@@ -183,6 +183,10 @@ Namespace GeoData
                                    _geoTransform(3) + _height * _geoTransform(5), _geoTransform(3))
         End Function
 
+        Friend Function extentDataset() As BoundingBox
+            Return GetBounds()
+        End Function
+
         ''' <summary>
         ''' All cells of a band (1 for the first), row by row from the top.
         ''' </summary>

@@ -195,6 +195,284 @@ Namespace GeoData
 #End Region
 
 #Region "Erasing, smoothing, inverting, cleaning, type change, projection, resampling"
+        ''' <summary>
+        ''' The no-data value of outputs whose source has none.
+        ''' </summary>
+        Private Const EditNoData As Double = -9999
+
+        ''' <summary>
+        ''' A copy of the raster with the cells whose centres lie in the layer's polygons set to
+        ''' no-data (the source's, else -9999). GDAL burns the polygons, reprojecting them when the
+        ''' layer's spatial reference differs from the raster's.
+        ''' </summary>
+        Friend Function rasterFromFeature(ByVal src As RasterFile, ByVal sOut As String, ByVal layer As OgrLayerInfo) As RasterFile
+            Dim nd As Double = If(src.NoData(1), EditNoData)
+            Dim ds As OSGeo.GDAL.Dataset = CreateOutput(sOut, src.Width, src.Height, src.GeoTransform,
+                                                        src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, src.DataType)
+            If ds Is Nothing Then Return Nothing
+            Dim err As Integer = OSGeo.GDAL.Gdal.RasterizeLayer(ds, 1, {1}, layer.Layer, {nd}, Nothing)
+            ds.FlushCache()
+            ds.Dispose()
+            If err <> 0 Then Return Nothing
+            Return New RasterFile(sOut)
+        End Function
+
+        ''' <summary>
+        ''' Mean filter: each cell becomes the mean of the valid cells of the filterSize by
+        ''' filterSize window around it (clipped at the edges). No-data cells stay no-data. The
+        ''' output is Float32.
+        ''' </summary>
+        Friend Function rasterSmooth(ByVal src As RasterFile, ByVal sOut As String, ByVal filterSize As Integer) As RasterFile
+            Dim kernelList As New List(Of IndexPair)
+            For dy As Integer = -(filterSize \ 2) To filterSize \ 2
+                For dx As Integer = -(filterSize \ 2) To filterSize \ 2
+                    kernelList.Add(New IndexPair(dx, dy))
+                Next
+            Next
+            Return ApplyKernel(src, sOut, kernelList, AddressOf KernelMean, OSGeo.GDAL.DataType.GDT_Float32)
+        End Function
+
+        ''' <summary>
+        ''' Turns the value range upside down: each valid cell v becomes max + min - v, with min and
+        ''' max over the valid cells. No-data cells stay no-data; the cell type is kept.
+        ''' </summary>
+        Friend Function rasterInvert(ByVal src As RasterFile, ByVal sOut As String) As RasterFile
+            Dim values As Double() = src.ReadValues(1)
+            Dim nd As Double? = src.NoData(1)
+            Dim valid As IEnumerable(Of Double) = values.Where(Function(v) Not (nd.HasValue AndAlso v = nd.Value))
+            If Not valid.Any() Then Return Nothing
+            Dim sum As Double = valid.Min() + valid.Max()
+            For i As Integer = 0 To values.Length - 1
+                If Not (nd.HasValue AndAlso values(i) = nd.Value) Then values(i) = sum - values(i)
+            Next
+            Return WriteOutput(sOut, src.Width, src.Height, src.GeoTransform, src.Dataset.GetProjectionRef(), values, nd, src.DataType)
+        End Function
+
+        ''' <summary>
+        ''' Cleans zone boundaries: a cell of which at least five of the eight neighbours hold one
+        ''' other value takes that value, so stray cells sticking into a zone go to the zone around
+        ''' them while straight and stepped edges stay. One pass over the source; neighbours off the
+        ''' raster or on no-data do not count; no-data stays; the cell type is kept.
+        ''' </summary>
+        Friend Function rasterCleanBoundaries(ByVal src As RasterFile, ByVal sOut As String) As RasterFile
+            Dim kernelList As New List(Of IndexPair)
+            For dy As Integer = -1 To 1
+                For dx As Integer = -1 To 1
+                    If dx <> 0 Or dy <> 0 Then kernelList.Add(New IndexPair(dx, dy))
+                Next
+            Next
+            Return ApplyKernel(src, sOut, kernelList, AddressOf KernelMajority, src.DataType)
+        End Function
+
+        ''' <summary>
+        ''' A copy of the raster with cell type sType, a GDAL type name without its GDT_ prefix
+        ''' (Byte, UInt16, Int16, UInt32, Int32, Float32, Float64; any case). Values going to an
+        ''' integer type are rounded and clamped to its range by GDAL, and so is the no-data
+        ''' value here. Nothing for any other name.
+        ''' </summary>
+        Friend Function rasterChangeType(ByVal src As RasterFile, ByVal sOut As String, ByVal sType As String) As RasterFile
+            Dim dt As OSGeo.GDAL.DataType
+            If Not [Enum].TryParse("GDT_" & sType, True, dt) OrElse Not AppConstants._supportedDataTypes.Contains(dt) Then Return Nothing
+            Dim nd As Double? = src.NoData(1)
+            If nd.HasValue Then
+                Dim lo As Double = Double.MinValue, hi As Double = Double.MaxValue
+                Select Case dt
+                    Case OSGeo.GDAL.DataType.GDT_Byte : lo = 0 : hi = Byte.MaxValue
+                    Case OSGeo.GDAL.DataType.GDT_UInt16 : lo = 0 : hi = UShort.MaxValue
+                    Case OSGeo.GDAL.DataType.GDT_Int16 : lo = Short.MinValue : hi = Short.MaxValue
+                    Case OSGeo.GDAL.DataType.GDT_UInt32 : lo = 0 : hi = UInteger.MaxValue
+                    Case OSGeo.GDAL.DataType.GDT_Int32 : lo = Integer.MinValue : hi = Integer.MaxValue
+                End Select
+                If hi < Double.MaxValue Then nd = Math.Min(Math.Max(Math.Round(nd.Value, MidpointRounding.AwayFromZero), lo), hi)
+            End If
+            Return WriteOutput(sOut, src.Width, src.Height, src.GeoTransform, src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, dt)
+        End Function
+
+        ''' <summary>
+        ''' The raster reprojected into spatRef (nearest cell): the output covers the transformed
+        ''' extent with square cells, as many along its diagonal as the source has. projStr (the
+        ''' reference's path) is not needed once spatRef is known. Nothing when either raster has
+        ''' no spatial reference or no transformation joins them.
+        ''' </summary>
+        Friend Function rasterProject(ByVal src As RasterFile, ByVal sOut As String, ByVal spatRef As OSGeo.OSR.SpatialReference,
+                                      ByVal projStr As String) As RasterFile
+            If spatRef Is Nothing OrElse src.SpatialReference Is Nothing Then Return Nothing
+            Dim ctOut As OSGeo.OSR.CoordinateTransformation = Nothing
+            Dim ctBack As OSGeo.OSR.CoordinateTransformation = Nothing
+            Dim box As BoundingBox = src.GetBounds()
+            If Not CoordinateMatcher.IsSameReference(src.SpatialReference, spatRef, ctOut) Then
+                If ctOut Is Nothing Then Return Nothing
+                box = box.Transform(ctOut)
+                CoordinateMatcher.IsSameReference(spatRef, src.SpatialReference, ctBack)
+            End If
+            Dim cell As Double = Math.Sqrt((box.MaxX - box.MinX) ^ 2 + (box.MaxY - box.MinY) ^ 2) /
+                                 Math.Sqrt(CDbl(src.Width) ^ 2 + CDbl(src.Height) ^ 2)
+            Dim sWkt As String = ""
+            spatRef.ExportToWkt(sWkt)
+            Return WarpGrid(src, sOut, box, cell, sWkt, ctBack, PelmeVik.RasterResampleFunction.NearestNeighbor)
+        End Function
+
+        ''' <summary>
+        ''' The raster resampled to square cells of outCellSize covering envExtent (from its top
+        ''' left corner), in the source's spatial reference, by nearest cell or bilinear
+        ''' interpolation. Nothing without an extent.
+        ''' </summary>
+        Friend Function rasterResample(ByVal src As RasterFile, ByVal sOut As String, ByVal outCellSize As Double,
+                                       ByVal envExtent As BoundingBox, ByVal alg As PelmeVik.RasterResampleFunction) As RasterFile
+            If envExtent Is Nothing OrElse outCellSize <= 0 Then Return Nothing
+            Return WarpGrid(src, sOut, envExtent, outCellSize, src.Dataset.GetProjectionRef(), Nothing, alg)
+        End Function
+
+        ''' <summary>
+        ''' Fills a grid of square cells over box by sampling the source at each cell centre,
+        ''' brought into the source's coordinates by ct (none: the same ones). Centres outside the
+        ''' source, or on no-data, get no-data (the source's, else -9999).
+        ''' </summary>
+        Private Function WarpGrid(ByVal src As RasterFile, ByVal sOut As String, ByVal box As BoundingBox, ByVal cell As Double,
+                                  ByVal sWkt As String, ByVal ct As OSGeo.OSR.CoordinateTransformation,
+                                  ByVal alg As PelmeVik.RasterResampleFunction) As RasterFile
+            ' The small tolerance keeps an extent that is a whole number of cells from gaining one.
+            Dim w As Integer = CInt(Math.Ceiling((box.MaxX - box.MinX) / cell - 0.000001))
+            Dim h As Integer = CInt(Math.Ceiling((box.MaxY - box.MinY) / cell - 0.000001))
+            If w < 1 OrElse h < 1 Then Return Nothing
+            Dim gt As Double() = {box.MinX, cell, 0, box.MaxY, 0, -cell}
+            Dim sg As Double() = src.GeoTransform
+            Dim inValues As Double() = src.ReadValues(1)
+            Dim nd As Double = If(src.NoData(1), EditNoData)
+            Dim values(w * h - 1) As Double
+            Dim xs(w - 1) As Double, ys(w - 1) As Double, zs(w - 1) As Double
+            For r As Integer = 0 To h - 1
+                For c As Integer = 0 To w - 1
+                    xs(c) = gt(0) + (c + 0.5) * cell
+                    ys(c) = gt(3) - (r + 0.5) * cell
+                    zs(c) = 0
+                Next
+                If ct IsNot Nothing Then ct.TransformPoints(w, xs, ys, zs)
+                For c As Integer = 0 To w - 1
+                    values(r * w + c) = SampleAt(inValues, src.Width, src.Height, (xs(c) - sg(0)) / sg(1), (ys(c) - sg(3)) / sg(5), nd, alg)
+                Next
+            Next
+            Return WriteOutput(sOut, w, h, gt, sWkt, values, nd, src.DataType)
+        End Function
+
+        ''' <summary>
+        ''' The value at fractional column fx and row fy (cell centres at .5). Bilinear weighs the
+        ''' four cell centres around the point, over the valid ones only.
+        ''' </summary>
+        Private Function SampleAt(ByVal v As Double(), ByVal w As Integer, ByVal h As Integer, ByVal fx As Double, ByVal fy As Double,
+                                  ByVal nd As Double, ByVal alg As PelmeVik.RasterResampleFunction) As Double
+            ' Written this way round so that NaN and infinite positions fall outside too.
+            If Not (fx >= 0 AndAlso fx < w AndAlso fy >= 0 AndAlso fy < h) Then Return nd
+            If alg <> PelmeVik.RasterResampleFunction.Bilinear Then Return v(CInt(Math.Floor(fy)) * w + CInt(Math.Floor(fx)))
+            Dim x0 As Integer = CInt(Math.Floor(fx - 0.5)), y0 As Integer = CInt(Math.Floor(fy - 0.5))
+            Dim ax As Double = fx - 0.5 - x0, ay As Double = fy - 0.5 - y0
+            Dim sum As Double = 0, wsum As Double = 0
+            For j As Integer = 0 To 1
+                For i As Integer = 0 To 1
+                    Dim xx As Integer = x0 + i, yy As Integer = y0 + j
+                    If xx < 0 OrElse yy < 0 OrElse xx >= w OrElse yy >= h Then Continue For
+                    If v(yy * w + xx) = nd Then Continue For
+                    Dim wt As Double = If(i = 0, 1 - ax, ax) * If(j = 0, 1 - ay, ay)
+                    sum += wt * v(yy * w + xx)
+                    wsum += wt
+                Next
+            Next
+            If wsum = 0 Then Return nd
+            Return sum / wsum
+        End Function
+
+        ''' <summary>
+        ''' Runs a kernel over every cell of band 1 (read as Single) and writes the results like
+        ''' the source, in dataType, with the source's no-data value.
+        ''' </summary>
+        Private Function ApplyKernel(ByVal src As RasterFile, ByVal sOut As String, ByVal kernelList As List(Of IndexPair),
+                                     ByVal kernel As CallbackHolder.ResampleCallback, ByVal dataType As OSGeo.GDAL.DataType) As RasterFile
+            Dim w As Integer = src.Width, h As Integer = src.Height
+            Dim inData(w * h - 1) As Single
+            src.Bands(0).Band.ReadRaster(0, 0, w, h, inData, w, h, 0, 0)
+            Dim nd As Double? = src.NoData(1)
+            Dim inNoData As Double = If(nd, EditNoData)
+            Dim values(w * h - 1) As Double
+            For y As Integer = 0 To h - 1
+                For x As Integer = 0 To w - 1
+                    values(y * w + x) = kernel(x, y, inData, w, h, src.GeoTransform(1), kernelList, inNoData, inNoData)
+                Next
+            Next
+            Return WriteOutput(sOut, w, h, src.GeoTransform, src.Dataset.GetProjectionRef(), values, nd, dataType)
+        End Function
+
+        ''' <summary>
+        ''' The mean of the valid cells at the kernel's offsets from (x, y); no-data on no-data.
+        ''' </summary>
+        Private Function KernelMean(ByVal x As Integer, ByVal y As Integer, ByRef inData As Single(), ByVal blockW As Integer,
+                                    ByVal blockH As Integer, ByVal dCellSize As Double, ByVal kernelList As List(Of IndexPair),
+                                    ByVal inNodata As Double, ByVal outNoData As Double) As Double
+            If inData(y * blockW + x) = CSng(inNodata) Then Return outNoData
+            Dim sum As Double = 0
+            Dim n As Integer = 0
+            For Each p As IndexPair In kernelList
+                Dim xx As Integer = x + p.First, yy As Integer = y + p.Second
+                If xx < 0 OrElse yy < 0 OrElse xx >= blockW OrElse yy >= blockH Then Continue For
+                If inData(yy * blockW + xx) = CSng(inNodata) Then Continue For
+                sum += inData(yy * blockW + xx)
+                n += 1
+            Next
+            Return sum / n
+        End Function
+
+        ''' <summary>
+        ''' The value held by more than half of the kernel's offsets (off-raster and no-data cells
+        ''' hold none), else the cell's own value; no-data on no-data.
+        ''' </summary>
+        Private Function KernelMajority(ByVal x As Integer, ByVal y As Integer, ByRef inData As Single(), ByVal blockW As Integer,
+                                        ByVal blockH As Integer, ByVal dCellSize As Double, ByVal kernelList As List(Of IndexPair),
+                                        ByVal inNodata As Double, ByVal outNoData As Double) As Double
+            Dim own As Single = inData(y * blockW + x)
+            If own = CSng(inNodata) Then Return outNoData
+            Dim counts As New Dictionary(Of Single, Integer)
+            For Each p As IndexPair In kernelList
+                Dim xx As Integer = x + p.First, yy As Integer = y + p.Second
+                If xx < 0 OrElse yy < 0 OrElse xx >= blockW OrElse yy >= blockH Then Continue For
+                Dim v As Single = inData(yy * blockW + xx)
+                If v = CSng(inNodata) Then Continue For
+                counts(v) = If(counts.ContainsKey(v), counts(v), 0) + 1
+            Next
+            For Each kv As KeyValuePair(Of Single, Integer) In counts
+                If 2 * kv.Value > kernelList.Count Then Return kv.Key
+            Next
+            Return own
+        End Function
+
+        ''' <summary>
+        ''' A new one-band GeoTIFF at sOut with the grid, projection, values and no-data value
+        ''' (none when Nothing) given, opened for update; Nothing when GDAL cannot create it.
+        ''' </summary>
+        Private Function CreateOutput(ByVal sOut As String, ByVal w As Integer, ByVal h As Integer,
+                                      ByVal gt As Double(), ByVal sWkt As String, ByVal values As Double(), ByVal nd As Double?,
+                                      ByVal dataType As OSGeo.GDAL.DataType) As OSGeo.GDAL.Dataset
+            OSGeo.GDAL.Gdal.AllRegister()
+            Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sOut, w, h, 1, dataType, Nothing)
+            If ds Is Nothing Then Return Nothing
+            ds.SetGeoTransform(gt)
+            If Not String.IsNullOrEmpty(sWkt) Then ds.SetProjection(sWkt)
+            Dim band As OSGeo.GDAL.Band = ds.GetRasterBand(1)
+            If nd.HasValue Then band.SetNoDataValue(nd.Value)
+            band.WriteRaster(0, 0, w, h, values, w, h, 0, 0)
+            Return ds
+        End Function
+
+        ''' <summary>
+        ''' CreateOutput, closed and opened again as a RasterFile.
+        ''' </summary>
+        Private Function WriteOutput(ByVal sOut As String, ByVal w As Integer, ByVal h As Integer,
+                                     ByVal gt As Double(), ByVal sWkt As String, ByVal values As Double(), ByVal nd As Double?,
+                                     ByVal dataType As OSGeo.GDAL.DataType) As RasterFile
+            Dim ds As OSGeo.GDAL.Dataset = CreateOutput(sOut, w, h, gt, sWkt, values, nd, dataType)
+            If ds Is Nothing Then Return Nothing
+            ds.FlushCache()
+            ds.Dispose()
+            Return New RasterFile(sOut)
+        End Function
 #End Region
 
 #Region "Reclassification, cell values, polygons, slope, aspect, hillshade"
