@@ -10,6 +10,13 @@ Public Class RasterEditingTests
         Return MakeRaster(IO.Path.Combine(sDir, "in.tif"), 4, 3, Enumerable.Range(1, 12).Select(Function(i) CDbl(i)).ToArray())
     End Function
 
+    ''' <summary>An existing file where an output would go.</summary>
+    Private Shared Function Taken(ByVal sDir As String) As String
+        Dim sPath As String = IO.Path.Combine(sDir, "taken.tif")
+        IO.File.WriteAllText(sPath, "")
+        Return sPath
+    End Function
+
     Private Shared Sub AssertValues(ByVal expected As Double(), ByVal actual As Double(), Optional ByVal precision As Integer = 6)
         Assert.Equal(expected.Length, actual.Length)
         For i As Integer = 0 To expected.Length - 1
@@ -24,6 +31,13 @@ Public Class RasterEditingTests
         Dim sLayer As String = MakeLayer(IO.Path.Combine(sDir, "erase.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon,
                                          {"POLYGON ((500010 3999980,500030 3999980,500030 4000000,500010 4000000,500010 3999980))"})
         Dim sOut As String = IO.Path.Combine(sDir, "out.tif")
+        Dim job As New PelmeVik.PrivoViaRun()
+        ' A missing raster throws in RasterFile's constructor; a missing layer is reported.
+        Assert.Equal(1000098, job.EraseRasterWithPolygons(IO.Path.Combine(sDir, "none.tif"), sOut, sLayer))
+        Assert.Equal(1, job.EraseRasterWithPolygons(sIn, sOut, IO.Path.Combine(sDir, "none.shp")))
+        ' Valid inputs: refused (the driver check compares with a hidden string) and nothing written.
+        Assert.Equal(1, job.EraseRasterWithPolygons(sIn, sOut, sLayer))
+        Assert.False(IO.File.Exists(sOut))
 
         Dim src As New RasterFile(sIn)
         Dim dest As RasterFile = RasterOperations.rasterFromFeature(src, sOut, OgrLayerInfo.recFromName(sLayer, "", False))
@@ -37,6 +51,12 @@ Public Class RasterEditingTests
     Public Sub SmoothAveragesValidCellsOfTheWindow()
         Dim sDir As String = NewFolder()
         Dim sIn As String = MakeRaster(IO.Path.Combine(sDir, "in.tif"), 4, 4, {1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, ND})
+        Dim job As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, job.SmoothRaster(sIn, Taken(sDir), 3))
+        Assert.Equal(1, job.SmoothRaster(sIn, IO.Path.Combine(sDir, "s3.tif"), 4))
+        Assert.Equal(1, job.SmoothRaster(sIn, IO.Path.Combine(sDir, "s3.tif"), 3))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "s3.tif")))
+
         Dim src As New RasterFile(sIn)
         Dim dest As RasterFile = RasterOperations.rasterSmooth(src, IO.Path.Combine(sDir, "s3.tif"), 3)
         dest.CloseDataset()
@@ -57,6 +77,12 @@ Public Class RasterEditingTests
     Public Sub InvertTurnsTheValueRangeKeepingNoData()
         Dim sDir As String = NewFolder()
         Dim sIn As String = MakeRaster(IO.Path.Combine(sDir, "in.tif"), 2, 2, {1, 2.5, ND, 5})
+        Dim job As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1000098, job.InvertRaster(IO.Path.Combine(sDir, "none.tif"), IO.Path.Combine(sDir, "out.tif")))
+        Assert.Equal(1, job.InvertRaster(sIn, Taken(sDir)))
+        Assert.Equal(1, job.InvertRaster(sIn, IO.Path.Combine(sDir, "out.tif")))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "out.tif")))
+
         Dim src As New RasterFile(sIn)
         Dim dest As RasterFile = RasterOperations.rasterInvert(src, IO.Path.Combine(sDir, "out.tif"))
         src.CloseDataset()
@@ -74,6 +100,15 @@ Public Class RasterEditingTests
                                         1, 1, 1, 2, 2,
                                         1, 1, 1, 2, 2,
                                         ND, 1, 1, 2, 2})
+        ' A complex cell type is refused, before the output check.
+        Dim sComplex As String = IO.Path.Combine(sDir, "complex.tif")
+        OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sComplex, 2, 2, 1, CType(8, OSGeo.GDAL.DataType), Nothing).Dispose()
+        Dim job As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, job.CleanRasterBoundaries(sComplex, Taken(sDir)))
+        Assert.Equal(1, job.CleanRasterBoundaries(sIn, Taken(sDir)))
+        Assert.Equal(1, job.CleanRasterBoundaries(sIn, IO.Path.Combine(sDir, "out.tif")))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "out.tif")))
+
         Dim src As New RasterFile(sIn)
         Dim dest As RasterFile = RasterOperations.rasterCleanBoundaries(src, IO.Path.Combine(sDir, "out.tif"))
         src.CloseDataset()
@@ -91,6 +126,11 @@ Public Class RasterEditingTests
     Public Sub ChangeTypeRoundsAndClampsValuesAndNoData()
         Dim sDir As String = NewFolder()
         Dim sIn As String = MakeRaster(IO.Path.Combine(sDir, "in.tif"), 5, 1, {1.4, 2.5, -3.6, ND, 300})
+        Dim job As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, job.ChangeRasterType(sIn, Taken(sDir), "Int16"))
+        Assert.Equal(1, job.ChangeRasterType(sIn, IO.Path.Combine(sDir, "i16.tif"), "Int16"))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "i16.tif")))
+
         Dim src As New RasterFile(sIn)
         RasterOperations.rasterChangeType(src, IO.Path.Combine(sDir, "i16.tif"), "Int16").CloseDataset()
         RasterOperations.rasterChangeType(src, IO.Path.Combine(sDir, "b.tif"), "byte").CloseDataset()
@@ -124,6 +164,12 @@ Public Class RasterEditingTests
         refMaker.CreateLayer(sRef, sr, OSGeo.OGR.wkbGeometryType.wkbPoint, 0)
         refMaker.DataSource.Dispose()
         Dim refLayer As LayerInfo = LayerInfo.recFromName(sRef)
+        Dim job As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, job.ProjectRaster(sIn, Taken(sDir), sRef))
+        ' A missing reference has no bounds to read: the exception path.
+        Assert.Equal(1000098, job.ProjectRaster(sIn, IO.Path.Combine(sDir, "out.tif"), IO.Path.Combine(sDir, "none.shp")))
+        Assert.Equal(1, job.ProjectRaster(sIn, IO.Path.Combine(sDir, "out.tif"), sRef))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "out.tif")))
 
         Dim src As New RasterFile(sIn)
         Dim dest As RasterFile = RasterOperations.rasterProject(src, IO.Path.Combine(sDir, "out.tif"), refLayer.SpatialReference, refLayer.FilePath)
@@ -139,6 +185,11 @@ Public Class RasterEditingTests
     Public Sub ResampleByNearestAndBilinearOverTheExtent()
         Dim sDir As String = NewFolder()
         Dim sIn As String = MakeRaster(IO.Path.Combine(sDir, "in.tif"), 2, 2, {10, 20, 30, 40})
+        Dim job As New PelmeVik.PrivoViaRun()
+        Assert.Equal(1, job.ResampleRaster(sIn, Taken(sDir), 5))
+        Assert.Equal(1, job.ResampleRaster(sIn, IO.Path.Combine(sDir, "b.tif"), 5, sMethod:="bilinear"))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "b.tif")))
+
         Dim src As New RasterFile(sIn)
         ' Nearest, over an extent one cell wider than the raster: cells outside get no-data.
         RasterOperations.rasterResample(src, IO.Path.Combine(sDir, "n.tif"), 10, New BoundingBox(500000, 500030, 3999980, 4000000),
