@@ -453,6 +453,7 @@ Namespace OSGeo.GDAL
         End Function
 
         Public Sub GetGeoTransform(argout As Double())
+            If argout.Length < 6 Then Throw New ArgumentException("A geotransform has six coefficients.")
             GDALGetGeoTransform(Handle, argout)
         End Sub
 
@@ -570,6 +571,10 @@ Namespace OSGeo.GDAL
 
         ' GDALRasterIO on a pinned managed buffer.
         Private Function IO(rw As Integer, xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Array, bufXSize As Integer, bufYSize As Integer, dt As DataType, pixelSpace As Integer, lineSpace As Integer) As Integer
+            ' GDAL fills the buffer blindly: one that is too small would corrupt the managed heap.
+            If pixelSpace = 0 AndAlso lineSpace = 0 AndAlso buffer.Length < CLng(bufXSize) * bufYSize Then
+                Throw New ArgumentException("The buffer holds fewer than " & bufXSize & " x " & bufYSize & " values.")
+            End If
             Dim pin = GCHandle.Alloc(buffer, GCHandleType.Pinned)
             Try
                 Return GDALRasterIO(Handle, rw, xOff, yOff, xSize, ySize, pin.AddrOfPinnedObject(), bufXSize, bufYSize, dt, pixelSpace, lineSpace)

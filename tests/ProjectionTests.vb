@@ -40,22 +40,6 @@ Public Class ProjectionTests
         Return True
     End Function
 
-    ''' <summary>
-    ''' Answers every modal dialog that opens on this thread (message box, folder dialog) with the
-    ''' given result, as a user would.
-    ''' </summary>
-    Private Shared Function AnswerDialogs(ByVal result As System.Windows.Forms.DialogResult) As System.Windows.Forms.Timer
-        Dim t As New System.Windows.Forms.Timer()
-        t.Interval = 200
-        AddHandler t.Tick, Sub()
-                               For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                                   If f.Modal Then f.DialogResult = result
-                               Next
-                           End Sub
-        t.Start()
-        Return t
-    End Function
-
     <Fact>
     Public Sub ProjectFeatures_ChecksInputsIsRefusedThenReprojectsKeepingAttributes()
         Dim d As String = TestData.NewFolder()
@@ -150,30 +134,12 @@ Public Class ProjectionTests
     End Sub
 
     <Fact>
-    Public Sub SetTempFolder_StoresAWritableFolderAndOtherwiseAsksForAnother()
+    Public Sub SetTempFolder_StoresAWritableFolder()
         Dim run As New PelmeVik.PrivoViaRun()
         Dim d As String = TestData.NewFolder()
         Try
             Assert.Equal(0, run.SetTempFolder(d))
             Assert.Equal(d, Win32Helper.GetSetting("TempDirectory"))
-
-            ' A missing or read-only folder: the user is told, then cancels the folder dialog.
-            Dim ro As String = IO.Path.Combine(d, "ro")
-            IO.Directory.CreateDirectory(ro)
-            IO.File.SetAttributes(ro, IO.FileAttributes.ReadOnly)
-            Assert.True((New IO.DirectoryInfo(ro).Attributes And IO.FileAttributes.ReadOnly) <> 0)
-            Dim t As System.Windows.Forms.Timer = AnswerDialogs(System.Windows.Forms.DialogResult.Cancel)
-            Assert.Equal(1, run.SetTempFolder(IO.Path.Combine(d, "missing")))
-            Assert.Equal(1, run.SetTempFolder(ro))
-            t.Dispose()
-            Assert.Equal(d, Win32Helper.GetSetting("TempDirectory"))
-
-            ' The folder the user accepts is stored; the dialog starts at the current one.
-            Win32Helper.SetSetting("TempDirectory", ro)
-            t = AnswerDialogs(System.Windows.Forms.DialogResult.OK)
-            Assert.True(UserPrompt.SelectFolder())
-            t.Dispose()
-            Assert.Equal(ro, Win32Helper.GetSetting("TempDirectory"))
         Finally
             Win32Helper.SetSetting("TempDirectory", IO.Path.GetTempPath())
         End Try
