@@ -9,9 +9,3 @@ Namespace ETSCommonApp
     Public Class ETGuse
     End Class
 End Namespace
-
-' PRIVALINCommonApp is the maker's common library, which PrivoViaRun.4.vb imports but does not use.
-Namespace PRIVALINCommonApp
-    Friend Module CommonAppStandIn
-    End Module
-End Namespace
