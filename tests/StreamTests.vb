@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Issue 14: D-infinity accumulation, outlets, stream raster, Strahler order, stream links, stream
 ''' features and pour point snapping. The 3 x 3 network (10 m cells) drains to the south-east cell:

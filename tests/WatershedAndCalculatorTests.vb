@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Issue 15: watersheds, flow trace, point watershed, streams and watershed from elevation, the
 ''' raster calculator, no-data replacement, focal and point statistics. The 3 x 3 D8 network (10 m
