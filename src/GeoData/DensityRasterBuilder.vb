@@ -19,7 +19,7 @@ Namespace GeoData
         Friend Function RasterizeFeatures(ByVal oFC As OgrLayerInfo, ByVal sOutRasterName As String, ByVal dCellSize As Double,
                                           ByVal oRD As BoundingBox, ByVal sPriorityField As String, ByVal bThick As Boolean) As RasterFile
             Dim iCols, iRows As Integer
-            Dim gt As Double() = GridOver(oRD, dCellSize, iCols, iRows)
+            Dim gt As Double() = RasterOperations.GridOver(oRD, dCellSize, iCols, iRows, 0.000000001)
             Dim items As New List(Of Tuple(Of Double, OSGeo.OGR.Geometry, Double))
             oFC.Layer.ResetReading()
             Dim f As OSGeo.OGR.Feature = oFC.Layer.GetNextFeature()
@@ -69,7 +69,7 @@ Namespace GeoData
         ''' </summary>
         Friend Function RasterizeContours(ByVal oFC As OgrLayerInfo, ByVal sOutRasterName As String, ByVal dCellSize As Double) As RasterFile
             Dim iCols, iRows As Integer
-            Dim gt As Double() = GridOver(oFC.GetExtent(), dCellSize, iCols, iRows)
+            Dim gt As Double() = RasterOperations.GridOver(oFC.GetExtent(), dCellSize, iCols, iRows, 0.000000001)
             ' Each segment: x1, y1, x2, y2, value.
             Dim segs As New List(Of Double())
             For Each v As Tuple(Of OSGeo.OGR.Geometry, Double) In ReadGeometries(oFC)
@@ -108,7 +108,7 @@ Namespace GeoData
         Friend Function InterpolateIdw(ByVal oFC As OgrLayerInfo, ByVal sOutRasterName As String, ByVal dCellSize As Double,
                                        ByVal dPower As Double, ByVal iNumPoints As Integer, ByVal dCutoff As Double) As RasterFile
             Dim iCols, iRows As Integer
-            Dim gt As Double() = GridOver(oFC.GetExtent(), dCellSize, iCols, iRows)
+            Dim gt As Double() = RasterOperations.GridOver(oFC.GetExtent(), dCellSize, iCols, iRows, 0.000000001)
             ' Each point: x, y, value.
             Dim pts As New List(Of Double())
             For Each v As Tuple(Of OSGeo.OGR.Geometry, Double) In ReadGeometries(oFC)
@@ -147,16 +147,6 @@ Namespace GeoData
                 Next
             Next
             Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, FeatureRasterNoData)
-        End Function
-
-        ''' <summary>
-        ''' The geotransform of a grid of square cells of dCellSize from the box's top-left corner,
-        ''' with enough columns and rows (at least one) to cover it.
-        ''' </summary>
-        Private Function GridOver(ByVal box As BoundingBox, ByVal dCellSize As Double, ByRef iCols As Integer, ByRef iRows As Integer) As Double()
-            iCols = Math.Max(1, CInt(Math.Ceiling((box.MaxX - box.MinX) / dCellSize - 0.000000001)))
-            iRows = Math.Max(1, CInt(Math.Ceiling((box.MaxY - box.MinY) / dCellSize - 0.000000001)))
-            Return New Double() {box.MinX, dCellSize, 0, box.MaxY, 0, -dCellSize}
         End Function
 
         Private Function IsLine(ByVal g As OSGeo.OGR.Geometry) As Boolean

@@ -9,10 +9,7 @@ Namespace GeoData
         ''' top-left corner, at least one cell each way; its size in w and h.
         ''' </summary>
         Friend Function FeatureGrid(ByVal layer As OgrLayerInfo, ByVal cellSize As Double, ByRef w As Integer, ByRef h As Integer) As Double()
-            Dim ext As BoundingBox = layer.GetExtent()
-            w = Math.Max(1, CInt(Math.Ceiling((ext.MaxX - ext.MinX) / cellSize)))
-            h = Math.Max(1, CInt(Math.Ceiling((ext.MaxY - ext.MinY) / cellSize)))
-            Return New Double() {ext.MinX, cellSize, 0, ext.MaxY, 0, -cellSize}
+            Return RasterOperations.GridOver(layer.GetExtent(), cellSize, w, h, 0)
         End Function
 
         ''' <summary>

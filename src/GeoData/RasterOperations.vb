@@ -12,12 +12,13 @@ Namespace GeoData
 
         ''' <summary>
         ''' The grid of square cells of dCellSize over the extent: its top-left corner is the
-        ''' extent's (xmin, ymax), width and height rounded up to whole cells. Returns the
-        ''' geotransform.
+        ''' extent's (xmin, ymax), width and height rounded up to whole cells, at least one (a part
+        ''' of a cell up to dTolerance does not count). Returns the geotransform.
         ''' </summary>
-        Friend Function GridOver(ByVal oExtent As BoundingBox, ByVal dCellSize As Double, ByRef iWidth As Integer, ByRef iHeight As Integer) As Double()
-            iWidth = Math.Max(1, CInt(Math.Ceiling((oExtent.MaxX - oExtent.MinX) / dCellSize - 0.000001)))
-            iHeight = Math.Max(1, CInt(Math.Ceiling((oExtent.MaxY - oExtent.MinY) / dCellSize - 0.000001)))
+        Friend Function GridOver(ByVal oExtent As BoundingBox, ByVal dCellSize As Double, ByRef iWidth As Integer, ByRef iHeight As Integer,
+                                 Optional ByVal dTolerance As Double = 0.000001) As Double()
+            iWidth = Math.Max(1, CInt(Math.Ceiling((oExtent.MaxX - oExtent.MinX) / dCellSize - dTolerance)))
+            iHeight = Math.Max(1, CInt(Math.Ceiling((oExtent.MaxY - oExtent.MinY) / dCellSize - dTolerance)))
             Return New Double() {oExtent.MinX, dCellSize, 0, oExtent.MaxY, 0, -dCellSize}
         End Function
 

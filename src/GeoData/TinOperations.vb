@@ -441,8 +441,8 @@ Namespace GeoData
         Friend Function NewFdoRaster(ByVal tin As GridSettings, ByVal sOutRasterName As String, ByVal dCellSize As Double) As RasterFile
             If dCellSize <= 0 OrElse tin.Indices.Count = 0 Then Return Nothing
             tin.UpdateBounds()
-            Dim w As Integer = Math.Max(1, CInt(Math.Ceiling((tin.MaxX - tin.MinX) / dCellSize)))
-            Dim h As Integer = Math.Max(1, CInt(Math.Ceiling((tin.MaxY - tin.MinY) / dCellSize)))
+            Dim w As Integer, h As Integer
+            Dim gt As Double() = RasterOperations.GridOver(New BoundingBox(tin.MinX, tin.MaxX, tin.MinY, tin.MaxY), dCellSize, w, h, 0)
             Dim values(w * h - 1) As Double
             For i As Integer = 0 To values.Length - 1
                 values(i) = -9999
@@ -462,7 +462,7 @@ Namespace GeoData
                     Next
                 Next
             Next
-            Return RasterFile.Create(sOutRasterName, w, h, New Double() {tin.MinX, dCellSize, 0, tin.MaxY, 0, -dCellSize}, tin.Wkt, values, -9999)
+            Return RasterFile.Create(sOutRasterName, w, h, gt, tin.Wkt, values, -9999)
         End Function
 
         ''' <summary>
