@@ -206,30 +206,41 @@ Namespace GeoData
 
         ''' <summary>
         ''' Writes a one-band GeoTIFF of the values (row by row from the top) at sPath, with the
-        ''' geotransform, projection and no-data value given, and opens it.
+        ''' geotransform, projection and no-data value (none when Nothing) given, and opens it.
         ''' </summary>
         Friend Shared Function Create(ByVal sPath As String, ByVal width As Integer, ByVal height As Integer,
                                       ByVal geoTransform As Double(), ByVal sWkt As String, ByVal values As Double(),
-                                      ByVal noData As Double,
+                                      ByVal noData As Double?,
                                       Optional ByVal dataType As OSGeo.GDAL.DataType = OSGeo.GDAL.DataType.GDT_Float32) As RasterFile
-            OSGeo.GDAL.Gdal.AllRegister()
-            Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sPath, width, height, 1, dataType, Nothing)
+            Dim ds As OSGeo.GDAL.Dataset = CreateDataset(sPath, width, height, geoTransform, sWkt, values, noData, dataType)
             If ds Is Nothing Then Return Nothing
-            ds.SetGeoTransform(geoTransform)
-            If Not String.IsNullOrEmpty(sWkt) Then ds.SetProjection(sWkt)
-            Dim band As OSGeo.GDAL.Band = ds.GetRasterBand(1)
-            band.SetNoDataValue(noData)
-            band.WriteRaster(0, 0, width, height, values, width, height, 0, 0)
             ds.FlushCache()
             ds.Dispose()
             Return New RasterFile(sPath)
         End Function
 
         ''' <summary>
+        ''' The GeoTIFF of Create, left open for update; Nothing when GDAL cannot create it.
+        ''' </summary>
+        Friend Shared Function CreateDataset(ByVal sPath As String, ByVal width As Integer, ByVal height As Integer,
+                                             ByVal geoTransform As Double(), ByVal sWkt As String, ByVal values As Double(),
+                                             ByVal noData As Double?, ByVal dataType As OSGeo.GDAL.DataType) As OSGeo.GDAL.Dataset
+            OSGeo.GDAL.Gdal.AllRegister()
+            Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sPath, width, height, 1, dataType, Nothing)
+            If ds Is Nothing Then Return Nothing
+            ds.SetGeoTransform(geoTransform)
+            If Not String.IsNullOrEmpty(sWkt) Then ds.SetProjection(sWkt)
+            Dim band As OSGeo.GDAL.Band = ds.GetRasterBand(1)
+            If noData.HasValue Then band.SetNoDataValue(noData.Value)
+            band.WriteRaster(0, 0, width, height, values, width, height, 0, 0)
+            Return ds
+        End Function
+
+        ''' <summary>
         ''' Create with the size, geotransform and projection of a template raster.
         ''' </summary>
         Friend Shared Function CreateLike(ByVal sPath As String, ByVal template As RasterFile, ByVal values As Double(),
-                                          ByVal noData As Double,
+                                          ByVal noData As Double?,
                                           Optional ByVal dataType As OSGeo.GDAL.DataType = OSGeo.GDAL.DataType.GDT_Float32) As RasterFile
             Return Create(sPath, template.Width, template.Height, template.GeoTransform, template.Dataset.GetProjectionRef(),
                           values, noData, dataType)

@@ -208,8 +208,8 @@ Namespace GeoData
         ''' </summary>
         Friend Function rasterFromFeature(ByVal src As RasterFile, ByVal sOut As String, ByVal layer As OgrLayerInfo) As RasterFile
             Dim nd As Double = If(src.NoData(1), EditNoData)
-            Dim ds As OSGeo.GDAL.Dataset = CreateOutput(sOut, src.Width, src.Height, src.GeoTransform,
-                                                        src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, src.DataType)
+            Dim ds As OSGeo.GDAL.Dataset = RasterFile.CreateDataset(sOut, src.Width, src.Height, src.GeoTransform,
+                                                                    src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, src.DataType)
             If ds Is Nothing Then Return Nothing
             Dim err As Integer = OSGeo.GDAL.Gdal.RasterizeLayer(ds, 1, {1}, layer.Layer, {nd}, Nothing)
             ds.FlushCache()
@@ -246,7 +246,7 @@ Namespace GeoData
             For i As Integer = 0 To values.Length - 1
                 If Not (nd.HasValue AndAlso values(i) = nd.Value) Then values(i) = sum - values(i)
             Next
-            Return WriteOutput(sOut, src.Width, src.Height, src.GeoTransform, src.Dataset.GetProjectionRef(), values, nd, src.DataType)
+            Return RasterFile.CreateLike(sOut, src, values, nd, src.DataType)
         End Function
 
         ''' <summary>
@@ -286,7 +286,7 @@ Namespace GeoData
                 End Select
                 If hi < Double.MaxValue Then nd = Math.Min(Math.Max(Math.Round(nd.Value, MidpointRounding.AwayFromZero), lo), hi)
             End If
-            Return WriteOutput(sOut, src.Width, src.Height, src.GeoTransform, src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, dt)
+            Return RasterFile.CreateLike(sOut, src, src.ReadValues(1), nd, dt)
         End Function
 
         ''' <summary>
@@ -353,7 +353,7 @@ Namespace GeoData
                     values(r * w + c) = SampleAt(inValues, src.Width, src.Height, (xs(c) - sg(0)) / sg(1), (ys(c) - sg(3)) / sg(5), nd, alg)
                 Next
             Next
-            Return WriteOutput(sOut, w, h, gt, sWkt, values, nd, src.DataType)
+            Return RasterFile.Create(sOut, w, h, gt, sWkt, values, nd, src.DataType)
         End Function
 
         ''' <summary>
@@ -399,7 +399,7 @@ Namespace GeoData
                     values(y * w + x) = kernel(x, y, inData, w, h, src.GeoTransform(1), kernelList, inNoData, inNoData)
                 Next
             Next
-            Return WriteOutput(sOut, w, h, src.GeoTransform, src.Dataset.GetProjectionRef(), values, nd, dataType)
+            Return RasterFile.CreateLike(sOut, src, values, nd, dataType)
         End Function
 
         ''' <summary>
@@ -442,37 +442,6 @@ Namespace GeoData
                 If 2 * kv.Value > kernelList.Count Then Return kv.Key
             Next
             Return own
-        End Function
-
-        ''' <summary>
-        ''' A new one-band GeoTIFF at sOut with the grid, projection, values and no-data value
-        ''' (none when Nothing) given, opened for update; Nothing when GDAL cannot create it.
-        ''' </summary>
-        Private Function CreateOutput(ByVal sOut As String, ByVal w As Integer, ByVal h As Integer,
-                                      ByVal gt As Double(), ByVal sWkt As String, ByVal values As Double(), ByVal nd As Double?,
-                                      ByVal dataType As OSGeo.GDAL.DataType) As OSGeo.GDAL.Dataset
-            OSGeo.GDAL.Gdal.AllRegister()
-            Dim ds As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.GetDriverByName("GTiff").Create(sOut, w, h, 1, dataType, Nothing)
-            If ds Is Nothing Then Return Nothing
-            ds.SetGeoTransform(gt)
-            If Not String.IsNullOrEmpty(sWkt) Then ds.SetProjection(sWkt)
-            Dim band As OSGeo.GDAL.Band = ds.GetRasterBand(1)
-            If nd.HasValue Then band.SetNoDataValue(nd.Value)
-            band.WriteRaster(0, 0, w, h, values, w, h, 0, 0)
-            Return ds
-        End Function
-
-        ''' <summary>
-        ''' CreateOutput, closed and opened again as a RasterFile.
-        ''' </summary>
-        Private Function WriteOutput(ByVal sOut As String, ByVal w As Integer, ByVal h As Integer,
-                                     ByVal gt As Double(), ByVal sWkt As String, ByVal values As Double(), ByVal nd As Double?,
-                                     ByVal dataType As OSGeo.GDAL.DataType) As RasterFile
-            Dim ds As OSGeo.GDAL.Dataset = CreateOutput(sOut, w, h, gt, sWkt, values, nd, dataType)
-            If ds Is Nothing Then Return Nothing
-            ds.FlushCache()
-            ds.Dispose()
-            Return New RasterFile(sOut)
         End Function
 #End Region
 
