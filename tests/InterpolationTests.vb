@@ -52,7 +52,7 @@ Public Class InterpolationTests
         Dim job As New PelmeVik.PrivoViaRun()
         AssertChecksAndRefusal(Function(i, o) job.FeaturesToRaster(i, o, 10, "val", "pri"), sIn, Empty(sDir, OSGeo.OGR.wkbGeometryType.wkbPolygon, "val"), IO.Path.Combine(sDir, "job.tif"))
         Assert.Equal(1, job.FeaturesToRaster(sIn, IO.Path.Combine(sDir, "job.tif"), 10, "nofield"))
-        Dim n As Double = DensityRasterBuilder.FeatureRasterNoData
+        Dim n As Double = GridConstants.OutNoData
         Dim byPriority As Double() = {n, 7, 7, 5, 7, 7, 5, 5, n}
         Dim byOrder As Double() = {n, 7, 7, 5, 5, 7, 5, 5, n}
         For Each sPriority As String In {"pri", ""}
@@ -79,7 +79,7 @@ Public Class InterpolationTests
             DensityRasterBuilder.RasterizeFeatures(oFC, sOut, 10, box, "", bThick).Close()
             ' Thin: one cell per column, the right one in the middle row (the line is at y = 10.8
             ' there); thick adds the bottom row's right cell, which the line also touches.
-            Dim n As Double = DensityRasterBuilder.FeatureRasterNoData
+            Dim n As Double = GridConstants.OutNoData
             Assert.Equal(New Double() {n, n, n, n, n, 3, 3, 3, If(bThick, 3, n)}, ReadRaster(sOut))
         Next
     End Sub
@@ -121,7 +121,7 @@ Public Class InterpolationTests
                                       {Pt(0, 5), Pt(20, 5)}, {"z"}, {New Double() {10}, New Double() {40}})
         Dim job As New PelmeVik.PrivoViaRun()
         AssertChecksAndRefusal(Function(i, o) job.IDW(i, o, 10, "z", 2, 0), sIn, Empty(sDir, OSGeo.OGR.wkbGeometryType.wkbPoint, "z"), IO.Path.Combine(sDir, "job.tif"))
-        Dim n As Double = DensityRasterBuilder.FeatureRasterNoData
+        Dim n As Double = GridConstants.OutNoData
         ' Power 2: (10 / 50 + 40 / 250) / (1 / 50 + 1 / 250) = 15, and 35 mirrored.
         Dim cases As New List(Of Tuple(Of Integer, Double, Double()))
         cases.Add(Tuple.Create(0, 0.0, New Double() {15, 35}))

@@ -159,9 +159,9 @@ Module AngleTables
       Next
     End While
     For i As Integer = 0 To n - 1
-      If Not valid(i) Then acc(i) = -9999
+      If Not valid(i) Then acc(i) = GridConstants.OutNoData
     Next
-    Return RasterFile.CreateLike(sRasterOut, inRaster, acc, -9999)
+    Return RasterFile.CreateLike(sRasterOut, inRaster, acc, GridConstants.OutNoData)
   End Function
 #End Region
 End Module

@@ -5,11 +5,6 @@ Namespace GeoData
     Friend Module DensityRasterBuilder
 #Region "Features, contours and points to rasters"
         ''' <summary>
-        ''' The no-data value of the rasters built from features.
-        ''' </summary>
-        Friend Const FeatureRasterNoData As Double = -9999
-
-        ''' <summary>
         ''' Burns the features into a new raster of square cells of dCellSize over oRD, each cell
         ''' taking the value (oFC.FieldName) of the feature burnt last; features are burnt in the
         ''' order of sPriorityField's values, the highest last, so it wins a shared cell. Polygons
@@ -39,7 +34,7 @@ Namespace GeoData
             ds.SetGeoTransform(gt)
             Dim values(iCols * iRows - 1) As Double
             For i As Integer = 0 To values.Length - 1
-                values(i) = FeatureRasterNoData
+                values(i) = GridConstants.OutNoData
             Next
             ds.GetRasterBand(1).WriteRaster(0, 0, iCols, iRows, values, iCols, iRows, 0, 0)
             ' Runs of features that burn the same way go to GDAL together, in priority order.
@@ -57,7 +52,7 @@ Namespace GeoData
             End While
             ds.GetRasterBand(1).ReadRaster(0, 0, iCols, iRows, values, iCols, iRows, 0, 0)
             ds.Dispose()
-            Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, FeatureRasterNoData)
+            Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
@@ -80,7 +75,7 @@ Namespace GeoData
                 For c As Integer = 0 To iCols - 1
                     Dim x As Double = gt(0) + (c + 0.5) * dCellSize
                     Dim y As Double = gt(3) - (r + 0.5) * dCellSize
-                    Dim d1 As Double = Double.MaxValue, z1 As Double = FeatureRasterNoData
+                    Dim d1 As Double = Double.MaxValue, z1 As Double = GridConstants.OutNoData
                     For Each s As Double() In segs
                         Dim d As Double = SegmentDistance(x, y, s)
                         If d < d1 Then d1 = d : z1 = s(4)
@@ -95,7 +90,7 @@ Namespace GeoData
                     values(r * iCols + c) = If(d2 = Double.MaxValue OrElse d1 = 0, z1, (z1 * d2 + z2 * d1) / (d1 + d2))
                 Next
             Next
-            Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, FeatureRasterNoData)
+            Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
@@ -133,7 +128,7 @@ Namespace GeoData
                     near.Sort(Function(a, b) a(0).CompareTo(b(0)))
                     If iNumPoints > 0 AndAlso near.Count > iNumPoints Then near.RemoveRange(iNumPoints, near.Count - iNumPoints)
                     If near.Count = 0 Then
-                        values(r * iCols + c) = FeatureRasterNoData
+                        values(r * iCols + c) = GridConstants.OutNoData
                     ElseIf near(0)(0) = 0 Then
                         values(r * iCols + c) = near(0)(1)
                     Else
@@ -146,7 +141,7 @@ Namespace GeoData
                     End If
                 Next
             Next
-            Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, FeatureRasterNoData)
+            Return RasterFile.Create(sOutRasterName, iCols, iRows, gt, oFC.Projection, values, GridConstants.OutNoData)
         End Function
 
         Private Function IsLine(ByVal g As OSGeo.OGR.Geometry) As Boolean
@@ -304,7 +299,7 @@ Namespace GeoData
             centre.Dispose()
             Dim sWkt As String = ""
             If oPolygons.SpatialReference IsNot Nothing Then oPolygons.SpatialReference.ExportToWkt(sWkt)
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, sWkt, values, RasterOperations.CreatedNoData)
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, sWkt, values, GridConstants.OutNoData)
         End Function
 #End Region
 

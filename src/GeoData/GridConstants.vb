@@ -15,8 +15,9 @@ Module GridConstants
   Private DegreesToRadians As Double = Math.PI / 180
 
   ''' <summary>
-  ''' The no-data value of the floating-point rasters the flow, cost and distance tools write.
-  ''' Their Byte rasters use 255.
+  ''' The no-data value (-9999) of the rasters the tools write when the source gives none: the
+  ''' rasters made from features, created, edited, terrain, calculator and TIN rasters, and the
+  ''' floating-point rasters of the flow, cost and distance tools (their Byte rasters use 255).
   ''' </summary>
   Friend Const OutNoData As Double = -9999
 

@@ -45,9 +45,9 @@ Namespace GeoData
                     If used(k) AndAlso nd(k).HasValue AndAlso cell(k) = nd(k).Value Then out(i) = Double.NaN
                 Next
                 If Not Double.IsNaN(out(i)) Then out(i) = expr(cell)
-                If Double.IsNaN(out(i)) OrElse Double.IsInfinity(out(i)) Then out(i) = -9999
+                If Double.IsNaN(out(i)) OrElse Double.IsInfinity(out(i)) Then out(i) = GridConstants.OutNoData
             Next
-            Return RasterFile.CreateLike(sOutRasterName, template, out, -9999)
+            Return RasterFile.CreateLike(sOutRasterName, template, out, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
@@ -60,7 +60,7 @@ Namespace GeoData
             For i As Integer = 0 To values.Length - 1
                 If nd.HasValue AndAlso values(i) = nd.Value Then values(i) = dValue
             Next
-            Return RasterFile.CreateLike(sOutRasterName, inRaster, values, If(nd.HasValue, nd.Value, -9999), inRaster.DataType)
+            Return RasterFile.CreateLike(sOutRasterName, inRaster, values, If(nd.HasValue, nd.Value, GridConstants.OutNoData), inRaster.DataType)
         End Function
 
         ''' <summary>
@@ -74,7 +74,7 @@ Namespace GeoData
             For i As Integer = 0 To values.Length - 1
                 If nd.HasValue AndAlso values(i) = nd.Value AndAlso Not (ndOther.HasValue AndAlso other(i) = ndOther.Value) Then values(i) = other(i)
             Next
-            Return RasterFile.CreateLike(sOutRasterName, inRaster, values, If(nd.HasValue, nd.Value, -9999), inRaster.DataType)
+            Return RasterFile.CreateLike(sOutRasterName, inRaster, values, If(nd.HasValue, nd.Value, GridConstants.OutNoData), inRaster.DataType)
         End Function
 
         Private Sub SkipSpaces(ByVal s As String, ByRef pos As Integer)

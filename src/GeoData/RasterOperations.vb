@@ -5,12 +5,6 @@ Namespace GeoData
     Friend Module RasterOperations
 #Region "Constant, random and plane rasters, clipping"
         ''' <summary>
-        ''' The no-data value written by the constant, plane and clip rasters (a clip keeps the
-        ''' input's own when it has one).
-        ''' </summary>
-        Friend Const CreatedNoData As Double = -9999
-
-        ''' <summary>
         ''' The grid of square cells of dCellSize over the extent: its top-left corner is the
         ''' extent's (xmin, ymax), width and height rounded up to whole cells, at least one (a part
         ''' of a cell up to dTolerance does not count). Returns the geotransform.
@@ -57,7 +51,7 @@ Namespace GeoData
             For i As Integer = 0 To values.Length - 1
                 values(i) = dValue
             Next
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, CreatedNoData, DataTypeByName(sDataType))
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, GridConstants.OutNoData, DataTypeByName(sDataType))
         End Function
 
         ''' <summary>
@@ -98,7 +92,7 @@ Namespace GeoData
                     values(r * iWidth + c) = z - dGrade * ((cx - x) * dEast + (cy - y) * dNorth)
                 Next
             Next
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, CreatedNoData)
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
@@ -119,7 +113,7 @@ Namespace GeoData
             Dim noData As Double? = oRaster.NoData()
             Dim gtOut As Double() = {gt(0) + c0 * gt(1), gt(1), 0, gt(3) + r0 * gt(5), 0, gt(5)}
             Return RasterFile.Create(sRasterOut, iWidth, iHeight, gtOut, oRaster.Dataset.GetProjectionRef(), values,
-                                     If(noData.HasValue, noData.Value, CreatedNoData), oRaster.DataType)
+                                     If(noData.HasValue, noData.Value, GridConstants.OutNoData), oRaster.DataType)
         End Function
 
         ''' <summary>
@@ -128,7 +122,7 @@ Namespace GeoData
         ''' </summary>
         Friend Function ClipToPolygons(ByVal oRaster As RasterFile, ByVal sRasterOut As String, ByVal oClipLayer As OgrLayerInfo) As RasterFile
             Dim noData As Double? = oRaster.NoData()
-            Dim dNoData As Double = If(noData.HasValue, noData.Value, CreatedNoData)
+            Dim dNoData As Double = If(noData.HasValue, noData.Value, GridConstants.OutNoData)
             Dim values As Double() = oRaster.ReadValues()
             Dim inside(values.Length - 1) As Boolean
             Dim ct As OSGeo.OSR.CoordinateTransformation = ToRasterReference(oClipLayer, oRaster)
@@ -197,17 +191,12 @@ Namespace GeoData
 
 #Region "Erasing, smoothing, inverting, cleaning, type change, projection, resampling"
         ''' <summary>
-        ''' The no-data value of outputs whose source has none.
-        ''' </summary>
-        Private Const EditNoData As Double = -9999
-
-        ''' <summary>
         ''' A copy of the raster with the cells whose centres lie in the layer's polygons set to
         ''' no-data (the source's, else -9999). GDAL burns the polygons, reprojecting them when the
         ''' layer's spatial reference differs from the raster's.
         ''' </summary>
         Friend Function rasterFromFeature(ByVal src As RasterFile, ByVal sOut As String, ByVal layer As OgrLayerInfo) As RasterFile
-            Dim nd As Double = If(src.NoData(1), EditNoData)
+            Dim nd As Double = If(src.NoData(1), GridConstants.OutNoData)
             Dim ds As OSGeo.GDAL.Dataset = RasterFile.CreateDataset(sOut, src.Width, src.Height, src.GeoTransform,
                                                                     src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, src.DataType)
             If ds Is Nothing Then Return Nothing
@@ -339,7 +328,7 @@ Namespace GeoData
             Dim gt As Double() = {box.MinX, cell, 0, box.MaxY, 0, -cell}
             Dim sg As Double() = src.GeoTransform
             Dim inValues As Double() = src.ReadValues(1)
-            Dim nd As Double = If(src.NoData(1), EditNoData)
+            Dim nd As Double = If(src.NoData(1), GridConstants.OutNoData)
             Dim values(w * h - 1) As Double
             Dim xs(w - 1) As Double, ys(w - 1) As Double, zs(w - 1) As Double
             For r As Integer = 0 To h - 1
@@ -392,7 +381,7 @@ Namespace GeoData
             Dim inData(w * h - 1) As Single
             src.Bands(0).Band.ReadRaster(0, 0, w, h, inData, w, h, 0, 0)
             Dim nd As Double? = src.NoData(1)
-            Dim inNoData As Double = If(nd, EditNoData)
+            Dim inNoData As Double = If(nd, GridConstants.OutNoData)
             Dim values(w * h - 1) As Double
             For y As Integer = 0 To h - 1
                 For x As Integer = 0 To w - 1
@@ -452,7 +441,7 @@ Namespace GeoData
         ''' </summary>
         Friend Function TerrainNoData(ByVal raster As RasterFile) As Double
             Dim nd As Double? = raster.NoData(1)
-            Return If(nd.HasValue, nd.Value, -9999.0)
+            Return If(nd.HasValue, nd.Value, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
@@ -819,11 +808,11 @@ Namespace GeoData
             Dim nd As Double? = inRaster.NoData(1)
             Dim out(values.Length - 1) As Double
             For i As Integer = 0 To values.Length - 1
-                out(i) = -9999
+                out(i) = GridConstants.OutNoData
                 If Double.IsNaN(values(i)) OrElse (nd.HasValue AndAlso values(i) = nd.Value) Then Continue For
                 out(i) = Statistic(WindowValues(values, nd, w, h, i Mod w, i \ w, sNeighborhoodType, iSize), sStatsType)
             Next
-            Return RasterFile.CreateLike(sRasterOut, inRaster, out, -9999)
+            Return RasterFile.CreateLike(sRasterOut, inRaster, out, GridConstants.OutNoData)
         End Function
 
         ''' <summary>

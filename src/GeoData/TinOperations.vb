@@ -445,7 +445,7 @@ Namespace GeoData
             Dim gt As Double() = RasterOperations.GridOver(New BoundingBox(tin.MinX, tin.MaxX, tin.MinY, tin.MaxY), dCellSize, w, h, 0)
             Dim values(w * h - 1) As Double
             For i As Integer = 0 To values.Length - 1
-                values(i) = -9999
+                values(i) = GridConstants.OutNoData
             Next
             For t As Integer = 0 To tin.Indices.Count \ 3 - 1
                 Dim xs As Double() = Enumerable.Range(0, 3).Select(Function(k) tin.Samples(tin.Indices(3 * t + k)).X).ToArray()
@@ -462,7 +462,7 @@ Namespace GeoData
                     Next
                 Next
             Next
-            Return RasterFile.Create(sOutRasterName, w, h, gt, tin.Wkt, values, -9999)
+            Return RasterFile.Create(sOutRasterName, w, h, gt, tin.Wkt, values, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
