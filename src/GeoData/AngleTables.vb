@@ -111,12 +111,8 @@ Module AngleTables
                                     ByVal d8Raster As RasterFile) As RasterFile
     Dim w As Integer = inRaster.Width, h As Integer = inRaster.Height, n As Integer = w * h
     If d8Raster IsNot Nothing AndAlso (d8Raster.Width <> w OrElse d8Raster.Height <> h) Then Return Nothing
-    Dim angles As Double() = inRaster.ReadValues(1)
-    Dim nd As Double? = inRaster.NoData(1)
-    Dim valid(n - 1) As Boolean
-    For i As Integer = 0 To n - 1
-      valid(i) = Not Double.IsNaN(angles(i)) AndAlso Not (nd.HasValue AndAlso angles(i) = nd.Value)
-    Next
+    Dim valid As Boolean() = Nothing
+    Dim angles As Double() = FlowLookup.ReadGrid(inRaster, valid)
     Dim codes As Double() = If(d8Raster Is Nothing, Nothing, d8Raster.ReadValues(1))
     ' Receivers 0 and 1 are the D-infinity pair with their shares, 2 the D8 one.
     Dim rec(n - 1, 2) As Integer, share(n - 1, 1) As Double, inflow(n - 1) As Integer

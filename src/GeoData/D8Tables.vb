@@ -66,7 +66,6 @@ Module D8Tables
       Dim dirs As Double() = GridConstants.ReadGrid(raster)
       Dim n As Integer = dirs.Length
       Dim target(n - 1) As Integer
-      Dim inflows(n - 1) As Integer
       For i As Integer = 0 To n - 1
           target(i) = -1
           If Double.IsNaN(dirs(i)) Then Continue For
@@ -76,24 +75,10 @@ Module D8Tables
               Dim c As Integer = i Mod w + ColumnOffsets(k)
               If r >= 0 AndAlso r < h AndAlso c >= 0 AndAlso c < w AndAlso Not Double.IsNaN(dirs(r * w + c)) Then
                   target(i) = r * w + c
-                  inflows(target(i)) += 1
               End If
           Next
       Next
-      ' A cell is taken up once all that drains into it has been counted.
-      Dim acc(n - 1) As Double
-      Dim ready As New Queue(Of Integer)
-      For i As Integer = 0 To n - 1
-          If inflows(i) = 0 AndAlso Not Double.IsNaN(dirs(i)) Then ready.Enqueue(i)
-      Next
-      While ready.Count > 0
-          Dim i As Integer = ready.Dequeue()
-          Dim t As Integer = target(i)
-          If t < 0 Then Continue While
-          acc(t) += acc(i) + 1
-          inflows(t) -= 1
-          If inflows(t) = 0 Then ready.Enqueue(t)
-      End While
+      Dim acc As Double() = FlowLookup.Accumulate(target)
       For i As Integer = 0 To n - 1
           If Double.IsNaN(dirs(i)) Then acc(i) = Double.NaN
       Next

@@ -14,15 +14,11 @@ Module FlowLookup
   Private Counter As Integer = 0
 
   ''' <summary>
-  ''' A raster's band 1, row by row from the top; valid(i) is True where cell i holds data.
+  ''' A raster's band 1 as GridConstants.ReadGrid gives it (no data as NaN); valid(i) is True where cell i holds data.
   ''' </summary>
-  Private Function ReadGrid(ByVal raster As RasterFile, ByRef valid As Boolean()) As Double()
-    Dim values As Double() = raster.ReadValues(1)
-    Dim nd As Double? = raster.NoData(1)
-    valid = New Boolean(values.Length - 1) {}
-    For i As Integer = 0 To values.Length - 1
-      valid(i) = Not Double.IsNaN(values(i)) AndAlso Not (nd.HasValue AndAlso values(i) = nd.Value)
-    Next
+  Friend Function ReadGrid(ByVal raster As RasterFile, ByRef valid As Boolean()) As Double()
+    Dim values As Double() = GridConstants.ReadGrid(raster)
+    valid = values.Select(Function(v) Not Double.IsNaN(v)).ToArray()
     Return values
   End Function
 
@@ -73,9 +69,11 @@ Module FlowLookup
   End Function
 
   ''' <summary>
-  ''' The number of upstream cells draining to each cell (the cell itself not counted).
+  ''' The number of upstream cells draining to each cell (the cell itself not counted), down(i)
+  ''' being the cell that cell i drains to, -1 for none. A cell is taken up once all that drains
+  ''' into it has been counted.
   ''' </summary>
-  Private Function Accumulate(ByVal down As Integer()) As Double()
+  Friend Function Accumulate(ByVal down As Integer()) As Double()
     Dim n As Integer = down.Length
     Dim inflow(n - 1) As Integer, acc(n - 1) As Double
     For i As Integer = 0 To n - 1
