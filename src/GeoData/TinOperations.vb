@@ -100,16 +100,10 @@ Namespace GeoData
             outTin.Wkt = tin.Wkt
             Dim nodes As New Dictionary(Of String, Integer)
             For t As Integer = 0 To tin.Indices.Count \ 3 - 1
-                Dim ring As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
-                For Each k As Integer In New Integer() {0, 1, 2, 0}
-                    ring.AddPoint_2D(tin.Samples(tin.Indices(3 * t + k)).X, tin.Samples(tin.Indices(3 * t + k)).Y)
-                Next
-                Dim tri As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPolygon)
-                tri.AddGeometry(ring)
+                Dim tri As OSGeo.OGR.Geometry = TrianglePolygon(tin, t)
                 Dim piece As OSGeo.OGR.Geometry = If(bInside, tri.Intersection(area), tri.Difference(area))
                 For Each corner As Double() In EarClip(Polygons2D(piece))
-                    Dim w As Double() = tin.Barycentric(t, corner(0), corner(1))
-                    Dim z As Double = Enumerable.Range(0, 3).Sum(Function(k) w(k) * tin.Samples(tin.Indices(3 * t + k)).Elevation)
+                    Dim z As Double = PlaneZ(tin, t, corner(0), corner(1))
                     Dim sKey As String = Math.Round(corner(0) / tin.ToleranceValue) & " " & Math.Round(corner(1) / tin.ToleranceValue)
                     If Not nodes.ContainsKey(sKey) Then
                         nodes(sKey) = outTin.Samples.Count
@@ -536,10 +530,9 @@ Namespace GeoData
             Dim az As Double = dAzimuth * Math.PI / 180, alt As Double = dAltitude * Math.PI / 180
             For t As Integer = 0 To tin.Indices.Count \ 3 - 1
                 Dim a As Point = tin.Samples(tin.Indices(3 * t)), b As Point = tin.Samples(tin.Indices(3 * t + 1)), c As Point = tin.Samples(tin.Indices(3 * t + 2))
-                Dim area2 As Double = SignedArea(tin, t)
                 ' The plane's gradient (dz/dx, dz/dy).
-                Dim p As Double = ((b.Elevation - a.Elevation) * (c.Y - a.Y) - (c.Elevation - a.Elevation) * (b.Y - a.Y)) / area2
-                Dim q As Double = ((b.X - a.X) * (c.Elevation - a.Elevation) - (c.X - a.X) * (b.Elevation - a.Elevation)) / area2
+                Dim gr As Double() = Gradient(tin, t)
+                Dim p As Double = gr(0), q As Double = gr(1)
                 Dim aspect As Double = -1
                 If p <> 0 OrElse q <> 0 Then aspect = (Math.Atan2(-p, -q) * 180 / Math.PI + 360) Mod 360
                 Dim shade As Double = 255 * (-p * Math.Sin(az) * Math.Cos(alt) - q * Math.Cos(az) * Math.Cos(alt) + Math.Sin(alt)) / Math.Sqrt(p * p + q * q + 1)
