@@ -829,12 +829,8 @@ Namespace GeoData
             Dim gt As Double() = raster.GeoTransform
             Dim ct As OSGeo.OSR.CoordinateTransformation = Nothing
             CoordinateMatcher.IsSameReference(layerIn.Layer.GetSpatialRef(), raster.SpatialReference, ct)
-            Dim info As New OgrLayerInfo()
-            If Not info.CreateLayer(sLayerOut, layerIn.Layer.GetSpatialRef(), layerIn.Layer.GetGeomType(), 0) Then Return Nothing
-            Dim defnIn As OSGeo.OGR.FeatureDefn = layerIn.Layer.GetLayerDefn()
-            For k As Integer = 0 To defnIn.GetFieldCount() - 1
-                info.Layer.CreateField(defnIn.GetFieldDefn(k), 1)
-            Next
+            Dim info As OgrLayerInfo = TinOperations.NewLayerLike(layerIn, sLayerOut, layerIn.Layer.GetGeomType())
+            If info Is Nothing Then Return Nothing
             Dim names As String() = {"COUNT", "MIN", "MAX", "MEAN", "STD"}
             For Each name As String In names
                 info.Layer.CreateField(New OSGeo.OGR.FieldDefn(sPrefix + name, If(name = "COUNT", OSGeo.OGR.FieldType.OFTInteger, OSGeo.OGR.FieldType.OFTReal)), 1)
@@ -842,11 +838,7 @@ Namespace GeoData
             layerIn.Layer.ResetReading()
             Dim f As OSGeo.OGR.Feature = layerIn.Layer.GetNextFeature()
             While f IsNot Nothing
-                Dim o As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-                o.SetGeometry(f.GetGeometryRef())
-                For k As Integer = 0 To defnIn.GetFieldCount() - 1
-                    If f.IsFieldSet(k) Then o.SetField(k, f.GetFieldAsString(k))
-                Next
+                Dim o As OSGeo.OGR.Feature = DensityRasterBuilder.CopyFeature(f, info, f.GetGeometryRef())
                 Dim p As OSGeo.OGR.Geometry = f.GetGeometryRef().Clone()
                 If ct IsNot Nothing Then p.Transform(ct)
                 Dim c As Integer = CInt(Math.Floor((p.GetX(0) - gt(0)) / gt(1))), r As Integer = CInt(Math.Floor((p.GetY(0) - gt(3)) / gt(5)))
