@@ -215,10 +215,7 @@ Namespace GeoData
                 If Double.IsNaN(z) Then Continue For
                 Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint25D)
                 pt.AddPoint(p(0), p(1), z)
-                Dim fOut As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-                fOut.SetGeometry(pt)
-                info.Layer.CreateFeature(fOut)
-                fOut.Dispose()
+                TinOperations.AddFeature(info, pt, Nothing)
             Next
             Return info
         End Function
@@ -640,11 +637,7 @@ Namespace GeoData
         Private Sub WriteTurn(ByVal ridges As OgrLayerInfo, ByVal p As Double(), ByVal sType As String)
             Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint25D)
             pt.AddPoint(p(0), p(1), p(2))
-            Dim nf As New OSGeo.OGR.Feature(ridges.Layer.GetLayerDefn())
-            nf.SetGeometry(pt)
-            nf.SetField("TYPE", sType)
-            ridges.Layer.CreateFeature(nf)
-            nf.Dispose()
+            TinOperations.AddFeature(ridges, pt, New Dictionary(Of String, Object) From {{"TYPE", sType}})
             pt.Dispose()
         End Sub
 

@@ -215,12 +215,9 @@ Module FlowLookup
   ''' </summary>
   Private Sub AddFeature(ByVal info As OgrLayerInfo, ByVal g As OSGeo.OGR.Geometry, ByVal id As Integer,
                          Optional ByVal sTextField As String = "", Optional ByVal sText As String = "")
-    Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-    f.SetGeometry(g)
-    f.SetField("ID", id)
-    If sTextField <> "" Then f.SetField(sTextField, sText)
-    info.Layer.CreateFeature(f)
-    f.Dispose()
+    Dim values As New Dictionary(Of String, Object) From {{"ID", id}}
+    If sTextField <> "" Then values(sTextField) = sText
+    TinOperations.AddFeature(info, g, values)
   End Sub
 
   ''' <summary>
@@ -394,12 +391,7 @@ Module FlowLookup
       Else
         g = CellCentre(sprRaster, best)
       End If
-      Dim o As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-      o.SetGeometry(g)
-      o.SetField("ID", CInt(f.GetFID()))
-      If iField >= 0 Then o.SetField(sOption, f.GetFieldAsString(iField))
-      info.Layer.CreateFeature(o)
-      o.Dispose()
+      AddFeature(info, g, CInt(f.GetFID()), If(iField >= 0, sOption, ""), If(iField >= 0, f.GetFieldAsString(iField), ""))
       f.Dispose()
       f = infs.Layer.GetNextFeature()
     End While

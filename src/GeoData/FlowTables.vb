@@ -160,13 +160,7 @@ Module FlowTables
           For Each cell As Integer In cells
               line.AddPoint_2D(gt(0) + (cell Mod w + 0.5) * gt(1), gt(3) + (cell \ w + 0.5) * gt(5))
           Next
-          Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-          f.SetGeometry(line)
-          f.SetField("SourceID", sourceIds(owner(best)))
-          f.SetField("DestID", destIds(d))
-          f.SetField("Cost", acc(best))
-          info.Layer.CreateFeature(f)
-          f.Dispose()
+          TinOperations.AddFeature(info, line, New Dictionary(Of String, Object) From {{"SourceID", sourceIds(owner(best))}, {"DestID", destIds(d)}, {"Cost", acc(best)}})
       Next
       Return info
   End Function

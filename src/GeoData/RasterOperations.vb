@@ -955,13 +955,7 @@ Namespace GeoData
             Dim gt As Double() = oRaster.GeoTransform
             Dim pt As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint25D)
             pt.AddPoint(gt(0) + (iCell Mod oRaster.Width + 0.5) * gt(1), gt(3) + (iCell \ oRaster.Width + 0.5) * gt(5), dValue)
-            Dim outF As New OSGeo.OGR.Feature(outInfo.Layer.GetLayerDefn())
-            outF.SetGeometry(pt)
-            outF.SetField("ZONE", iZone)
-            outF.SetField("TYPE", sType)
-            outF.SetField("VALUE", dValue)
-            outInfo.Layer.CreateFeature(outF)
-            outF.Dispose()
+            TinOperations.AddFeature(outInfo, pt, New Dictionary(Of String, Object) From {{"ZONE", iZone}, {"TYPE", sType}, {"VALUE", dValue}})
             pt.Dispose()
         End Sub
 #End Region

@@ -312,10 +312,7 @@ Namespace GeoData
             For Each p As Point In tin.Samples
                 Dim g As New OSGeo.OGR.Geometry(gType)
                 If bZ Then g.AddPoint(p.X, p.Y, p.Elevation) Else g.AddPoint_2D(p.X, p.Y)
-                Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-                f.SetGeometry(g)
-                info.Layer.CreateFeature(f)
-                f.Dispose()
+                AddFeature(info, g, Nothing)
             Next
             Return info
         End Function
@@ -383,7 +380,7 @@ Namespace GeoData
         ''' <summary>
         ''' Adds a feature of the geometry to the layer, setting the named fields to the values.
         ''' </summary>
-        Private Sub AddFeature(ByVal info As OgrLayerInfo, ByVal g As OSGeo.OGR.Geometry, ByVal values As Dictionary(Of String, Object))
+        Friend Sub AddFeature(ByVal info As OgrLayerInfo, ByVal g As OSGeo.OGR.Geometry, ByVal values As Dictionary(Of String, Object))
             Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
             f.SetGeometry(g)
             If values IsNot Nothing Then
@@ -653,11 +650,7 @@ Namespace GeoData
             If Not info.CreateLayer(sOut, tin.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPolygon, 0) Then Return Nothing
             info.Layer.CreateField(New OSGeo.OGR.FieldDefn(sField, OSGeo.OGR.FieldType.OFTReal), 1)
             For t As Integer = 0 To values.Count - 1
-                Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-                f.SetGeometry(TrianglePolygon(tin, t))
-                f.SetField(sField, values(t))
-                info.Layer.CreateFeature(f)
-                f.Dispose()
+                AddFeature(info, TrianglePolygon(tin, t), New Dictionary(Of String, Object) From {{sField, values(t)}})
             Next
             Return info
         End Function
@@ -796,13 +789,7 @@ Namespace GeoData
                     Dim g As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLineString25D)
                     g.AddPoint(o(0), o(1), o(2))
                     g.AddPoint(tg(0), tg(1), tg(2))
-                    Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-                    f.SetGeometry(g)
-                    f.SetField("OBSERVER", CInt(o(3)))
-                    f.SetField("TARGET", CInt(tg(3)))
-                    f.SetField("VISIBLE", If(bVisible, 1, 0))
-                    info.Layer.CreateFeature(f)
-                    f.Dispose()
+                    AddFeature(info, g, New Dictionary(Of String, Object) From {{"OBSERVER", CInt(o(3))}, {"TARGET", CInt(tg(3))}, {"VISIBLE", If(bVisible, 1, 0)}})
                 Next
             Next
             Return info
@@ -938,11 +925,7 @@ Namespace GeoData
                     For Each p As Double() In line
                         If bZ Then g.AddPoint(p(0), p(1), dLevel) Else g.AddPoint_2D(p(0), p(1))
                     Next
-                    Dim f As New OSGeo.OGR.Feature(info.Layer.GetLayerDefn())
-                    f.SetGeometry(g)
-                    f.SetField("CONTOUR", dLevel)
-                    info.Layer.CreateFeature(f)
-                    f.Dispose()
+                    AddFeature(info, g, New Dictionary(Of String, Object) From {{"CONTOUR", dLevel}})
                 Next
             Next
             Return info
