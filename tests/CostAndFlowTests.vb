@@ -23,10 +23,6 @@ Public Class CostAndFlowTests
                                         9, 9, 9, 4, 9,
                                         ND, 9, 9, 9, 1}
 
-    Private Function Grid(ByVal sDir As String, ByVal sName As String, ByVal w As Integer, ByVal values As Double()) As String
-        Return TestData.MakeRaster(IO.Path.Combine(sDir, sName), w, values.Length \ w, values)
-    End Function
-
     ''' <summary>
     ''' A point layer with a point at the centre of each cell (row, column) of the test grids, field ID.
     ''' </summary>
@@ -45,14 +41,6 @@ Public Class CostAndFlowTests
         Return TestData.MakeLayer(IO.Path.Combine(sDir, "empty.shp"), OSGeo.OGR.wkbGeometryType.wkbPoint, New String() {}, New String() {"ID"}, New Double()() {})
     End Function
 
-    Private Sub AssertGrid(ByVal expected As Double(), ByVal sPath As String)
-        Dim actual As Double() = TestData.ReadRaster(sPath)
-        Assert.Equal(expected.Length, actual.Length)
-        For i As Integer = 0 To expected.Length - 1
-            Assert.True(Math.Abs(expected(i) - actual(i)) < 0.001, "cell " & i & ": expected " & expected(i) & ", got " & actual(i))
-        Next
-    End Sub
-
     ''' <summary>
     ''' The checks every raster-in, raster-out flow job makes: a missing input throws (1000098), an
     ''' existing output is refused, and valid inputs are refused by the licence, writing nothing.
@@ -70,8 +58,8 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub CostDistanceRaster()
         Dim sDir As String = TestData.NewFolder()
-        Dim sCost As String = Grid(sDir, "cost.tif", 4, Costs)
-        Dim sZero As String = Grid(sDir, "zero.tif", 2, New Double() {1, 0, 2, 3})
+        Dim sCost As String = Grid(sDir, "cost.tif", Costs, 4)
+        Dim sZero As String = Grid(sDir, "zero.tif", New Double() {1, 0, 2, 3}, 2)
         Dim sSrc As String = CellPoints(sDir, "src.shp", {{0, 0}}, {1})
         Dim sOut As String = IO.Path.Combine(sDir, "out.tif")
         Dim job As New PelmeVik.PrivoViaRun()
@@ -97,7 +85,7 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub CostAllocationRaster()
         Dim sDir As String = TestData.NewFolder()
-        Dim sCost As String = Grid(sDir, "cost.tif", 4, Costs)
+        Dim sCost As String = Grid(sDir, "cost.tif", Costs, 4)
         Dim sSrc As String = CellPoints(sDir, "src.shp", {{0, 0}, {2, 3}}, {7, 9})
         Dim sOut As String = IO.Path.Combine(sDir, "out.tif")
         Dim job As New PelmeVik.PrivoViaRun()
@@ -121,7 +109,7 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub CostCutoffAndSourcesWithoutCost()
         Dim sDir As String = TestData.NewFolder()
-        Dim cost As New RasterFile(Grid(sDir, "cost.tif", 4, Costs))
+        Dim cost As New RasterFile(Grid(sDir, "cost.tif", Costs, 4))
         ' Beyond the cutoff cells get no data; 15 keeps the cells one straight step from a source.
         Dim sSrc As String = CellPoints(sDir, "src.shp", {{0, 0}, {2, 3}}, {7, 9})
         FlowTables.bft(OgrLayerInfo.qb(sSrc, "ID", False), IO.Path.Combine(sDir, "cut.tif"), cost, 15).apx()
@@ -141,8 +129,8 @@ Public Class CostAndFlowTests
     Public Sub CostPathRaster()
         Dim sDir As String = TestData.NewFolder()
         ' Row 2 costs 3 and row 1 is dear, so the way from (0,0) to (2,3) runs along row 0.
-        Dim sCost As String = Grid(sDir, "cost.tif", 4, New Double() {1, 1, 1, 1, 1, 9, ND, 1, 1, 3, 3, 1})
-        Dim sZero As String = Grid(sDir, "zero.tif", 2, New Double() {-1, 1, 2, 3})
+        Dim sCost As String = Grid(sDir, "cost.tif", New Double() {1, 1, 1, 1, 1, 9, ND, 1, 1, 3, 3, 1}, 4)
+        Dim sZero As String = Grid(sDir, "zero.tif", New Double() {-1, 1, 2, 3}, 2)
         Dim sSrc As String = CellPoints(sDir, "src.shp", {{0, 0}}, {1})
         ' The second destination stands on the cell without cost and gets no path.
         Dim sDst As String = CellPoints(sDir, "dst.shp", {{2, 3}, {1, 2}}, {5, 6})
@@ -178,7 +166,7 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub FindNoFlowAreas()
         Dim sDir As String = TestData.NewFolder()
-        Dim sDem As String = Grid(sDir, "dem.tif", 5, Dem)
+        Dim sDem As String = Grid(sDir, "dem.tif", Dem, 5)
         Dim job As New PelmeVik.PrivoViaRun()
         AssertRasterJobRefused(AddressOf job.FindNoFlowAreas, sDem, sDir)
 
@@ -194,7 +182,7 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub FillDepressions()
         Dim sDir As String = TestData.NewFolder()
-        Dim sDem As String = Grid(sDir, "dem.tif", 5, Dem)
+        Dim sDem As String = Grid(sDir, "dem.tif", Dem, 5)
         Dim job As New PelmeVik.PrivoViaRun()
         AssertRasterJobRefused(AddressOf job.FillDepressions, sDem, sDir)
 
@@ -216,7 +204,7 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub FlowDirectionD8()
         Dim sDir As String = TestData.NewFolder()
-        Dim sDem As String = Grid(sDir, "dem.tif", 3, Slopes)
+        Dim sDem As String = Grid(sDir, "dem.tif", Slopes, 3)
         Dim job As New PelmeVik.PrivoViaRun()
         AssertRasterJobRefused(AddressOf job.FlowDirectionD8, sDem, sDir)
 
@@ -232,7 +220,7 @@ Public Class CostAndFlowTests
     <Fact>
     Public Sub FlowAccumulationD8()
         Dim sDir As String = TestData.NewFolder()
-        Dim sDirs As String = Grid(sDir, "d8.tif", 3, New Double() {1, 2, 4, 128, 1, 1, 128, 128, 64})
+        Dim sDirs As String = Grid(sDir, "d8.tif", New Double() {1, 2, 4, 128, 1, 1, 128, 128, 64}, 3)
         Dim job As New PelmeVik.PrivoViaRun()
         AssertRasterJobRefused(AddressOf job.FlowAccumulationD8, sDirs, sDir)
 
@@ -248,7 +236,7 @@ Public Class CostAndFlowTests
     Public Sub FlowDirectionDinf()
         Dim sDir As String = TestData.NewFolder()
         ' The plane z = 100 - 2 x - y (x columns east, y rows north) falls towards (2, 1).
-        Dim sDem As String = Grid(sDir, "dem.tif", 3, New Double() {100, 98, 96, 101, 99, 97, 102, 100, 98})
+        Dim sDem As String = Grid(sDir, "dem.tif", New Double() {100, 98, 96, 101, 99, 97, 102, 100, 98}, 3)
         Dim job As New PelmeVik.PrivoViaRun()
         AssertRasterJobRefused(AddressOf job.FlowDirectionDinf, sDem, sDir)
 
@@ -270,7 +258,7 @@ Public Class CostAndFlowTests
         ' into it, the other inner cells are flats (no-flow, D8 code 0), edge cells drain off.
         Dim flat As Double() = Enumerable.Repeat(5.0, 25).ToArray()
         flat(6) = ND
-        Dim dem As New RasterFile(Grid(sDir, "flat.tif", 5, flat))
+        Dim dem As New RasterFile(Grid(sDir, "flat.tif", flat, 5))
         D8Tables.biz(dem, IO.Path.Combine(sDir, "d8.tif")).apx()
         Dim codes As Double() = TestData.ReadRaster(IO.Path.Combine(sDir, "d8.tif"))
         ' The first missing neighbour in table order E, SE, S, SW, W, NW, N, NE: SE (the hole) for
@@ -283,11 +271,11 @@ Public Class CostAndFlowTests
                     0, 1, 1, 1, 0,
                     0, 0, 0, 0, 0}, IO.Path.Combine(sDir, "noflow.tif"))
         ' No-data cells take no flow and stay without; a code that is no D8 code passes nothing on.
-        Dim dirs As New RasterFile(Grid(sDir, "dirs.tif", 3, New Double() {1, 1, ND, 3, 4, 16, 0, 1, 1}))
+        Dim dirs As New RasterFile(Grid(sDir, "dirs.tif", New Double() {1, 1, ND, 3, 4, 16, 0, 1, 1}, 3))
         D8Tables.bjb(dirs, IO.Path.Combine(sDir, "acc.tif")).apx()
         AssertGrid({0, 1, ND, 0, 1, 0, 0, 2, 3}, IO.Path.Combine(sDir, "acc.tif"))
         ' A pit beside a no-data hole spills into it: the hole is an outlet, so nothing is filled.
-        Dim pit As New RasterFile(Grid(sDir, "pit.tif", 3, New Double() {9, 9, 9, 9, 1, ND, 9, 9, 9}))
+        Dim pit As New RasterFile(Grid(sDir, "pit.tif", New Double() {9, 9, 9, 9, 1, ND, 9, 9, 9}, 3))
         GridConstants.blb(pit, IO.Path.Combine(sDir, "pitfill.tif")).apx()
         AssertGrid({9, 9, 9, 9, 1, ND, 9, 9, 9}, IO.Path.Combine(sDir, "pitfill.tif"))
         ' D-infinity: a pit has no direction.

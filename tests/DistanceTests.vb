@@ -23,14 +23,6 @@ Public Class DistanceTests
         Return TestData.MakeLayer(IO.Path.Combine(sDir, "empty.shp"), OSGeo.OGR.wkbGeometryType.wkbPoint, New String() {}, New String() {"V", "W", "S"}, New Double()() {})
     End Function
 
-    Private Sub AssertGrid(ByVal expected As Double(), ByVal sPath As String)
-        Dim actual As Double() = TestData.ReadRaster(sPath)
-        Assert.Equal(expected.Length, actual.Length)
-        For i As Integer = 0 To expected.Length - 1
-            Assert.True(Math.Abs(expected(i) - actual(i)) < 0.001, "cell " & i & ": expected " & expected(i) & ", got " & actual(i))
-        Next
-    End Sub
-
     ''' <summary>
     ''' The checks every feature job here makes: a missing or empty layer and an existing output are
     ''' refused, and valid inputs are refused by the licence, writing nothing.

@@ -10,12 +10,6 @@ Public Class RasterCreationTests
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
     End Function
 
-    ''' <summary>The job refuses valid inputs behind the licence and writes nothing.</summary>
-    Private Shared Sub Refused(ByVal result As Integer, ByVal sOut As String)
-        Assert.Equal(1, result)
-        Assert.False(IO.File.Exists(sOut))
-    End Sub
-
     Private Shared Function Seq(ByVal n As Integer) As Double()
         Return Enumerable.Range(1, n).Select(Function(i) CDbl(i)).ToArray()
     End Function

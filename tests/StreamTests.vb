@@ -10,16 +10,6 @@ Public Class StreamTests
     ''' <summary>Streams: the two top corners, the centre, the south and the south-east cell.</summary>
     Private Shared ReadOnly StreamValues As Double() = {1, 0, 1, 0, 1, 0, 0, 1, 1}
 
-    Private Shared Function Grid(ByVal sDir As String, ByVal name As String, ByVal values As Double(), Optional ByVal w As Integer = 3) As String
-        Return TestData.MakeRaster(Path.Combine(sDir, name), w, values.Length \ w, values)
-    End Function
-
-    ''' <summary>The job refuses valid inputs behind the licence and writes nothing.</summary>
-    Private Shared Sub Refused(ByVal job As Func(Of Integer), ByVal sOut As String)
-        Assert.Equal(1, job())
-        Assert.False(File.Exists(sOut))
-    End Sub
-
     <Fact>
     Public Sub FlowAccumulationDinfSplitsFlowBetweenTheTwoFacetNeighbours()
         Dim d As String = TestData.NewFolder()
@@ -32,7 +22,7 @@ Public Class StreamTests
         Assert.Equal(1000098, p.FlowAccumulationDinf(Path.Combine(d, "none.tif"), sOut))
         Assert.Equal(1, p.FlowAccumulationDinf(angles, existing))
         Assert.Equal(1, p.FlowAccumulationDinf(angles, sOut, 0, coarse))
-        Refused(Function() p.FlowAccumulationDinf(angles, sOut), sOut)
+        Refused(p.FlowAccumulationDinf(angles, sOut), sOut)
 
         Dim r As New RasterFile(angles)
         AngleTables.bjk(r, sOut).Close()
@@ -67,7 +57,7 @@ Public Class StreamTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.ExtractOutlets(Path.Combine(d, "none.tif"), sOut))
         Assert.Equal(1, p.ExtractOutlets(dirs, Path.Combine(d, "exists.shp")))
-        Refused(Function() p.ExtractOutlets(dirs, sOut), sOut)
+        Refused(p.ExtractOutlets(dirs, sOut), sOut)
 
         Dim r As New RasterFile(dirs)
         Dim info As OgrLayerInfo = FlowLookup.bjt(r, sOut)
@@ -98,7 +88,7 @@ Public Class StreamTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.CreateStreamRaster(Path.Combine(d, "none.tif"), sOut, 5))
         Assert.Equal(1, p.CreateStreamRaster(acc, acc, 5))
-        Refused(Function() p.CreateStreamRaster(acc, sOut, 5), sOut)
+        Refused(p.CreateStreamRaster(acc, sOut, 5), sOut)
 
         Dim r As New RasterFile(acc)
         FlowLookup.bju(r, sOut, 5).Close()
@@ -116,7 +106,7 @@ Public Class StreamTests
         Assert.Equal(1000098, p.StrahlerStreamOrder(Path.Combine(d, "none.tif"), dirs, sOut))
         Assert.Equal(1, p.StrahlerStreamOrder(streams, coarse, sOut))
         Assert.Equal(1, p.StrahlerStreamOrder(streams, dirs, dirs))
-        Refused(Function() p.StrahlerStreamOrder(streams, dirs, sOut), sOut)
+        Refused(p.StrahlerStreamOrder(streams, dirs, sOut), sOut)
 
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
         FlowLookup.bjv(rs, rd, sOut).Close()
@@ -149,7 +139,7 @@ Public Class StreamTests
         Assert.Equal(1000098, p.StreamLink(streams, Path.Combine(d, "none.tif"), sOut))
         Assert.Equal(1, p.StreamLink(streams, coarse, sOut))
         Assert.Equal(1, p.StreamLink(streams, dirs, streams))
-        Refused(Function() p.StreamLink(streams, dirs, sOut), sOut)
+        Refused(p.StreamLink(streams, dirs, sOut), sOut)
 
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
         FlowLookup.bjx(rs, rd, sOut).Close()
@@ -166,7 +156,7 @@ Public Class StreamTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.StreamRasterToFeatures(Path.Combine(d, "none.tif"), dirs, sOut))
         Assert.Equal(1, p.StreamRasterToFeatures(streams, dirs, Path.Combine(d, "exists.shp")))
-        Refused(Function() p.StreamRasterToFeatures(streams, dirs, sOut, sNodes), sOut)
+        Refused(p.StreamRasterToFeatures(streams, dirs, sOut, sNodes), sOut)
         Assert.False(File.Exists(sNodes))
 
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
@@ -199,7 +189,7 @@ Public Class StreamTests
         Assert.Equal(1, p.SnapPourPoints(Path.Combine(d, "none.shp"), sOut, acc, "GAUGE", 15))
         Assert.Equal(1, p.SnapPourPoints(empty, sOut, acc, "GAUGE", 15))
         Assert.Equal(1, p.SnapPourPoints(pts, pts, acc, "GAUGE", 15))
-        Refused(Function() p.SnapPourPoints(pts, sOut, acc, "GAUGE", 15), sOut)
+        Refused(p.SnapPourPoints(pts, sOut, acc, "GAUGE", 15), sOut)
 
         Dim infs As OgrLayerInfo = OgrLayerInfo.qb(pts, String.Empty, False)
         Dim r As New RasterFile(acc)

@@ -56,6 +56,26 @@ Public Module TestData
         Return values
     End Function
 
+    ''' <summary>A raster at name in the folder of values, w cells across (MakeRaster's grid).</summary>
+    Public Function Grid(ByVal sDir As String, ByVal name As String, ByVal values As Double(), Optional ByVal w As Integer = 3) As String
+        Return MakeRaster(IO.Path.Combine(sDir, name), w, values.Length \ w, values)
+    End Function
+
+    ''' <summary>The raster's cells match the expected ones within 0.001.</summary>
+    Public Sub AssertGrid(ByVal expected As Double(), ByVal sPath As String)
+        Dim actual As Double() = ReadRaster(sPath)
+        Assert.Equal(expected.Length, actual.Length)
+        For i As Integer = 0 To expected.Length - 1
+            Assert.True(Math.Abs(expected(i) - actual(i)) < 0.001, "cell " & i & ": expected " & expected(i) & ", got " & actual(i))
+        Next
+    End Sub
+
+    ''' <summary>The job refused valid inputs behind the licence (returned 1) and wrote nothing.</summary>
+    Public Sub Refused(ByVal result As Integer, ByVal sOut As String)
+        Assert.Equal(1, result)
+        Assert.False(IO.File.Exists(sOut))
+    End Sub
+
     ''' <summary>
     ''' A layer (shapefile unless the extension names another driver) of the WKT geometries, with
     ''' one Real field per name in fields, each feature taking its row of values.
@@ -116,5 +136,12 @@ Public Module TestData
         tin.Triangulate()
         tin.Save(sPath)
         Return sPath
+    End Function
+
+    ''' <summary>The TIN file at sPath, loaded.</summary>
+    Friend Function LoadTin(ByVal sPath As String) As GridSettings
+        Dim tin As New GridSettings()
+        Assert.True(tin.Load(sPath))
+        Return tin
     End Function
 End Module

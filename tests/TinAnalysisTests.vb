@@ -25,12 +25,6 @@ Public Class TinAnalysisTests
         Return v.ToArray()
     End Function
 
-    Private Shared Function Load(ByVal sTin As String) As GridSettings
-        Dim tin As New GridSettings()
-        Assert.True(tin.Load(sTin))
-        Return tin
-    End Function
-
     <Fact>
     Public Sub TinSlopeInDegreesAndPercent()
         Dim sDir As String = NewFolder()
@@ -41,7 +35,7 @@ Public Class TinAnalysisTests
         For Each bPercent As Boolean In {False, True}
             Dim sOut As String = IO.Path.Combine(sDir, "slope" & bPercent.ToString() & ".shp")
             Dim sBreaks As String = IO.Path.Combine(sDir, "breaks" & bPercent.ToString() & ".txt")
-            TinOperations.SlopeToPolygons(Load(sTin), sOut, bPercent, sBreaks).DataSource.Dispose()
+            TinOperations.SlopeToPolygons(LoadTin(sTin), sOut, bPercent, sBreaks).DataSource.Dispose()
             Dim v As Double() = Values(sOut, "SLOPE")
             Assert.Equal(4, v.Length)
             For Each d As Double In v
@@ -61,7 +55,7 @@ Public Class TinAnalysisTests
         InterpolationTests.AssertChecksAndRefusal(Function(i, o) job.TinAspect(i, o), sTin, Nothing, IO.Path.Combine(sDir, "job.shp"))
         Dim sOut As String = IO.Path.Combine(sDir, "aspect.shp")
         Dim sBreaks As String = IO.Path.Combine(sDir, "breaks.txt")
-        TinOperations.AspectToPolygons(Load(sTin), sOut, sBreaks).DataSource.Dispose()
+        TinOperations.AspectToPolygons(LoadTin(sTin), sOut, sBreaks).DataSource.Dispose()
         ' The faces look north, east, south and west.
         Assert.Equal(New Double() {0, 90, 180, 270}, Values(sOut, "ASPECT").Select(Function(d) Math.Round(d, 6)).OrderBy(Function(d) d).ToArray())
         Dim lines As String() = IO.File.ReadAllLines(sBreaks)
@@ -70,7 +64,7 @@ Public Class TinAnalysisTests
         Assert.Equal("2" & vbTab & "337.5" & vbTab & "22.5", lines(2))
         Dim sFlat As String = MakeTin(IO.Path.Combine(sDir, "flat.tin"), {New Double() {X0, Y0, 3}, New Double() {X0 + 10, Y0, 3}, New Double() {X0, Y0 + 10, 3}})
         Dim sFlatOut As String = IO.Path.Combine(sDir, "flat.shp")
-        TinOperations.AspectToPolygons(Load(sFlat), sFlatOut, "").DataSource.Dispose()
+        TinOperations.AspectToPolygons(LoadTin(sFlat), sFlatOut, "").DataSource.Dispose()
         Assert.Equal(New Double() {-1}, Values(sFlatOut, "ASPECT"))
     End Sub
 
@@ -85,7 +79,7 @@ Public Class TinAnalysisTests
         Assert.False(IO.File.Exists(sOut))
         ' Below 4 where x < 8: 20 * (4 * 8 - 8 * 8 / 4) = 320 over 160 m2; above: 20 * 36 = 720 over
         ' 240 m2; the surface is sqrt(1.25) times the plan.
-        Dim p As AffineParameters = TinOperations.ComputeVolume(Load(sTin), 4)
+        Dim p As AffineParameters = TinOperations.ComputeVolume(LoadTin(sTin), 4)
         Dim expected As Double() = {320, 160 * Math.Sqrt(1.25), 160, 720, 240 * Math.Sqrt(1.25), 240}
         Dim actual As Double() = {p.Coefficient1, p.Coefficient2, p.Coefficient3, p.Coefficient4, p.Coefficient5, p.Coefficient6}
         For i As Integer = 0 To 5
@@ -107,7 +101,7 @@ Public Class TinAnalysisTests
         ' 10 * ((200 - 100) - (150 - 56.25)) = 62.5.
         For Each sField As String In {"lev", ""}
             Dim sOut As String = IO.Path.Combine(sDir, "vol" & sField & ".shp")
-            TinOperations.PolygonVolume(OgrLayerInfo.Open(sIn, "", False), sOut, Load(sTin), sField, 10).DataSource.Dispose()
+            TinOperations.PolygonVolume(OgrLayerInfo.Open(sIn, "", False), sOut, LoadTin(sTin), sField, 10).DataSource.Dispose()
             Dim v As Double() = Values(sOut, "VOLUME")
             Assert.Equal(If(sField = "", 750, 250), v(0), 6)
             Assert.Equal(62.5, v(1), 6)
@@ -126,7 +120,7 @@ Public Class TinAnalysisTests
         Dim job As New PelmeVik.PrivoViaRun()
         InterpolationTests.AssertChecksAndRefusal(Function(i, o) job.PolygonCutFillTin(i, o, sTin, "", 5), sIn, sEmpty, IO.Path.Combine(sDir, "job.shp"))
         Dim sOut As String = IO.Path.Combine(sDir, "cutfill.shp")
-        TinOperations.PolygonCutFill(OgrLayerInfo.Open(sIn, "", False), sOut, Load(sTin), "", 5).DataSource.Dispose()
+        TinOperations.PolygonCutFill(OgrLayerInfo.Open(sIn, "", False), sOut, LoadTin(sTin), "", 5).DataSource.Dispose()
         Dim cut As Double() = Values(sOut, "CUT"), fill As Double() = Values(sOut, "FILL")
         Dim expectedCut As Double() = {0, 250, 62.5}, expectedFill As Double() = {250, 0, 62.5}
         For i As Integer = 0 To 2
@@ -150,7 +144,7 @@ Public Class TinAnalysisTests
         Assert.Equal(1, job.TinVisibility(sObs, IO.Path.Combine(sDir, "none.shp"), sTin, sOut))
         Assert.Equal(1, job.TinVisibility(sObs, sEmpty, sTin, sOut))
         Assert.Equal(1, job.TinVisibility(sObs, sTgt, IO.Path.Combine(sDir, "none.tin"), sOut))
-        TinOperations.LineOfSight(OgrLayerInfo.Open(sObs, "", False), OgrLayerInfo.Open(sTgt, "", False), Load(sTin), sOut, "h", "h", False, 0, 1).DataSource.Dispose()
+        TinOperations.LineOfSight(OgrLayerInfo.Open(sObs, "", False), OgrLayerInfo.Open(sTgt, "", False), LoadTin(sTin), sOut, "h", "h", False, 0, 1).DataSource.Dispose()
         Assert.Equal(New Double() {0, 1}, Values(sOut, "VISIBLE"))
         Assert.Equal(New Double() {0, 1}, Values(sOut, "TARGET"))
         Dim g As OSGeo.OGR.Geometry = OSGeo.OGR.Geometry.CreateFromWkt(ReadLayer(sOut)(1))
@@ -163,7 +157,7 @@ Public Class TinAnalysisTests
         Dim cases As Double()() = {New Double() {0, 0, 1, 1}, New Double() {1, 0, 0.000001, 0}, New Double() {1, 1, 0.000001, 1}}
         For i As Integer = 0 To cases.Length - 1
             Dim sCase As String = IO.Path.Combine(sDir, "flat" & i & ".shp")
-            TinOperations.LineOfSight(OgrLayerInfo.Open(sObs, "", False), OgrLayerInfo.Open(sTgt, "", False), Load(sFlat), sCase, "h", "h",
+            TinOperations.LineOfSight(OgrLayerInfo.Open(sObs, "", False), OgrLayerInfo.Open(sTgt, "", False), LoadTin(sFlat), sCase, "h", "h",
                                       cases(i)(0) = 1, cases(i)(1), cases(i)(2)).DataSource.Dispose()
             Assert.Equal(cases(i)(3), Values(sCase, "VISIBLE")(0))
         Next

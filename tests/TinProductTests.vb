@@ -16,12 +16,6 @@ Public Class TinProductTests
         Return sPath
     End Function
 
-    Private Function Loaded(ByVal sPath As String) As GridSettings
-        Dim tin As New GridSettings()
-        Assert.True(tin.Load(sPath))
-        Return tin
-    End Function
-
     ''' <summary>The square 0..10 with a centre node: heights 0, 10, 20, 30 at the corners, 5 in the centre.</summary>
     Private ReadOnly Hub As Double(,) = {{0, 0, 0}, {10, 0, 10}, {10, 10, 20}, {0, 10, 30}, {5, 5, 5}}
     ''' <summary>The square 0..10 on the plane z = x.</summary>
@@ -38,7 +32,7 @@ Public Class TinProductTests
         Assert.Equal(1, job.ExtractTinEdges(sTin, sOut, True, "All"))
         Assert.False(IO.File.Exists(sOut))
 
-        TinOperations.ExtractTinEdges(Loaded(sTin), sOut, True, "All").DataSource.Dispose()
+        TinOperations.ExtractTinEdges(LoadTin(sTin), sOut, True, "All").DataSource.Dispose()
         Dim wkts As List(Of String) = TestData.ReadLayer(sOut)
         Assert.Equal(8, wkts.Count)
         Assert.Contains("LINESTRING (0 0 0,10 0 10)", wkts)
@@ -49,7 +43,7 @@ Public Class TinProductTests
         kite.Indices.AddRange(New Integer() {0, 1, 2, 0, 2, 3})
         TinOperations.ExtractTinEdges(kite, IO.Path.Combine(sDir, "non.shp"), False, "NonDelaunay").DataSource.Dispose()
         TinOperations.ExtractTinEdges(kite, IO.Path.Combine(sDir, "del.shp"), False, "Delaunay").DataSource.Dispose()
-        TinOperations.ExtractTinEdges(Loaded(sTin), IO.Path.Combine(sDir, "hubnon.shp"), False, "NonDelaunay").DataSource.Dispose()
+        TinOperations.ExtractTinEdges(LoadTin(sTin), IO.Path.Combine(sDir, "hubnon.shp"), False, "NonDelaunay").DataSource.Dispose()
         Assert.Contains(Assert.Single(TestData.ReadLayer(IO.Path.Combine(sDir, "non.shp"))), New String() {"LINESTRING (0 0,20 0)", "LINESTRING (20 0,0 0)"})
         Assert.Equal(4, TestData.ReadLayer(IO.Path.Combine(sDir, "del.shp")).Count)
         Assert.Empty(TestData.ReadLayer(IO.Path.Combine(sDir, "hubnon.shp")))
@@ -67,7 +61,7 @@ Public Class TinProductTests
         Assert.Equal(1, job.ExtractTinPeaksAndSinks(sTin, sOut, True, True))
         Assert.False(IO.File.Exists(sOut))
 
-        TinOperations.ExtractTinPeaksAndSinks(Loaded(sTin), sOut, True, True).DataSource.Dispose()
+        TinOperations.ExtractTinPeaksAndSinks(LoadTin(sTin), sOut, True, True).DataSource.Dispose()
         Dim wkts As List(Of String) = TestData.ReadLayer(sOut)
         Assert.Equal(2, wkts.Count)
         Assert.Contains("POINT (5 5 10)", wkts)
@@ -82,7 +76,7 @@ Public Class TinProductTests
         info.DataSource.Dispose()
         Assert.Equal(New String() {"Peak", "Sink"}, types.OrderBy(Function(s) s).ToArray())
         ' Without bNoFlat the level corner (10 0) counts as a sink too.
-        TinOperations.ExtractTinPeaksAndSinks(Loaded(sTin), IO.Path.Combine(sDir, "flat.shp"), False, False).DataSource.Dispose()
+        TinOperations.ExtractTinPeaksAndSinks(LoadTin(sTin), IO.Path.Combine(sDir, "flat.shp"), False, False).DataSource.Dispose()
         Dim flat As List(Of String) = TestData.ReadLayer(IO.Path.Combine(sDir, "flat.shp"))
         Assert.Equal(3, flat.Count)
         Assert.Contains("POINT (10 0)", flat)
@@ -100,7 +94,7 @@ Public Class TinProductTests
         Assert.Equal(1, job.TinToRaster(sTin, sOut, 2))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim ras As RasterFile = TinOperations.NewFdoRaster(Loaded(sTin), sOut, 2)
+        Dim ras As RasterFile = TinOperations.NewFdoRaster(LoadTin(sTin), sOut, 2)
         Assert.True(Materializer.SaveTinCopyInMemory(ras))
         Assert.Equal(AppConstants.NotLicensedLabel, ras.Dataset.GetMetadataItem("LIMITED", ""))
         ras.Close()
@@ -132,7 +126,7 @@ Public Class TinProductTests
         Assert.Null(TinOperations.Decimate(IO.Path.Combine(sDir, "none.tin"), sOut, 0.01))
 
         Assert.NotNull(TinOperations.Decimate(sTin, sOut, 0.01))
-        Dim tin As GridSettings = Loaded(sOut)
+        Dim tin As GridSettings = LoadTin(sOut)
         Assert.Equal(4, tin.Samples.Count)
         Assert.Equal(2.0, tin.HeightAt(2, 7), 5)
         ' The hub's centre (5 at 5 5) lies 5 or 15 below either diagonal of the corners (0, 10, 20, 30):
@@ -155,13 +149,13 @@ Public Class TinProductTests
         Assert.Null(TinOperations.Delineate(IO.Path.Combine(sDir, "none.tin"), sOut, 15))
 
         Assert.NotNull(TinOperations.Delineate(sTin, sOut, 15))
-        Dim tin As GridSettings = Loaded(sOut)
+        Dim tin As GridSettings = LoadTin(sOut)
         Assert.Equal(5, tin.Samples.Count)
         Assert.Equal(3, tin.Indices.Count \ 3)
         Assert.Equal(5.0, tin.HeightAt(15, 5), 5)
         Assert.True(Double.IsNaN(tin.HeightAt(12, 15)))
         ' A tolerance above every hull edge keeps the whole TIN.
-        Assert.Equal(Loaded(sTin).Indices.Count, TinOperations.Delineate(sTin, IO.Path.Combine(sDir, "all.tin"), 31).Indices.Count)
+        Assert.Equal(LoadTin(sTin).Indices.Count, TinOperations.Delineate(sTin, IO.Path.Combine(sDir, "all.tin"), 31).Indices.Count)
     End Sub
 
     <Fact>
@@ -176,7 +170,7 @@ Public Class TinProductTests
         Assert.Equal(1, job.TinToPolygonZTin(sTin, sPoly))
         Assert.False(IO.File.Exists(sPoly))
 
-        TinOperations.TinToPolygonZTin(Loaded(sTin), sPoly, 315, 45).DataSource.Dispose()
+        TinOperations.TinToPolygonZTin(LoadTin(sTin), sPoly, 315, 45).DataSource.Dispose()
         Dim slope As List(Of Double) = Nothing, aspect As List(Of Double) = Nothing, shade As List(Of Double) = Nothing
         Assert.Equal(2, TestData.ReadLayer(sPoly, "SLOPE", slope).Count)
         TestData.ReadLayer(sPoly, "ASPECT", aspect)
@@ -195,7 +189,7 @@ Public Class TinProductTests
         Assert.False(IO.File.Exists(sBack))
 
         Assert.NotNull(TinOperations.NewFdoTin(OgrLayerInfo.Open(sPoly, "", False), sBack, "", "", False))
-        Dim back As GridSettings = Loaded(sBack)
+        Dim back As GridSettings = LoadTin(sBack)
         Assert.Equal(4, back.Samples.Count)
         Assert.Equal(2, back.Indices.Count \ 3)
         Assert.Equal(3.0, back.HeightAt(3, 4), 5)
@@ -214,7 +208,7 @@ Public Class TinProductTests
         Assert.Equal(1, job.ExportTinToLandXML(sTin, sXml))
         Assert.False(IO.File.Exists(sXml))
 
-        Assert.Equal(0, LandXmlIO.LandXMLFile(Loaded(sTin), sXml))
+        Assert.Equal(0, LandXmlIO.LandXMLFile(LoadTin(sTin), sXml))
         Assert.Contains("<P id=""2"">0 10 10</P>", IO.File.ReadAllText(sXml))
         Assert.Equal(4, LandXmlIO.Count(sXml))
 
@@ -224,7 +218,7 @@ Public Class TinProductTests
         Assert.False(IO.File.Exists(sBack))
 
         Assert.NotNull(LandXmlIO.LoadLandXMLFeature(sXml, sBack, False))
-        Dim back As GridSettings = Loaded(sBack)
+        Dim back As GridSettings = LoadTin(sBack)
         Assert.Equal(5, back.Samples.Count)
         Assert.Equal(4, back.Indices.Count \ 3)
         Assert.Equal(13.0, back.HeightAt(9, 5), 5)

@@ -34,12 +34,6 @@ Public Class TinTests
         Return Enumerable.Range(0, tin.Indices.Count \ 3).Sum(Function(t) TinOperations.SignedArea(tin, t)) / 2
     End Function
 
-    Private Function Loaded(ByVal sPath As String) As GridSettings
-        Dim tin As New GridSettings()
-        Assert.True(tin.Load(sPath))
-        Return tin
-    End Function
-
     <Fact>
     Public Sub CreateTin()
         Dim sDir As String = TestData.NewFolder()
@@ -57,7 +51,7 @@ Public Class TinTests
         Assert.False(IO.File.Exists(sOut))
 
         Assert.NotNull(TinOperations.CreateTin(OgrLayerInfo.Open(sPts, "H", False), sOut, "H", "", False))
-        Dim tin As GridSettings = Loaded(sOut)
+        Dim tin As GridSettings = LoadTin(sOut)
         Assert.Equal(5, tin.Samples.Count)
         Assert.Equal(12, tin.Indices.Count)
         Assert.Equal(5.0, tin.HeightAt(5, 5), 5)
@@ -87,7 +81,7 @@ Public Class TinTests
         Assert.Equal(1.0, tin.HeightAt(0, 0), 5)
         Assert.Equal(1.0, tin.HeightAt(5, 0.01), 5)
         ' Cocircular grid points: eight triangles covering the 20 x 20 square.
-        Dim grid As GridSettings = Loaded(MakeTin(sDir, "grid.tin", Me.Grid, 1, 2))
+        Dim grid As GridSettings = LoadTin(MakeTin(sDir, "grid.tin", Me.Grid, 1, 2))
         Assert.Equal(8, grid.Indices.Count \ 3)
         Assert.Equal(800.0, Enumerable.Range(0, 8).Sum(Function(t) TinOperations.SignedArea(grid, t)), 6)
         ' Lines and polygons give their vertices, heights from the geometry's Z without a field.
@@ -125,14 +119,14 @@ Public Class TinTests
         Assert.Equal(1, job.ModifyTin(sTin, sAdd, sOut, "H", ""))
         Assert.False(IO.File.Exists(sOut))
 
-        Assert.NotNull(TinOperations.ModifyTin(Loaded(sTin), OgrLayerInfo.Open(sAdd, "H", False), sOut, "H", "", False))
-        Dim tin As GridSettings = Loaded(sOut)
+        Assert.NotNull(TinOperations.ModifyTin(LoadTin(sTin), OgrLayerInfo.Open(sAdd, "H", False), sOut, "H", "", False))
+        Dim tin As GridSettings = LoadTin(sOut)
         Assert.Equal(5, tin.Samples.Count)
         Assert.Equal(4, tin.Indices.Count \ 3)
         Assert.Equal(50.0, tin.HeightAt(5, 5), 5)
         ' Triangle (0 0)-(10 0)-(5 5), heights 0, 10, 50: at (5, 2.5) halfway up from (5 0) at 5.
         Assert.Equal(27.5, tin.HeightAt(5, 2.5), 5)
-        Assert.Equal(4, Loaded(sTin).Samples.Count)
+        Assert.Equal(4, LoadTin(sTin).Samples.Count)
     End Sub
 
     <Fact>
@@ -151,31 +145,31 @@ Public Class TinTests
         Assert.Equal(1, job.EraseTinWithPolygons(sTin, sErase, sPoly))
         Assert.False(IO.File.Exists(sClip) OrElse IO.File.Exists(sErase))
 
-        Dim clip As GridSettings = TinOperations.ClipWithPolygons(Loaded(sTin), sClip, OgrLayerInfo.Open(sPoly, "", False))
-        Dim erased As GridSettings = TinOperations.EraseWithPolygons(Loaded(sTin), sErase, OgrLayerInfo.Open(sPoly, "", False))
-        For Each t As GridSettings In New GridSettings() {Loaded(sClip), Loaded(sErase)}
+        Dim clip As GridSettings = TinOperations.ClipWithPolygons(LoadTin(sTin), sClip, OgrLayerInfo.Open(sPoly, "", False))
+        Dim erased As GridSettings = TinOperations.EraseWithPolygons(LoadTin(sTin), sErase, OgrLayerInfo.Open(sPoly, "", False))
+        For Each t As GridSettings In New GridSettings() {LoadTin(sClip), LoadTin(sErase)}
             Assert.Equal(6, t.Samples.Count)
             Assert.Equal(4, t.Indices.Count \ 3)
             Assert.Equal(30.0, t.HeightAt(10, 10), 5)
         Next
-        Assert.Equal(25.0, Loaded(sClip).HeightAt(5, 10), 5)
-        Assert.True(Double.IsNaN(Loaded(sClip).HeightAt(15, 10)))
-        Assert.Equal(35.0, Loaded(sErase).HeightAt(15, 10), 5)
-        Assert.True(Double.IsNaN(Loaded(sErase).HeightAt(5, 10)))
+        Assert.Equal(25.0, LoadTin(sClip).HeightAt(5, 10), 5)
+        Assert.True(Double.IsNaN(LoadTin(sClip).HeightAt(15, 10)))
+        Assert.Equal(35.0, LoadTin(sErase).HeightAt(15, 10), 5)
+        Assert.True(Double.IsNaN(LoadTin(sErase).HeightAt(5, 10)))
         ' Polygon edges through triangles cut them; new corners take the plane's height z = x + 2 y.
         Dim sHalf As String = TestData.MakeLayer(IO.Path.Combine(sDir, "half.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, New String() {"POLYGON ((-1 -1,5 -1,5 21,-1 21,-1 -1))"})
-        Dim left As GridSettings = TinOperations.ClipWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "left.tin"), OgrLayerInfo.Open(sHalf, "", False))
-        Dim right As GridSettings = TinOperations.EraseWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "right.tin"), OgrLayerInfo.Open(sHalf, "", False))
+        Dim left As GridSettings = TinOperations.ClipWithPolygons(LoadTin(sTin), IO.Path.Combine(sDir, "left.tin"), OgrLayerInfo.Open(sHalf, "", False))
+        Dim right As GridSettings = TinOperations.EraseWithPolygons(LoadTin(sTin), IO.Path.Combine(sDir, "right.tin"), OgrLayerInfo.Open(sHalf, "", False))
         Assert.Equal(100.0, Area(left), 6)
         Assert.Equal(300.0, Area(right), 6)
-        Assert.Equal(30.9, Loaded(IO.Path.Combine(sDir, "left.tin")).HeightAt(4.9, 13), 4)
+        Assert.Equal(30.9, LoadTin(IO.Path.Combine(sDir, "left.tin")).HeightAt(4.9, 13), 4)
         Assert.True(Double.IsNaN(left.HeightAt(5.1, 13)))
         Assert.Equal(31.1, right.HeightAt(5.1, 13), 4)
         Assert.Equal(25.0, right.HeightAt(5, 10), 4)
         ' A hole (11..12 x 15..17) inside one triangle is left out by the clip and is all the erase keeps.
         Dim sDonut As String = TestData.MakeLayer(IO.Path.Combine(sDir, "donut.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, New String() {"POLYGON ((0 0,20 0,20 20,0 20,0 0),(11 15,12 15,12 17,11 17,11 15))"})
-        Dim ring As GridSettings = TinOperations.ClipWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "ring.tin"), OgrLayerInfo.Open(sDonut, "", False))
-        Dim hole As GridSettings = TinOperations.EraseWithPolygons(Loaded(sTin), IO.Path.Combine(sDir, "hole.tin"), OgrLayerInfo.Open(sDonut, "", False))
+        Dim ring As GridSettings = TinOperations.ClipWithPolygons(LoadTin(sTin), IO.Path.Combine(sDir, "ring.tin"), OgrLayerInfo.Open(sDonut, "", False))
+        Dim hole As GridSettings = TinOperations.EraseWithPolygons(LoadTin(sTin), IO.Path.Combine(sDir, "hole.tin"), OgrLayerInfo.Open(sDonut, "", False))
         Assert.Equal(398.0, Area(ring), 6)
         Assert.True(Double.IsNaN(ring.HeightAt(11.5, 16)))
         Assert.Equal(39.0, ring.HeightAt(13, 13), 4)
@@ -198,8 +192,8 @@ Public Class TinTests
         Assert.Equal(1, job.ProjectTin(sTin, sOut, sRef))
         Assert.False(IO.File.Exists(sOut))
 
-        Assert.NotNull(TinOperations.Project(Loaded(sTin), sOut, LayerInfo.Open(sRef).SpatialReference))
-        Dim tin As GridSettings = Loaded(sOut)
+        Assert.NotNull(TinOperations.Project(LoadTin(sTin), sOut, LayerInfo.Open(sRef).SpatialReference))
+        Dim tin As GridSettings = LoadTin(sOut)
         Assert.Contains("WGS 84", tin.Wkt)
         ' The central meridian of zone 33 at the equator is 15 E, 0 N.
         Assert.Equal(15.0, tin.Samples(0).X, 9)
@@ -222,8 +216,8 @@ Public Class TinTests
         Assert.Equal(1, job.TinDifference(sTin1, sTin2, sOut))
         Assert.False(IO.File.Exists(sOut))
 
-        Assert.NotNull(TinOperations.Difference(Loaded(sTin1), Loaded(sTin2), sOut))
-        Dim tin As GridSettings = Loaded(sOut)
+        Assert.NotNull(TinOperations.Difference(LoadTin(sTin1), LoadTin(sTin2), sOut))
+        Dim tin As GridSettings = LoadTin(sOut)
         ' The square's four corners and (3 7); the nodes of b outside a are left out.
         Assert.Equal(5, tin.Samples.Count)
         Assert.Equal(-4.0, tin.HeightAt(3, 7), 5)
@@ -242,12 +236,12 @@ Public Class TinTests
         Assert.Equal(1, job.ExtractTinNodes(sTin, sOut, True))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim info As OgrLayerInfo = TinOperations.ExtractNodes(Loaded(sTin), sOut, True)
+        Dim info As OgrLayerInfo = TinOperations.ExtractNodes(LoadTin(sTin), sOut, True)
         info.DataSource.Dispose()
         Dim wkts As List(Of String) = TestData.ReadLayer(sOut)
         Assert.Equal(4, wkts.Count)
         Assert.Contains("POINT (10 10 30)", wkts)
-        TinOperations.ExtractNodes(Loaded(sTin), IO.Path.Combine(sDir, "flat.shp"), False).DataSource.Dispose()
+        TinOperations.ExtractNodes(LoadTin(sTin), IO.Path.Combine(sDir, "flat.shp"), False).DataSource.Dispose()
         Assert.Contains("POINT (0 10)", TestData.ReadLayer(IO.Path.Combine(sDir, "flat.shp")))
     End Sub
 End Class

@@ -8,15 +8,6 @@ Public Class WatershedAndCalculatorTests
     ''' <summary>1 to 8 with the south-east cell without data.</summary>
     Private Shared ReadOnly RampValues As Double() = {1, 2, 3, 4, 5, 6, 7, 8, -9999}
 
-    Private Shared Function Grid(ByVal sDir As String, ByVal name As String, ByVal values As Double(), Optional ByVal w As Integer = 3) As String
-        Return TestData.MakeRaster(Path.Combine(sDir, name), w, values.Length \ w, values)
-    End Function
-
-    Private Shared Sub Refused(ByVal job As Func(Of Integer), ByVal sOut As String)
-        Assert.Equal(1, job())
-        Assert.False(File.Exists(sOut))
-    End Sub
-
     Private Shared Function Rounded(ByVal values As Double()) As Double()
         Return values.Select(Function(v) Math.Round(v, 4)).ToArray()
     End Function
@@ -33,7 +24,7 @@ Public Class WatershedAndCalculatorTests
         Assert.Equal(1, p.Watershed(dirs, sOut, Path.Combine(d, "none.shp")))
         Assert.Equal(1, p.Watershed(dirs, sOut, empty))
         Assert.Equal(1, p.Watershed(dirs, dirs))
-        Refused(Function() p.Watershed(dirs, sOut), sOut)
+        Refused(p.Watershed(dirs, sOut), sOut)
 
         Dim r As New RasterFile(dirs)
         FlowLookup.CreateWatershed(r, sOut, Nothing).Close()
@@ -68,7 +59,7 @@ Public Class WatershedAndCalculatorTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.FlowTrace(Path.Combine(d, "none.tif"), sOut, 500005, 3999995))
         Assert.Equal(1, p.FlowTrace(dirs, dirs, 500005, 3999995))
-        Refused(Function() p.FlowTrace(dirs, sOut, 500005, 3999995), sOut)
+        Refused(p.FlowTrace(dirs, sOut, 500005, 3999995), sOut)
 
         Dim r As New RasterFile(dirs)
         FlowLookup.TraceFlow(r, sOut, 500005, 3999995).Close()
@@ -85,7 +76,7 @@ Public Class WatershedAndCalculatorTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.PointWatershed(Path.Combine(d, "none.tif"), sOut, 500015, 3999975))
         Assert.Equal(1, p.PointWatershed(dirs, dirs, 500015, 3999975))
-        Refused(Function() p.PointWatershed(dirs, sOut, 500015, 3999975), sOut)
+        Refused(p.PointWatershed(dirs, sOut, 500015, 3999975), sOut)
 
         Dim r As New RasterFile(dirs)
         FlowLookup.CreatePointWatershed(r, sOut, 500015, 3999975).Close()
@@ -103,7 +94,7 @@ Public Class WatershedAndCalculatorTests
         Dim sWs As String = Path.Combine(d, "ws.tif")
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.StreamsAndWatershed(Path.Combine(d, "none.tif"), sOut, "Area", 100))
-        Refused(Function() p.StreamsAndWatershed(elev, sOut, "Area", 100, sNodes, sWs), sOut)
+        Refused(p.StreamsAndWatershed(elev, sOut, "Area", 100, sNodes, sWs), sOut)
         Assert.False(File.Exists(sWs))
 
         Dim r As New RasterFile(elev)
@@ -131,7 +122,7 @@ Public Class WatershedAndCalculatorTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.RasterCalculator(Path.Combine(d, "none.tif"), b, "", "", sOut, "A + B"))
         Assert.Equal(1, p.RasterCalculator(a, b, "", "", b, "A + B"))
-        Refused(Function() p.RasterCalculator(a, b, "", "", sOut, "A + B"), sOut)
+        Refused(p.RasterCalculator(a, b, "", "", sOut, "A + B"), sOut)
 
         Dim ra As New RasterFile(a), rb As New RasterFile(b)
         RasterCalculatorFactory.Calculate(sOut, ra, rb, Nothing, Nothing, "(A + B) * 2 - B / 2 ^ 2").Close()
@@ -176,7 +167,7 @@ Public Class WatershedAndCalculatorTests
         Assert.Equal(1000098, p.ReplaceNoData(Path.Combine(d, "none.tif"), sOut, 0))
         Assert.Equal(1, p.ReplaceNoData(a, repl, 0))
         Assert.Equal(1000098, p.ReplaceNoData(a, sOut, 0, Path.Combine(d, "none.tif")))
-        Refused(Function() p.ReplaceNoData(a, sOut, 0, repl), sOut)
+        Refused(p.ReplaceNoData(a, sOut, 0, repl), sOut)
 
         Dim ra As New RasterFile(a), rr As New RasterFile(repl)
         RasterCalculatorFactory.ReplaceNoData(ra, sOut, 0).Close()
@@ -195,7 +186,7 @@ Public Class WatershedAndCalculatorTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.FocalStatistics(Path.Combine(d, "none.tif"), sOut, "Mean", "Square", 3))
         Assert.Equal(1, p.FocalStatistics(ramp, ramp, "Mean", "Square", 3))
-        Refused(Function() p.FocalStatistics(ramp, sOut, "Mean", "Square", 3), sOut)
+        Refused(p.FocalStatistics(ramp, sOut, "Mean", "Square", 3), sOut)
 
         Dim r As New RasterFile(ramp)
         RasterOperations.FocalStatistics(r, sOut, "Mean", "Square", 3).Close()
@@ -241,7 +232,7 @@ Public Class WatershedAndCalculatorTests
         Assert.Equal(1, p.PointStatistics(empty, sOut, ramp, "Square", 3, "P_"))
         Assert.Equal(1000098, p.PointStatistics(pts, sOut, Path.Combine(d, "none.tif"), "Square", 3, "P_"))
         Assert.Equal(1, p.PointStatistics(pts, pts, ramp, "Square", 3, "P_"))
-        Refused(Function() p.PointStatistics(pts, sOut, ramp, "Square", 3, "P_"), sOut)
+        Refused(p.PointStatistics(pts, sOut, ramp, "Square", 3, "P_"), sOut)
 
         Dim layerIn As OgrLayerInfo = OgrLayerInfo.Open(pts, String.Empty, False)
         Dim r As New RasterFile(ramp)

@@ -12,12 +12,6 @@ Public Class ZonalAndZToolsTests
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
     End Function
 
-    ''' <summary>The job refuses valid inputs behind the licence and writes nothing.</summary>
-    Private Shared Sub Refused(ByVal result As Integer, ByVal sOut As String)
-        Assert.Equal(1, result)
-        Assert.False(IO.File.Exists(sOut))
-    End Sub
-
     ''' <summary>
     ''' A 4 x 4 raster of 1..16 (cell 6 no-data) and three zones: the two left columns, the lower
     ''' right 2 x 2 cells, and one off the raster.
