@@ -48,11 +48,7 @@ Public Class CostAndFlowTests
     Private Sub AssertRasterJobRefused(ByVal job As Func(Of String, String, Integer), ByVal sIn As String, ByVal sDir As String)
         Dim sOut As String = IO.Path.Combine(sDir, "refused.tif")
         Assert.Equal(1000098, job(IO.Path.Combine(sDir, "none.tif"), sOut))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job(sIn, sOut))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job(sIn, sOut))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(job, sIn, sOut)
     End Sub
 
     <Fact>
@@ -67,11 +63,7 @@ Public Class CostAndFlowTests
         Assert.Equal(1, job.CostDistanceRaster(EmptyLayer(sDir), sOut, sCost))
         ' A least cost of 0 in the cost raster is refused (BandInfo.bxs).
         Assert.Equal(1, job.CostDistanceRaster(sSrc, sOut, sZero))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job.CostDistanceRaster(sSrc, sOut, sCost))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job.CostDistanceRaster(sSrc, sOut, sCost))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(Function(a, b) job.CostDistanceRaster(a, b, sCost), sSrc, sOut)
 
         Dim result As RasterFile = FlowTables.bfq(OgrLayerInfo.qb(sSrc, "", False), sOut, New RasterFile(sCost), Single.MaxValue)
         Assert.True(result.apx())
@@ -92,11 +84,7 @@ Public Class CostAndFlowTests
         Assert.Equal(1, job.CostAllocationRaster(IO.Path.Combine(sDir, "none.shp"), sOut, sCost, "ID"))
         Assert.Equal(1, job.CostAllocationRaster(sSrc, sOut, sCost, "NOFIELD"))
         Assert.Equal(1, job.CostAllocationRaster(EmptyLayer(sDir), sOut, sCost, "ID"))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job.CostAllocationRaster(sSrc, sOut, sCost, "ID"))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job.CostAllocationRaster(sSrc, sOut, sCost, "ID"))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(Function(a, b) job.CostAllocationRaster(a, b, sCost, "ID"), sSrc, sOut)
 
         Assert.True(FlowTables.bft(OgrLayerInfo.qb(sSrc, "ID", False), sOut, New RasterFile(sCost), Single.MaxValue).apx())
         ' From (0,0) the costs are as in CostDistanceRaster; from (2,3): row 0 44.1 34.1 24.1 20,

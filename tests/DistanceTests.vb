@@ -31,11 +31,7 @@ Public Class DistanceTests
         Dim sOut As String = IO.Path.Combine(sDir, "refused.tif")
         Assert.Equal(1, job(IO.Path.Combine(sDir, "none.shp"), sOut))
         Assert.Equal(1, job(EmptyLayer(sDir), sOut))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job(Sources(sDir), sOut))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job(Sources(sDir), sOut))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(job, Sources(sDir), sOut)
     End Sub
 
     ''' <summary>
@@ -47,11 +43,7 @@ Public Class DistanceTests
         Dim sGeo As String = TestData.MakeRaster(IO.Path.Combine(sDir, "geo.tif"), 3, 3, CurvatureDem, 0.001, 10, 50, ND, 4326)
         Assert.Equal(1000098, job(IO.Path.Combine(sDir, "none.tif"), sOut))
         Assert.Equal(1, job(sGeo, sOut))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job(sDem, sOut))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job(sDem, sOut))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(job, sDem, sOut)
     End Sub
 
     ''' <summary>

@@ -31,11 +31,7 @@ Public Class InterpolationTests
     Friend Shared Sub AssertChecksAndRefusal(ByVal job As Func(Of String, String, Integer), ByVal sIn As String, ByVal sEmpty As String, ByVal sOut As String)
         Assert.Equal(1, job(IO.Path.Combine(IO.Path.GetDirectoryName(sIn), "none.shp"), sOut))
         If sEmpty IsNot Nothing Then Assert.Equal(1, job(sEmpty, sOut))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job(sIn, sOut))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job(sIn, sOut))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(job, sIn, sOut)
     End Sub
 
     Private Shared Function Empty(ByVal sDir As String, ByVal geomType As OSGeo.OGR.wkbGeometryType, ByVal sField As String) As String

@@ -13,11 +13,7 @@ Public Class SurfaceRasterTests
         Dim sOut As String = IO.Path.Combine(dir, sOutName)
         Assert.Equal(1000098, job(IO.Path.Combine(dir, "missing.tif"), sOut))
         Assert.Equal(1, job(sGeo, sOut))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job(sIn, sOut))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job(sIn, sOut))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(job, sIn, sOut)
     End Sub
 
     Private Shared Function Metadata(ByVal sPath As String, ByVal sName As String) As String

@@ -20,11 +20,7 @@ Public Class TerrainTests
         Dim sIn As String = Plane(IO.Path.Combine(dir, "in.tif"), 1, 0)
         Dim sOut As String = IO.Path.Combine(dir, "out.tif")
         Assert.Equal(1000098, job(IO.Path.Combine(dir, "missing.tif"), sOut))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job(sIn, sOut))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job(sIn, sOut))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(job, sIn, sOut)
     End Sub
 
     <Fact>

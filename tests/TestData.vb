@@ -77,6 +77,17 @@ Public Module TestData
     End Sub
 
     ''' <summary>
+    ''' A job's last checks on valid input sIn: an existing output is refused (1); with it gone the
+    ''' licence refuses (1) and nothing is written.
+    ''' </summary>
+    Public Sub OutputThenLicenceRefused(ByVal job As Func(Of String, String, Integer), ByVal sIn As String, ByVal sOut As String)
+        IO.File.WriteAllText(sOut, "")
+        Assert.Equal(1, job(sIn, sOut))
+        IO.File.Delete(sOut)
+        Refused(job(sIn, sOut), sOut)
+    End Sub
+
+    ''' <summary>
     ''' A layer (shapefile unless the extension names another driver) of the WKT geometries, with
     ''' one Real field per name in fields, each feature taking its row of values.
     ''' </summary>

@@ -44,11 +44,7 @@ Public Class TinTests
         Assert.Equal(1, job.CreateTin(IO.Path.Combine(sDir, "none.shp"), sOut, "H", ""))
         Assert.Equal(1, job.CreateTin(sPts, sOut, "NOFIELD", ""))
         Assert.Equal(1, job.CreateTin(sEmpty, sOut, "H", ""))
-        IO.File.WriteAllText(sOut, "")
-        Assert.Equal(1, job.CreateTin(sPts, sOut, "H", ""))
-        IO.File.Delete(sOut)
-        Assert.Equal(1, job.CreateTin(sPts, sOut, "H", ""))
-        Assert.False(IO.File.Exists(sOut))
+        OutputThenLicenceRefused(Function(a, b) job.CreateTin(a, b, "H", ""), sPts, sOut)
 
         Assert.NotNull(TinOperations.CreateTin(OgrLayerInfo.Open(sPts, "H", False), sOut, "H", "", False))
         Dim tin As GridSettings = LoadTin(sOut)
