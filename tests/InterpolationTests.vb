@@ -3,17 +3,6 @@
 ''' contours to raster and IDW.
 ''' </summary>
 Public Class InterpolationTests
-    Private Const X0 As Double = 500000
-    Private Const Y0 As Double = 4000000
-
-    Private Shared Function Sq(ByVal x As Double, ByVal y As Double, ByVal size As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{2} {1},{2} {3},{0} {3},{0} {1}))", X0 + x, Y0 + y, X0 + x + size, Y0 + y + size)
-    End Function
-
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POINT ({0} {1})", X0 + x, Y0 + y)
-    End Function
-
     Private Shared Function Ln(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double) As String
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "LINESTRING ({0} {1},{2} {3})", X0 + x1, Y0 + y1, X0 + x2, Y0 + y2)
     End Function

@@ -2,14 +2,6 @@
 ''' Issue 8: density raster, constant / random / plane rasters, clipping rasters.
 ''' </summary>
 Public Class RasterCreationTests
-    Private Const X0 As Double = 500000
-    Private Const Y0 As Double = 4000000
-
-    ''' <summary>A rectangle polygon, its corners given relative to (X0, Y0).</summary>
-    Private Shared Function Box(ByVal ax As Double, ByVal ay As Double, ByVal bx As Double, ByVal by As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
-    End Function
-
     Private Shared Function Seq(ByVal n As Integer) As Double()
         Return Enumerable.Range(1, n).Select(Function(i) CDbl(i)).ToArray()
     End Function

@@ -9,6 +9,25 @@
 Public Module TestData
     Public Const Utm33 As Integer = 32633
 
+    ''' <summary>The top-left corner MakeRaster puts a raster at; the WKT helpers below count from it.</summary>
+    Public Const X0 As Double = 500000
+    Public Const Y0 As Double = 4000000
+
+    ''' <summary>A square polygon of side size from (X0 + x, Y0 + y), counterclockwise.</summary>
+    Public Function Sq(ByVal x As Double, ByVal y As Double, ByVal size As Double) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{2} {1},{2} {3},{0} {3},{0} {1}))", X0 + x, Y0 + y, X0 + x + size, Y0 + y + size)
+    End Function
+
+    ''' <summary>A rectangle polygon, its corners given relative to (X0, Y0), clockwise.</summary>
+    Public Function Box(ByVal ax As Double, ByVal ay As Double, ByVal bx As Double, ByVal by As Double) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
+    End Function
+
+    ''' <summary>The point (X0 + x, Y0 + y).</summary>
+    Public Function Pt(ByVal x As Double, ByVal y As Double) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POINT ({0} {1})", X0 + x, Y0 + y)
+    End Function
+
     ''' <summary>A new empty folder under the temp folder.</summary>
     Public Function NewFolder() As String
         Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "pvtest_" & Guid.NewGuid().ToString("N").Substring(0, 10))

@@ -2,21 +2,10 @@
 ''' Issue 6: TIN slope, aspect, volume, polygon volume and cut/fill, visibility (PrivoViaRun.3.vb).
 ''' </summary>
 Public Class TinAnalysisTests
-    Private Const X0 As Double = 500000
-    Private Const Y0 As Double = 4000000
-
     ''' <summary>A 20 m square rising to the east, z = x / 2.</summary>
     Private Shared Function Ramp(ByVal sDir As String) As String
         Return MakeTin(IO.Path.Combine(sDir, "ramp.tin"), {New Double() {X0, Y0, 0}, New Double() {X0 + 20, Y0, 10},
                        New Double() {X0 + 20, Y0 + 20, 10}, New Double() {X0, Y0 + 20, 0}})
-    End Function
-
-    Private Shared Function Sq(ByVal x As Double, ByVal y As Double, ByVal size As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{2} {1},{2} {3},{0} {3},{0} {1}))", X0 + x, Y0 + y, X0 + x + size, Y0 + y + size)
-    End Function
-
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POINT ({0} {1})", X0 + x, Y0 + y)
     End Function
 
     Private Shared Function Values(ByVal sPath As String, ByVal sField As String) As Double()

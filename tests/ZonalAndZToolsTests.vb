@@ -3,14 +3,7 @@
 ''' polyline Z characteristics, contour gaps.
 ''' </summary>
 Public Class ZonalAndZToolsTests
-    Private Const X0 As Double = 500000
-    Private Const Y0 As Double = 4000000
     Private Const Line3D As OSGeo.OGR.wkbGeometryType = OSGeo.OGR.wkbGeometryType.wkbLineString25D
-
-    ''' <summary>A rectangle polygon, its corners given relative to (X0, Y0).</summary>
-    Private Shared Function Box(ByVal ax As Double, ByVal ay As Double, ByVal bx As Double, ByVal by As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "POLYGON (({0} {1},{0} {3},{2} {3},{2} {1},{0} {1}))", X0 + ax, Y0 + ay, X0 + bx, Y0 + by)
-    End Function
 
     ''' <summary>
     ''' A 4 x 4 raster of 1..16 (cell 6 no-data) and three zones: the two left columns, the lower
