@@ -180,7 +180,7 @@ Module FlowLookup
   ''' <summary>
   ''' The cell index holding the point (x, y), or -1 off the grid.
   ''' </summary>
-  Private Function CellAt(ByVal raster As RasterFile, ByVal x As Double, ByVal y As Double) As Integer
+  Friend Function CellAt(ByVal raster As RasterFile, ByVal x As Double, ByVal y As Double) As Integer
     Dim gt As Double() = raster.GeoTransform
     Dim c As Integer = CInt(Math.Floor((x - gt(0)) / gt(1))), r As Integer = CInt(Math.Floor((y - gt(3)) / gt(5)))
     If c < 0 OrElse c >= raster.Width OrElse r < 0 OrElse r >= raster.Height Then Return -1

@@ -449,11 +449,9 @@ Namespace GeoData
         ''' top; NaN outside the raster and on no-data cells.
         ''' </summary>
         Friend Function TerrainCellValue(ByVal raster As RasterFile, ByVal values As Double(), ByVal x As Double, ByVal y As Double) As Double
-            Dim gt As Double() = raster.GeoTransform
-            Dim col As Integer = CInt(Math.Floor((x - gt(0)) / gt(1)))
-            Dim row As Integer = CInt(Math.Floor((y - gt(3)) / gt(5)))
-            If col < 0 OrElse row < 0 OrElse col >= raster.Width OrElse row >= raster.Height Then Return Double.NaN
-            Dim v As Double = values(row * raster.Width + col)
+            Dim i As Integer = FlowLookup.CellAt(raster, x, y)
+            If i < 0 Then Return Double.NaN
+            Dim v As Double = values(i)
             Dim nd As Double? = raster.NoData(1)
             If nd.HasValue AndAlso v = nd.Value Then Return Double.NaN
             Return v
