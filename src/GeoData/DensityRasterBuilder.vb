@@ -294,9 +294,7 @@ Namespace GeoData
                 Next
             Next
             centre.Dispose()
-            Dim sWkt As String = ""
-            If oPolygons.SpatialReference IsNot Nothing Then oPolygons.SpatialReference.ExportToWkt(sWkt)
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, sWkt, values, GridConstants.OutNoData)
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, oPolygons.Projection, values, GridConstants.OutNoData)
         End Function
 #End Region
 
