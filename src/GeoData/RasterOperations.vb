@@ -824,9 +824,7 @@ Namespace GeoData
             Dim w As Integer = raster.Width, h As Integer = raster.Height
             Dim values As Double() = raster.ReadValues(1)
             Dim nd As Double? = raster.NoData(1)
-            Dim gt As Double() = raster.GeoTransform
-            Dim ct As OSGeo.OSR.CoordinateTransformation = Nothing
-            CoordinateMatcher.IsSameReference(layerIn.Layer.GetSpatialRef(), raster.SpatialReference, ct)
+            Dim ct As OSGeo.OSR.CoordinateTransformation = ToRasterReference(layerIn, raster)
             Dim info As OgrLayerInfo = TinOperations.NewLayerLike(layerIn, sLayerOut, layerIn.Layer.GetGeomType())
             If info Is Nothing Then Return Nothing
             Dim names As String() = {"COUNT", "MIN", "MAX", "MEAN", "STD"}
@@ -837,11 +835,10 @@ Namespace GeoData
             Dim f As OSGeo.OGR.Feature = layerIn.Layer.GetNextFeature()
             While f IsNot Nothing
                 Dim o As OSGeo.OGR.Feature = DensityRasterBuilder.CopyFeature(f, info, f.GetGeometryRef())
-                Dim p As OSGeo.OGR.Geometry = f.GetGeometryRef().Clone()
-                If ct IsNot Nothing Then p.Transform(ct)
-                Dim c As Integer = CInt(Math.Floor((p.GetX(0) - gt(0)) / gt(1))), r As Integer = CInt(Math.Floor((p.GetY(0) - gt(3)) / gt(5)))
+                Dim p As OSGeo.OGR.Geometry = ZoneGeometry(f, ct)
+                Dim i As Integer = FlowLookup.CellAt(raster, p.GetX(0), p.GetY(0))
                 Dim found As New List(Of Double)
-                If c >= 0 AndAlso c < w AndAlso r >= 0 AndAlso r < h Then found = WindowValues(values, nd, w, h, c, r, sKernelType, iSize)
+                If i >= 0 Then found = WindowValues(values, nd, w, h, i Mod w, i \ w, sKernelType, iSize)
                 o.SetField(sPrefix + "COUNT", found.Count)
                 If found.Count > 0 Then
                     o.SetField(sPrefix + "MIN", Statistic(found, "Minimum"))
