@@ -223,12 +223,16 @@ Public Class TinProductTests
         Assert.Equal(4, back.Indices.Count \ 3)
         Assert.Equal(13.0, back.HeightAt(9, 5), 5)
         Assert.Contains("UTM zone 33N", back.Wkt)
-        ' Points are northing first; a clockwise face is turned; an invisible face (i="1") is left out.
+        ' Points are northing first; a clockwise face is turned; an invisible face (i="1") is left out;
+        ' only the first Surface is read, though the second reuses its point ids.
         Dim sHand As String = IO.Path.Combine(sDir, "hand.xml")
         IO.File.WriteAllText(sHand, "<LandXML xmlns=""http://www.landxml.org/schema/LandXML-1.2""><Surfaces><Surface name=""s""><Definition surfType=""TIN""><Pnts>" &
             "<P id=""a"">0 0 1</P><P id=""b"">0 10 2</P><P id=""c"">10 0 3</P><P id=""d"">10 10 4</P></Pnts>" &
-            "<Faces><F>a c b</F><F i=""1"">b c d</F></Faces></Definition></Surface></Surfaces></LandXML>")
+            "<Faces><F>a c b</F><F i=""1"">b c d</F></Faces></Definition></Surface>" &
+            "<Surface name=""t""><Definition surfType=""TIN""><Pnts><P id=""a"">0 0 100</P><P id=""b"">0 20 100</P><P id=""c"">20 0 100</P></Pnts>" &
+            "<Faces><F>a c b</F></Faces></Definition></Surface></Surfaces></LandXML>")
         Dim hand As GridSettings = LandXmlIO.LoadLandXMLFeature(sHand, IO.Path.Combine(sDir, "hand.tin"), False)
+        Assert.Equal(4, hand.Samples.Count)
         Assert.Equal(1, hand.Indices.Count \ 3)
         Assert.Equal(3.0, hand.HeightAt(0, 10), 5)
         Assert.True(TinOperations.SignedArea(hand, 0) > 0)

@@ -32,13 +32,14 @@ Namespace GeoData
                 tin.Wkt = cs(0).Attributes("ogcWktCode").Value
                 tin.SpatialReference = New OSGeo.OSR.SpatialReference(tin.Wkt)
             End If
+            Dim surface As Xml.XmlElement = If(CType(doc.GetElementsByTagName("Surface")(0), Xml.XmlElement), doc.DocumentElement)
             Dim ids As New Dictionary(Of String, Integer)
-            For Each p As Xml.XmlNode In doc.GetElementsByTagName("P")
+            For Each p As Xml.XmlNode In surface.GetElementsByTagName("P")
                 Dim v As String() = p.InnerText.Split(New Char() {" "c, CChar(vbTab), CChar(vbLf), CChar(vbCr)}, StringSplitOptions.RemoveEmptyEntries)
                 ids(p.Attributes("id").Value) = tin.Samples.Count
                 tin.Samples.Add(New Point(Double.Parse(v(1), inv), Double.Parse(v(0), inv), Single.Parse(v(2), inv), 0))
             Next
-            For Each f As Xml.XmlNode In doc.GetElementsByTagName("F")
+            For Each f As Xml.XmlNode In surface.GetElementsByTagName("F")
                 If bLimited AndAlso tin.Indices.Count \ 3 >= AppConstants._limitCount Then Exit For
                 If f.Attributes("i") IsNot Nothing AndAlso f.Attributes("i").Value = "1" Then Continue For
                 For Each sId As String In f.InnerText.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
