@@ -153,6 +153,10 @@ Public Class InterpolationTests
                 Assert.Equal(expected(i)(1), g.GetZ(i), 6)
             Next
         Next
+        ' A polygon keeps its ring, draped, with the crossing at (15, 15) added.
+        Dim sPoly As String = MakeLayer(IO.Path.Combine(sDir, "poly.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, {Box(5, 5, 25, 15)})
+        TinOperations.FeaturesTo3D(OgrLayerInfo.Open(sPoly, "", False), IO.Path.Combine(sDir, "poly3d.shp"), tin, False).DataSource.Dispose()
+        Assert.Equal({"POLYGON ((500005 4000005 5,500005 4000015 5,500015 4000015 15,500025 4000015 15,500025 4000005 5,500005 4000005 5))"}, ReadLayer(IO.Path.Combine(sDir, "poly3d.shp")))
     End Sub
 
     <Fact>

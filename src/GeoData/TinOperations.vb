@@ -840,14 +840,14 @@ Namespace GeoData
 
         ''' <summary>
         ''' The geometry rebuilt in 3D on the TIN, with the crossings of the edges given added to its
-        ''' segments.
+        ''' segments. A polygon's rings (which OGR types as line strings) are rebuilt as rings (bRing).
         ''' </summary>
-        Private Function Drape(ByVal g As OSGeo.OGR.Geometry, ByVal tin As GridSettings, ByVal edges As List(Of Integer())) As OSGeo.OGR.Geometry
+        Private Function Drape(ByVal g As OSGeo.OGR.Geometry, ByVal tin As GridSettings, ByVal edges As List(Of Integer()), Optional ByVal bRing As Boolean = False) As OSGeo.OGR.Geometry
             Dim flat As OSGeo.OGR.wkbGeometryType = CType(CInt(g.GetGeometryType()) And &H7FFFFFFF, OSGeo.OGR.wkbGeometryType)
-            Dim result As New OSGeo.OGR.Geometry(flat)
+            Dim result As New OSGeo.OGR.Geometry(If(bRing, OSGeo.OGR.wkbGeometryType.wkbLinearRing, flat))
             If g.GetGeometryCount() > 0 Then
                 For i As Integer = 0 To g.GetGeometryCount() - 1
-                    result.AddGeometry(Drape(g.GetGeometryRef(i), tin, edges))
+                    result.AddGeometry(Drape(g.GetGeometryRef(i), tin, edges, flat = OSGeo.OGR.wkbGeometryType.wkbPolygon))
                 Next
                 Return result
             End If
