@@ -80,7 +80,8 @@ Module AngleTables
   ''' D-infinity flow accumulation of an angle raster (radians counterclockwise from east, 0 to 2π;
   ''' no data or a negative angle gives no flow): the number of upstream cells draining to each
   ''' cell, itself not counted. A cell passes its accumulation plus 1 to the two neighbours bounding
-  ''' its angle's facet, each sharing in proportion to the angle's nearness to it; flow leaving the
+  ''' its angle's facet, each sharing in proportion to the angle's nearness to it (an angle within
+  ''' 1e-6 facets of a direction counts as on it); flow leaving the
   ''' grid or reaching a cell without data is lost. No data stays -9999.
   ''' </summary>
   Friend Function bjk(ByVal inRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
@@ -122,6 +123,9 @@ Module AngleTables
       If Not valid(i) Then Continue For
       If angles(i) >= 0 Then
         Dim f As Double = (angles(i) Mod (2 * Math.PI)) / facet
+        ' Float32 angles (as bji writes them) miss the eight directions by a hair; off by that, a
+        ' sliver would go to the next neighbour, which may lie uphill and close a cycle that stalls.
+        If Math.Abs(f - Math.Round(f)) < 0.000001 Then f = Math.Round(f)
         Dim k As Integer = Math.Min(CInt(Math.Floor(f)), 7)
         share(i, 1) = f - k : share(i, 0) = 1 - share(i, 1)
         rec(i, 0) = NeighbourCell(i, k, w, h)
