@@ -189,6 +189,11 @@ Public Class InterpolationTests
                 Next
             Next
         Next
+        ' Level 20 meets only the peak: no line of one place is written there.
+        Dim levels10 As List(Of Double) = Nothing
+        TinOperations.CreateContours(tin, IO.Path.Combine(sDir, "c10.shp"), 0, 10, False, 0).DataSource.Dispose()
+        ReadLayer(IO.Path.Combine(sDir, "c10.shp"), "CONTOUR", levels10)
+        Assert.Equal(New Double() {10}, levels10.ToArray())
     End Sub
 
     <Fact>

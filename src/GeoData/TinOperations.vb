@@ -933,7 +933,8 @@ Namespace GeoData
 
         ''' <summary>
         ''' The contour lines at dLevel as lists of points {x, y}; a closed line ends with the same
-        ''' point object it starts with. A node at the level counts as above it.
+        ''' point object it starts with. A node at the level counts as above it; a peak just at the
+        ''' level gives a line of one place only, which is left out.
         ''' </summary>
         Private Function ContourLines(ByVal tin As GridSettings, ByVal dLevel As Double) As List(Of List(Of Double()))
             ' The crossing on each edge is made once, keyed by the edge, so that the two triangles of
@@ -982,7 +983,7 @@ Namespace GeoData
                         End If
                         cur = nextKey
                     Loop
-                    If line.Count > 1 Then lines.Add(line)
+                    If line.Any(Function(p) p(0) <> line(0)(0) OrElse p(1) <> line(0)(1)) Then lines.Add(line)
                 Next
             Next
             Return lines
