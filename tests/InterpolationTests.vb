@@ -123,6 +123,13 @@ Public Class InterpolationTests
             Assert.Equal(cases(i).Item3(0), values(0), 6)
             Assert.Equal(cases(i).Item3(1), values(1), 6)
         Next
+        ' Power 0 gives the plain mean of the vertices: a closed ring of 10 counts its first vertex
+        ' once, so three 10s and two 40s give 22.
+        Dim sLines As String = MakeLayer(IO.Path.Combine(sDir, "ring.shp"), OSGeo.OGR.wkbGeometryType.wkbLineString,
+                                         {String.Format(Globalization.CultureInfo.InvariantCulture, "LINESTRING ({0} {1},{2} {1},{0} {3},{0} {1})", X0, Y0, X0 + 10, Y0 + 10), Ln(30, 0, 30, 10)},
+                                         {"z"}, {New Double() {10}, New Double() {40}})
+        DensityRasterBuilder.InterpolateIdw(OgrLayerInfo.Open(sLines, "z", False), IO.Path.Combine(sDir, "ring.tif"), 100, 0, 0, 0).Close()
+        Assert.Equal(22.0, ReadRaster(IO.Path.Combine(sDir, "ring.tif"))(0), 6)
     End Sub
 
     <Fact>

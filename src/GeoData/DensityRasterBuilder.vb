@@ -109,10 +109,14 @@ Namespace GeoData
             For Each v As Tuple(Of OSGeo.OGR.Geometry, Double) In ReadGeometries(oFC)
                 Dim segs As New List(Of Double())
                 AddSegments(v.Item1, v.Item2, segs)
+                Dim start As Double() = Nothing
                 For Each s As Double() In segs
+                    If start Is Nothing Then start = s
                     pts.Add(New Double() {s(0), s(1), s(4)})
-                    ' A segment's end is the next one's start, so only the last end is added.
-                    If s(5) = 1 Then pts.Add(New Double() {s(2), s(3), s(4)})
+                    ' A segment's end is the next one's start, so only the last end is added, and
+                    ' not when it closes a ring on the part's first vertex.
+                    If s(5) = 1 AndAlso (s(2) <> start(0) OrElse s(3) <> start(1)) Then pts.Add(New Double() {s(2), s(3), s(4)})
+                    If s(5) = 1 Then start = Nothing
                 Next
             Next
             Dim values(iCols * iRows - 1) As Double
