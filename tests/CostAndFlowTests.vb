@@ -136,7 +136,7 @@ Public Class CostAndFlowTests
         Assert.Equal(1, job.CostPathRaster(sSrc, sDst, sCost, sOut, "ID", "ID"))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim result As OgrLayerInfo = FlowTables.bfw(OgrLayerInfo.qb(sSrc, "ID", False), OgrLayerInfo.qb(sDst, "ID", False), New RasterFile(sCost), sOut)
+        Dim result As OgrLayerInfo = FlowTables.bfw(OgrLayerInfo.qb(sSrc, "ID", False), OgrLayerInfo.qb(sDst, "ID", False), New RasterFile(sCost), sOut, Single.MaxValue)
         result.Layer.Dispose()
         result.DataSource.Dispose()
         Dim costs As List(Of Double) = Nothing
@@ -149,6 +149,10 @@ Public Class CostAndFlowTests
         Assert.Equal(1.0, ids(0))
         TestData.ReadLayer(sOut, "DestID", ids)
         Assert.Equal(5.0, ids(0))
+        ' A cutoff of 40 leaves that destination (cost 44.14) without a line.
+        Dim sCut As String = IO.Path.Combine(sDir, "cut.shp")
+        FlowTables.bfw(OgrLayerInfo.qb(sSrc, "ID", False), OgrLayerInfo.qb(sDst, "ID", False), New RasterFile(sCost), sCut, 40).DataSource.Dispose()
+        Assert.Empty(TestData.ReadLayer(sCut))
     End Sub
 
     <Fact>

@@ -126,14 +126,14 @@ Module FlowTables
   ''' source feature it is reached from at least cost (as in bfq) to its cell of least accumulated
   ''' cost, as a line through the cell centres, from source to destination. The new line layer at
   ''' sOutLayer (held open) has the fields SourceID and DestID (the values of the fields the layers
-  ''' were opened with) and Cost; destinations not reached get no line.
+  ''' were opened with) and Cost; destinations not reached or beyond dCutoff get no line.
   ''' </summary>
-  Friend Function bfw(ByVal sources As OgrLayerInfo, ByVal dests As OgrLayerInfo, ByVal costRaster As RasterFile, ByVal sOutLayer As String) As OgrLayerInfo
+  Friend Function bfw(ByVal sources As OgrLayerInfo, ByVal dests As OgrLayerInfo, ByVal costRaster As RasterFile, ByVal sOutLayer As String, ByVal dCutoff As Double) As OgrLayerInfo
       Dim w As Integer = costRaster.Width
       Dim gt As Double() = costRaster.GeoTransform
       Dim owner As Integer() = Nothing
       Dim back As Integer() = Nothing
-      Dim acc As Double() = FeatureCost(sources, costRaster, 0, owner, back)
+      Dim acc As Double() = FeatureCost(sources, costRaster, dCutoff, owner, back)
       Dim destCells As Integer() = EuclideanTools.SourceCells(dests, gt, w, costRaster.Height)
       Dim destIds As List(Of Double) = EuclideanTools.FeatureValues(dests, dests.FieldName)
       Dim sourceIds As List(Of Double) = EuclideanTools.FeatureValues(sources, sources.FieldName)

@@ -428,7 +428,7 @@ Partial Public Class PrivoViaRun
                 Dim sLogMsg As String = ResourceLoader.hu(47202)
                 Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                 'Run cost path operation on source, destination and cost raster layers
-                Dim ReturnLayer As OgrLayerInfo = FlowTables.bfw(VectorDS1, VectorDS2, RasterDS1, sOutLayer)
+                Dim ReturnLayer As OgrLayerInfo = FlowTables.bfw(VectorDS1, VectorDS2, RasterDS1, sOutLayer, dCutoff)
                 ' Success is decided only by bfw returning a layer; a Nothing result returns 1.
                 If (Not ReturnLayer Is Nothing) Then
                     ' The layer belongs to its data source, so it is released first. Closing the
