@@ -215,6 +215,11 @@ Public Class ZonalAndZToolsTests
                       "LINESTRING (0 50 300,10 50 300,10 60 300,0 60 300,0 51 300,0 50 300)", "LINESTRING (30 0 100,40 0 100)"},
                      ReadLayer(sOut, "ELEV", elev))
         Assert.Equal({100.0, 200.0, 300.0, 100.0}, elev)
+        ' Two halves of a ring touching at both ends join into a ring closed once.
+        Dim sRing As String = MakeLayer(IO.Path.Combine(sDir, "ring.shp"), Line3D, {"LINESTRING Z (0 0 5,10 0 5,10 10 5)", "LINESTRING Z (10 10 5,0 10 5,0 0 5)"},
+                                        {"ELEV"}, {({5.0}), ({5.0})})
+        DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.ReturnLayerParams(sRing, "", False), IO.Path.Combine(sDir, "ring_out.shp"), "ELEV", 1).DataSource.Dispose()
+        Assert.Equal({"LINESTRING (10 10 5,10 0 5,0 0 5,0 10 5,10 10 5)"}, ReadLayer(IO.Path.Combine(sDir, "ring_out.shp")))
         Assert.Null(DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.ReturnLayerParams(sIn, "", False), IO.Path.Combine(sDir, "x.shp"), "NOPE", 2))
     End Sub
 End Class

@@ -687,7 +687,8 @@ Namespace GeoData
                 Next
                 If a < 0 Then Exit Do
                 If a = b Then
-                    lines(a).Add(lines(a)(0))
+                    ' Ends that already coincide close the line without another vertex.
+                    If dBest > 0 Then lines(a).Add(lines(a)(0))
                     closed(a) = True
                 Else
                     If endA = 0 Then lines(a).Reverse()
