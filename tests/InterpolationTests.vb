@@ -37,6 +37,9 @@ Public Class InterpolationTests
         Dim job As New PelmeVik.PrivoViaRun()
         AssertChecksAndRefusal(Function(i, o) job.FeaturesToRaster(i, o, 10, "val", "pri"), sIn, Empty(sDir, OSGeo.OGR.wkbGeometryType.wkbPolygon, "val"), IO.Path.Combine(sDir, "job.tif"))
         Assert.Equal(1, job.FeaturesToRaster(sIn, IO.Path.Combine(sDir, "job.tif"), 10, "nofield"))
+        ' A reference dataset that can't be opened, or lies 1 km off the input, stops the job.
+        Assert.Equal(1, job.FeaturesToRaster(sIn, IO.Path.Combine(sDir, "job.tif"), 10, "val", "", False, IO.Path.Combine(sDir, "none.tif")))
+        Assert.Equal(1, job.FeaturesToRaster(sIn, IO.Path.Combine(sDir, "job.tif"), 10, "val", "", False, MakeRaster(IO.Path.Combine(sDir, "far.tif"), 1, 1, {0}, 10, 501000)))
         Dim n As Double = GridConstants.OutNoData
         Dim byPriority As Double() = {n, 7, 7, 5, 7, 7, 5, 5, n}
         Dim byOrder As Double() = {n, 7, 7, 5, 5, 7, 5, 5, n}

@@ -470,7 +470,7 @@ Partial Public Class PrivoViaRun
                             'Error message
                             sMsg = ResourceLoader.LoadText(20380) & Win32Helper.GetErrorDetails()
                             Win32Helper.ShowMessage(sMsg, sRunName, False)
-                            Return 0
+                            Return 1
                         Else
                             'Project
                             oRD = oCR.Bounds.Transform(oCT)
@@ -482,7 +482,7 @@ Partial Public Class PrivoViaRun
                     'Error message
                     sMsg = ResourceLoader.LoadText(51719) & Win32Helper.GetErrorDetails()
                     Win32Helper.ShowMessage(sMsg, sRunName, False)
-                    Return 0
+                    Return 1
                 End If
                 ' Nothing here means the input extent and the reference extent don't overlap. A
                 ' raster over that extent would hold no input feature, so the run stops before
@@ -491,7 +491,7 @@ Partial Public Class PrivoViaRun
                 If oTestRD Is Nothing Then
                     sMsg = ResourceLoader.LoadText(51804) & Win32Helper.GetErrorDetails()
                     Win32Helper.ShowMessage(sMsg, sRunName, False)
-                    Return 0
+                    Return 1
                 End If
             End If
 
