@@ -38,6 +38,9 @@ Public Class GeometryTests
         Assert.Equal(10.24, ln.SquaredDistanceTo(P(5, 1)), 12)
         Assert.Equal(25.0, ln.SquaredDistanceTo(P(7, 9)))
         Assert.Equal(0.0, ln.SquaredDistanceTo(P(4, 5)))
+        ' Past either end the closest point is that end.
+        Assert.Equal(P(4, 5), ln.ClosestPoint(P(7, 9)))
+        Assert.Equal(P(1, 1), ln.ClosestPoint(P(-2, -3)))
 
         ' (1,5) lies counterclockwise of the direction of travel, (5,1) clockwise.
         Assert.Equal(ModeFlags.[End], ln.Locate(P(4, 5)))
@@ -183,6 +186,9 @@ Public Class GeometryTests
         Assert.Equal(4, cmp.FindIndex(list, P(1, 9)))
         Assert.Equal(0, cmp.FindIndex(list, P(-1, -5)))
         Assert.Equal(0, cmp.FindIndex(New List(Of PointD) From {P(7, 7)}, P(0, 0)))
+        ' A Y gap under the slack of 2 * Epsilon doesn't end the search: (1,0) is 0.1 away.
+        cmp.Epsilon = 1
+        Assert.Equal(1, cmp.FindIndex(New List(Of PointD) From {P(0, 0), P(1, 0), P(2, 0), P(3, 0)}, P(0.9, 0)))
     End Sub
 
     <Fact>

@@ -179,6 +179,9 @@ Namespace PelmeVik.TGeometry
             End If
 
             Dim t As Double = ((pt.X - x0) * dx + (pt.Y - y0) * dy) / (dx * dx + dy * dy)
+            ' As in SquaredDistanceTo: above 1 it snaps to End, at or below 0 it keeps Start.
+            If t > 1 Then Return [End]
+            If t <= 0 Then Return Start
 
             Return New PointD(x0 + t * dx, y0 + t * dy)
         End Function

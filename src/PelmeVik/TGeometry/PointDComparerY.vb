@@ -124,7 +124,8 @@ Friend Class PointDComparerY
                 Else
                     dp = list(i) - p
 
-                    Dim dy As Double = Math.Abs(dp.Y) - deltaY
+                    ' A Y gap under the slack counts as 0.
+                    Dim dy As Double = Math.Max(0, Math.Abs(dp.Y) - deltaY)
                     ' With the list sorted by Y, points further on in this direction are at least
                     ' as far in Y. Once the Y gap alone exceeds the best distance, this direction
                     ' stops.
@@ -154,7 +155,7 @@ Friend Class PointDComparerY
                 Else
                     dp = list(i) - p
 
-                    Dim dy As Double = Math.Abs(dp.Y) - deltaY
+                    Dim dy As Double = Math.Max(0, Math.Abs(dp.Y) - deltaY)
                     If dy * dy - deltaY > nearestLengthSquared Then
                         nextDown = False
                     Else
