@@ -19,9 +19,7 @@ Namespace OSGeo
         <DllImport(L)> Function GDALSetMetadataItem(h As IntPtr, name As String, value As String, domain As String) As Integer : End Function
         <DllImport(L)> Function GDALGetMetadataItem(h As IntPtr, name As String, domain As String) As IntPtr : End Function
         <DllImport(L)> Function GDALGetDriverByName(name As String) As IntPtr : End Function
-        <DllImport(L)> Function GDALGetDataTypeSizeBits(dt As Integer) As Integer : End Function
         <DllImport(L)> Function GDALCreate(drv As IntPtr, path As String, x As Integer, y As Integer, bands As Integer, dt As Integer, opts As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Function GDALCreateCopy(drv As IntPtr, path As String, src As IntPtr, strict As Integer, opts As IntPtr, progress As IntPtr, progressData As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function GDALDeleteDataset(drv As IntPtr, path As String) As Integer : End Function
         <DllImport(L)> Function GDALGetDriverShortName(drv As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function GDALGetRasterXSize(ds As IntPtr) As Integer : End Function
@@ -37,13 +35,9 @@ Namespace OSGeo
         <DllImport(L)> Function GDALGetDescription(obj As IntPtr) As IntPtr : End Function
         <DllImport(L)> Sub GDALClose(ds As IntPtr) : End Sub
         <DllImport(L)> Function GDALGetRasterDataType(b As IntPtr) As Integer : End Function
-        <DllImport(L)> Function GDALGetRasterBandXSize(b As IntPtr) As Integer : End Function
-        <DllImport(L)> Function GDALGetRasterBandYSize(b As IntPtr) As Integer : End Function
         <DllImport(L)> Function GDALGetRasterNoDataValue(b As IntPtr, ByRef ok As Integer) As Double : End Function
         <DllImport(L)> Function GDALSetRasterNoDataValue(b As IntPtr, v As Double) As Integer : End Function
-        <DllImport(L)> Function GDALDeleteRasterNoDataValue(b As IntPtr) As Integer : End Function
         <DllImport(L)> Function GDALGetRasterMinimum(b As IntPtr, ByRef ok As Integer) As Double : End Function
-        <DllImport(L)> Function GDALGetRasterMaximum(b As IntPtr, ByRef ok As Integer) As Double : End Function
         <DllImport(L)> Function GDALComputeRasterMinMax(b As IntPtr, approxOk As Integer, <[In], Out> minMax As Double()) As Integer : End Function
         <DllImport(L)> Function GDALGetMetadata(obj As IntPtr, domain As String) As IntPtr : End Function
         <DllImport(L)> Function GDALRasterIO(b As IntPtr, rw As Integer, xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buf As IntPtr, bufX As Integer, bufY As Integer, dt As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer : End Function
@@ -63,22 +57,18 @@ Namespace OSGeo
         <DllImport(L)> Sub OGRRegisterAll() : End Sub
         <DllImport(L)> Function OGROpen(path As String, update As Integer, drvOut As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGRGetDriverByName(name As String) As IntPtr : End Function
-        <DllImport(L)> Function OGRGeometryTypeToName(t As Integer) As IntPtr : End Function
         <DllImport(L)> Function OGR_Dr_CreateDataSource(drv As IntPtr, path As String, opts As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_Dr_DeleteDataSource(drv As IntPtr, path As String) As Integer : End Function
         <DllImport(L)> Function OGR_Dr_GetName(drv As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_DS_GetLayerCount(ds As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_DS_GetLayer(ds As IntPtr, i As Integer) As IntPtr : End Function
-        <DllImport(L)> Function OGR_DS_GetLayerByName(ds As IntPtr, name As String) As IntPtr : End Function
         <DllImport(L)> Function OGR_DS_CreateLayer(ds As IntPtr, name As String, srs As IntPtr, t As Integer, opts As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Function OGR_DS_DeleteLayer(ds As IntPtr, i As Integer) As Integer : End Function
         <DllImport(L)> Function OGR_DS_GetName(ds As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_DS_SyncToDisk(ds As IntPtr) As Integer : End Function
         <DllImport(L)> Sub OGR_DS_Destroy(ds As IntPtr) : End Sub
         <DllImport(L)> Function OGR_L_GetFeatureCount(l As IntPtr, force As Integer) As Long : End Function
         <DllImport(L)> Sub OGR_L_ResetReading(l As IntPtr) : End Sub
         <DllImport(L)> Function OGR_L_GetNextFeature(l As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Function OGR_L_GetFeature(l As IntPtr, fid As Long) As IntPtr : End Function
         <DllImport(L)> Function OGR_L_GetLayerDefn(l As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_L_GetSpatialRef(l As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_L_GetGeomType(l As IntPtr) As Integer : End Function
@@ -87,9 +77,6 @@ Namespace OSGeo
         <DllImport(L)> Function OGR_L_CreateField(l As IntPtr, fld As IntPtr, approxOk As Integer) As Integer : End Function
         <DllImport(L)> Function OGR_L_CreateFeature(l As IntPtr, f As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_L_SetFeature(l As IntPtr, f As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OGR_L_DeleteFeature(l As IntPtr, fid As Long) As Integer : End Function
-        <DllImport(L)> Sub OGR_L_SetSpatialFilter(l As IntPtr, g As IntPtr) : End Sub
-        <DllImport(L)> Function OGR_L_SetAttributeFilter(l As IntPtr, query As String) As Integer : End Function
         <DllImport(L)> Function OGR_L_SyncToDisk(l As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_F_Create(defn As IntPtr) As IntPtr : End Function
         <DllImport(L)> Sub OGR_F_Destroy(f As IntPtr) : End Sub
@@ -97,16 +84,12 @@ Namespace OSGeo
         <DllImport(L)> Function OGR_F_SetFrom(f As IntPtr, src As IntPtr, forgiving As Integer) As Integer : End Function
         <DllImport(L)> Function OGR_F_GetGeometryRef(f As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_F_SetGeometry(f As IntPtr, g As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OGR_F_SetGeometryDirectly(f As IntPtr, g As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_F_GetFID(f As IntPtr) As Long : End Function
-        <DllImport(L)> Function OGR_F_SetFID(f As IntPtr, fid As Long) As Integer : End Function
         <DllImport(L)> Function OGR_F_GetFieldCount(f As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_F_GetFieldIndex(f As IntPtr, name As String) As Integer : End Function
-        <DllImport(L)> Function OGR_F_GetFieldDefnRef(f As IntPtr, i As Integer) As IntPtr : End Function
         <DllImport(L)> Function OGR_F_IsFieldSet(f As IntPtr, i As Integer) As Integer : End Function
         <DllImport(L)> Function OGR_F_GetFieldAsDouble(f As IntPtr, i As Integer) As Double : End Function
         <DllImport(L)> Function OGR_F_GetFieldAsInteger(f As IntPtr, i As Integer) As Integer : End Function
-        <DllImport(L)> Function OGR_F_GetFieldAsInteger64(f As IntPtr, i As Integer) As Long : End Function
         <DllImport(L)> Function OGR_F_GetFieldAsString(f As IntPtr, i As Integer) As IntPtr : End Function
         <DllImport(L)> Sub OGR_F_SetFieldDouble(f As IntPtr, i As Integer, v As Double) : End Sub
         <DllImport(L)> Sub OGR_F_SetFieldInteger(f As IntPtr, i As Integer, v As Integer) : End Sub
@@ -138,15 +121,11 @@ Namespace OSGeo
         <DllImport(L)> Function OGR_G_GetX(g As IntPtr, i As Integer) As Double : End Function
         <DllImport(L)> Function OGR_G_GetY(g As IntPtr, i As Integer) As Double : End Function
         <DllImport(L)> Function OGR_G_GetZ(g As IntPtr, i As Integer) As Double : End Function
-        <DllImport(L)> Sub OGR_G_GetPoint(g As IntPtr, i As Integer, ByRef x As Double, ByRef y As Double, ByRef z As Double) : End Sub
         <DllImport(L)> Function OGR_G_AddGeometry(g As IntPtr, other As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OGR_G_AddGeometryDirectly(g As IntPtr, other As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_GetGeometryCount(g As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_GetGeometryRef(g As IntPtr, i As Integer) As IntPtr : End Function
         <DllImport(L)> Function OGR_G_GetGeometryType(g As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_GetCoordinateDimension(g As IntPtr) As Integer : End Function
-        <DllImport(L)> Sub OGR_G_Set3D(g As IntPtr, is3D As Integer) : End Sub
-        <DllImport(L)> Sub OGR_G_FlattenTo2D(g As IntPtr) : End Sub
         <DllImport(L)> Function OGR_G_Clone(g As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_G_Contains(a As IntPtr, b As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_Intersects(a As IntPtr, b As IntPtr) As Integer : End Function
@@ -158,41 +137,26 @@ Namespace OSGeo
         <DllImport(L)> Function OGR_G_Difference(a As IntPtr, b As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OGR_G_Buffer(g As IntPtr, dist As Double, quadSegs As Integer) As IntPtr : End Function
         <DllImport(L)> Function OGR_G_Centroid(g As IntPtr, pointOut As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OGR_G_PointOnSurface(g As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Function OGR_G_Boundary(g As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Function OGR_G_ConvexHull(g As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Function OGR_G_Simplify(g As IntPtr, tol As Double) As IntPtr : End Function
         <DllImport(L)> Function OGR_G_Area(g As IntPtr) As Double : End Function
         <DllImport(L)> Function OGR_G_Length(g As IntPtr) As Double : End Function
         <DllImport(L)> Function OGR_G_Distance(a As IntPtr, b As IntPtr) As Double : End Function
         <DllImport(L)> Function OGR_G_IsEmpty(g As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_IsValid(g As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_Transform(g As IntPtr, ct As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OGR_G_TransformTo(g As IntPtr, srs As IntPtr) As Integer : End Function
         <DllImport(L)> Function OGR_G_ExportToWkt(g As IntPtr, ByRef wkt As IntPtr) As Integer : End Function
         <DllImport(L)> Sub OGR_G_GetEnvelope(g As IntPtr, <[In], Out> env As Double()) : End Sub
-        <DllImport(L)> Sub OGR_G_CloseRings(g As IntPtr) : End Sub
-        <DllImport(L)> Sub OGR_G_Segmentize(g As IntPtr, maxLength As Double) : End Sub
-        <DllImport(L)> Function OGR_G_GetSpatialReference(g As IntPtr) As IntPtr : End Function
-        <DllImport(L)> Sub OGR_G_AssignSpatialReference(g As IntPtr, srs As IntPtr) : End Sub
 
         ' --- OSR ---
         <DllImport(L)> Function OSRNewSpatialReference(wkt As String) As IntPtr : End Function
         <DllImport(L)> Sub OSRSetAxisMappingStrategy(srs As IntPtr, strategy As Integer) : End Sub
         <DllImport(L)> Function OSRImportFromEPSG(srs As IntPtr, code As Integer) As Integer : End Function
-        <DllImport(L)> Function OSRImportFromWkt(srs As IntPtr, ByRef wkt As IntPtr) As Integer : End Function
         <DllImport(L)> Function OSRImportFromProj4(srs As IntPtr, proj4 As String) As Integer : End Function
         <DllImport(L)> Function OSRExportToWkt(srs As IntPtr, ByRef wkt As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OSRExportToProj4(srs As IntPtr, ByRef proj4 As IntPtr) As Integer : End Function
         <DllImport(L)> Function OSRIsGeographic(srs As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OSRIsProjected(srs As IntPtr) As Integer : End Function
         <DllImport(L)> Function OSRIsSame(a As IntPtr, b As IntPtr) As Integer : End Function
         <DllImport(L)> Function OSRMorphFromESRI(srs As IntPtr) As Integer : End Function
-        <DllImport(L)> Function OSRMorphToESRI(srs As IntPtr) As Integer : End Function
         <DllImport(L)> Function OSRClone(srs As IntPtr) As IntPtr : End Function
         <DllImport(L)> Function OSRGetLinearUnits(srs As IntPtr, ByRef name As IntPtr) As Double : End Function
-        <DllImport(L)> Function OSRGetAttrValue(srs As IntPtr, name As String, child As Integer) As IntPtr : End Function
-        <DllImport(L)> Function OSRSetWellKnownGeogCS(srs As IntPtr, name As String) As Integer : End Function
         <DllImport(L)> Function OSRValidate(srs As IntPtr) As Integer : End Function
         <DllImport(L)> Sub OSRRelease(srs As IntPtr) : End Sub
         <DllImport(L)> Function OCTNewCoordinateTransformation(src As IntPtr, dst As IntPtr) As IntPtr : End Function
@@ -315,10 +279,6 @@ Namespace OSGeo.GDAL
             Return LastError()
         End Function
 
-        Public Shared Function GetDataTypeSize(dt As DataType) As Integer
-            Return GDALGetDataTypeSizeBits(dt)
-        End Function
-
         ' GDALPolygonize: polygons of connected cells of one (integer) value into outLayer's field iPixValField.
         Public Shared Function Polygonize(srcBand As Band, maskBand As Band, outLayer As OGR.Layer, iPixValField As Integer, options As String()) As Integer
             Dim opts = ToCsl(options)
@@ -406,16 +366,6 @@ Namespace OSGeo.GDAL
             End Try
         End Function
 
-        Public Function CreateCopy(path As String, src As Dataset, strict As Integer, options As String()) As Dataset
-            Dim opts = ToCsl(options)
-            Try
-                Dim h = GDALCreateCopy(Handle, path, src.Handle, strict, opts, IntPtr.Zero, IntPtr.Zero)
-                Return If(h = IntPtr.Zero, Nothing, New Dataset(h))
-            Finally
-                FreeCsl(opts)
-            End Try
-        End Function
-
         Public Function Delete(path As String) As Integer
             Return GDALDeleteDataset(Handle, path)
         End Function
@@ -473,10 +423,6 @@ Namespace OSGeo.GDAL
             Return PtrToStr(GDALGetProjectionRef(Handle))
         End Function
 
-        Public Function GetProjection() As String
-            Return PtrToStr(GDALGetProjectionRef(Handle))
-        End Function
-
         Public Function SetProjection(wkt As String) As Integer
             Return GDALSetProjection(Handle, wkt)
         End Function
@@ -514,18 +460,6 @@ Namespace OSGeo.GDAL
             End Get
         End Property
 
-        Public ReadOnly Property XSize As Integer
-            Get
-                Return GDALGetRasterBandXSize(Handle)
-            End Get
-        End Property
-
-        Public ReadOnly Property YSize As Integer
-            Get
-                Return GDALGetRasterBandYSize(Handle)
-            End Get
-        End Property
-
         Public Sub GetNoDataValue(ByRef val As Double, ByRef hasval As Integer)
             val = GDALGetRasterNoDataValue(Handle, hasval)
         End Sub
@@ -534,16 +468,8 @@ Namespace OSGeo.GDAL
             Return GDALSetRasterNoDataValue(Handle, d)
         End Function
 
-        Public Function DeleteNoDataValue() As Integer
-            Return GDALDeleteRasterNoDataValue(Handle)
-        End Function
-
         Public Sub GetMinimum(ByRef val As Double, ByRef hasval As Integer)
             val = GDALGetRasterMinimum(Handle, hasval)
-        End Sub
-
-        Public Sub GetMaximum(ByRef val As Double, ByRef hasval As Integer)
-            val = GDALGetRasterMaximum(Handle, hasval)
         End Sub
 
         Public Sub ComputeRasterMinMax(argout As Double(), approxOk As Integer)
@@ -591,29 +517,10 @@ Namespace OSGeo.GDAL
             Return IO(GF_Read, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Float32, pixelSpace, lineSpace)
         End Function
 
-        Public Function ReadRaster(xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Integer(), bufXSize As Integer, bufYSize As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer
-            Return IO(GF_Read, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Int32, pixelSpace, lineSpace)
-        End Function
-
-        Public Function ReadRaster(xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Byte(), bufXSize As Integer, bufYSize As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer
-            Return IO(GF_Read, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Byte, pixelSpace, lineSpace)
-        End Function
-
         Public Function WriteRaster(xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Double(), bufXSize As Integer, bufYSize As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer
             Return IO(GF_Write, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Float64, pixelSpace, lineSpace)
         End Function
 
-        Public Function WriteRaster(xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Single(), bufXSize As Integer, bufYSize As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer
-            Return IO(GF_Write, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Float32, pixelSpace, lineSpace)
-        End Function
-
-        Public Function WriteRaster(xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Integer(), bufXSize As Integer, bufYSize As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer
-            Return IO(GF_Write, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Int32, pixelSpace, lineSpace)
-        End Function
-
-        Public Function WriteRaster(xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buffer As Byte(), bufXSize As Integer, bufYSize As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer
-            Return IO(GF_Write, xOff, yOff, xSize, ySize, buffer, bufXSize, bufYSize, DataType.GDT_Byte, pixelSpace, lineSpace)
-        End Function
     End Class
 End Namespace
 
@@ -675,10 +582,6 @@ Namespace OSGeo.OGR
             Return If(h = IntPtr.Zero, Nothing, New Driver(h))
         End Function
 
-        Public Shared Function GeometryTypeToName(t As wkbGeometryType) As String
-            Return PtrToStr(OGRGeometryTypeToName(t))
-        End Function
-
         ' Nothing when the WKT cannot be parsed.
         Public Shared Function CreateGeometryFromWkt(ByRef wkt As String, srs As OSR.SpatialReference) As Geometry
             Dim buf = Marshal.StringToHGlobalAnsi(wkt)
@@ -736,10 +639,6 @@ Namespace OSGeo.OGR
             Return Layer.Wrap(OGR_DS_GetLayer(Handle, i))
         End Function
 
-        Public Function GetLayerByName(name As String) As Layer
-            Return Layer.Wrap(OGR_DS_GetLayerByName(Handle, name))
-        End Function
-
         Public Function CreateLayer(name As String, srs As OSR.SpatialReference, geomType As wkbGeometryType, options As String()) As Layer
             Dim opts = ToCsl(options)
             Try
@@ -747,10 +646,6 @@ Namespace OSGeo.OGR
             Finally
                 FreeCsl(opts)
             End Try
-        End Function
-
-        Public Function DeleteLayer(i As Integer) As Integer
-            Return OGR_DS_DeleteLayer(Handle, i)
         End Function
 
         Public Function GetName() As String
@@ -791,10 +686,6 @@ Namespace OSGeo.OGR
             Return Feature.Wrap(OGR_L_GetNextFeature(Handle))
         End Function
 
-        Public Function GetFeature(fid As Long) As Feature
-            Return Feature.Wrap(OGR_L_GetFeature(Handle, fid))
-        End Function
-
         Public Function GetLayerDefn() As FeatureDefn
             Dim h = OGR_L_GetLayerDefn(Handle)
             Return If(h = IntPtr.Zero, Nothing, New FeatureDefn(h))
@@ -829,18 +720,6 @@ Namespace OSGeo.OGR
 
         Public Function SetFeature(f As Feature) As Integer
             Return OGR_L_SetFeature(Handle, f.Handle)
-        End Function
-
-        Public Function DeleteFeature(fid As Long) As Integer
-            Return OGR_L_DeleteFeature(Handle, fid)
-        End Function
-
-        Public Sub SetSpatialFilter(g As Geometry)
-            OGR_L_SetSpatialFilter(Handle, If(g Is Nothing, IntPtr.Zero, g.Handle))
-        End Sub
-
-        Public Function SetAttributeFilter(s As String) As Integer
-            Return OGR_L_SetAttributeFilter(Handle, s)
         End Function
 
         Public Function SyncToDisk() As Integer
@@ -895,18 +774,8 @@ Namespace OSGeo.OGR
             Return OGR_F_SetGeometry(Handle, If(g Is Nothing, IntPtr.Zero, g.Handle))
         End Function
 
-        Public Function SetGeometryDirectly(g As Geometry) As Integer
-            If g Is Nothing Then Return OGR_F_SetGeometryDirectly(Handle, IntPtr.Zero)
-            g.Owned = False
-            Return OGR_F_SetGeometryDirectly(Handle, g.Handle)
-        End Function
-
         Public Function GetFID() As Long
             Return OGR_F_GetFID(Handle)
-        End Function
-
-        Public Function SetFID(fid As Long) As Integer
-            Return OGR_F_SetFID(Handle, fid)
         End Function
 
         Public Function GetFieldCount() As Integer
@@ -915,11 +784,6 @@ Namespace OSGeo.OGR
 
         Public Function GetFieldIndex(name As String) As Integer
             Return OGR_F_GetFieldIndex(Handle, name)
-        End Function
-
-        Public Function GetFieldDefnRef(i As Integer) As FieldDefn
-            Dim h = OGR_F_GetFieldDefnRef(Handle, i)
-            Return If(h = IntPtr.Zero, Nothing, New FieldDefn(h, False))
         End Function
 
         Public Function IsFieldSet(i As Integer) As Boolean
@@ -940,14 +804,6 @@ Namespace OSGeo.OGR
 
         Public Function GetFieldAsInteger(name As String) As Integer
             Return OGR_F_GetFieldAsInteger(Handle, Index(name))
-        End Function
-
-        Public Function GetFieldAsInteger64(i As Integer) As Long
-            Return OGR_F_GetFieldAsInteger64(Handle, i)
-        End Function
-
-        Public Function GetFieldAsInteger64(name As String) As Long
-            Return OGR_F_GetFieldAsInteger64(Handle, Index(name))
         End Function
 
         Public Function GetFieldAsString(i As Integer) As String
@@ -1054,10 +910,6 @@ Namespace OSGeo.OGR
             Return PtrToStr(OGR_Fld_GetNameRef(Handle))
         End Function
 
-        Public Function GetNameRef() As String
-            Return PtrToStr(OGR_Fld_GetNameRef(Handle))
-        End Function
-
         Public Function GetFieldType() As FieldType
             Return CType(OGR_Fld_GetType(Handle), FieldType)
         End Function
@@ -1146,18 +998,8 @@ Namespace OSGeo.OGR
             Return OGR_G_GetZ(Handle, i)
         End Function
 
-        Public Sub GetPoint(i As Integer, argout As Double())
-            OGR_G_GetPoint(Handle, i, argout(0), argout(1), argout(2))
-        End Sub
-
         Public Function AddGeometry(g As Geometry) As Integer
             Return OGR_G_AddGeometry(Handle, H(g))
-        End Function
-
-        Public Function AddGeometryDirectly(g As Geometry) As Integer
-            Dim err = OGR_G_AddGeometryDirectly(Handle, H(g))
-            If g IsNot Nothing Then g.Owned = False ' GDAL now owns it (or has freed it on error)
-            Return err
         End Function
 
         Public Function GetGeometryCount() As Integer
@@ -1176,14 +1018,6 @@ Namespace OSGeo.OGR
         Public Function GetCoordinateDimension() As Integer
             Return OGR_G_GetCoordinateDimension(Handle)
         End Function
-
-        Public Sub Set3D(b As Integer)
-            OGR_G_Set3D(Handle, b)
-        End Sub
-
-        Public Sub FlattenTo2D()
-            OGR_G_FlattenTo2D(Handle)
-        End Sub
 
         Public Function Clone() As Geometry
             Return Result(OGR_G_Clone(Handle))
@@ -1234,27 +1068,7 @@ Namespace OSGeo.OGR
             Return Result(pt)
         End Function
 
-        Public Function PointOnSurface() As Geometry
-            Return Result(OGR_G_PointOnSurface(Handle))
-        End Function
-
-        Public Function Boundary() As Geometry
-            Return Result(OGR_G_Boundary(Handle))
-        End Function
-
-        Public Function ConvexHull() As Geometry
-            Return Result(OGR_G_ConvexHull(Handle))
-        End Function
-
-        Public Function Simplify(tol As Double) As Geometry
-            Return Result(OGR_G_Simplify(Handle, tol))
-        End Function
-
         Public Function Area() As Double
-            Return OGR_G_Area(Handle)
-        End Function
-
-        Public Function GetArea() As Double
             Return OGR_G_Area(Handle)
         End Function
 
@@ -1278,10 +1092,6 @@ Namespace OSGeo.OGR
             Return OGR_G_Transform(Handle, If(ct Is Nothing, IntPtr.Zero, ct.Handle))
         End Function
 
-        Public Function TransformTo(srs As OSR.SpatialReference) As Integer
-            Return OGR_G_TransformTo(Handle, If(srs Is Nothing, IntPtr.Zero, srs.Handle))
-        End Function
-
         Public Function ExportToWkt(ByRef argout As String) As Integer
             Dim p As IntPtr
             Dim err = OGR_G_ExportToWkt(Handle, p)
@@ -1293,23 +1103,6 @@ Namespace OSGeo.OGR
             Dim e(3) As Double
             OGR_G_GetEnvelope(Handle, e)
             env.SetFrom(e)
-        End Sub
-
-        Public Sub CloseRings()
-            OGR_G_CloseRings(Handle)
-        End Sub
-
-        Public Sub Segmentize(maxLen As Double)
-            OGR_G_Segmentize(Handle, maxLen)
-        End Sub
-
-        ' A clone of the geometry's SRS, or Nothing.
-        Public Function GetSpatialReference() As OSR.SpatialReference
-            Return OSR.SpatialReference.CloneOf(OGR_G_GetSpatialReference(Handle))
-        End Function
-
-        Public Sub AssignSpatialReference(srs As OSR.SpatialReference)
-            OGR_G_AssignSpatialReference(Handle, If(srs Is Nothing, IntPtr.Zero, srs.Handle))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -1360,16 +1153,6 @@ Namespace OSGeo.OSR
             Return Imported(OSRImportFromEPSG(Handle, code))
         End Function
 
-        Public Function ImportFromWkt(ByRef wkt As String) As Integer
-            Dim buf = Marshal.StringToHGlobalAnsi(wkt)
-            Dim cursor = buf ' GDAL advances the char* it is given
-            Try
-                Return Imported(OSRImportFromWkt(Handle, cursor))
-            Finally
-                Marshal.FreeHGlobal(buf)
-            End Try
-        End Function
-
         Public Function ImportFromProj4(s As String) As Integer
             Return Imported(OSRImportFromProj4(Handle, s))
         End Function
@@ -1381,19 +1164,8 @@ Namespace OSGeo.OSR
             Return err
         End Function
 
-        Public Function ExportToProj4(ByRef argout As String) As Integer
-            Dim p As IntPtr
-            Dim err = OSRExportToProj4(Handle, p)
-            argout = TakeStr(p)
-            Return err
-        End Function
-
         Public Function IsGeographic() As Integer
             Return OSRIsGeographic(Handle)
-        End Function
-
-        Public Function IsProjected() As Integer
-            Return OSRIsProjected(Handle)
         End Function
 
         Public Function IsSame(other As SpatialReference) As Integer
@@ -1404,10 +1176,6 @@ Namespace OSGeo.OSR
             Return OSRMorphFromESRI(Handle)
         End Function
 
-        Public Function MorphToESRI() As Integer
-            Return OSRMorphToESRI(Handle)
-        End Function
-
         Public Function Clone() As SpatialReference
             Return CloneOf(Handle)
         End Function
@@ -1415,20 +1183,6 @@ Namespace OSGeo.OSR
         Public Function GetLinearUnits() As Double
             Dim name As IntPtr
             Return OSRGetLinearUnits(Handle, name)
-        End Function
-
-        Public Function GetLinearUnitsName() As String
-            Dim name As IntPtr
-            OSRGetLinearUnits(Handle, name)
-            Return PtrToStr(name)
-        End Function
-
-        Public Function GetAttrValue(name As String, child As Integer) As String
-            Return PtrToStr(OSRGetAttrValue(Handle, name, child))
-        End Function
-
-        Public Function SetWellKnownGeogCS(name As String) As Integer
-            Return Imported(OSRSetWellKnownGeogCS(Handle, name))
         End Function
 
         Public Function Validate() As Integer
