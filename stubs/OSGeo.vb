@@ -38,6 +38,7 @@ Namespace OSGeo
         <DllImport(L)> Function GDALGetRasterNoDataValue(b As IntPtr, ByRef ok As Integer) As Double : End Function
         <DllImport(L)> Function GDALSetRasterNoDataValue(b As IntPtr, v As Double) As Integer : End Function
         <DllImport(L)> Function GDALGetRasterMinimum(b As IntPtr, ByRef ok As Integer) As Double : End Function
+        <DllImport(L)> Function GDALGetRasterMaximum(b As IntPtr, ByRef ok As Integer) As Double : End Function
         <DllImport(L)> Function GDALComputeRasterMinMax(b As IntPtr, approxOk As Integer, <[In], Out> minMax As Double()) As Integer : End Function
         <DllImport(L)> Function GDALGetMetadata(obj As IntPtr, domain As String) As IntPtr : End Function
         <DllImport(L)> Function GDALRasterIO(b As IntPtr, rw As Integer, xOff As Integer, yOff As Integer, xSize As Integer, ySize As Integer, buf As IntPtr, bufX As Integer, bufY As Integer, dt As Integer, pixelSpace As Integer, lineSpace As Integer) As Integer : End Function
@@ -470,6 +471,10 @@ Namespace OSGeo.GDAL
 
         Public Sub GetMinimum(ByRef val As Double, ByRef hasval As Integer)
             val = GDALGetRasterMinimum(Handle, hasval)
+        End Sub
+
+        Public Sub GetMaximum(ByRef val As Double, ByRef hasval As Integer)
+            val = GDALGetRasterMaximum(Handle, hasval)
         End Sub
 
         Public Sub ComputeRasterMinMax(argout As Double(), approxOk As Integer)

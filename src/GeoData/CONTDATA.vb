@@ -1,7 +1,7 @@
 Namespace GeoData
 ''' <summary>
-''' Wraps a GDAL band with its data type, no-data value, minimum and a metadata flag, read once at
-''' construction.
+''' Wraps a GDAL band with its data type, no-data value, minimum, maximum and a metadata flag, read
+''' once at construction.
 ''' </summary>
 Friend Class BandInfo
     Protected _band As OSGeo.GDAL.Band
@@ -9,7 +9,7 @@ Friend Class BandInfo
     Protected _noDataValue As Double
     Protected _noDataFlag As Integer
     Protected _minimumValue As Double
-    Protected _secondMinimum As Double
+    Protected _maximumValue As Double
     Protected _hasMetadataFlag As Boolean
 
 #Region "Constructors, Initialization and Destructors"
@@ -29,8 +29,8 @@ Friend Class BandInfo
             ' hasMinimum is not kept. When it is 0, _minimumValue does not come from stored band
             ' statistics.
             _band.GetMinimum(_minimumValue, hasMinimum)
-            Dim hasSecondMinimum As Integer
-            _band.GetMinimum(_secondMinimum, hasSecondMinimum)
+            Dim hasMaximum As Integer
+            _band.GetMaximum(_maximumValue, hasMaximum)
             ' Sets the flag when any entry of the metadata domain equals the resource string
             ' exactly. The loop does not stop at the first match.
             Dim mMetadata As String() = _band.GetMetadata(ResourceLoader.GetString(11749))
@@ -49,7 +49,7 @@ Friend Class BandInfo
 
     ''' <summary>
     ''' Writes nodata to the band itself as well as to this object. _noDataFlag stays 0 here, and
-    ''' the minimums and metadata flag are not read.
+    ''' the minimum, maximum and metadata flag are not read.
     ''' </summary>
     Friend Sub New(ByRef dataset As OSGeo.GDAL.Band, ByVal nodata As Double)
         _hasMetadataFlag = False
@@ -106,12 +106,12 @@ Friend Class BandInfo
         End Set
     End Property
 
-    Friend Property SecondMinimum() As Double
+    Friend Property MaximumValue() As Double
         Get
-            Return _secondMinimum
+            Return _maximumValue
         End Get
         Set(ByVal value As Double)
-            _secondMinimum = value
+            _maximumValue = value
         End Set
     End Property
 
