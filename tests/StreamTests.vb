@@ -10,6 +10,11 @@ Public Class StreamTests
     ''' <summary>Streams: the two top corners, the centre, the south and the south-east cell.</summary>
     Private Shared ReadOnly StreamValues As Double() = {1, 0, 1, 0, 1, 0, 0, 1, 1}
 
+    ''' <summary>Direction codes on the same cells as the tests' grids, one row further north.</summary>
+    Private Shared Function Shifted(ByVal d As String) As String
+        Return TestData.MakeRaster(Path.Combine(d, "shifted.tif"), 3, 3, DirCodes, top:=TestData.Y0 + 10)
+    End Function
+
     <Fact>
     Public Sub FlowAccumulationDinfSplitsFlowBetweenTheTwoFacetNeighbours()
         Dim d As String = TestData.NewFolder()
@@ -21,7 +26,8 @@ Public Class StreamTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.FlowAccumulationDinf(Path.Combine(d, "none.tif"), sOut))
         Assert.Equal(1, p.FlowAccumulationDinf(angles, existing))
-        Assert.Equal(1, p.FlowAccumulationDinf(angles, sOut, 0, coarse))
+        StopsBeforeLicence(Function() p.FlowAccumulationDinf(angles, sOut, 0, coarse))
+        StopsBeforeLicence(Function() p.FlowAccumulationDinf(angles, sOut, 0, Shifted(d)))
         Refused(p.FlowAccumulationDinf(angles, sOut), sOut)
 
         Dim r As New RasterFile(angles)
@@ -110,7 +116,8 @@ Public Class StreamTests
         Dim sOut As String = Path.Combine(d, "order.tif")
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.StrahlerStreamOrder(Path.Combine(d, "none.tif"), dirs, sOut))
-        Assert.Equal(1, p.StrahlerStreamOrder(streams, coarse, sOut))
+        StopsBeforeLicence(Function() p.StrahlerStreamOrder(streams, coarse, sOut))
+        StopsBeforeLicence(Function() p.StrahlerStreamOrder(streams, Shifted(d), sOut))
         Assert.Equal(1, p.StrahlerStreamOrder(streams, dirs, dirs))
         Refused(p.StrahlerStreamOrder(streams, dirs, sOut), sOut)
 
@@ -143,7 +150,8 @@ Public Class StreamTests
         Dim sOut As String = Path.Combine(d, "link.tif")
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.StreamLink(streams, Path.Combine(d, "none.tif"), sOut))
-        Assert.Equal(1, p.StreamLink(streams, coarse, sOut))
+        StopsBeforeLicence(Function() p.StreamLink(streams, coarse, sOut))
+        StopsBeforeLicence(Function() p.StreamLink(streams, Shifted(d), sOut))
         Assert.Equal(1, p.StreamLink(streams, dirs, streams))
         Refused(p.StreamLink(streams, dirs, sOut), sOut)
 
@@ -162,6 +170,7 @@ Public Class StreamTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1000098, p.StreamRasterToFeatures(Path.Combine(d, "none.tif"), dirs, sOut))
         Assert.Equal(1, p.StreamRasterToFeatures(streams, dirs, Path.Combine(d, "exists.shp")))
+        StopsBeforeLicence(Function() p.StreamRasterToFeatures(streams, Shifted(d), sOut))
         Refused(p.StreamRasterToFeatures(streams, dirs, sOut, sNodes), sOut)
         Assert.False(File.Exists(sNodes))
 

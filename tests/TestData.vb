@@ -96,6 +96,22 @@ Public Module TestData
     End Sub
 
     ''' <summary>
+    ''' The job refuses at its own checks (1), before the licence, whose refusal would print
+    ''' NoLicenseMessage.
+    ''' </summary>
+    Public Sub StopsBeforeLicence(ByVal job As Func(Of Integer))
+        Dim was As IO.TextWriter = Console.Out
+        Dim printed As New IO.StringWriter()
+        Console.SetOut(printed)
+        Try
+            Assert.Equal(1, job())
+        Finally
+            Console.SetOut(was)
+        End Try
+        Assert.DoesNotContain(AppConstants.NoLicenseMessage, printed.ToString())
+    End Sub
+
+    ''' <summary>
     ''' A job's last checks on valid input sIn: an existing output is refused (1); with it gone the
     ''' licence refuses (1) and nothing is written.
     ''' </summary>

@@ -81,13 +81,13 @@ Namespace GeoData
 
             _dataset.GetGeoTransform(_geoTransform)
 
-            _originX = _geoTransform(1)
-            _originY = _geoTransform(0)
+            _originX = _geoTransform(0)
+            _originY = _geoTransform(3)
 
-            _rotation = _geoTransform(3)
+            _rotation = _geoTransform(2)
 
-            _pixelWidth = _originY + _width * _originX
-            _pixelHeight = _rotation - _height * _originX
+            _pixelWidth = _geoTransform(1)
+            _pixelHeight = _geoTransform(5)
 
             _bands = New List(Of BandInfo)
             ' GDAL band numbers start at 1, hence i + 1.

@@ -57,7 +57,8 @@ Partial Public Class PrivoViaRun
                     Win32Helper.brm(sRoutine, sFunc, False)
                     Return 1
                 End If
-                If Not (inRaster.OriginX = d8Raster.OriginX) Then
+                If Not (inRaster.OriginX = d8Raster.OriginX AndAlso inRaster.OriginY = d8Raster.OriginY AndAlso
+                        inRaster.PixelWidth = d8Raster.PixelWidth AndAlso inRaster.PixelHeight = d8Raster.PixelHeight) Then
                     Dim sRoutine As String
                     sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
                     Win32Helper.brm(sRoutine, sFunc, False)
@@ -409,7 +410,8 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            If Not (inStreamRaster.OriginX = inDirRaster.OriginX) Then
+            If Not (inStreamRaster.OriginX = inDirRaster.OriginX AndAlso inStreamRaster.OriginY = inDirRaster.OriginY AndAlso
+                    inStreamRaster.PixelWidth = inDirRaster.PixelWidth AndAlso inStreamRaster.PixelHeight = inDirRaster.PixelHeight) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -541,7 +543,8 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            If Not (inStreamRaster.OriginX = inDirRaster.OriginX) Then
+            If Not (inStreamRaster.OriginX = inDirRaster.OriginX AndAlso inStreamRaster.OriginY = inDirRaster.OriginY AndAlso
+                    inStreamRaster.PixelWidth = inDirRaster.PixelWidth AndAlso inStreamRaster.PixelHeight = inDirRaster.PixelHeight) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -670,7 +673,8 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            If Not (inStreamRaster.OriginX = inDirRaster.OriginX) Then
+            If Not (inStreamRaster.OriginX = inDirRaster.OriginX AndAlso inStreamRaster.OriginY = inDirRaster.OriginY AndAlso
+                    inStreamRaster.PixelWidth = inDirRaster.PixelWidth AndAlso inStreamRaster.PixelHeight = inDirRaster.PixelHeight) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
