@@ -57,6 +57,8 @@ Public Class RasterCreationTests
         Assert.Equal(1, p.CreateConstantRaster(sRef, "Byte", 7, 10, False, "", X0, X0 + 35, Y0, Y0 + 20))
         Refused(p.CreateConstantRaster(sOut, "Byte", 7, 10, False, "", X0, X0 + 35, Y0, Y0 + 20), sOut)
         Refused(p.CreateConstantRaster(sOut, "Float64", -1.5, 5, True, sRef), sOut)
+        ' No rectangle (four zeros) stops the job.
+        StopsBeforeLicence(Function() p.CreateConstantRaster(sOut, "Byte", 7, 10, False))
 
         RasterOperations.CreateConstantRaster(sOut, 10, 7, "Byte", New BoundingBox(X0, X0 + 35, Y0, Y0 + 20), "").Close()
         Dim oOut As New RasterFile(sOut)
@@ -86,6 +88,8 @@ Public Class RasterCreationTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1, p.CreateRandomRaster(sExisting, 3, 5, 1, False, "", X0, X0 + 10, Y0, Y0 + 10))
         Refused(p.CreateRandomRaster(sOut, 3, 5, 1, False, "", X0, X0 + 10, Y0, Y0 + 10), sOut)
+        ' Reference mode with no reference dataset stops the job.
+        StopsBeforeLicence(Function() p.CreateRandomRaster(sOut, 3, 5, 1, True))
 
         Dim oOut As RasterFile = RasterOperations.CreateRandomRaster(sOut, 1, 3, 5, New BoundingBox(X0, X0 + 10, Y0, Y0 + 10), "")
         Assert.Equal(OSGeo.GDAL.DataType.GDT_Int32, oOut.DataType)
@@ -107,6 +111,8 @@ Public Class RasterCreationTests
         Dim p As New PelmeVik.PrivoViaRun()
         Assert.Equal(1, p.CreateRasterPlane(sExisting, 10, X0 + 15, Y0 + 15, 100, 45, 90, False, "", X0, X0 + 40, Y0, Y0 + 30))
         Refused(p.CreateRasterPlane(sOut, 10, X0 + 15, Y0 + 15, 100, 45, 90, False, "", X0, X0 + 40, Y0, Y0 + 30), sOut)
+        ' An inverted rectangle stops the job.
+        StopsBeforeLicence(Function() p.CreateRasterPlane(sOut, 10, X0 + 15, Y0 + 15, 100, 45, 90, False, "", X0 + 40, X0, Y0, Y0 + 30))
 
         RasterOperations.CreatePlaneRaster(sOut, 10, X0 + 15, Y0 + 15, 100, 45, 90, oExtent, "").Close()
         Dim w, h As Integer

@@ -201,6 +201,7 @@ Namespace PelmeVik
                     Else
                         sInError = ResourceLoader.GetString(52305) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
+                        Return 1
                     End If
                 Else
                     ' Four zeros mean no rectangle was given, so a rectangle whose coordinates are
@@ -208,12 +209,14 @@ Namespace PelmeVik
                     If envXmin = 0 And envXmax = 0 And envYmin = 0 And envYmax = 0 Then
                         sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
+                        Return 1
                     Else
                         ' Each axis needs max strictly greater than min. For example, xmin 100 and
                         ' xmax 100 fails, while xmin 100 and xmax 100.5 passes.
                         If envXmax <= envXmin Or envYmax <= envYmin Then
                             sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
                             Call Win32Helper.LogMessage(sInError, sProcName, False)
+                            Return 1
                         Else
                             ' BoundingBox takes xmin, xmax, ymin, ymax in that order, not the
                             ' lower corner followed by the upper corner.
@@ -334,15 +337,18 @@ Namespace PelmeVik
                     Else
                         sInError = ResourceLoader.GetString(52305) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
+                        Return 1
                     End If
                 Else
                     If envXmin = 0 And envXmax = 0 And envYmin = 0 And envYmax = 0 Then
                         sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
+                        Return 1
                     Else
                         If envXmax <= envXmin Or envYmax <= envYmin Then
                             sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
                             Call Win32Helper.LogMessage(sInError, sProcName, False)
+                            Return 1
                         Else
                             oExtent = New BoundingBox(envXmin, envXmax, envYmin, envYmax)
                             If sExtentDataset <> String.Empty Then
@@ -459,15 +465,18 @@ Namespace PelmeVik
                     Else
                         sInError = ResourceLoader.GetString(52305) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
+                        Return 1
                     End If
                 Else
                     If envXmin = 0 And envXmax = 0 And envYmin = 0 And envYmax = 0 Then
                         sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
+                        Return 1
                     Else
                         If envXmax <= envXmin Or envYmax <= envYmin Then
                             sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
                             Call Win32Helper.LogMessage(sInError, sProcName, False)
+                            Return 1
                         Else
                             oExtent = New BoundingBox(envXmin, envXmax, envYmin, envYmax)
                             If sExtentDataset <> String.Empty Then
@@ -640,8 +649,8 @@ Namespace PelmeVik
                         End If
                     End If
                 Else
-                    ' The rectangle rules match the create jobs, but here a missing or inverted
-                    ' rectangle ends the job with 1.
+                    ' The rectangle rules match the create jobs: a missing or inverted rectangle
+                    ' ends the job with 1.
                     If envXmin = 0 And envXmax = 0 And envYmin = 0 And envYmax = 0 Then
                         Dim sInError As String
                         sInError = ResourceLoader.GetString(52378) & Win32Helper.GetErrorDetail()
