@@ -29,6 +29,9 @@ Public Class TerrainTests
         Dim sFile As String = IO.Path.Combine(dir, "reclass.txt")
         IO.File.WriteAllText(sFile, "# low high new" & vbLf & "1 2 10" & vbLf & "3 : 30" & vbLf)
         CheckRefusals(dir, Function(a, b) _run.ReclassifyRaster(a, b, sFile, True))
+        ' A reclass file that is missing or can't be read stops the job.
+        IO.File.WriteAllText(IO.Path.Combine(dir, "bad.txt"), "1 2 3 4" & vbLf)
+        StopsBeforeLicence(Function() _run.ReclassifyRaster(IO.Path.Combine(dir, "in.tif"), IO.Path.Combine(dir, "out.tif"), IO.Path.Combine(dir, "bad.txt"), True))
 
         Dim sIn As String = TestData.MakeRaster(IO.Path.Combine(dir, "r.tif"), 3, 2, New Double() {1, 2, 3, 4, 5, -9999})
         Dim bins As New IntervalCollection(New RasterFile(sIn).Bands(0).dXCellSize)

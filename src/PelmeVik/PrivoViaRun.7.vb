@@ -19,8 +19,8 @@ Partial Public Class PrivoViaRun
    ''' <summary>
    ''' Reclassifies sRasterIn into the new raster sRasterOut using the ranges in sReclassFile. It
    ''' returns 0 on success, 1 on any refused or failed step, and 1000098 when an exception is
-   ''' caught. The input is checked first, then the output name, then the licence, then the output
-   ''' path, so a run that cannot succeed stops before any licence prompt.
+   ''' caught. The input is checked first, then the output name, the reclass file, the licence and
+   ''' the output path, so a run that cannot succeed stops before any licence prompt.
    ''' </summary>
    Public Function ReclassifyRaster(
                               ByVal sRasterIn As String,
@@ -76,6 +76,11 @@ Partial Public Class PrivoViaRun
          Dim oBinObject As New IntervalCollection(xCellSize)
 
          Dim bResult As Boolean = oBinObject.ReadReclassFile(sReclassFile)
+         If Not bResult Then
+            sFailureNotes = "Failed to read reclass file, " & Win32Helper.SysCrLf()
+            Call Win32Helper.EchoMsgtoCaller(sFailureNotes, sFunctionName, False)
+            Return 1
+         End If
 
          '---------------------------------------------------------------------
          'Check the license
