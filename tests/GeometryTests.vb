@@ -242,6 +242,11 @@ Public Class GeometryTests
         ' B's lower end lies before A's start, its upper end within the tolerance of A's end.
         r = LineIntersection.ComputeWithTolerance(P(0, 0), P(0, 4), P(0, -2), P(0, 4.0000001), 0.001)
         Assert.Equal(New LineIntersection(P(0, 4.0000001), ModeFlags.AtEnd, ModeFlags.AtEnd, ProcessingMode.Coincided), r)
+        ' A wholly inside B: A's lower end is shared, with either call.
+        r = LineIntersection.Compute(P(1, 0), P(2, 0), P(0, 0), P(4, 0))
+        Assert.Equal(New LineIntersection(P(1, 0), ModeFlags.AtStart, ModeFlags.Between, ProcessingMode.Coincided), r)
+        r = LineIntersection.ComputeWithTolerance(P(2, 0), P(1, 0), P(0, 0), P(4, 0), 0.001)
+        Assert.Equal(New LineIntersection(P(1, 0), ModeFlags.AtEnd, ModeFlags.Between, ProcessingMode.Coincided), r)
 
         ' On one line but apart: coincided, no point, no contact.
         r = LineIntersection.Compute(P(0, 0), P(1, 0), P(2, 0), P(3, 0))

@@ -140,6 +140,18 @@ Friend Structure LineIntersection
                     Return New LineIntersection(b1, r2, ModeFlags.AtStart, ProcessingMode.Coincided)
                 End If
             End If
+            ' Neither end of B lies on A, so A may lie wholly inside B: then A's lower end is shared.
+            If PointDComparerY.CompareYThenX(a1, a2) < 0 Then
+                r2 = LocateContact(b1, b2, a1)
+                If HasContact(r2) Then
+                    Return New LineIntersection(a1, ModeFlags.AtStart, r2, ProcessingMode.Coincided)
+                End If
+            Else
+                r2 = LocateContact(b1, b2, a2)
+                If HasContact(r2) Then
+                    Return New LineIntersection(a2, ModeFlags.AtEnd, r2, ProcessingMode.Coincided)
+                End If
+            End If
             Return New LineIntersection(ProcessingMode.Coincided)
 
         ElseIf Math.Abs(dc1) <= 1e-10 Then
@@ -279,6 +291,18 @@ Friend Structure LineIntersection
                 r2 = LocateContactWithTolerance(a1, a2, b1, tolerance)
                 If HasContact(r2) Then
                     Return New LineIntersection(b1, r2, ModeFlags.AtStart, ProcessingMode.Coincided)
+                End If
+            End If
+            ' Neither end of B lies on A, so A may lie wholly inside B: then A's lower end is shared.
+            If PointDComparerY.CompareYThenX(a1, a2) < 0 Then
+                r2 = LocateContactWithTolerance(b1, b2, a1, tolerance)
+                If HasContact(r2) Then
+                    Return New LineIntersection(a1, ModeFlags.AtStart, r2, ProcessingMode.Coincided)
+                End If
+            Else
+                r2 = LocateContactWithTolerance(b1, b2, a2, tolerance)
+                If HasContact(r2) Then
+                    Return New LineIntersection(a2, ModeFlags.AtEnd, r2, ProcessingMode.Coincided)
                 End If
             End If
             Return New LineIntersection(ProcessingMode.Coincided)

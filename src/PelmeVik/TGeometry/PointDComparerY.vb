@@ -69,11 +69,12 @@ Friend Class PointDComparerY
     ''' <summary>
     ''' Expects the list sorted by ascending Y. Returns the index of the point nearest to p by
     ''' Euclidean distance, and an exact match returns at once. A single-element list returns 0
-    ''' without comparing.
+    ''' without comparing; an empty list or none returns -1 after a message.
     ''' </summary>
     Public Function FindIndex(list As IList(Of PointD), p As PointD) As Integer Implements IPointComparer.FindIndex
         If list Is Nothing OrElse list.Count = 0 Then
             Win32Helper.ShowMessage("Empty fail.", "", False)
+            Return -1
         End If
 
         Dim lastIndex As Integer = list.Count - 1
