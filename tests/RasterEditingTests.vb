@@ -166,8 +166,8 @@ Public Class RasterEditingTests
         Dim refLayer As LayerInfo = LayerInfo.recFromName(sRef)
         Dim job As New PelmeVik.PrivoViaRun()
         Assert.Equal(1, job.ProjectRaster(sIn, Taken(sDir), sRef))
-        ' A missing reference has no bounds to read: the exception path.
-        Assert.Equal(1000098, job.ProjectRaster(sIn, IO.Path.Combine(sDir, "out.tif"), IO.Path.Combine(sDir, "none.shp")))
+        ' A missing reference has no bounds to read: the job stops with 1.
+        Assert.Equal(1, job.ProjectRaster(sIn, IO.Path.Combine(sDir, "out.tif"), IO.Path.Combine(sDir, "none.shp")))
         Assert.Equal(1, job.ProjectRaster(sIn, IO.Path.Combine(sDir, "out.tif"), sRef))
         Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "out.tif")))
 

@@ -29,12 +29,14 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim VectorDS1 As OgrLayerInfo = Nothing
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Verify input vector datasources are valid
-            Dim VectorDS1 As OgrLayerInfo = OgrLayerInfo.qb(sInFeatureName, "", False)
+            VectorDS1 = OgrLayerInfo.qb(sInFeatureName, "", False)
             If (VectorDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -52,7 +54,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Verify cost raster parameters
-            Dim RasterDS1 As New RasterFile(sCostRasterName)
+            RasterDS1 = New RasterFile(sCostRasterName)
             ' Only the first band of the cost raster is checked. A zero or negative value stops
             ' the tool before the output or the licence is looked at.
             Dim interval As Double = CDbl(RasterDS1.Bands(0).bxs)
@@ -164,10 +166,12 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If VectorDS1 IsNot Nothing Then VectorDS1.DataSource.Dispose()
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             ' Finally runs on every Return above, so the elapsed time is printed for refused and
-            ' failed runs too. The OGR and raster objects opened here are not disposed in this
-            ' method, and a collection makes them eligible for finalization sooner.
+            ' failed runs too. The inputs opened here are released just above, and a collection
+            ' makes what is left eligible for finalization sooner.
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(58445) & stpw.ElapsedMilliseconds)
         End Try
@@ -194,12 +198,14 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim VectorDS1 As OgrLayerInfo = Nothing
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Verify input vector datasources are valid
-            Dim VectorDS1 As OgrLayerInfo = OgrLayerInfo.qb(sInFeatureName, sValueField, False)
+            VectorDS1 = OgrLayerInfo.qb(sInFeatureName, sValueField, False)
             If (VectorDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -214,7 +220,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Verify cost raster parameters
-            Dim RasterDS1 As New RasterFile(sCostRasterName)
+            RasterDS1 = New RasterFile(sCostRasterName)
             Dim interval As Double = CDbl(RasterDS1.Bands(0).bxs)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
@@ -303,6 +309,8 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If VectorDS1 IsNot Nothing Then VectorDS1.DataSource.Dispose()
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(58602) & stpw.ElapsedMilliseconds)
@@ -332,12 +340,15 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim VectorDS1 As OgrLayerInfo = Nothing
+        Dim VectorDS2 As OgrLayerInfo = Nothing
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Verify input vector datasources are valid
-            Dim VectorDS1 As OgrLayerInfo = OgrLayerInfo.qb(sInFeatureName, sSourceIDField, False)
+            VectorDS1 = OgrLayerInfo.qb(sInFeatureName, sSourceIDField, False)
             If (VectorDS1 Is Nothing) Then
                 ' Source and destination layers have separate messages for "cannot open" and "no
                 ' features", so a failure says which of the two layers is at fault.
@@ -353,7 +364,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim VectorDS2 As OgrLayerInfo = OgrLayerInfo.qb(sDestFeatureName, sDestIDField, False)
+            VectorDS2 = OgrLayerInfo.qb(sDestFeatureName, sDestIDField, False)
             If (VectorDS2 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(58885) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -370,7 +381,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Verify cost raster parameters and output datasource doesn't exist
-            Dim RasterDS1 As New RasterFile(sCostRasterName)
+            RasterDS1 = New RasterFile(sCostRasterName)
             Dim interval As Double = CDbl(RasterDS1.Bands(0).bxs)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
@@ -463,6 +474,9 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If VectorDS1 IsNot Nothing Then VectorDS1.DataSource.Dispose()
+            If VectorDS2 IsNot Nothing Then VectorDS2.DataSource.Dispose()
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(59078) & stpw.ElapsedMilliseconds)
@@ -485,12 +499,13 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Open raster dataset
-            Dim RasterDS1 As New RasterFile(sRasterIn)
+            RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -581,6 +596,7 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(59183) & stpw.ElapsedMilliseconds)
@@ -603,12 +619,13 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Open raster dataset
-            Dim RasterDS1 As New RasterFile(sRasterIn)
+            RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -695,6 +712,7 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(59288) & stpw.ElapsedMilliseconds)
@@ -717,12 +735,13 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Open raster dataset
-            Dim RasterDS1 As New RasterFile(sRasterIn)
+            RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -807,6 +826,7 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(59395) & stpw.ElapsedMilliseconds)
@@ -830,12 +850,13 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Open raster dataset
-            Dim RasterDS1 As New RasterFile(sRasterIn)
+            RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -921,6 +942,7 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(59514) & stpw.ElapsedMilliseconds)
@@ -944,12 +966,13 @@ Partial Public Class PrivoViaRun
         Dim bPrereqError As Boolean
         Dim stpw As New System.Diagnostics.Stopwatch
 
+        Dim RasterDS1 As RasterFile = Nothing
         Try
             stpw.Reset()
             stpw.Start()
 
             'Open raster dataset
-            Dim RasterDS1 As New RasterFile(sRasterIn)
+            RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -1034,6 +1057,7 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.brm(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
+            If RasterDS1 IsNot Nothing Then RasterDS1.Close()
             stpw.Stop()
             System.GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.hu(59637) & stpw.ElapsedMilliseconds)

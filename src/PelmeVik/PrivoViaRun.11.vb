@@ -21,10 +21,12 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim inRaster As RasterFile = Nothing
+        Dim d8Raster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim inRaster As New RasterFile(sRasterIn)
+            inRaster = New RasterFile(sRasterIn)
             If (inRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(52820) + Win32Helper.brr()
@@ -39,7 +41,6 @@ Partial Public Class PrivoViaRun
             End If
 
             'Check spatial reference
-            Dim d8Raster As RasterFile
             ' An empty path means no D8 raster, and the work goes through bjk without the
             ' threshold. Any other path is opened and compared with the input before bjm is used.
             If (sRasterD8 = String.Empty) Then
@@ -154,6 +155,8 @@ Partial Public Class PrivoViaRun
             ' ordinary failed check, which returns 1.
             Return 1000098
         Finally
+            If inRaster IsNot Nothing Then inRaster.Close()
+            If d8Raster IsNot Nothing Then d8Raster.Close()
             oStopWatch.Stop()
             ' The Finally block runs on every return above, including the early validation
             ' failures, so timing is printed and a collection is forced each time.
@@ -174,10 +177,11 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim inRaster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim inRaster As New RasterFile(sRasterIn)
+            inRaster = New RasterFile(sRasterIn)
             If (inRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(52820) + Win32Helper.brr()
@@ -263,6 +267,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.brm(sRoutine, sSubKey, False)
             Return 1000098
         Finally
+            If inRaster IsNot Nothing Then inRaster.Close()
             oStopWatch.Stop()
             System.GC.Collect()
             Debug.Print("Extract Outlets Time: " & oStopWatch.ElapsedMilliseconds)
@@ -279,10 +284,11 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim inRaster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim inRaster As New RasterFile(sRasterIn)
+            inRaster = New RasterFile(sRasterIn)
             If (inRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(52820) + Win32Helper.brr()
@@ -362,6 +368,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.brm(sRoutine, sSubKey, False)
             Return 1000098
         Finally
+            If inRaster IsNot Nothing Then inRaster.Close()
             oStopWatch.Stop()
             System.GC.Collect()
             Debug.Print("Create Stream Raster Time: " & oStopWatch.ElapsedMilliseconds)
@@ -379,10 +386,12 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim inStreamRaster As RasterFile = Nothing
+        Dim inDirRaster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim inStreamRaster As New RasterFile(streamRasterIn)
+            inStreamRaster = New RasterFile(streamRasterIn)
             If (inStreamRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(60370) + Win32Helper.brr()
@@ -391,7 +400,7 @@ Partial Public Class PrivoViaRun
             End If
             ' Opened only after the stream raster passes its check, so a bad stream path is
             ' reported first.
-            Dim inDirRaster As New RasterFile(dirRasterIn)
+            inDirRaster = New RasterFile(dirRasterIn)
             If (inDirRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(60465) + Win32Helper.brr()
@@ -498,6 +507,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.brm(sRoutine, sSubKey, False)
             Return 1000098
         Finally
+            If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
+            If inDirRaster IsNot Nothing Then inDirRaster.Close()
             oStopWatch.Stop()
             System.GC.Collect()
             Debug.Print("Strahler Order Time: " & oStopWatch.ElapsedMilliseconds)
@@ -514,17 +525,19 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim inStreamRaster As RasterFile = Nothing
+        Dim inDirRaster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim inStreamRaster As New RasterFile(streamRasterIn)
+            inStreamRaster = New RasterFile(streamRasterIn)
             If (inStreamRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(60370) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            Dim inDirRaster As New RasterFile(dirRasterIn)
+            inDirRaster = New RasterFile(dirRasterIn)
             If (inDirRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(60465) + Win32Helper.brr()
@@ -627,6 +640,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.brm(sRoutine, sSubKey, False)
             Return 1000098
         Finally
+            If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
+            If inDirRaster IsNot Nothing Then inDirRaster.Close()
             oStopWatch.Stop()
             System.GC.Collect()
             Debug.Print("Create Stream Link Time: " & oStopWatch.ElapsedMilliseconds)
@@ -644,17 +659,19 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim inStreamRaster As RasterFile = Nothing
+        Dim inDirRaster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim inStreamRaster As New RasterFile(streamRasterIn)
+            inStreamRaster = New RasterFile(streamRasterIn)
             If (inStreamRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(60370) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            Dim inDirRaster As New RasterFile(dirRasterIn)
+            inDirRaster = New RasterFile(dirRasterIn)
             If (inDirRaster Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(60465) + Win32Helper.brr()
@@ -754,6 +771,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.brm(sRoutine, sSubKey, False)
             Return 1000098
         Finally
+            If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
+            If inDirRaster IsNot Nothing Then inDirRaster.Close()
             oStopWatch.Stop()
             System.GC.Collect()
             Debug.Print("Stream raster to Feature Time: " & oStopWatch.ElapsedMilliseconds)
@@ -770,10 +789,11 @@ Partial Public Class PrivoViaRun
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
+        Dim infs As OgrLayerInfo = Nothing
+        Dim sprRaster As RasterFile = Nothing
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            Dim infs As OgrLayerInfo
             infs = OgrLayerInfo.qb(sInFeatureName, String.Empty, False)
             If (infs Is Nothing) Then
                 Dim sRoutine As String
@@ -801,7 +821,7 @@ Partial Public Class PrivoViaRun
             End If
             ' The pixel limit on the limited path is measured on this raster, not on the point
             ' layer.
-            Dim sprRaster As New RasterFile(sInRasterName)
+            sprRaster = New RasterFile(sInRasterName)
 
             LicenseManager.xx()
             If Not (2 * LookupTables._secondaryIndexes(5) + LookupTables._secondaryIndexes(2) + LookupTables._secondaryIndexes(9) = 10) Then
@@ -867,6 +887,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.brm(sRoutine, sSubKey, False)
             Return 1000098
         Finally
+            If infs IsNot Nothing Then infs.DataSource.Dispose()
+            If sprRaster IsNot Nothing Then sprRaster.Close()
             oStopWatch.Stop()
             System.GC.Collect()
             Debug.Print("Snap Pour Points Time: " & oStopWatch.ElapsedMilliseconds)

@@ -14,12 +14,13 @@ Partial Public Class PrivoViaRun
         Dim sLayerType As String = String.Empty
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
+        Dim objRasterIn As RasterFile = Nothing
+        Dim objEnclosingFeature As OgrLayerInfo = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objRasterIn As New RasterFile(sRasterIn)
+            objRasterIn = New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
-            Dim objEnclosingFeature As OgrLayerInfo = Nothing
             ' The outlet layer is optional. When it is given, it must open and hold at least one
             ' feature.
             If sOutletFeature <> String.Empty Then
@@ -103,6 +104,8 @@ Partial Public Class PrivoViaRun
             ' run.
             Return 1000098
         Finally
+            If objRasterIn IsNot Nothing Then objRasterIn.Close()
+            If objEnclosingFeature IsNot Nothing Then objEnclosingFeature.DataSource.Dispose()
             watch.Stop()
             ' Finally also runs after the early Return 1 checks, so the timing line is printed and
             ' a full collection is forced even when nothing was processed.
@@ -121,10 +124,11 @@ Partial Public Class PrivoViaRun
         Dim sLayerType As String = String.Empty
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
+        Dim objRasterIn As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objRasterIn As New RasterFile(sRasterIn)
+            objRasterIn = New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             If RasterFile.Exists(sRasterOut) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             LicenseManager.Initialize()
@@ -169,6 +173,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sModuleInterface, False)
             Return 1000098
         Finally
+            If objRasterIn IsNot Nothing Then objRasterIn.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61171) + CStr(watch.ElapsedMilliseconds))
@@ -187,10 +192,11 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
 
+        Dim objRasterIn As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objRasterIn As New RasterFile(sRasterIn)
+            objRasterIn = New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             If RasterFile.Exists(sRasterOut) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             LicenseManager.Initialize()
@@ -235,6 +241,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sModuleInterface, False)
             Return 1000098
         Finally
+            If objRasterIn IsNot Nothing Then objRasterIn.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61229) + CStr(watch.ElapsedMilliseconds))
@@ -253,11 +260,12 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
 
+        Dim objRasterIn As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
 
-            Dim objRasterIn As New RasterFile(sRasterIn)
+            objRasterIn = New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             LicenseManager.Initialize()
             ' This method has no existing-output check and no OutputValidator call. Its limited
@@ -324,6 +332,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMessage, sModuleInterface, False)
             Return 1000098
         Finally
+            If objRasterIn IsNot Nothing Then objRasterIn.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61350) + CStr(watch.ElapsedMilliseconds))
@@ -341,18 +350,18 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
 
+        Dim objRasterA As RasterFile = Nothing
+        Dim objRasterB As RasterFile = Nothing
+        Dim objRasterC As RasterFile = Nothing
+        Dim objRasterD As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objRasterA As RasterFile = Nothing
             ' Each input is optional. An empty name passes Nothing to Calculate for that slot.
             ' Only the output's existence is checked here, not the inputs'.
             If sRasNameA <> String.Empty Then objRasterA = New RasterFile(sRasNameA)
-            Dim objRasterB As RasterFile = Nothing
             If sRasNameB <> String.Empty Then objRasterB = New RasterFile(sRasNameB)
-            Dim objRasterC As RasterFile = Nothing
             If sRasNameC <> String.Empty Then objRasterC = New RasterFile(sRasNameC)
-            Dim objRasterD As RasterFile = Nothing
             If sRasNameD <> String.Empty Then objRasterD = New RasterFile(sRasNameD)
             If RasterFile.Exists(sOutRasterName) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             LicenseManager.Initialize()
@@ -409,6 +418,10 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sModuleInterface, False)
             Return 1000098
         Finally
+            If objRasterA IsNot Nothing Then objRasterA.Close()
+            If objRasterB IsNot Nothing Then objRasterB.Close()
+            If objRasterC IsNot Nothing Then objRasterC.Close()
+            If objRasterD IsNot Nothing Then objRasterD.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61467) + CStr(watch.ElapsedMilliseconds))
@@ -426,13 +439,14 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
 
+        Dim objRasterIn As RasterFile = Nothing
+        Dim objRasterReplace As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objRasterIn As New RasterFile(sRasterIn)
+            objRasterIn = New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             If RasterFile.Exists(sOutRasterName) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
-            Dim objRasterReplace As RasterFile = Nothing
             ' When a replacement raster is given, the overload taking dValue is not called.
             If sReplaceRaster <> String.Empty Then
                 objRasterReplace = New RasterFile(sReplaceRaster)
@@ -500,6 +514,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sModuleInterface, False)
             Return 1000098
         Finally
+            If objRasterIn IsNot Nothing Then objRasterIn.Close()
+            If objRasterReplace IsNot Nothing Then objRasterReplace.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61665) + CStr(watch.ElapsedMilliseconds))
@@ -517,10 +533,11 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
 
+        Dim objRasterIn As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objRasterIn As New RasterFile(sRasterIn)
+            objRasterIn = New RasterFile(sRasterIn)
             If objRasterIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             If RasterFile.Exists(sRasterOut) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             LicenseManager.Initialize()
@@ -582,6 +599,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sModuleInterface, False)
             Return 1000098
         Finally
+            If objRasterIn IsNot Nothing Then objRasterIn.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61766) + CStr(watch.ElapsedMilliseconds))
@@ -600,15 +618,17 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
 
         Dim watch As New Stopwatch
+        Dim objLayerIn As OgrLayerInfo = Nothing
+        Dim objRasterMask As RasterFile = Nothing
         Try
             watch.Reset()
             watch.Start()
-            Dim objLayerIn As OgrLayerInfo = OgrLayerInfo.Open(sLayerIn, String.Empty, False)
+            objLayerIn = OgrLayerInfo.Open(sLayerIn, String.Empty, False)
             If objLayerIn Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(61871) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             Dim lPointCount As Long = objLayerIn.Layer.GetFeatureCount(1)
             ' A point layer with zero features is refused before the raster is opened.
             If lPointCount = 0 Then Win32Helper.ShowMessage(ResourceLoader.GetString(47018) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
-            Dim objRasterMask As New RasterFile(sRasterIn)
+            objRasterMask = New RasterFile(sRasterIn)
             If objRasterMask Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             ' The output is checked as an OGR layer, with resource 2077 as the second argument,
             ' not as a raster.
@@ -665,6 +685,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMessage5, sModuleInterface, False)
             Return 1000098
         Finally
+            If objLayerIn IsNot Nothing Then objLayerIn.DataSource.Dispose()
+            If objRasterMask IsNot Nothing Then objRasterMask.Close()
             watch.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(61938) + CStr(watch.ElapsedMilliseconds))

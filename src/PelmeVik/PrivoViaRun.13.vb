@@ -17,13 +17,15 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInInfo As OgrLayerInfo = Nothing
+        Dim importRaster As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
             ' Input checks run before the licence check, so bad input is reported even when the
             ' run would later be refused.
-            Dim layerInInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sLayerIn, String.Empty, False)
+            layerInInfo = OgrLayerInfo.ReturnLayerParams(sLayerIn, String.Empty, False)
             If layerInInfo Is Nothing Then
                 Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -38,7 +40,7 @@ Partial Public Class PrivoViaRun
 
             ' The raster is opened before the licence check because the restricted branch needs
             ' its width and height.
-            Dim importRaster As New RasterFile(sRasterIn)
+            importRaster = New RasterFile(sRasterIn)
             If importRaster Is Nothing Then
                 Win32Helper.DispMsg("Raster data could not be read. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -118,6 +120,8 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInInfo IsNot Nothing Then layerInInfo.DataSource.Dispose()
+            If importRaster IsNot Nothing Then importRaster.Close()
             ' Runs on every exit path, including the early Returns and the catch, so the elapsed
             ' time is always printed.
             sw.Stop()
@@ -142,11 +146,13 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInInfo As OgrLayerInfo = Nothing
+        Dim importRaster As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim layerInInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sLayerIn, String.Empty, False)
+            layerInInfo = OgrLayerInfo.ReturnLayerParams(sLayerIn, String.Empty, False)
             If layerInInfo Is Nothing Then
                 Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -157,7 +163,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim importRaster As New RasterFile(sRasterIn)
+            importRaster = New RasterFile(sRasterIn)
             If importRaster Is Nothing Then
                 Win32Helper.DispMsg("Raster data could not be read. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -224,6 +230,8 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInInfo IsNot Nothing Then layerInInfo.DataSource.Dispose()
+            If importRaster IsNot Nothing Then importRaster.Close()
             sw.Stop()
             GC.Collect()
             Debug.Print("ZonalMinMaxPoints: " & sw.ElapsedMilliseconds)
@@ -248,11 +256,12 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInfo As OgrLayerInfo = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim layerInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, "", False)
+            layerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, "", False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -320,6 +329,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInfo IsNot Nothing Then layerInfo.DataSource.Dispose()
             sw.Stop()
             GC.Collect()
             Debug.Print("OffsetFeatureZs: " & sw.ElapsedMilliseconds)
@@ -342,11 +352,12 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInfo As OgrLayerInfo = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim layerInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, String.Empty, False)
+            layerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, String.Empty, False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -414,6 +425,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInfo IsNot Nothing Then layerInfo.DataSource.Dispose()
             sw.Stop()
             GC.Collect()
             Debug.Print("MultiplyFeatureZs: " & sw.ElapsedMilliseconds)
@@ -442,13 +454,14 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInfo As OgrLayerInfo = Nothing
         Try
             sw.Reset()
             sw.Start()
             ' The input must exist, and its DriverName must equal the string ExtraMethods returns
             ' for ARGeometryType.Line; any other value is refused before the feature count is
             ' taken.
-            Dim layerInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sInDatasetName, "", False)
+            layerInfo = OgrLayerInfo.ReturnLayerParams(sInDatasetName, "", False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -521,6 +534,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInfo IsNot Nothing Then layerInfo.DataSource.Dispose()
             sw.Stop()
             GC.Collect()
             Debug.Print("SplitPolylineZ: " & sw.ElapsedMilliseconds)
@@ -548,10 +562,11 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInfo As OgrLayerInfo = Nothing
         Try
             sw.Reset()
             sw.Start()
-            Dim layerInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sInDatasetName, "", False)
+            layerInfo = OgrLayerInfo.ReturnLayerParams(sInDatasetName, "", False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -620,6 +635,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInfo IsNot Nothing Then layerInfo.DataSource.Dispose()
             sw.Stop()
             GC.Collect()
             Debug.Print("PolylineZCharacteristics: " & sw.ElapsedMilliseconds)
@@ -644,10 +660,11 @@ Partial Public Class PrivoViaRun
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
 
+        Dim layerInfo As OgrLayerInfo = Nothing
         Try
             sw.Reset()
             sw.Start()
-            Dim layerInfo As OgrLayerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, String.Empty, False)
+            layerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, String.Empty, False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -725,6 +742,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If layerInfo IsNot Nothing Then layerInfo.DataSource.Dispose()
             sw.Stop()
             GC.Collect()
             Debug.Print("CleanContourGaps: " & sw.ElapsedMilliseconds)

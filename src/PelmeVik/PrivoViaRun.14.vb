@@ -16,8 +16,8 @@ Partial Public Class PrivoViaRun
         Dim bIsLicensed As Boolean
         Dim pStopWatch As New Stopwatch
 
+        Dim pInf As GeoData.OgrLayerInfo = Nothing
         Try
-            Dim pInf As GeoData.OgrLayerInfo
             Dim pOutds As GeoData.OgrLayerInfo
             Dim bLicenseOk As Boolean
 
@@ -149,6 +149,7 @@ Partial Public Class PrivoViaRun
             ' 1000098 is the exception code that every public function here returns.
             Return 1000098
         Finally
+            If pInf IsNot Nothing Then pInf.DataSource.Dispose()
             ' These steps sit in Finally so they run on every return path, including the early
             ' returns and the exception path.
             pStopWatch.Stop()

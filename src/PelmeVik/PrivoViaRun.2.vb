@@ -908,6 +908,7 @@ Partial Public Class PrivoViaRun
         Dim bContinue As Boolean
         Dim oWatch As Stopwatch = New Stopwatch()
 
+        Dim oInFeatureClass As OgrLayerInfo = Nothing
         Try
             Dim bPassed As Boolean
 
@@ -915,7 +916,7 @@ Partial Public Class PrivoViaRun
             oWatch.Start()
             ' The input is a feature class, not a TIN; a Nothing result means it could not be
             ' opened.
-            Dim oInFeatureClass As OgrLayerInfo = OgrLayerInfo.CreateFromFeatureClass(sInFeatureName, "", False)
+            oInFeatureClass = OgrLayerInfo.CreateFromFeatureClass(sInFeatureName, "", False)
 
 
             If oInFeatureClass Is Nothing Then
@@ -1039,6 +1040,7 @@ Partial Public Class PrivoViaRun
             PolygonZTinToTin = 1000098
 
         Finally
+            If oInFeatureClass IsNot Nothing Then oInFeatureClass.DataSource.Dispose()
 
             oWatch.Stop()
             GC.Collect()

@@ -666,6 +666,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If pPolygonIn IsNot Nothing Then pPolygonIn.DataSource.Dispose()
             'Stop and clean up the performance timer
             oPerfTimer.Stop()
             ' This runs on every exit. The timing print appears only in debug builds.
@@ -836,6 +837,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
 
         Finally
+            If pPolygonIn IsNot Nothing Then pPolygonIn.DataSource.Dispose()
             'Stop and clean up the performance timer
             oPerfTimer.Stop()
             ' This runs on every exit. Timing output only appears in debug builds.
@@ -883,6 +885,7 @@ Partial Public Class PrivoViaRun
         '  block
         '--------------------------------------
         Dim oPerfTimer As New Stopwatch
+        Dim pTarget As OgrLayerInfo = Nothing
         Try
             'reset and start the timer
             oPerfTimer.Reset()
@@ -906,7 +909,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'open the target polygon input file
-            Dim pTarget As OgrLayerInfo = OgrLayerInfo.OpenLayer([sTargetName], String.Empty, False)
+            pTarget = OgrLayerInfo.OpenLayer([sTargetName], String.Empty, False)
             If pTarget Is Nothing Then
                 Dim sMsg As String = ResourceLoader.GetText(51017) & Win32Helper.GetErrorDetail()
                 Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
@@ -1029,6 +1032,8 @@ Partial Public Class PrivoViaRun
             ' Unhandled exceptions return 1000098, distinct from failure code 1.
             Return 1000098
         Finally
+            If pObserver IsNot Nothing Then pObserver.DataSource.Dispose()
+            If pTarget IsNot Nothing Then pTarget.DataSource.Dispose()
             'Stop and clean up the performance timer
             oPerfTimer.Stop()
             ' This runs after every exit, early validation returns included. The timing print

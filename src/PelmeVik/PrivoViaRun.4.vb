@@ -22,11 +22,12 @@ Partial Public Class PrivoViaRun
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
+        Dim oFC As OgrLayerInfo = Nothing
         Try
             swProc.Reset()
             swProc.Start()
 
-            Dim oFC As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
+            oFC = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If oFC Is Nothing Then
                 sMsg = ResourceLoader.LoadText(46949) & Win32Helper.GetErrorDetails()
                 Win32Helper.ShowMessage(sMsg, sRunName, False)
@@ -148,6 +149,7 @@ Partial Public Class PrivoViaRun
             ' and 0 (success) so callers can tell them apart.
             Return 1000098
         Finally
+            If oFC IsNot Nothing Then oFC.DataSource.Dispose()
             ' This runs on every exit, including the early returns and the exception path, so the
             ' elapsed time always reaches the debug output. GC.Collect lets GDAL wrappers left to
             ' the collector release their native handles sooner.
@@ -276,11 +278,12 @@ Partial Public Class PrivoViaRun
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
+        Dim oFC As OgrLayerInfo = Nothing
         Try
             swProc.Reset()
             swProc.Start()
 
-            Dim oFC As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
+            oFC = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If oFC Is Nothing Then
                 sMsg = ResourceLoader.LoadText(46949) & Win32Helper.GetErrorDetails()
                 Win32Helper.ShowMessage(sMsg, sRunName, False)
@@ -384,6 +387,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg, sErrTitle, False)
             Return 1000098
         Finally
+            If oFC IsNot Nothing Then oFC.DataSource.Dispose()
             swProc.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.LoadText(51590) & swProc.ElapsedMilliseconds)
@@ -400,11 +404,12 @@ Partial Public Class PrivoViaRun
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
+        Dim oFC As OgrLayerInfo = Nothing
         Try
             swProc.Reset()
             swProc.Start()
 
-            Dim oFC As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
+            oFC = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
             If oFC Is Nothing Then
                 sMsg = ResourceLoader.LoadText(46949) & Win32Helper.GetErrorDetails()
                 Win32Helper.ShowMessage(sMsg, sRunName, False)
@@ -547,6 +552,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg, sErrTitle, False)
             Return 1000098
         Finally
+            If oFC IsNot Nothing Then oFC.DataSource.Dispose()
             swProc.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.LoadText(51946) & swProc.ElapsedMilliseconds)
@@ -562,11 +568,12 @@ Partial Public Class PrivoViaRun
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
+        Dim oFC As OgrLayerInfo = Nothing
         Try
             swProc.Reset()
             swProc.Start()
 
-            Dim oFC As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
+            oFC = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
             If oFC Is Nothing Then
                 sMsg = ResourceLoader.LoadText(46949) & Win32Helper.GetErrorDetails()
                 Win32Helper.ShowMessage(sMsg, sRunName, False)
@@ -663,6 +670,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg, sErrTitle, False)
             Return 1000098
         Finally
+            If oFC IsNot Nothing Then oFC.DataSource.Dispose()
             swProc.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.LoadText(52059) & swProc.ElapsedMilliseconds)
@@ -679,11 +687,12 @@ Partial Public Class PrivoViaRun
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
+        Dim oFC As OgrLayerInfo = Nothing
         Try
             swProc.Reset()
             swProc.Start()
 
-            Dim oFC As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
+            oFC = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
             If oFC Is Nothing Then
                 sMsg = ResourceLoader.LoadText(46949) & Win32Helper.GetErrorDetails()
                 Win32Helper.ShowMessage(sMsg, sRunName, False)
@@ -779,6 +788,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg, sErrTitle, False)
             Return 1000098
         Finally
+            If oFC IsNot Nothing Then oFC.DataSource.Dispose()
             swProc.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.LoadText(52109) & swProc.ElapsedMilliseconds)

@@ -17,11 +17,11 @@ Namespace PelmeVik
             Dim bolDegrade As Boolean
             Dim sInError As String
             Dim oStopWatch As New Stopwatch
+            Dim oInPoly As OgrLayerInfo = Nothing
             Try
                 oStopWatch.Reset()
                 oStopWatch.Start()
 
-                Dim oInPoly As OgrLayerInfo
                 Dim lFeatCount As Long
 
                 oInPoly = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
@@ -156,6 +156,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(sInError, sGroupName, False)
                 Return 1000098
             Finally
+                If oInPoly IsNot Nothing Then oInPoly.DataSource.Dispose()
                 oStopWatch.Stop()
                 ' The Finally block runs on every exit, including the early returns. It forces a
                 ' full collection after each job. Debug.Print writes only in builds that define
@@ -570,11 +571,12 @@ Namespace PelmeVik
             Dim sErrorEntry As String = String.Empty
             Dim bolDegrade As Boolean
             Dim oStopWatch As New Stopwatch
+            Dim oInRaster As RasterFile = Nothing
             Try
                 oStopWatch.Reset()
                 oStopWatch.Start()
 
-                Dim oInRaster As RasterFile = New RasterFile(sRasterIn)
+                oInRaster = New RasterFile(sRasterIn)
                 If oInRaster Is Nothing Then
                     Dim sInError As String
                     sInError = "Unable to open input raster:  " & Win32Helper.GetErrorDetail()
@@ -725,6 +727,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(sInError, sGroupName, False)
                 Return 1000098
             Finally
+                If oInRaster IsNot Nothing Then oInRaster.Close()
                 oStopWatch.Stop()
                 GC.Collect()
                 Debug.Print("Elapsed time for envelope clip:  " & oStopWatch.ElapsedMilliseconds)
@@ -742,11 +745,13 @@ Namespace PelmeVik
             Dim sErrorEntry As String = String.Empty
             Dim bolDegrade As Boolean
             Dim oStopWatch As New Stopwatch
+            Dim oInRaster As RasterFile = Nothing
+            Dim oClipLayer As OgrLayerInfo = Nothing
             Try
                 oStopWatch.Reset()
                 oStopWatch.Start()
 
-                Dim oInRaster As RasterFile = New RasterFile(sRasterIn)
+                oInRaster = New RasterFile(sRasterIn)
                 If oInRaster Is Nothing Then
                     Dim sInError As String
                     sInError = "Unable to open input raster:  " & Win32Helper.GetErrorDetail()
@@ -755,7 +760,7 @@ Namespace PelmeVik
                 End If
 
                 'Now that a dataset has been established, get the clip layer.
-                Dim oClipLayer As OgrLayerInfo = OgrLayerInfo.Open(clipLayerName, "", False)
+                oClipLayer = OgrLayerInfo.Open(clipLayerName, "", False)
                 If oClipLayer Is Nothing Then
                     Dim sInError As String
                     sInError = ResourceLoader.GetString(47623) & Win32Helper.GetErrorDetail()
@@ -854,6 +859,8 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(sInError, sGroupName, False)
                 Return 1000098
             Finally
+                If oInRaster IsNot Nothing Then oInRaster.Close()
+                If oClipLayer IsNot Nothing Then oClipLayer.DataSource.Dispose()
                 oStopWatch.Stop()
                 GC.Collect()
                 Debug.Print("Elapsed time for polygon clip:  " & oStopWatch.ElapsedMilliseconds)

@@ -21,11 +21,13 @@ Partial Public Class PrivoViaRun
         ' debug output in Finally.
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
+        Dim eraseLayer As OgrLayerInfo = Nothing
         Try
             timer.Reset()
             timer.Start()
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
             If ioBandSource Is Nothing Then
                 sReport = ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak()
@@ -33,7 +35,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim eraseLayer As OgrLayerInfo = OgrLayerInfo.recFromName(eraseLayerName, "", False)
+            eraseLayer = OgrLayerInfo.recFromName(eraseLayerName, "", False)
 
             If eraseLayer Is Nothing Then
                 sReport = ResourceLoader.GetString(53300) & Win32Helper.GetLineBreak()
@@ -161,6 +163,8 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
+            If eraseLayer IsNot Nothing Then eraseLayer.DataSource.Dispose()
 
             ' Finally runs on every path, including the early Return 1 checks. It forces a
             ' collection after each operation. Debug.Print is only compiled into debug builds.
@@ -189,11 +193,12 @@ Partial Public Class PrivoViaRun
 
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
         Try
             timer.Reset()
             timer.Start()
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
             If ioBandSource Is Nothing Then
                 sReport = ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak()
@@ -298,6 +303,7 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
 
             timer.Stop()
             GC.Collect()
@@ -323,11 +329,12 @@ Partial Public Class PrivoViaRun
 
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
         Try
             timer.Reset()
             timer.Start()
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
             If ioBandSource Is Nothing Then
                 sReport = ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak()
@@ -423,6 +430,7 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
 
             timer.Stop()
             GC.Collect()
@@ -447,11 +455,12 @@ Partial Public Class PrivoViaRun
 
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
         Try
             timer.Reset()
             timer.Start()
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
 
             If ioBandSource Is Nothing Then
@@ -560,6 +569,7 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
 
             timer.Stop()
             GC.Collect()
@@ -585,11 +595,12 @@ Partial Public Class PrivoViaRun
 
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
         Try
             timer.Reset()
             timer.Start()
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
             If ioBandSource Is Nothing Then
                 sReport = ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak()
@@ -685,6 +696,7 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
 
             timer.Stop()
             GC.Collect()
@@ -710,11 +722,12 @@ Partial Public Class PrivoViaRun
 
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
         Try
             timer.Reset()
             timer.Start()
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
             If ioBandSource Is Nothing Then
                 sReport = ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak()
@@ -732,10 +745,11 @@ Partial Public Class PrivoViaRun
 
             Dim refLayer As LayerInfo = LayerInfo.recFromName(sRefLayerName)
 
-            Dim theExtent As BoundingBox = refLayer.Bounds
+            Dim theExtent As BoundingBox = Nothing
+            If refLayer IsNot Nothing Then theExtent = refLayer.Bounds
 
-            ' A reference layer without bounds stops the run. The extent is used only for this
-            ' check and is not passed on.
+            ' A reference layer that is not found, or has no bounds, stops the run. The extent is
+            ' used only for this check and is not passed on.
             If theExtent Is Nothing Then
                 sReport = ResourceLoader.GetString(54153) & Win32Helper.GetLineBreak()
                 Win32Helper.ReportMessage(sReport, sFunctionName, False)
@@ -829,6 +843,7 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
 
             timer.Stop()
             GC.Collect()
@@ -859,6 +874,7 @@ Partial Public Class PrivoViaRun
 
         Dim timer As New System.Diagnostics.Stopwatch
 
+        Dim ioBandSource As RasterFile = Nothing
         Try
             timer.Reset()
             timer.Start()
@@ -874,7 +890,7 @@ Partial Public Class PrivoViaRun
                     resampleAlg = RasterResampleFunction.Bilinear
             End Select
 
-            Dim ioBandSource As RasterFile = New RasterFile(sRasterIn)
+            ioBandSource = New RasterFile(sRasterIn)
 
             If ioBandSource Is Nothing Then
                 sReport = ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak()
@@ -1049,6 +1065,7 @@ Partial Public Class PrivoViaRun
 
 
         Finally
+            If ioBandSource IsNot Nothing Then ioBandSource.Close()
 
             timer.Stop()
             GC.Collect()

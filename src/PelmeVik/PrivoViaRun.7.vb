@@ -42,6 +42,7 @@ Partial Public Class PrivoViaRun
       Dim swFunctionTimer As New Stopwatch()
 
 
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -50,7 +51,6 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster layers
          '---------------------------------------------------------------------
-         Dim oRasterFcIn As RasterFile
 
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
@@ -173,6 +173,7 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          ' Forces collection after every run, success or failure. GDAL/OGR wrappers that were not
@@ -208,6 +209,8 @@ Partial Public Class PrivoViaRun
       Dim swFunctionTimer As New Stopwatch()
 
 
+      Dim oVectorFcIn As OgrLayerInfo = Nothing
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -216,7 +219,7 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster and vector layers
          '---------------------------------------------------------------------
-         Dim oVectorFcIn As OgrLayerInfo = OgrLayerInfo.OpenFeatureClass(sLayerIn, String.Empty, True)
+         oVectorFcIn = OgrLayerInfo.OpenFeatureClass(sLayerIn, String.Empty, True)
          If oVectorFcIn Is Nothing Then
             sFailureNotes = "Failed to open vector layer, " & Win32Helper.SysCrLf()
             Call Win32Helper.EchoMsgtoCaller(sFailureNotes, sFunctionName, False)
@@ -233,7 +236,6 @@ Partial Public Class PrivoViaRun
             Return 1
          End If
 
-         Dim oRasterFcIn As RasterFile
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
             sFailureNotes = "Failed to open raster layer, " & Win32Helper.SysCrLf()
@@ -275,7 +277,7 @@ Partial Public Class PrivoViaRun
             Call Win32Helper.EchoMsgtoCaller(ResourceLoader.GetString(47202), sHistoryOutput, True)
 
             ' Returns True only when the cell values were written. On False the run ends with
-            ' return code 1, and the layer is left open.
+            ' return code 1.
             Dim bResult As Boolean = RasterOperations.ExtractRasterCellValue(oVectorFcIn, oRasterFcIn, sFieldName)
 
             '---------------------------------------------------------------------
@@ -313,6 +315,8 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oVectorFcIn IsNot Nothing Then oVectorFcIn.DataSource.Dispose()
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          System.GC.Collect()
@@ -343,6 +347,7 @@ Partial Public Class PrivoViaRun
 
       Dim swFunctionTimer As New Stopwatch()
 
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -351,7 +356,6 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster layer
          '---------------------------------------------------------------------
-         Dim oRasterFcIn As RasterFile
 
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
@@ -454,6 +458,7 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          System.GC.Collect()
@@ -490,6 +495,7 @@ Partial Public Class PrivoViaRun
       Dim swFunctionTimer As New Stopwatch()
 
 
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -540,7 +546,6 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster layer
          '---------------------------------------------------------------------
-         Dim oRasterFcIn As RasterFile
 
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
@@ -634,6 +639,7 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          System.GC.Collect()
@@ -666,6 +672,7 @@ Partial Public Class PrivoViaRun
 
       Dim swFunctionTimer As New Stopwatch()
 
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -674,7 +681,6 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster layer
          '---------------------------------------------------------------------
-         Dim oRasterFcIn As RasterFile
 
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
@@ -783,6 +789,7 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          System.GC.Collect()
@@ -812,6 +819,7 @@ Partial Public Class PrivoViaRun
 
       Dim swFunctionTimer As New Stopwatch()
 
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -820,7 +828,6 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster layer
          '---------------------------------------------------------------------
-         Dim oRasterFcIn As RasterFile
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
             sFailureNotes = "Failed to open raster layer, " & Win32Helper.SysCrLf()
@@ -922,6 +929,7 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          System.GC.Collect()
@@ -953,6 +961,7 @@ Partial Public Class PrivoViaRun
 
       Dim swFunctionTimer As New Stopwatch()
 
+      Dim oRasterFcIn As RasterFile = Nothing
       Try
 
          swFunctionTimer.Reset()
@@ -961,7 +970,6 @@ Partial Public Class PrivoViaRun
          '---------------------------------------------------------------------
          'Open raster layer
          '---------------------------------------------------------------------
-         Dim oRasterFcIn As RasterFile
          oRasterFcIn = New RasterFile(sRasterIn)
          If oRasterFcIn Is Nothing Then
             sFailureNotes = "Failed to open raster layer, " & Win32Helper.SysCrLf()
@@ -1063,6 +1071,7 @@ Partial Public Class PrivoViaRun
          Return 1000098
 
       Finally
+         If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
          System.GC.Collect()

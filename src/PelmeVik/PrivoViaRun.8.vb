@@ -19,10 +19,12 @@ Partial Public Class PrivoViaRun
         Dim sRelFunc As String = String.Empty
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
+        Dim sm As RasterFile = Nothing
+        Dim sp2 As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
-            Dim sm As New RasterFile(sRasterIn)
+            sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -52,7 +54,6 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim sp2 As RasterFile = Nothing
             ' sAfterRaster is optional. When it is empty, sp2 stays Nothing and is passed to the
             ' volume operation as Nothing. When it is given, its reference must be transformable
             ' from the input raster's reference, and the transformation object itself is not used
@@ -137,6 +138,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
             Return 1000098
         Finally
+            If sm IsNot Nothing Then sm.Close()
+            If sp2 IsNot Nothing Then sp2.Close()
             ' This runs on every exit, including the early validation returns. It stops the timer,
             ' forces a full garbage collection and prints the elapsed milliseconds to the debug
             ' output.
@@ -157,11 +160,13 @@ Partial Public Class PrivoViaRun
         Dim sRelFunc As String = String.Empty
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
+        Dim pt As OgrLayerInfo = Nothing
+        Dim sm As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim pt = OgrLayerInfo.OpenLayerAndGetPoint(sLayerIn, sElField, False)
+            pt = OgrLayerInfo.OpenLayerAndGetPoint(sLayerIn, sElField, False)
             If pt Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(55988) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -191,7 +196,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim sm As New RasterFile(sRasterIn)
+            sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -269,6 +274,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
             Return 1000098
         Finally
+            If pt IsNot Nothing Then pt.DataSource.Dispose()
+            If sm IsNot Nothing Then sm.Close()
             sw.Stop()
             GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.GetString(56228) & sw.ElapsedMilliseconds)
@@ -290,11 +297,13 @@ Partial Public Class PrivoViaRun
         Dim sRelFunc As String = String.Empty
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
+        Dim obsPt As OgrLayerInfo = Nothing
+        Dim sm As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim obsPt = OgrLayerInfo.OpenLayerAndGetPoint(sLayerIn, sOffsetFieldName, False)
+            obsPt = OgrLayerInfo.OpenLayerAndGetPoint(sLayerIn, sOffsetFieldName, False)
             If obsPt Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -315,7 +324,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim sm As New RasterFile(sRasterIn)
+            sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -395,6 +404,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
             Return 1000098
         Finally
+            If obsPt IsNot Nothing Then obsPt.DataSource.Dispose()
+            If sm IsNot Nothing Then sm.Close()
             sw.Stop()
             GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.GetString(56372) & sw.ElapsedMilliseconds)
@@ -414,11 +425,12 @@ Partial Public Class PrivoViaRun
         Dim sRelFunc As String = String.Empty
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
+        Dim sm As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim sm As New RasterFile(sRasterIn)
+            sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -499,6 +511,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
             Return 1000098
         Finally
+            If sm IsNot Nothing Then sm.Close()
             sw.Stop()
             GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.GetString(56531) & sw.ElapsedMilliseconds)
@@ -516,12 +529,14 @@ Partial Public Class PrivoViaRun
         Dim sRelFunc As String = String.Empty
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
+        Dim pt As OgrLayerInfo = Nothing
+        Dim sm As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
             ' An empty field name is passed, so no attribute field is required on the input layer.
-            Dim pt = OgrLayerInfo.OpenLayerAndGetPoint(sInFeatureName, String.Empty, False)
+            pt = OgrLayerInfo.OpenLayerAndGetPoint(sInFeatureName, String.Empty, False)
             If pt Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -534,7 +549,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim sm As New RasterFile(sInRasterName)
+            sm = New RasterFile(sInRasterName)
             If sm Is Nothing Then
                 ' This method uses its own message for a raster that cannot be opened, unlike the
                 ' other methods.
@@ -595,8 +610,8 @@ Partial Public Class PrivoViaRun
 
             If bOKRun Then
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
-                ' The raster stays open here and is not closed after the operation, unlike in the
-                ' volume, cut/fill and curvature paths.
+                ' The raster is not closed right after the operation, as in the volume, cut/fill
+                ' and curvature paths, but in Finally.
                 Dim ptOut As OgrLayerInfo = DensityRasterBuilder.FeaturesToIPointFeatures(pt, sOutFeatureName, sm, sampleDistance)
                 If Not (ptOut Is Nothing) Then
                     ptOut.Layer.Dispose()
@@ -620,6 +635,8 @@ Partial Public Class PrivoViaRun
             Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
             Return 1000098
         Finally
+            If pt IsNot Nothing Then pt.DataSource.Dispose()
+            If sm IsNot Nothing Then sm.Close()
             sw.Stop()
             GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.GetString(56875) & sw.ElapsedMilliseconds)
@@ -637,11 +654,12 @@ Partial Public Class PrivoViaRun
         Dim sRelFunc As String = String.Empty
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
+        Dim sm As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
 
-            Dim sm As New RasterFile(sRasterIn)
+            sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -726,6 +744,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
             Return 1000098
         Finally
+            If sm IsNot Nothing Then sm.Close()
             sw.Stop()
             GC.Collect()
             System.Diagnostics.Debug.Print(ResourceLoader.GetString(57013) & sw.ElapsedMilliseconds)

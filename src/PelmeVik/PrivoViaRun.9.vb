@@ -30,12 +30,13 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim poRasterDSRaster As RasterFile = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Open rasterdataset
-                Dim poRasterDSRaster As New RasterFile(sRasterIn)
+                poRasterDSRaster = New RasterFile(sRasterIn)
 
                 If poRasterDSRaster Is Nothing Then
                     Call Win32Helper.LogMessage(ResourceLoader.GetString(52820) & Win32Helper.RetMsg(), sFunRunName, False)
@@ -151,6 +152,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If poRasterDSRaster IsNot Nothing Then poRasterDSRaster.Close()
                 osw.Stop()
                 ' Finally runs on every exit, including the early returns, so a collection is
                 ' forced after each call.
@@ -173,12 +175,13 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim poRasterDSRaster As RasterFile = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Open rasterdataset
-                Dim poRasterDSRaster As New RasterFile(sRasterIn)
+                poRasterDSRaster = New RasterFile(sRasterIn)
 
                 If poRasterDSRaster Is Nothing Then
                     Call Win32Helper.LogMessage(ResourceLoader.GetString(52820) & Win32Helper.RetMsg(), sFunRunName, False)
@@ -269,6 +272,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If poRasterDSRaster IsNot Nothing Then poRasterDSRaster.Close()
                 osw.Stop()
                 System.GC.Collect()
                 System.Diagnostics.Debug.Print("RasterGeneralCurvature: MILLISECONDS = " & osw.ElapsedMilliseconds)
@@ -294,12 +298,12 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim oETSVecInFC As OgrLayerInfo = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Check input layers
-                Dim oETSVecInFC As OgrLayerInfo
                 Dim lInFeatureCount As Long
                 ' No attribute field is needed for distance, so an empty field name is passed.
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, String.Empty, False)
@@ -379,6 +383,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
                 osw.Stop()
                 System.GC.Collect()
                 System.Diagnostics.Debug.Print("EuclideanDistance: MILLISECONDS = " & osw.ElapsedMilliseconds)
@@ -398,12 +403,12 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim oETSVecInFC As OgrLayerInfo = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Check input layers
-                Dim oETSVecInFC As OgrLayerInfo
                 Dim lInFeatureCount As Long
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, String.Empty, False)
                 If oETSVecInFC Is Nothing Then
@@ -481,6 +486,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
                 osw.Stop()
                 System.GC.Collect()
                 System.Diagnostics.Debug.Print("EuclideanDirection: MILLISECONDS = " & osw.ElapsedMilliseconds)
@@ -501,12 +507,12 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim oETSVecInFC As OgrLayerInfo = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Check input layers
-                Dim oETSVecInFC As OgrLayerInfo
                 Dim lInFeatureCount As Long
                 ' The value field is opened with the layer, so the allocation can read it from
                 ' oETSVecInFC.
@@ -584,6 +590,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
                 osw.Stop()
                 System.GC.Collect()
                 System.Diagnostics.Debug.Print("EuclideanAllocation: MILLISECONDS = " & osw.ElapsedMilliseconds)
@@ -604,12 +611,12 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim oETSVecInFC As OgrLayerInfo = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Check input layers
-                Dim oETSVecInFC As OgrLayerInfo
                 Dim lInFeatureCount As Long
                 ' Only the value field is opened with the layer. The weight field is passed
                 ' separately below.
@@ -689,6 +696,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
                 osw.Stop()
                 System.GC.Collect()
                 System.Diagnostics.Debug.Print("WeightedVoronoiAllocation: MILLISECONDS = " & osw.ElapsedMilliseconds)
@@ -708,12 +716,12 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim oETSVecInFC As OgrLayerInfo = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Check input layers
-                Dim oETSVecInFC As OgrLayerInfo
                 Dim lInFeatureCount As Long
                 ' The weight field is the one opened here. It reaches the cost calculation only
                 ' through oETSVecInFC.
@@ -792,6 +800,7 @@ Namespace PelmeVik
                 Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
                 Return 1000098
             Finally
+                If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
                 osw.Stop()
                 System.GC.Collect()
                 System.Diagnostics.Debug.Print("CostDistanceSource: MILLISECONDS = " & osw.ElapsedMilliseconds)
@@ -811,12 +820,12 @@ Namespace PelmeVik
 
             Dim osw As New Stopwatch
 
+            Dim oETSVecInFC As OgrLayerInfo = Nothing
             Try
                 osw.Reset()
                 osw.Start()
 
                 'Check input layers
-                Dim oETSVecInFC As OgrLayerInfo
                 Dim lInFeatureCount As Long
                 ' The value field is the one opened here. The weight field goes to the allocation
                 ' call instead.
@@ -896,6 +905,7 @@ Namespace PelmeVik
                 ' ordinary refusal (1).
                 Return 1000098
             Finally
+                If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
                 osw.Stop()
                 System.GC.Collect()
                 ' Elapsed time goes only to the debug output, never to the run log.

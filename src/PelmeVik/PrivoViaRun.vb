@@ -42,10 +42,11 @@ Partial Public Class PrivoViaRun
         Dim swCreateTin As New Stopwatch
 
 
+        Dim ipInputFeatureClass As OgrLayerInfo = Nothing
         Try
             swCreateTin.Reset()
             swCreateTin.Start()
-            Dim ipInputFeatureClass As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, sZfield, False)
+            ipInputFeatureClass = OgrLayerInfo.Open(sInFeatureName, sZfield, False)
             If ipInputFeatureClass Is Nothing Then
                 Dim sMsg2 As String
                 sMsg2 = ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak()
@@ -152,6 +153,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg2, sMsgTitle, False)
             Return 1
         Finally
+            If ipInputFeatureClass IsNot Nothing Then ipInputFeatureClass.DataSource.Dispose()
             swCreateTin.Stop()
             ' Finally runs on every exit, including the early validation returns and the exception
             ' path. Every call therefore stops the timer and forces a collection of the layers and
@@ -178,6 +180,7 @@ Partial Public Class PrivoViaRun
         Dim swCreateTin As New Stopwatch
 
 
+        Dim ipInputFeatureClassAdd As OgrLayerInfo = Nothing
         Try
             swCreateTin.Reset()
             swCreateTin.Start()
@@ -196,7 +199,7 @@ Partial Public Class PrivoViaRun
             '**********************************
             ' Check if input feature class to be added exists
             '**********************************
-            Dim ipInputFeatureClassAdd As OgrLayerInfo = OgrLayerInfo.Open(sInFeatureName, sZfield, False)
+            ipInputFeatureClassAdd = OgrLayerInfo.Open(sInFeatureName, sZfield, False)
             If ipInputFeatureClassAdd Is Nothing Then
                 Dim sMsg2 As String
                 sMsg2 = ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak()
@@ -280,6 +283,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg2, sMsgTitle, False)
             Return 1
         Finally
+            If ipInputFeatureClassAdd IsNot Nothing Then ipInputFeatureClassAdd.DataSource.Dispose()
             swCreateTin.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(47347) & swCreateTin.ElapsedMilliseconds)
@@ -301,6 +305,7 @@ Partial Public Class PrivoViaRun
         Dim swCreateTin As New Stopwatch
 
 
+        Dim pClipPolygon As OgrLayerInfo = Nothing
         Try
             swCreateTin.Reset()
             swCreateTin.Start()
@@ -318,7 +323,7 @@ Partial Public Class PrivoViaRun
             '**********************************
             ' Check if the input polygon layer does exist
             '**********************************
-            Dim pClipPolygon As OgrLayerInfo = OgrLayerInfo.Open(clipLayerName, "", False)
+            pClipPolygon = OgrLayerInfo.Open(clipLayerName, "", False)
             If pClipPolygon Is Nothing Then
                 Dim sMsg2 As String
                 sMsg2 = ResourceLoader.GetString(47623) & Win32Helper.GetLineBreak()
@@ -405,6 +410,7 @@ Partial Public Class PrivoViaRun
             ' an ordinary failure.
             Return 1000098
         Finally
+            If pClipPolygon IsNot Nothing Then pClipPolygon.DataSource.Dispose()
             swCreateTin.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(47792) & swCreateTin.ElapsedMilliseconds)
@@ -427,6 +433,7 @@ Partial Public Class PrivoViaRun
         Dim swCreateTin As New Stopwatch
 
 
+        Dim pEraserPolygon As OgrLayerInfo = Nothing
         Try
             swCreateTin.Reset()
             swCreateTin.Start()
@@ -445,7 +452,7 @@ Partial Public Class PrivoViaRun
             '**********************************
             ' Check if the input polygon layer does exist
             '**********************************
-            Dim pEraserPolygon As OgrLayerInfo = OgrLayerInfo.Open(eraseLayerName, "", False)
+            pEraserPolygon = OgrLayerInfo.Open(eraseLayerName, "", False)
             If pEraserPolygon Is Nothing Then
                 Dim sMsg2 As String
                 sMsg2 = ResourceLoader.GetString(47623) & Win32Helper.GetLineBreak()
@@ -532,6 +539,7 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg2, sMsgTitle, False)
             Return 1000098
         Finally
+            If pEraserPolygon IsNot Nothing Then pEraserPolygon.DataSource.Dispose()
             swCreateTin.Stop()
             GC.Collect()
             Debug.Print(ResourceLoader.GetString(47929) & swCreateTin.ElapsedMilliseconds)
