@@ -122,15 +122,9 @@ Public Class ProjectionTests
     <Fact>
     Public Sub WriteLogEntry_WritesTheMessageUnderTheFunctionName()
         Dim run As New PelmeVik.PrivoViaRun()
-        Dim was As IO.TextWriter = Console.Out
-        Dim sw As New IO.StringWriter()
-        Console.SetOut(sw)
-        Try
-            Assert.Equal(0, run.WriteLogEntry("entry 42", "Caller.Step"))
-        Finally
-            Console.SetOut(was)
-        End Try
-        Assert.Contains("Caller.Step: entry 42", sw.ToString())
+        Dim result As Integer
+        Assert.Contains("Caller.Step: entry 42", Printed(Sub() result = run.WriteLogEntry("entry 42", "Caller.Step")))
+        Assert.Equal(0, result)
     End Sub
 
     <Fact>

@@ -10,7 +10,7 @@ Public Class StreamTests
     ''' <summary>Streams: the two top corners, the centre, the south and the south-east cell.</summary>
     Private Shared ReadOnly StreamValues As Double() = {1, 0, 1, 0, 1, 0, 0, 1, 1}
 
-    ''' <summary>Direction codes on the same cells as the tests' grids, one row further north.</summary>
+    ''' <summary>The direction codes on 10 m cells like the tests' grids, but one row further north.</summary>
     Private Shared Function Shifted(ByVal d As String) As String
         Return TestData.MakeRaster(Path.Combine(d, "shifted.tif"), 3, 3, DirCodes, top:=TestData.Y0 + 10)
     End Function

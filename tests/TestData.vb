@@ -100,16 +100,24 @@ Public Module TestData
     ''' NoLicenseMessage.
     ''' </summary>
     Public Sub StopsBeforeLicence(ByVal job As Func(Of Integer))
+        Dim result As Integer
+        Dim sPrinted As String = Printed(Sub() result = job())
+        Assert.Equal(1, result)
+        Assert.DoesNotContain(AppConstants.NoLicenseMessage, sPrinted)
+    End Sub
+
+    ''' <summary>What the action writes to standard output.</summary>
+    Public Function Printed(ByVal action As Action) As String
         Dim was As IO.TextWriter = Console.Out
-        Dim printed As New IO.StringWriter()
-        Console.SetOut(printed)
+        Dim sw As New IO.StringWriter()
+        Console.SetOut(sw)
         Try
-            Assert.Equal(1, job())
+            action()
         Finally
             Console.SetOut(was)
         End Try
-        Assert.DoesNotContain(AppConstants.NoLicenseMessage, printed.ToString())
-    End Sub
+        Return sw.ToString()
+    End Function
 
     ''' <summary>
     ''' A job's last checks on valid input sIn: an existing output is refused (1); with it gone the
