@@ -31,14 +31,14 @@ Public Class StreamTests
         Refused(p.FlowAccumulationDinf(angles, sOut), sOut)
 
         Dim r As New RasterFile(angles)
-        AngleTables.bjk(r, sOut).Close()
+        AngleTables.FlowAccumulationDinf(r, sOut).Close()
         r.Close()
         ' Cell 1 gets half of cell 0 and all of cell 2; cell 4 the other half of 0, 1's 2.5 and 3.
         Assert.Equal(New Double() {0, 1.5, 0, 0, 4, 5}, TestData.ReadRaster(sOut))
-        ' South and north as bji stores them (Float32, a hair past): all of cell 0 goes south, all
+        ' South and north as FlowDirectionDinf stores them (Float32, a hair past): all of cell 0 goes south, all
         ' of cell 3 north, with no sliver to each other that would close a cycle and stall both.
         Dim r32 As New RasterFile(TestData.MakeRaster(Path.Combine(d, "f32.tif"), 2, 2, {CSng(3 * Math.PI / 2), -1, -1, CSng(Math.PI / 2)}))
-        AngleTables.bjk(r32, Path.Combine(d, "f32acc.tif")).Close()
+        AngleTables.FlowAccumulationDinf(r32, Path.Combine(d, "f32acc.tif")).Close()
         r32.Close()
         Assert.Equal(New Double() {0, 1, 1, 0}, TestData.ReadRaster(Path.Combine(d, "f32acc.tif")))
     End Sub
@@ -50,10 +50,10 @@ Public Class StreamTests
         Dim d8 As String = Grid(d, "d8.tif", {2, 4, 16, 1, 1, 1})
         Dim r As New RasterFile(angles), r8 As New RasterFile(d8)
         ' Threshold 0: every cell follows D8, so cell 0 sends all to cell 4 and none to cell 1.
-        AngleTables.bjm(r, Path.Combine(d, "t0.tif"), 0, r8).Close()
+        AngleTables.FlowAccumulationDinfWithD8(r, Path.Combine(d, "t0.tif"), 0, r8).Close()
         ' Threshold 1: cell 0 (accumulation 0) still splits; cells 1, 3 and 4 reach it and use D8.
-        AngleTables.bjm(r, Path.Combine(d, "t1.tif"), 1, r8).Close()
-        AngleTables.bjk(r, Path.Combine(d, "plain.tif")).Close()
+        AngleTables.FlowAccumulationDinfWithD8(r, Path.Combine(d, "t1.tif"), 1, r8).Close()
+        AngleTables.FlowAccumulationDinf(r, Path.Combine(d, "plain.tif")).Close()
         r.Close() : r8.Close()
         Assert.Equal(New Double() {0, 1, 0, 0, 4, -9999}, TestData.ReadRaster(Path.Combine(d, "t0.tif")))
         Assert.Equal(New Double() {0, 1.5, 0, 0, 4, -9999}, TestData.ReadRaster(Path.Combine(d, "t1.tif")))
@@ -72,7 +72,7 @@ Public Class StreamTests
         Refused(p.ExtractOutlets(dirs, sOut), sOut)
 
         Dim r As New RasterFile(dirs)
-        Dim info As OgrLayerInfo = FlowLookup.bjt(r, sOut)
+        Dim info As OgrLayerInfo = FlowLookup.ExtractOutlets(r, sOut)
         info.Layer.Dispose() : info.DataSource.Dispose() : r.Close()
         Dim ids As List(Of Double) = Nothing
         Assert.Equal(New String() {"POINT (500025 3999975)"}, TestData.ReadLayer(sOut, "ID", ids).ToArray())
@@ -85,7 +85,7 @@ Public Class StreamTests
         ' Code 3 is no direction; 16 at the west edge leaves the grid; 1 into the no-data cell.
         Dim dirs As String = Grid(d, "dir.tif", {3, 16, 1, -9999, 4, 64})
         Dim r As New RasterFile(dirs)
-        Dim info As OgrLayerInfo = FlowLookup.bjt(r, Path.Combine(d, "o.shp"))
+        Dim info As OgrLayerInfo = FlowLookup.ExtractOutlets(r, Path.Combine(d, "o.shp"))
         info.Layer.Dispose() : info.DataSource.Dispose() : r.Close()
         ' Cell 4 flows south off the grid; cell 5 north into cell 2, which flows east off it.
         Assert.Equal(New String() {"POINT (500005 3999995)", "POINT (500025 3999995)", "POINT (500015 3999985)"},
@@ -103,7 +103,7 @@ Public Class StreamTests
         Refused(p.CreateStreamRaster(acc, sOut, 5), sOut)
 
         Dim r As New RasterFile(acc)
-        FlowLookup.bju(r, sOut, 5).Close()
+        FlowLookup.CreateStreamRaster(r, sOut, 5).Close()
         r.Close()
         Assert.Equal(New Double() {0, 0, 0, 0, 1, 0, 0, 1, 1}, TestData.ReadRaster(sOut))
     End Sub
@@ -122,7 +122,7 @@ Public Class StreamTests
         Refused(p.StrahlerStreamOrder(streams, dirs, sOut), sOut)
 
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
-        FlowLookup.bjv(rs, rd, sOut).Close()
+        FlowLookup.StrahlerStreamOrder(rs, rd, sOut).Close()
         rs.Close() : rd.Close()
         Assert.Equal(New Double() {1, 0, 1, 0, 2, 0, 0, 2, 2}, TestData.ReadRaster(sOut))
     End Sub
@@ -135,8 +135,8 @@ Public Class StreamTests
         Dim dirs As String = Grid(d, "dir.tif", {2, 4, 8, 8, 1, 1, 1, 1}, 4)
         Dim streams As String = Grid(d, "str.tif", {1, 0, 1, 1, 0, 1, 1, 1}, 4)
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
-        FlowLookup.bjv(rs, rd, Path.Combine(d, "o.tif")).Close()
-        FlowLookup.bjx(rs, rd, Path.Combine(d, "l.tif")).Close()
+        FlowLookup.StrahlerStreamOrder(rs, rd, Path.Combine(d, "o.tif")).Close()
+        FlowLookup.StreamLink(rs, rd, Path.Combine(d, "l.tif")).Close()
         rs.Close() : rd.Close()
         Assert.Equal(New Double() {1, 0, 1, 1, 0, 2, 2, 2}, TestData.ReadRaster(Path.Combine(d, "o.tif")))
         Assert.Equal(New Double() {1, 0, 2, 3, 0, 4, 5, 5}, TestData.ReadRaster(Path.Combine(d, "l.tif")))
@@ -156,7 +156,7 @@ Public Class StreamTests
         Refused(p.StreamLink(streams, dirs, sOut), sOut)
 
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
-        FlowLookup.bjx(rs, rd, sOut).Close()
+        FlowLookup.StreamLink(rs, rd, sOut).Close()
         rs.Close() : rd.Close()
         Assert.Equal(New Double() {1, 0, 2, 0, 3, 0, 0, 3, 3}, TestData.ReadRaster(sOut))
     End Sub
@@ -175,7 +175,7 @@ Public Class StreamTests
         Assert.False(File.Exists(sNodes))
 
         Dim rs As New RasterFile(streams), rd As New RasterFile(dirs)
-        Dim info As OgrLayerInfo = FlowLookup.bjz(rs, rd, sOut, sNodes)
+        Dim info As OgrLayerInfo = FlowLookup.StreamRasterToFeatures(rs, rd, sOut, sNodes)
         info.Layer.Dispose() : info.DataSource.Dispose() : rs.Close() : rd.Close()
         Dim ids As List(Of Double) = Nothing
         Assert.Equal(New String() {"LINESTRING (500005 3999995,500015 3999985)", "LINESTRING (500025 3999995,500015 3999985)",
@@ -209,9 +209,9 @@ Public Class StreamTests
         Dim infs As OgrLayerInfo = OgrLayerInfo.qb(pts, String.Empty, False)
         Dim r As New RasterFile(acc)
         ' Within 15 m the south cell (7) is the highest; the south-east one (8) lies 18.4 m away.
-        Dim info As OgrLayerInfo = FlowLookup.bke(infs, sOut, r, "GAUGE", 15)
+        Dim info As OgrLayerInfo = FlowLookup.SnapPourPoints(infs, sOut, r, "GAUGE", 15)
         info.Layer.Dispose() : info.DataSource.Dispose()
-        info = FlowLookup.bke(infs, Path.Combine(d, "near.shp"), r, "", 5)
+        info = FlowLookup.SnapPourPoints(infs, Path.Combine(d, "near.shp"), r, "", 5)
         info.Layer.Dispose() : info.DataSource.Dispose() : infs.DataSource.Dispose() : r.Close()
         Dim gauges As List(Of Double) = Nothing
         Assert.Equal(New String() {"POINT (500015 3999975)", "POINT (500015 3999975)"}, TestData.ReadLayer(sOut, "GAUGE", gauges).ToArray())

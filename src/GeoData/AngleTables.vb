@@ -28,7 +28,7 @@ Module AngleTables
   ''' north). No data (-9999) where the cell has no data or no facet falls away from it; a facet
   ''' needs both of its neighbours on the grid and with data.
   ''' </summary>
-  Friend Function bji(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
+  Friend Function FlowDirectionDinf(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
       Dim w As Integer = raster.Width
       Dim h As Integer = raster.Height
       Dim d As Double = raster.GeoTransform(1)
@@ -84,15 +84,15 @@ Module AngleTables
   ''' 1e-6 facets of a direction counts as on it); flow leaving the
   ''' grid or reaching a cell without data is lost. No data stays -9999.
   ''' </summary>
-  Friend Function bjk(ByVal inRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
+  Friend Function FlowAccumulationDinf(ByVal inRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
     Return DinfAccumulation(inRaster, sRasterOut, 0, Nothing)
   End Function
 
   ''' <summary>
-  ''' As bjk, but a cell whose accumulation reaches dThreshhold passes all of it to the neighbour of
+  ''' As FlowAccumulationDinf, but a cell whose accumulation reaches dThreshhold passes all of it to the neighbour of
   ''' its D8 code (1 east, 2 south-east ... 128 north-east) in d8Raster, which must be as large.
   ''' </summary>
-  Friend Function bjm(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal dThreshhold As Integer,
+  Friend Function FlowAccumulationDinfWithD8(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal dThreshhold As Integer,
                       ByVal d8Raster As RasterFile) As RasterFile
     Return DinfAccumulation(inRaster, sRasterOut, dThreshhold, d8Raster)
   End Function
@@ -123,7 +123,7 @@ Module AngleTables
       If Not valid(i) Then Continue For
       If angles(i) >= 0 Then
         Dim f As Double = (angles(i) Mod (2 * Math.PI)) / facet
-        ' Float32 angles (as bji writes them) miss the eight directions by a hair; off by that, a
+        ' Float32 angles (as FlowDirectionDinf writes them) miss the eight directions by a hair; off by that, a
         ' sliver would go to the next neighbour, which may lie uphill and close a cycle that stalls.
         If Math.Abs(f - Math.Round(f)) < 0.000001 Then f = Math.Round(f)
         Dim k As Integer = Math.Min(CInt(Math.Floor(f)), 7)

@@ -4,7 +4,7 @@ Partial Friend Class BandInfo
     ''' The least value among the band's cells, no-data cells left out. The cost tools refuse a cost
     ''' raster whose least cost is not above 0.
     ''' </summary>
-    Friend ReadOnly Property bxs() As Double
+    Friend ReadOnly Property ComputedMinimum() As Double
         Get
             Dim minMax(1) As Double
             _band.ComputeRasterMinMax(minMax, 0)

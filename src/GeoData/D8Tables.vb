@@ -44,7 +44,7 @@ Module D8Tables
   ''' D8 flow direction of an elevation raster: a Byte raster of the codes of D8Codes, 255 where the
   ''' elevation has no data.
   ''' </summary>
-  Friend Function biz(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
+  Friend Function FlowDirectionD8(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
       Dim codes As Integer() = D8Codes(GridConstants.ReadGrid(raster), raster.Width, raster.Height)
       Dim values(codes.Length - 1) As Double
       For i As Integer = 0 To codes.Length - 1
@@ -60,7 +60,7 @@ Module D8Tables
   ''' whose code points off the grid or at a cell with no data, passes its flow on to nothing.
   ''' Cells with no data stay without (-9999).
   ''' </summary>
-  Friend Function bjb(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
+  Friend Function FlowAccumulationD8(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
       Dim w As Integer = raster.Width
       Dim h As Integer = raster.Height
       Dim dirs As Double() = GridConstants.ReadGrid(raster)

@@ -225,7 +225,7 @@ Module FlowLookup
   ''' ends there (no direction, or it drains off the grid or into a cell without data), ID 1, 2 ...
   ''' in row order.
   ''' </summary>
-  Friend Function bjt(ByVal inRaster As RasterFile, ByVal sOutFeatureName As String) As OgrLayerInfo
+  Friend Function ExtractOutlets(ByVal inRaster As RasterFile, ByVal sOutFeatureName As String) As OgrLayerInfo
     Dim valid As Boolean() = Nothing
     Dim down As Integer() = DownstreamCells(inRaster, valid)
     Dim info As OgrLayerInfo = NewLayer(sOutFeatureName, inRaster, OSGeo.OGR.wkbGeometryType.wkbPoint)
@@ -244,7 +244,7 @@ Module FlowLookup
   ''' Stream raster from a flow accumulation raster: 1 where the accumulation reaches iThreshhold,
   ''' 0 (no data) elsewhere.
   ''' </summary>
-  Friend Function bju(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal iThreshhold As Integer) As RasterFile
+  Friend Function CreateStreamRaster(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal iThreshhold As Integer) As RasterFile
     Dim valid As Boolean() = Nothing
     Dim acc As Double() = ReadGrid(inRaster, valid)
     Dim out(acc.Length - 1) As Integer
@@ -258,7 +258,7 @@ Module FlowLookup
   ''' Strahler order of each stream cell: 1 at sources; below a confluence the highest order
   ''' flowing in, plus 1 when two or more inflows share it. 0 (no data) off the streams.
   ''' </summary>
-  Friend Function bjv(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
+  Friend Function StrahlerStreamOrder(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
     If inStreamRaster.Width <> inDirRaster.Width OrElse inStreamRaster.Height <> inDirRaster.Height Then Return Nothing
     Dim valid As Boolean() = Nothing
     Dim down As Integer() = DownstreamCells(inDirRaster, valid)
@@ -290,7 +290,7 @@ Module FlowLookup
   ''' Stream links: each link between sources, junctions and the stream's end gets its own id, 1, 2
   ''' ... in row order of its first cell; 0 (no data) off the streams.
   ''' </summary>
-  Friend Function bjx(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
+  Friend Function StreamLink(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sRasterOut As String) As RasterFile
     If inStreamRaster.Width <> inDirRaster.Width OrElse inStreamRaster.Height <> inDirRaster.Height Then Return Nothing
     Dim valid As Boolean() = Nothing
     Dim down As Integer() = DownstreamCells(inDirRaster, valid)
@@ -339,7 +339,7 @@ Module FlowLookup
   ''' <summary>
   ''' Stream lines (and nodes when sNodeOut is named) from a stream raster and its D8 directions.
   ''' </summary>
-  Friend Function bjz(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sStreamOut As String,
+  Friend Function StreamRasterToFeatures(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sStreamOut As String,
                       ByVal sNodeOut As String) As OgrLayerInfo
     If inStreamRaster.Width <> inDirRaster.Width OrElse inStreamRaster.Height <> inDirRaster.Height Then Return Nothing
     Dim valid As Boolean() = Nothing
@@ -354,7 +354,7 @@ Module FlowLookup
   ''' The output points carry ID, the input feature's id, and the value of the input field that
   ''' sOption names, when the input has such a field.
   ''' </summary>
-  Friend Function bke(ByVal infs As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal sprRaster As RasterFile,
+  Friend Function SnapPourPoints(ByVal infs As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal sprRaster As RasterFile,
                       ByVal sOption As String, ByVal dDistance As Double) As OgrLayerInfo
     Dim valid As Boolean() = Nothing
     Dim acc As Double() = ReadGrid(sprRaster, valid)
@@ -400,7 +400,7 @@ Module FlowLookup
 
   ''' <summary>
   ''' Basins of a D8 direction raster: without an outlet layer, every cell where flow ends (see
-  ''' bjt) starts a basin, numbered 1, 2 ... in row order; with one, each feature's point (the
+  ''' ExtractOutlets) starts a basin, numbered 1, 2 ... in row order; with one, each feature's point (the
   ''' centroid of other geometries) is an outlet numbered by the integer value of the field the
   ''' layer was opened with, or else by its place in the layer, 1, 2 ... Each cell takes the basin
   ''' of the first outlet on its downstream path, 0 (no data) for none.
@@ -463,7 +463,7 @@ Module FlowLookup
   ''' <summary>
   ''' Streams from an elevation raster: steepest-descent D8 flow; the cells whose upstream cell count
   ''' reaches dThreshhold (sOption "Area": dThreshhold is an area in map units, divided by the cell
-  ''' area) are streams, written as lines (and nodes) as by bjz. When sWatershedRaster is named, each
+  ''' area) are streams, written as lines (and nodes) as by StreamRasterToFeatures. When sWatershedRaster is named, each
   ''' cell there takes the id of the stream link it first drains into, 0 (no data) for none.
   ''' </summary>
   Friend Function CreateStreams(ByVal elevRaster As RasterFile, ByVal sOutStream As String, ByVal sOption As String,

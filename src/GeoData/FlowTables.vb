@@ -100,7 +100,7 @@ Module FlowTables
   ''' Cost distance: the least accumulated cost from the features over the cost raster (see
   ''' FeatureCost), on the cost raster's grid; no data where not reached or beyond dCutoff.
   ''' </summary>
-  Friend Function bfq(ByVal layer As OgrLayerInfo, ByVal sOutPath As String, ByVal costRaster As RasterFile, ByVal dCutoff As Double) As RasterFile
+  Friend Function CostDistance(ByVal layer As OgrLayerInfo, ByVal sOutPath As String, ByVal costRaster As RasterFile, ByVal dCutoff As Double) As RasterFile
       Dim owner As Integer() = Nothing
       Dim back As Integer() = Nothing
       Dim acc As Double() = FeatureCost(layer, costRaster, dCutoff, owner, back)
@@ -110,9 +110,9 @@ Module FlowTables
 
   ''' <summary>
   ''' Cost allocation: each cell gets the value, in the field the layer was opened with (its FID
-  ''' when none), of the feature it is reached from at least cost, as in bfq.
+  ''' when none), of the feature it is reached from at least cost, as in CostDistance.
   ''' </summary>
-  Friend Function bft(ByVal layer As OgrLayerInfo, ByVal sOutPath As String, ByVal costRaster As RasterFile, ByVal dCutoff As Double) As RasterFile
+  Friend Function CostAllocation(ByVal layer As OgrLayerInfo, ByVal sOutPath As String, ByVal costRaster As RasterFile, ByVal dCutoff As Double) As RasterFile
       Dim owner As Integer() = Nothing
       Dim back As Integer() = Nothing
       Dim acc As Double() = FeatureCost(layer, costRaster, dCutoff, owner, back)
@@ -123,12 +123,12 @@ Module FlowTables
 
   ''' <summary>
   ''' Cost path: for each destination feature, the least-cost path over the cost raster from the
-  ''' source feature it is reached from at least cost (as in bfq) to its cell of least accumulated
+  ''' source feature it is reached from at least cost (as in CostDistance) to its cell of least accumulated
   ''' cost, as a line through the cell centres, from source to destination. The new line layer at
   ''' sOutLayer (held open) has the fields SourceID and DestID (the values of the fields the layers
   ''' were opened with) and Cost; destinations not reached or beyond dCutoff get no line.
   ''' </summary>
-  Friend Function bfw(ByVal sources As OgrLayerInfo, ByVal dests As OgrLayerInfo, ByVal costRaster As RasterFile, ByVal sOutLayer As String, ByVal dCutoff As Double) As OgrLayerInfo
+  Friend Function CostPath(ByVal sources As OgrLayerInfo, ByVal dests As OgrLayerInfo, ByVal costRaster As RasterFile, ByVal sOutLayer As String, ByVal dCutoff As Double) As OgrLayerInfo
       Dim w As Integer = costRaster.Width
       Dim gt As Double() = costRaster.GeoTransform
       Dim owner As Integer() = Nothing

@@ -55,7 +55,7 @@ Module GridConstants
   ''' the grid or of the data, whence they drain out), 0 for the others, 255 (no data) where the
   ''' elevation has none. These are the cells whose D8 code is 0.
   ''' </summary>
-  Friend Function bkx(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
+  Friend Function NoFlowAreas(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
       Dim codes As Integer() = D8Tables.D8Codes(ReadGrid(raster), raster.Width, raster.Height)
       Dim flags(codes.Length - 1) As Double
       For i As Integer = 0 To codes.Length - 1
@@ -70,7 +70,7 @@ Module GridConstants
   ''' inward, lowest first, each cell is raised to the level it spills at, so that every cell has a
   ''' path to the edge that never rises. Depressions become flats.
   ''' </summary>
-  Friend Function blb(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
+  Friend Function FillDepressions(ByVal raster As RasterFile, ByVal sOutPath As String) As RasterFile
       Dim w As Integer = raster.Width
       Dim h As Integer = raster.Height
       Dim z As Double() = ReadGrid(raster)

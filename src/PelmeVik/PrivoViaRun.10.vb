@@ -57,7 +57,7 @@ Partial Public Class PrivoViaRun
             RasterDS1 = New RasterFile(sCostRasterName)
             ' Only the first band of the cost raster is checked. A zero or negative value stops
             ' the tool before the output or the licence is looked at.
-            Dim interval As Double = CDbl(RasterDS1.Bands(0).bxs)
+            Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -117,7 +117,7 @@ Partial Public Class PrivoViaRun
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                     'Run cost distance operation on area of interest and cost raster layers
-                    Dim RasterDS2 As RasterFile = FlowTables.bfq(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
+                    Dim RasterDS2 As RasterFile = FlowTables.CostDistance(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
                     ' Success is decided only by the operation returning a raster. The values
                     ' later stored from yx and apx are not tested.
                     If (Not RasterDS2 Is Nothing) Then
@@ -221,7 +221,7 @@ Partial Public Class PrivoViaRun
 
             'Verify cost raster parameters
             RasterDS1 = New RasterFile(sCostRasterName)
-            Dim interval As Double = CDbl(RasterDS1.Bands(0).bxs)
+            Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -269,7 +269,7 @@ Partial Public Class PrivoViaRun
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                     'Run cost allocation operation on area of interest and cost raster layers
-                    Dim RasterDS2 As RasterFile = FlowTables.bft(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
+                    Dim RasterDS2 As RasterFile = FlowTables.CostAllocation(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
                     If (Not RasterDS2 Is Nothing) Then
                         ' A limited run passes the output through yx before apx, as in
                         ' CostDistanceRaster.
@@ -382,7 +382,7 @@ Partial Public Class PrivoViaRun
 
             'Verify cost raster parameters and output datasource doesn't exist
             RasterDS1 = New RasterFile(sCostRasterName)
-            Dim interval As Double = CDbl(RasterDS1.Bands(0).bxs)
+            Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
                 Call Win32Helper.brm(sMsg, ResourceLoader.hu(59051), False)
@@ -439,8 +439,8 @@ Partial Public Class PrivoViaRun
                 Dim sLogMsg As String = ResourceLoader.hu(47202)
                 Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                 'Run cost path operation on source, destination and cost raster layers
-                Dim ReturnLayer As OgrLayerInfo = FlowTables.bfw(VectorDS1, VectorDS2, RasterDS1, sOutLayer, dCutoff)
-                ' Success is decided only by bfw returning a layer; a Nothing result returns 1.
+                Dim ReturnLayer As OgrLayerInfo = FlowTables.CostPath(VectorDS1, VectorDS2, RasterDS1, sOutLayer, dCutoff)
+                ' Success is decided only by CostPath returning a layer; a Nothing result returns 1.
                 If (Not ReturnLayer Is Nothing) Then
                     ' The layer belongs to its data source, so it is released first. Closing the
                     ' data source afterwards writes the output out before the run is logged as
@@ -550,7 +550,7 @@ Partial Public Class PrivoViaRun
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run Logical "No Flow" operation on Elevation Raster
-                    Dim RasterDS2 As RasterFile = GridConstants.bkx(RasterDS1, sRasterOut)
+                    Dim RasterDS2 As RasterFile = GridConstants.NoFlowAreas(RasterDS1, sRasterOut)
                     bPrereqError = RasterDS1.apx()
 
                     ' Success is decided only by the operation returning a raster. The results of
@@ -668,10 +668,10 @@ Partial Public Class PrivoViaRun
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run "Fill Depressions" operation on Elevation Raster
-                    Dim RasterDS2 As RasterFile = GridConstants.blb(RasterDS1, sRasterOut)
+                    Dim RasterDS2 As RasterFile = GridConstants.FillDepressions(RasterDS1, sRasterOut)
                     bPrereqError = RasterDS1.apx()
 
-                    ' Success is decided only by blb returning a raster, not by the values stored
+                    ' Success is decided only by FillDepressions returning a raster, not by the values stored
                     ' from apx or yx.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
@@ -785,7 +785,7 @@ Partial Public Class PrivoViaRun
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run "flow direction" operation on Elevation Raster
-                    Dim RasterDS2 As RasterFile = D8Tables.biz(RasterDS1, sRasterOut)
+                    Dim RasterDS2 As RasterFile = D8Tables.FlowDirectionD8(RasterDS1, sRasterOut)
                     bPrereqError = RasterDS1.apx()
 
                     If (Not RasterDS2 Is Nothing) Then
@@ -899,10 +899,10 @@ Partial Public Class PrivoViaRun
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run "flow accumulation" operation on Flow Direction Raster
-                    Dim RasterDS2 As RasterFile = D8Tables.bjb(RasterDS1, sRasterOut)
+                    Dim RasterDS2 As RasterFile = D8Tables.FlowAccumulationD8(RasterDS1, sRasterOut)
                     bPrereqError = RasterDS1.apx()
 
-                    ' Success is decided only by bjb returning a raster.
+                    ' Success is decided only by FlowAccumulationD8 returning a raster.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
                             bPrereqError = Materializer.yx(RasterDS2)
@@ -951,7 +951,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' Runs the AngleTables.bji operation on the elevation raster sRasterIn and writes the result
+    ''' Runs the AngleTables.FlowDirectionDinf operation on the elevation raster sRasterIn and writes the result
     ''' to sRasterOut. The checks, licence sequence and return codes are the same as in
     ''' FindNoFlowAreas.
     ''' </summary>
@@ -1015,10 +1015,10 @@ Partial Public Class PrivoViaRun
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run operation on Elevation Raster
-                    Dim RasterDS2 As RasterFile = AngleTables.bji(RasterDS1, sRasterOut)
+                    Dim RasterDS2 As RasterFile = AngleTables.FlowDirectionDinf(RasterDS1, sRasterOut)
                     bPrereqError = RasterDS1.apx()
 
-                    ' Success is decided only by bji returning a raster. The values stored from yx
+                    ' Success is decided only by FlowDirectionDinf returning a raster. The values stored from yx
                     ' and apx are not tested.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then bPrereqError = Materializer.yx(RasterDS2)

@@ -41,8 +41,8 @@ Partial Public Class PrivoViaRun
             End If
 
             'Check spatial reference
-            ' An empty path means no D8 raster, and the work goes through bjk without the
-            ' threshold. Any other path is opened and compared with the input before bjm is used.
+            ' An empty path means no D8 raster, and the work goes through FlowAccumulationDinf without the
+            ' threshold. Any other path is opened and compared with the input before FlowAccumulationDinfWithD8 is used.
             If (sRasterD8 = String.Empty) Then
                 d8Raster = Nothing
             Else
@@ -109,9 +109,9 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 If (d8Raster Is Nothing) Then
-                    outRaster = AngleTables.bjk(inRaster, sRasterOut)
+                    outRaster = AngleTables.FlowAccumulationDinf(inRaster, sRasterOut)
                 Else
-                    outRaster = AngleTables.bjm(inRaster, sRasterOut, dThreshhold, d8Raster)
+                    outRaster = AngleTables.FlowAccumulationDinfWithD8(inRaster, sRasterOut, dThreshhold, d8Raster)
                 End If
 
                 ' The input is passed to apx before the result is checked, so this happens whether
@@ -231,7 +231,7 @@ Partial Public Class PrivoViaRun
                 sRoutine = ResourceLoader.hu(47202)
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outFS As OgrLayerInfo
-                outFS = FlowLookup.bjt(inRaster, sOutFeatureName)
+                outFS = FlowLookup.ExtractOutlets(inRaster, sOutFeatureName)
 
                 ' Released before outFS is checked, so this happens on both success and failure.
                 inRaster.apx()
@@ -275,7 +275,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' Returns 0, 1 or 1000098 like the other tools. iThreshhold goes to bju unchanged and is
+    ''' Returns 0, 1 or 1000098 like the other tools. iThreshhold goes to CreateStreamRaster unchanged and is
     ''' logged as text.
     ''' </summary>
     Public Function CreateStreamRaster(ByVal sRasterIn As String, ByVal sRasterOut As String, ByVal iThreshhold As Integer) As Integer
@@ -334,7 +334,7 @@ Partial Public Class PrivoViaRun
                 sRoutine = ResourceLoader.hu(47202)
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
-                outRaster = FlowLookup.bju(inRaster, sRasterOut, iThreshhold)
+                outRaster = FlowLookup.CreateStreamRaster(inRaster, sRasterOut, iThreshhold)
                 Dim bOpt As Boolean = inRaster.apx()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
@@ -468,7 +468,7 @@ Partial Public Class PrivoViaRun
                 sRoutine = ResourceLoader.hu(47202)
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
-                outRaster = FlowLookup.bjv(inStreamRaster, inDirRaster, sRasterOut)
+                outRaster = FlowLookup.StrahlerStreamOrder(inStreamRaster, inDirRaster, sRasterOut)
                 ' Both inputs are passed to apx before the result is checked, so this happens on
                 ' both success and failure.
                 Dim bOpt As Boolean = inStreamRaster.apx()
@@ -516,7 +516,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' Same input rules and return codes as StrahlerStreamOrder, but the work is done by bjx.
+    ''' Same input rules and return codes as StrahlerStreamOrder, but the work is done by StreamLink.
     ''' </summary>
     Public Function StreamLink(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
                                     ByVal sRasterOut As String) As Integer
@@ -605,7 +605,7 @@ Partial Public Class PrivoViaRun
                 Dim outRaster As RasterFile
                 ' The inputs stay open until this call returns, and only then are they passed to
                 ' apx.
-                outRaster = FlowLookup.bjx(inStreamRaster, inDirRaster, sRasterOut)
+                outRaster = FlowLookup.StreamLink(inStreamRaster, inDirRaster, sRasterOut)
                 Dim bOpt As Boolean = inStreamRaster.apx()
                 bOpt = inDirRaster.apx()
                 If (outRaster IsNot Nothing) Then
@@ -649,7 +649,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' sNodeOut defaults to an empty string and is passed to bjz unchanged. Only sStreamOut is
+    ''' sNodeOut defaults to an empty string and is passed to StreamRasterToFeatures unchanged. Only sStreamOut is
     ''' checked for an existing output.
     ''' </summary>
     Public Function StreamRasterToFeatures(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
@@ -738,7 +738,7 @@ Partial Public Class PrivoViaRun
                 Dim outFS As OgrLayerInfo
                 ' Both input rasters are passed to apx after this call, whether or not it returned
                 ' a result.
-                outFS = FlowLookup.bjz(inStreamRaster, inDirRaster, sStreamOut, sNodeOut)
+                outFS = FlowLookup.StreamRasterToFeatures(inStreamRaster, inDirRaster, sStreamOut, sNodeOut)
                 Dim bOpt As Boolean = inStreamRaster.apx()
                 bOpt = inDirRaster.apx()
                 If (Not (outFS Is Nothing)) Then
@@ -780,7 +780,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' sOption and dDistance are passed to bke unchanged. Returns 1 for a missing or empty input
+    ''' sOption and dDistance are passed to SnapPourPoints unchanged. Returns 1 for a missing or empty input
     ''' layer, an existing output, or a failed run, and 1000098 on a caught exception.
     ''' </summary>
     Public Function SnapPourPoints(ByVal sInFeatureName As String, ByVal sOutFeatureName As String, ByVal sInRasterName As String, ByVal sOption As String, ByVal dDistance As Double) As Integer
@@ -853,7 +853,7 @@ Partial Public Class PrivoViaRun
                 Dim outFS As OgrLayerInfo
                 ' Unlike the raster tools, no input is passed to apx here. Only the output layer
                 ' and data source are disposed, on success.
-                outFS = FlowLookup.bke(infs, sOutFeatureName, sprRaster, sOption, dDistance)
+                outFS = FlowLookup.SnapPourPoints(infs, sOutFeatureName, sprRaster, sOption, dDistance)
                 If (Not (outFS Is Nothing)) Then
                     outFS.Layer.Dispose()
                     outFS.DataSource.Dispose()
