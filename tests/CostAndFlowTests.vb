@@ -65,8 +65,8 @@ Public Class CostAndFlowTests
         Assert.Equal(1, job.CostDistanceRaster(sSrc, sOut, sZero))
         OutputThenLicenceRefused(Function(a, b) job.CostDistanceRaster(a, b, sCost), sSrc, sOut)
 
-        Dim result As RasterFile = FlowTables.CostDistance(OgrLayerInfo.qb(sSrc, "", False), sOut, New RasterFile(sCost), Single.MaxValue)
-        Assert.True(result.apx())
+        Dim result As RasterFile = FlowTables.CostDistance(OgrLayerInfo.Open(sSrc, "", False), sOut, New RasterFile(sCost), Single.MaxValue)
+        Assert.True(result.Close())
         ' A step costs the mean of the two cells' costs times 10 (or 10 Sqrt(2) across); the cell
         ' without cost is not crossed and stays without.
         AssertGrid({0, 10, 20, 30,
@@ -86,7 +86,7 @@ Public Class CostAndFlowTests
         Assert.Equal(1, job.CostAllocationRaster(EmptyLayer(sDir), sOut, sCost, "ID"))
         OutputThenLicenceRefused(Function(a, b) job.CostAllocationRaster(a, b, sCost, "ID"), sSrc, sOut)
 
-        Assert.True(FlowTables.CostAllocation(OgrLayerInfo.qb(sSrc, "ID", False), sOut, New RasterFile(sCost), Single.MaxValue).apx())
+        Assert.True(FlowTables.CostAllocation(OgrLayerInfo.Open(sSrc, "ID", False), sOut, New RasterFile(sCost), Single.MaxValue).Close())
         ' From (0,0) the costs are as in CostDistanceRaster; from (2,3): row 0 44.1 34.1 24.1 20,
         ' row 1 34.1 50 - 10, row 2 30 20 10 0.
         AssertGrid({7, 7, 7, 9,
@@ -100,16 +100,16 @@ Public Class CostAndFlowTests
         Dim cost As New RasterFile(Grid(sDir, "cost.tif", Costs, 4))
         ' Beyond the cutoff cells get no data; 15 keeps the cells one straight step from a source.
         Dim sSrc As String = CellPoints(sDir, "src.shp", {{0, 0}, {2, 3}}, {7, 9})
-        FlowTables.CostAllocation(OgrLayerInfo.qb(sSrc, "ID", False), IO.Path.Combine(sDir, "cut.tif"), cost, 15).apx()
+        FlowTables.CostAllocation(OgrLayerInfo.Open(sSrc, "ID", False), IO.Path.Combine(sDir, "cut.tif"), cost, 15).Close()
         AssertGrid({7, 7, ND, ND,
                     7, ND, ND, 9,
                     ND, ND, 9, 9}, IO.Path.Combine(sDir, "cut.tif"))
         ' A source on a cell without cost is no source; the other one reaches everything.
         Dim sTwo As String = CellPoints(sDir, "two.shp", {{1, 2}, {0, 3}}, {7, 9})
-        FlowTables.CostAllocation(OgrLayerInfo.qb(sTwo, "ID", False), IO.Path.Combine(sDir, "two.tif"), cost, Single.MaxValue).apx()
+        FlowTables.CostAllocation(OgrLayerInfo.Open(sTwo, "ID", False), IO.Path.Combine(sDir, "two.tif"), cost, Single.MaxValue).Close()
         AssertGrid({9, 9, 9, 9, 9, 9, ND, 9, 9, 9, 9, 9}, IO.Path.Combine(sDir, "two.tif"))
         ' Without a value field each cell gets its source's FID.
-        FlowTables.CostAllocation(OgrLayerInfo.qb(sTwo, "", False), IO.Path.Combine(sDir, "fid.tif"), cost, 0).apx()
+        FlowTables.CostAllocation(OgrLayerInfo.Open(sTwo, "", False), IO.Path.Combine(sDir, "fid.tif"), cost, 0).Close()
         Assert.Equal(1.0, TestData.ReadRaster(IO.Path.Combine(sDir, "fid.tif"))(0))
     End Sub
 
@@ -136,7 +136,7 @@ Public Class CostAndFlowTests
         Assert.Equal(1, job.CostPathRaster(sSrc, sDst, sCost, sOut, "ID", "ID"))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim result As OgrLayerInfo = FlowTables.CostPath(OgrLayerInfo.qb(sSrc, "ID", False), OgrLayerInfo.qb(sDst, "ID", False), New RasterFile(sCost), sOut, Single.MaxValue)
+        Dim result As OgrLayerInfo = FlowTables.CostPath(OgrLayerInfo.Open(sSrc, "ID", False), OgrLayerInfo.Open(sDst, "ID", False), New RasterFile(sCost), sOut, Single.MaxValue)
         result.Layer.Dispose()
         result.DataSource.Dispose()
         Dim costs As List(Of Double) = Nothing
@@ -151,7 +151,7 @@ Public Class CostAndFlowTests
         Assert.Equal(5.0, ids(0))
         ' A cutoff of 40 leaves that destination (cost 44.14) without a line.
         Dim sCut As String = IO.Path.Combine(sDir, "cut.shp")
-        FlowTables.CostPath(OgrLayerInfo.qb(sSrc, "ID", False), OgrLayerInfo.qb(sDst, "ID", False), New RasterFile(sCost), sCut, 40).DataSource.Dispose()
+        FlowTables.CostPath(OgrLayerInfo.Open(sSrc, "ID", False), OgrLayerInfo.Open(sDst, "ID", False), New RasterFile(sCost), sCut, 40).DataSource.Dispose()
         Assert.Empty(TestData.ReadLayer(sCut))
     End Sub
 
@@ -163,7 +163,7 @@ Public Class CostAndFlowTests
         AssertRasterJobRefused(AddressOf job.FindNoFlowAreas, sDem, sDir)
 
         Dim sOut As String = IO.Path.Combine(sDir, "noflow.tif")
-        Assert.True(GridConstants.NoFlowAreas(New RasterFile(sDem), sOut).apx())
+        Assert.True(GridConstants.NoFlowAreas(New RasterFile(sDem), sOut).Close())
         ' The pit and the upper cell of the flat pair have no lower neighbour; edge cells drain out.
         AssertGrid({0, 0, 0, 0, 0,
                     0, 1, 0, 1, 0,
@@ -179,7 +179,7 @@ Public Class CostAndFlowTests
         AssertRasterJobRefused(AddressOf job.FillDepressions, sDem, sDir)
 
         Dim sOut As String = IO.Path.Combine(sDir, "filled.tif")
-        Assert.True(GridConstants.FillDepressions(New RasterFile(sDem), sOut).apx())
+        Assert.True(GridConstants.FillDepressions(New RasterFile(sDem), sOut).Close())
         ' The pit fills to its rim, 9; the flat pair spills over the corner at 1 and stays at 4.
         Dim expected As Double() = CType(Dem.Clone(), Double())
         expected(6) = 9
@@ -201,7 +201,7 @@ Public Class CostAndFlowTests
         AssertRasterJobRefused(AddressOf job.FlowDirectionD8, sDem, sDir)
 
         Dim sOut As String = IO.Path.Combine(sDir, "d8.tif")
-        Assert.True(D8Tables.FlowDirectionD8(New RasterFile(sDem), sOut).apx())
+        Assert.True(D8Tables.FlowDirectionD8(New RasterFile(sDem), sOut).Close())
         ' (0,1): E drops 1, SE drops 2 / Sqrt(2) = 1.41, so SE (2). (1,0): NE 1.41 beats N and E
         ' (1). (1,2) has no lower neighbour and drains east, off the grid (1).
         AssertGrid({1, 2, 4,
@@ -217,7 +217,7 @@ Public Class CostAndFlowTests
         AssertRasterJobRefused(AddressOf job.FlowAccumulationD8, sDirs, sDir)
 
         Dim sOut As String = IO.Path.Combine(sDir, "acc.tif")
-        Assert.True(D8Tables.FlowAccumulationD8(New RasterFile(sDirs), sOut).apx())
+        Assert.True(D8Tables.FlowAccumulationD8(New RasterFile(sDirs), sOut).Close())
         ' (0,1) takes (0,0) and (1,0); (1,1) takes (2,0); (1,2) takes all eight others.
         AssertGrid({0, 2, 0,
                     0, 1, 8,
@@ -233,7 +233,7 @@ Public Class CostAndFlowTests
         AssertRasterJobRefused(AddressOf job.FlowDirectionDinf, sDem, sDir)
 
         Dim sOut As String = IO.Path.Combine(sDir, "dinf.tif")
-        Assert.True(AngleTables.FlowDirectionDinf(New RasterFile(sDem), sOut).apx())
+        Assert.True(AngleTables.FlowDirectionDinf(New RasterFile(sDem), sOut).Close())
         Dim angles As Double() = TestData.ReadRaster(sOut)
         ' Inside, facet E-NE gives atan2(1, 2). The top-left corner has only the facets to the
         ' south and east: E-SE clamps to east (0). The bottom-right one only north and west: N-NW
@@ -251,12 +251,12 @@ Public Class CostAndFlowTests
         Dim flat As Double() = Enumerable.Repeat(5.0, 25).ToArray()
         flat(6) = ND
         Dim dem As New RasterFile(Grid(sDir, "flat.tif", flat, 5))
-        D8Tables.FlowDirectionD8(dem, IO.Path.Combine(sDir, "d8.tif")).apx()
+        D8Tables.FlowDirectionD8(dem, IO.Path.Combine(sDir, "d8.tif")).Close()
         Dim codes As Double() = TestData.ReadRaster(IO.Path.Combine(sDir, "d8.tif"))
         ' The first missing neighbour in table order E, SE, S, SW, W, NW, N, NE: SE (the hole) for
         ' (0,0), SW (off the grid) for (2,0), NW (the hole) for (2,2).
         Assert.Equal(New Double() {2, 8, 32, 0, 255}, New Double() {codes(0), codes(10), codes(12), codes(13), codes(6)})
-        GridConstants.NoFlowAreas(dem, IO.Path.Combine(sDir, "noflow.tif")).apx()
+        GridConstants.NoFlowAreas(dem, IO.Path.Combine(sDir, "noflow.tif")).Close()
         AssertGrid({0, 0, 0, 0, 0,
                     0, 255, 0, 1, 0,
                     0, 0, 0, 1, 0,
@@ -264,14 +264,14 @@ Public Class CostAndFlowTests
                     0, 0, 0, 0, 0}, IO.Path.Combine(sDir, "noflow.tif"))
         ' No-data cells take no flow and stay without; a code that is no D8 code passes nothing on.
         Dim dirs As New RasterFile(Grid(sDir, "dirs.tif", New Double() {1, 1, ND, 3, 4, 16, 0, 1, 1}, 3))
-        D8Tables.FlowAccumulationD8(dirs, IO.Path.Combine(sDir, "acc.tif")).apx()
+        D8Tables.FlowAccumulationD8(dirs, IO.Path.Combine(sDir, "acc.tif")).Close()
         AssertGrid({0, 1, ND, 0, 1, 0, 0, 2, 3}, IO.Path.Combine(sDir, "acc.tif"))
         ' A pit beside a no-data hole spills into it: the hole is an outlet, so nothing is filled.
         Dim pit As New RasterFile(Grid(sDir, "pit.tif", New Double() {9, 9, 9, 9, 1, ND, 9, 9, 9}, 3))
-        GridConstants.FillDepressions(pit, IO.Path.Combine(sDir, "pitfill.tif")).apx()
+        GridConstants.FillDepressions(pit, IO.Path.Combine(sDir, "pitfill.tif")).Close()
         AssertGrid({9, 9, 9, 9, 1, ND, 9, 9, 9}, IO.Path.Combine(sDir, "pitfill.tif"))
         ' D-infinity: a pit has no direction.
-        AngleTables.FlowDirectionDinf(pit, IO.Path.Combine(sDir, "pitdinf.tif")).apx()
+        AngleTables.FlowDirectionDinf(pit, IO.Path.Combine(sDir, "pitdinf.tif")).Close()
         Assert.Equal(ND, TestData.ReadRaster(IO.Path.Combine(sDir, "pitdinf.tif"))(4))
     End Sub
 End Class

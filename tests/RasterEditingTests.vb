@@ -40,7 +40,7 @@ Public Class RasterEditingTests
         Assert.False(IO.File.Exists(sOut))
 
         Dim src As New RasterFile(sIn)
-        Dim dest As RasterFile = RasterOperations.rasterFromFeature(src, sOut, OgrLayerInfo.recFromName(sLayer, "", False))
+        Dim dest As RasterFile = RasterOperations.rasterFromFeature(src, sOut, OgrLayerInfo.Open(sLayer, "", False))
         src.CloseDataset()
         dest.CloseDataset()
         ' Cells whose centres lie in the square (columns 1-2 of rows 0-1) are erased.
@@ -163,7 +163,7 @@ Public Class RasterEditingTests
         Dim refMaker As New OgrLayerInfo()
         refMaker.CreateLayer(sRef, sr, OSGeo.OGR.wkbGeometryType.wkbPoint, 0)
         refMaker.DataSource.Dispose()
-        Dim refLayer As LayerInfo = LayerInfo.recFromName(sRef)
+        Dim refLayer As LayerInfo = LayerInfo.Open(sRef)
         Dim job As New PelmeVik.PrivoViaRun()
         Assert.Equal(1, job.ProjectRaster(sIn, Taken(sDir), sRef))
         ' A missing reference has no bounds to read: the job stops with 1.
@@ -196,7 +196,7 @@ Public Class RasterEditingTests
                                         PelmeVik.RasterResampleFunction.NearestNeighbor).CloseDataset()
         ' Bilinear at half the cell size over the raster's own extent: between cell centres the
         ' values are interpolated, beyond the outer centres only the valid neighbours count.
-        RasterOperations.rasterResample(src, IO.Path.Combine(sDir, "b.tif"), 5, src.extentDataset(),
+        RasterOperations.rasterResample(src, IO.Path.Combine(sDir, "b.tif"), 5, src.GetBounds(),
                                         PelmeVik.RasterResampleFunction.Bilinear).CloseDataset()
         src.CloseDataset()
         Dim w As Integer, h As Integer
@@ -210,7 +210,7 @@ Public Class RasterEditingTests
 
         ' A no-data cell drops out of the bilinear weights; alone it gives no-data.
         Dim src2 As New RasterFile(MakeRaster(IO.Path.Combine(sDir, "in2.tif"), 2, 2, {10, 20, 30, ND}))
-        RasterOperations.rasterResample(src2, IO.Path.Combine(sDir, "b2.tif"), 5, src2.extentDataset(),
+        RasterOperations.rasterResample(src2, IO.Path.Combine(sDir, "b2.tif"), 5, src2.GetBounds(),
                                         PelmeVik.RasterResampleFunction.Bilinear).CloseDataset()
         src2.CloseDataset()
         Dim v As Double() = ReadRaster(IO.Path.Combine(sDir, "b2.tif"))

@@ -206,7 +206,7 @@ Public Class StreamTests
         Assert.Equal(1, p.SnapPourPoints(pts, pts, acc, "GAUGE", 15))
         Refused(p.SnapPourPoints(pts, sOut, acc, "GAUGE", 15), sOut)
 
-        Dim infs As OgrLayerInfo = OgrLayerInfo.qb(pts, String.Empty, False)
+        Dim infs As OgrLayerInfo = OgrLayerInfo.Open(pts, String.Empty, False)
         Dim r As New RasterFile(acc)
         ' Within 15 m the south cell (7) is the highest; the south-east one (8) lies 18.4 m away.
         Dim info As OgrLayerInfo = FlowLookup.SnapPourPoints(infs, sOut, r, "GAUGE", 15)

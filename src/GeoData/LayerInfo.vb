@@ -31,9 +31,5 @@ Partial Friend Class LayerInfo
         info.IsReady = True
         Return info
     End Function
-
-    Friend Shared Function recFromName(ByVal sPath As String) As LayerInfo
-        Return Open(sPath)
-    End Function
 End Class
 End Namespace

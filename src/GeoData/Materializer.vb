@@ -12,9 +12,6 @@ Namespace GeoData
             Return raster.Dataset.SetMetadataItem("LIMITED", AppConstants.NotLicensedLabel, "") = 0
         End Function
 
-        Friend Function yx(ByVal raster As RasterFile) As Boolean
-            Return Materialize(raster)
-        End Function
 #Region "TIN copies"
         ''' <summary>
         ''' Finishes a raster made from a TIN on the limited path: it is marked as the limited output

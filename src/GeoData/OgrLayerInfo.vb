@@ -48,10 +48,6 @@ Partial Friend Class OgrLayerInfo
         If _spatialRef IsNot Nothing Then _spatialRef.ExportToWkt(_projection)
     End Sub
 
-    Friend Shared Function qb(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
-        Return Open(sPath, sField, bUpdate)
-    End Function
-
     Friend Shared Function OpenLayer(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
         Return Open(sPath, sField, bUpdate)
     End Function
@@ -69,10 +65,6 @@ Partial Friend Class OgrLayerInfo
     End Function
 
     Friend Shared Function CreateFromFeatureClass(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
-        Return Open(sPath, sField, bUpdate)
-    End Function
-
-    Friend Shared Function recFromName(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
         Return Open(sPath, sField, bUpdate)
     End Function
 
@@ -94,10 +86,6 @@ Partial Friend Class OgrLayerInfo
     End Function
 
     Friend Shared Function LayerExists(ByVal sPath As String, Optional ByVal sDriver As String = "") As Boolean
-        Return Exists(sPath, sDriver)
-    End Function
-
-    Friend Shared Function qf(ByVal sPath As String, Optional ByVal sDriver As String = "") As Boolean
         Return Exists(sPath, sDriver)
     End Function
 

@@ -24,10 +24,6 @@ Namespace GeoData
             Return True
         End Function
 
-        Friend Function uq(ByVal sPath As String, ByRef sErr As String) As Boolean
-            Return Validate(sPath, sErr)
-        End Function
-
         Friend Function CanWrite(ByVal sPath As String, ByRef sErr As String) As Boolean
             Return Validate(sPath, sErr)
         End Function

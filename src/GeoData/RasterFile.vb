@@ -110,10 +110,6 @@ Namespace GeoData
             Return IO.File.Exists(sPath) OrElse IO.Directory.Exists(sPath)
         End Function
 
-        Friend Shared Function aps(ByVal sPath As String) As Boolean
-            Return Exists(sPath)
-        End Function
-
         Friend Shared Function PathExists(ByVal sPath As String) As Boolean
             Return Exists(sPath)
         End Function
@@ -140,10 +136,6 @@ Namespace GeoData
             _dataset = Nothing
             _bands.Clear()
             Return True
-        End Function
-
-        Friend Function apx() As Boolean
-            Return Close()
         End Function
 
         Friend Function CloseDS() As Boolean
@@ -181,10 +173,6 @@ Namespace GeoData
         Friend Function GetBounds() As BoundingBox
             Return New BoundingBox(_geoTransform(0), _geoTransform(0) + _width * _geoTransform(1),
                                    _geoTransform(3) + _height * _geoTransform(5), _geoTransform(3))
-        End Function
-
-        Friend Function extentDataset() As BoundingBox
-            Return GetBounds()
         End Function
 
         ''' <summary>

@@ -36,7 +36,7 @@ Partial Public Class PrivoViaRun
             stpw.Start()
 
             'Verify input vector datasources are valid
-            VectorDS1 = OgrLayerInfo.qb(sInFeatureName, "", False)
+            VectorDS1 = OgrLayerInfo.Open(sInFeatureName, "", False)
             If (VectorDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -65,7 +65,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Also, make sure there is not already an existing output raster
-            If RasterFile.aps(sOutRasterName) Then
+            If RasterFile.Exists(sOutRasterName) Then
                 ' The tools never overwrite. An existing output returns 1 before any licence call
                 ' is made.
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
@@ -112,21 +112,21 @@ Partial Public Class PrivoViaRun
             If bPrereqError Then
                 ' This is a second gate on the output location after the licence checks. A False
                 ' result refuses the run with the same logging as a licence failure.
-                bPrereqError = OutputValidator.uq(sOutRasterName, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sOutRasterName, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                     'Run cost distance operation on area of interest and cost raster layers
                     Dim RasterDS2 As RasterFile = FlowTables.CostDistance(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
                     ' Success is decided only by the operation returning a raster. The values
-                    ' later stored from yx and apx are not tested.
+                    ' later stored from Materialize and Close are not tested.
                     If (Not RasterDS2 Is Nothing) Then
-                        ' A limited run passes the output through yx before it is finished with
-                        ' apx.
+                        ' A limited run passes the output through Materialize before it is finished with
+                        ' Close.
                         If AppConstants._isLimited Then
-                            Materializer.yx(RasterDS2)
+                            Materializer.Materialize(RasterDS2)
                         End If
-                        bPrereqError = RasterDS2.apx()
+                        bPrereqError = RasterDS2.Close()
                         ' The cutoff is logged after substitution, so a call with dCutoff = 0
                         ' records Single.MaxValue as a Double, "3.40282346638529E+38".
                         Call Win32Helper.brt(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), dCutoff.ToString, sCostRasterName)
@@ -205,7 +205,7 @@ Partial Public Class PrivoViaRun
             stpw.Start()
 
             'Verify input vector datasources are valid
-            VectorDS1 = OgrLayerInfo.qb(sInFeatureName, sValueField, False)
+            VectorDS1 = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
             If (VectorDS1 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -229,7 +229,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Also, make sure there is not already an existing output raster
-            If RasterFile.aps(sOutRasterName) Then
+            If RasterFile.Exists(sOutRasterName) Then
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -264,17 +264,17 @@ Partial Public Class PrivoViaRun
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
-                bPrereqError = OutputValidator.uq(sOutRasterName, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sOutRasterName, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                     'Run cost allocation operation on area of interest and cost raster layers
                     Dim RasterDS2 As RasterFile = FlowTables.CostAllocation(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
                     If (Not RasterDS2 Is Nothing) Then
-                        ' A limited run passes the output through yx before apx, as in
+                        ' A limited run passes the output through Materialize before Close, as in
                         ' CostDistanceRaster.
-                        If AppConstants._isLimited Then Materializer.yx(RasterDS2)
-                        bPrereqError = RasterDS2.apx()
+                        If AppConstants._isLimited Then Materializer.Materialize(RasterDS2)
+                        bPrereqError = RasterDS2.Close()
                         ' The value field and the cutoff are logged as one joined parameter,
                         ' separated by resource 10584.
                         Call Win32Helper.brt(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), sValueField & ResourceLoader.hu(10584) & dCutoff.ToString, sCostRasterName)
@@ -348,7 +348,7 @@ Partial Public Class PrivoViaRun
             stpw.Start()
 
             'Verify input vector datasources are valid
-            VectorDS1 = OgrLayerInfo.qb(sInFeatureName, sSourceIDField, False)
+            VectorDS1 = OgrLayerInfo.Open(sInFeatureName, sSourceIDField, False)
             If (VectorDS1 Is Nothing) Then
                 ' Source and destination layers have separate messages for "cannot open" and "no
                 ' features", so a failure says which of the two layers is at fault.
@@ -364,7 +364,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            VectorDS2 = OgrLayerInfo.qb(sDestFeatureName, sDestIDField, False)
+            VectorDS2 = OgrLayerInfo.Open(sDestFeatureName, sDestIDField, False)
             If (VectorDS2 Is Nothing) Then
                 Dim sMsg As String = ResourceLoader.hu(58885) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
@@ -390,8 +390,8 @@ Partial Public Class PrivoViaRun
             End If
 
             'Also, make sure there is not already an existing output layer
-            If OgrLayerInfo.qf(sOutLayer, ResourceLoader.hu(2077)) Then
-                ' Output existence is tested as a vector layer through qf, not as a raster file.
+            If OgrLayerInfo.Exists(sOutLayer, ResourceLoader.hu(2077)) Then
+                ' Output existence is tested as a vector layer through OgrLayerInfo.Exists, not as a raster file.
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -435,7 +435,7 @@ Partial Public Class PrivoViaRun
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
                 ' This tool goes straight from the licence checks to the operation, with no
-                ' OutputValidator.uq gate.
+                ' OutputValidator.Validate gate.
                 Dim sLogMsg As String = ResourceLoader.hu(47202)
                 Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
                 'Run cost path operation on source, destination and cost raster layers
@@ -513,7 +513,7 @@ Partial Public Class PrivoViaRun
             End If
 
             '...and confirm the output raster doesn't exist yet
-            If RasterFile.aps(sRasterOut) Then
+            If RasterFile.Exists(sRasterOut) Then
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -544,25 +544,25 @@ Partial Public Class PrivoViaRun
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
-                bPrereqError = OutputValidator.uq(sRasterOut, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run Logical "No Flow" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = GridConstants.NoFlowAreas(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.apx()
+                    bPrereqError = RasterDS1.Close()
 
                     ' Success is decided only by the operation returning a raster. The results of
-                    ' apx and yx overwrite one another and are not tested.
+                    ' Close and Materialize overwrite one another and are not tested.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
-                            ' A limited run passes the output through yx before apx, as in the
+                            ' A limited run passes the output through Materialize before Close, as in the
                             ' cost tools.
-                            bPrereqError = Materializer.yx(RasterDS2)
+                            bPrereqError = Materializer.Materialize(RasterDS2)
                         End If
 
-                        bPrereqError = RasterDS2.apx()
+                        bPrereqError = RasterDS2.Close()
 
                         Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -633,7 +633,7 @@ Partial Public Class PrivoViaRun
             End If
 
             '...and confirm the output raster doesn't exist yet
-            If RasterFile.aps(sRasterOut) Then
+            If RasterFile.Exists(sRasterOut) Then
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -662,23 +662,23 @@ Partial Public Class PrivoViaRun
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
-                bPrereqError = OutputValidator.uq(sRasterOut, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run "Fill Depressions" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = GridConstants.FillDepressions(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.apx()
+                    bPrereqError = RasterDS1.Close()
 
                     ' Success is decided only by FillDepressions returning a raster, not by the values stored
-                    ' from apx or yx.
+                    ' from Close or Materialize.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
-                            bPrereqError = Materializer.yx(RasterDS2)
+                            bPrereqError = Materializer.Materialize(RasterDS2)
                         End If
 
-                        bPrereqError = RasterDS2.apx()
+                        bPrereqError = RasterDS2.Close()
 
                         Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -749,7 +749,7 @@ Partial Public Class PrivoViaRun
             End If
 
             '...and confirm the output raster doesn't exist yet
-            If RasterFile.aps(sRasterOut) Then
+            If RasterFile.Exists(sRasterOut) Then
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -779,20 +779,20 @@ Partial Public Class PrivoViaRun
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
-                bPrereqError = OutputValidator.uq(sRasterOut, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run "flow direction" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = D8Tables.FlowDirectionD8(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.apx()
+                    bPrereqError = RasterDS1.Close()
 
                     If (Not RasterDS2 Is Nothing) Then
-                        ' A limited run passes the output through yx before apx.
-                        If AppConstants._isLimited Then bPrereqError = Materializer.yx(RasterDS2)
+                        ' A limited run passes the output through Materialize before Close.
+                        If AppConstants._isLimited Then bPrereqError = Materializer.Materialize(RasterDS2)
 
-                        bPrereqError = RasterDS2.apx()
+                        bPrereqError = RasterDS2.Close()
 
                         Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -864,7 +864,7 @@ Partial Public Class PrivoViaRun
             End If
 
             '...and confirm the output raster doesn't exist yet
-            If RasterFile.aps(sRasterOut) Then
+            If RasterFile.Exists(sRasterOut) Then
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -893,22 +893,22 @@ Partial Public Class PrivoViaRun
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
-                bPrereqError = OutputValidator.uq(sRasterOut, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run "flow accumulation" operation on Flow Direction Raster
                     Dim RasterDS2 As RasterFile = D8Tables.FlowAccumulationD8(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.apx()
+                    bPrereqError = RasterDS1.Close()
 
                     ' Success is decided only by FlowAccumulationD8 returning a raster.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
-                            bPrereqError = Materializer.yx(RasterDS2)
+                            bPrereqError = Materializer.Materialize(RasterDS2)
                         End If
 
-                        bPrereqError = RasterDS2.apx()
+                        bPrereqError = RasterDS2.Close()
 
                         Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -980,7 +980,7 @@ Partial Public Class PrivoViaRun
             End If
 
             '...and confirm the output raster doesn't exist yet
-            If RasterFile.aps(sRasterOut) Then
+            If RasterFile.Exists(sRasterOut) Then
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
                 Call Win32Helper.brm(sMsg, sRoutine, False)
                 Return 1
@@ -1009,21 +1009,21 @@ Partial Public Class PrivoViaRun
 
             'Finally, run operation if all the various prerequisites are met
             If bPrereqError Then
-                bPrereqError = OutputValidator.uq(sRasterOut, sPrereqErrMsg)
+                bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
                     Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
 
                     'Run operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = AngleTables.FlowDirectionDinf(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.apx()
+                    bPrereqError = RasterDS1.Close()
 
-                    ' Success is decided only by FlowDirectionDinf returning a raster. The values stored from yx
-                    ' and apx are not tested.
+                    ' Success is decided only by FlowDirectionDinf returning a raster. The values stored from Materialize
+                    ' and Close are not tested.
                     If (Not RasterDS2 Is Nothing) Then
-                        If AppConstants._isLimited Then bPrereqError = Materializer.yx(RasterDS2)
+                        If AppConstants._isLimited Then bPrereqError = Materializer.Materialize(RasterDS2)
 
-                        bPrereqError = RasterDS2.apx()
+                        bPrereqError = RasterDS2.Close()
 
                         Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)

@@ -33,7 +33,7 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            If (RasterFile.aps(sRasterOut)) Then
+            If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -50,8 +50,8 @@ Partial Public Class PrivoViaRun
                 Dim sr1 As SpatialReference = inRaster.SpatialReference
                 Dim sr2 As SpatialReference = d8Raster.SpatialReference
                 Dim tx As CoordinateTransformation = Nothing
-                Dim bTneq As Boolean = CoordinateMatcher.vq(sr1, sr2, tx)
-                ' A False result from vq rejects the pair before any output is created.
+                Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
+                ' A False result from IsSameReference rejects the pair before any output is created.
                 If Not bTneq Then
                     Dim sRoutine As String
                     sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
@@ -72,7 +72,7 @@ Partial Public Class PrivoViaRun
             LicenseManager.xx()
             ' bMemExceed is the go-ahead flag: the tool runs only if it is still True after the
             ' licence checks and the output validation. Every branch sets sErrMsg when it sets the
-            ' flag False, except the path through OutputValidator.uq.
+            ' flag False, except the path through OutputValidator.Validate.
             If Not (2 * LookupTables._secondaryIndexes(5) + LookupTables._secondaryIndexes(2) + LookupTables._secondaryIndexes(9) = 10) Then
                 Dim bLic As Boolean = LicenseManager.xw(ResourceLoader.hu(11074))
                 sErrMsg = ResourceLoader.hu(47138)
@@ -82,7 +82,7 @@ Partial Public Class PrivoViaRun
                     If (_allowOverwrite) Then
                         ' _isLimited is shared and this class only ever sets it True. Once one
                         ' tool sets it, later runs in the same process also take the
-                        ' Materializer.yx path, whatever their own checks found.
+                        ' Materializer.Materialize path, whatever their own checks found.
                         AppConstants._isLimited = True
                         bMemExceed = True
                     Else
@@ -96,7 +96,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 ' Runs only after the licence checks pass. A False result stops the run, and the
                 ' message logged is whatever sErrMsg holds at that point.
-                Dim bret As Boolean = OutputValidator.uq(sRasterOut, sErrMsg)
+                Dim bret As Boolean = OutputValidator.Validate(sRasterOut, sErrMsg)
                 If (bret) Then
                     bMemExceed = True
                 Else
@@ -114,16 +114,16 @@ Partial Public Class PrivoViaRun
                     outRaster = AngleTables.FlowAccumulationDinfWithD8(inRaster, sRasterOut, dThreshhold, d8Raster)
                 End If
 
-                ' The input is passed to apx before the result is checked, so this happens whether
+                ' The input is passed to Close before the result is checked, so this happens whether
                 ' or not an output was produced.
-                Dim bOpt As Boolean = inRaster.apx()
+                Dim bOpt As Boolean = inRaster.Close()
                 If (outRaster IsNot Nothing) Then
-                    ' In limited mode the output goes through Materializer.yx before
-                    ' outRaster.apx, so that step sees the raster still open.
+                    ' In limited mode the output goes through Materializer.Materialize before
+                    ' outRaster.Close, so that step sees the raster still open.
                     If (AppConstants._isLimited) Then
-                        Materializer.yx(outRaster)
+                        Materializer.Materialize(outRaster)
                     End If
-                    Dim bdel As Boolean = outRaster.apx()
+                    Dim bdel As Boolean = outRaster.Close()
                     Win32Helper.brt(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), dThreshhold.ToString, sRasterD8)
                     sRoutine = ResourceLoader.hu(47222)
                     Win32Helper.brm(sRoutine, sSubKey, True)
@@ -190,7 +190,7 @@ Partial Public Class PrivoViaRun
             End If
             ' An existing output feature set named sOutFeatureName stops the tool before any
             ' licence check or work.
-            If (OgrLayerInfo.qf(sOutFeatureName, ResourceLoader.hu(2077))) Then
+            If (OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.hu(2077))) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -234,7 +234,7 @@ Partial Public Class PrivoViaRun
                 outFS = FlowLookup.ExtractOutlets(inRaster, sOutFeatureName)
 
                 ' Released before outFS is checked, so this happens on both success and failure.
-                inRaster.apx()
+                inRaster.Close()
                 If (Not (outFS Is Nothing)) Then
                     ' The layer belongs to its data source, so it is disposed first. Disposing the
                     ' OGR data source closes it and flushes the written features to the output.
@@ -295,7 +295,7 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sFunc, False)
                 Return 1
             End If
-            If (RasterFile.aps(sRasterOut)) Then
+            If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -321,7 +321,7 @@ Partial Public Class PrivoViaRun
                 End If
             End If
             If (bMemExceed) Then
-                Dim bret As Boolean = OutputValidator.uq(sRasterOut, sErrMsg)
+                Dim bret As Boolean = OutputValidator.Validate(sRasterOut, sErrMsg)
                 If (bret) Then
                     bMemExceed = True
                 Else
@@ -335,12 +335,12 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.CreateStreamRaster(inRaster, sRasterOut, iThreshhold)
-                Dim bOpt As Boolean = inRaster.apx()
+                Dim bOpt As Boolean = inRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
-                        Materializer.yx(outRaster)
+                        Materializer.Materialize(outRaster)
                     End If
-                    outRaster.apx()
+                    outRaster.Close()
                     Win32Helper.brt(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), iThreshhold.ToString, String.Empty)
                     sRoutine = ResourceLoader.hu(47222)
                     Win32Helper.brm(sRoutine, sSubKey, True)
@@ -412,7 +412,7 @@ Partial Public Class PrivoViaRun
             Dim sr1 As SpatialReference = inStreamRaster.SpatialReference
             Dim sr2 As SpatialReference = inDirRaster.SpatialReference
             Dim tx As CoordinateTransformation = Nothing
-            Dim bTneq As Boolean = CoordinateMatcher.vq(sr1, sr2, tx)
+            Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
             If Not bTneq Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
@@ -429,7 +429,7 @@ Partial Public Class PrivoViaRun
 
             ' The output raster must not exist yet. This check comes after the input comparison
             ' and before the licence checks.
-            If (RasterFile.aps(sRasterOut)) Then
+            If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -455,7 +455,7 @@ Partial Public Class PrivoViaRun
                 End If
             End If
             If (bMemExceed) Then
-                Dim bret As Boolean = OutputValidator.uq(sRasterOut, sErrMsg)
+                Dim bret As Boolean = OutputValidator.Validate(sRasterOut, sErrMsg)
                 If (bret) Then
                     bMemExceed = True
                 Else
@@ -469,15 +469,15 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.StrahlerStreamOrder(inStreamRaster, inDirRaster, sRasterOut)
-                ' Both inputs are passed to apx before the result is checked, so this happens on
+                ' Both inputs are passed to Close before the result is checked, so this happens on
                 ' both success and failure.
-                Dim bOpt As Boolean = inStreamRaster.apx()
-                bOpt = inDirRaster.apx()
+                Dim bOpt As Boolean = inStreamRaster.Close()
+                bOpt = inDirRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
-                        Materializer.yx(outRaster)
+                        Materializer.Materialize(outRaster)
                     End If
-                    Dim bdel As Boolean = outRaster.apx()
+                    Dim bdel As Boolean = outRaster.Close()
                     ' The direction raster path goes in the last argument, and the parameter
                     ' argument is empty because this tool takes no threshold.
                     Win32Helper.brt(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
@@ -549,7 +549,7 @@ Partial Public Class PrivoViaRun
             Dim sr1 As SpatialReference = inStreamRaster.SpatialReference
             Dim sr2 As SpatialReference = inDirRaster.SpatialReference
             Dim tx As CoordinateTransformation = Nothing
-            Dim bTneq As Boolean = CoordinateMatcher.vq(sr1, sr2, tx)
+            Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
             If Not bTneq Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
@@ -564,7 +564,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            If (RasterFile.aps(sRasterOut)) Then
+            If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -590,7 +590,7 @@ Partial Public Class PrivoViaRun
                 End If
             End If
             If (bMemExceed) Then
-                Dim bret As Boolean = OutputValidator.uq(sRasterOut, sErrMsg)
+                Dim bret As Boolean = OutputValidator.Validate(sRasterOut, sErrMsg)
                 If (bret) Then
                     bMemExceed = True
                 Else
@@ -604,15 +604,15 @@ Partial Public Class PrivoViaRun
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 ' The inputs stay open until this call returns, and only then are they passed to
-                ' apx.
+                ' Close.
                 outRaster = FlowLookup.StreamLink(inStreamRaster, inDirRaster, sRasterOut)
-                Dim bOpt As Boolean = inStreamRaster.apx()
-                bOpt = inDirRaster.apx()
+                Dim bOpt As Boolean = inStreamRaster.Close()
+                bOpt = inDirRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
-                        Dim bMmExc As Boolean = Materializer.yx(outRaster)
+                        Dim bMmExc As Boolean = Materializer.Materialize(outRaster)
                     End If
-                    Dim bdel As Boolean = outRaster.apx()
+                    Dim bdel As Boolean = outRaster.Close()
                     Win32Helper.brt(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
                     Win32Helper.brm(sRoutine, sSubKey, True)
@@ -683,7 +683,7 @@ Partial Public Class PrivoViaRun
             Dim sr1 As SpatialReference = inStreamRaster.SpatialReference
             Dim sr2 As SpatialReference = inDirRaster.SpatialReference
             Dim tx As CoordinateTransformation = Nothing
-            Dim bTneq As Boolean = CoordinateMatcher.vq(sr1, sr2, tx)
+            Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
             If Not bTneq Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
@@ -698,7 +698,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            If (OgrLayerInfo.qf(sStreamOut, ResourceLoader.hu(2077))) Then
+            If (OgrLayerInfo.Exists(sStreamOut, ResourceLoader.hu(2077))) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -736,11 +736,11 @@ Partial Public Class PrivoViaRun
                 sRoutine = ResourceLoader.hu(47202)
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outFS As OgrLayerInfo
-                ' Both input rasters are passed to apx after this call, whether or not it returned
+                ' Both input rasters are passed to Close after this call, whether or not it returned
                 ' a result.
                 outFS = FlowLookup.StreamRasterToFeatures(inStreamRaster, inDirRaster, sStreamOut, sNodeOut)
-                Dim bOpt As Boolean = inStreamRaster.apx()
-                bOpt = inDirRaster.apx()
+                Dim bOpt As Boolean = inStreamRaster.Close()
+                bOpt = inDirRaster.Close()
                 If (Not (outFS Is Nothing)) Then
                     outFS.Layer.Dispose()
                     outFS.DataSource.Dispose()
@@ -794,7 +794,7 @@ Partial Public Class PrivoViaRun
         Try
             oStopWatch.Reset()
             oStopWatch.Start()
-            infs = OgrLayerInfo.qb(sInFeatureName, String.Empty, False)
+            infs = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If (infs Is Nothing) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(46949) + Win32Helper.brr()
@@ -813,7 +813,7 @@ Partial Public Class PrivoViaRun
             End If
             ' The output name is checked before the raster is opened, so an existing output is
             ' reported even when sInRasterName is bad.
-            If (OgrLayerInfo.qf(sOutFeatureName, ResourceLoader.hu(2077))) Then
+            If (OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.hu(2077))) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
                 Win32Helper.brm(sRoutine, sFunc, False)
@@ -851,7 +851,7 @@ Partial Public Class PrivoViaRun
                 sRoutine = ResourceLoader.hu(47202)
                 Win32Helper.brm(sRoutine, sSubKey, True)
                 Dim outFS As OgrLayerInfo
-                ' Unlike the raster tools, no input is passed to apx here. Only the output layer
+                ' Unlike the raster tools, no input is passed to Close here. Only the output layer
                 ' and data source are disposed, on success.
                 outFS = FlowLookup.SnapPourPoints(infs, sOutFeatureName, sprRaster, sOption, dDistance)
                 If (Not (outFS Is Nothing)) Then

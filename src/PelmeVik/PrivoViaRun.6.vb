@@ -35,7 +35,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            eraseLayer = OgrLayerInfo.recFromName(eraseLayerName, "", False)
+            eraseLayer = OgrLayerInfo.Open(eraseLayerName, "", False)
 
             If eraseLayer Is Nothing Then
                 sReport = ResourceLoader.GetString(53300) & Win32Helper.GetLineBreak()
@@ -743,7 +743,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim refLayer As LayerInfo = LayerInfo.recFromName(sRefLayerName)
+            Dim refLayer As LayerInfo = LayerInfo.Open(sRefLayerName)
 
             Dim theExtent As BoundingBox = Nothing
             If refLayer IsNot Nothing Then theExtent = refLayer.Bounds
@@ -937,7 +937,7 @@ Partial Public Class PrivoViaRun
             ' The extent is worked out only after the licence, memory and output setup checks, and
             ' it runs even when keepOnRunning is already False. A Return 1 from the branches below
             ' therefore comes after OutputRasterSetup has run, and it skips the failure report.
-            Dim extentOut As BoundingBox = ioBandSource.extentDataset()
+            Dim extentOut As BoundingBox = ioBandSource.GetBounds()
 
             Dim envExtent As BoundingBox
             envExtent = Nothing
@@ -960,7 +960,7 @@ Partial Public Class PrivoViaRun
                 Case ResourceLoader.GetString(54343)
                     ' If the named layer is not found, envExtent stays Nothing and no error is
                     ' reported.
-                    Dim refLayer As LayerInfo = LayerInfo.recFromName(sExtentDataset)
+                    Dim refLayer As LayerInfo = LayerInfo.Open(sExtentDataset)
 
                     If refLayer IsNot Nothing Then
                         envExtent = refLayer.Bounds
