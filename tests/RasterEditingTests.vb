@@ -40,7 +40,7 @@ Public Class RasterEditingTests
         Assert.False(IO.File.Exists(sOut))
 
         Dim src As New RasterFile(sIn)
-        Dim dest As RasterFile = RasterOperations.rasterFromFeature(src, sOut, OgrLayerInfo.Open(sLayer, "", False))
+        Dim dest As RasterFile = RasterOperations.rasterErase(src, sOut, OgrLayerInfo.Open(sLayer, "", False))
         src.CloseDataset()
         dest.CloseDataset()
         ' Cells whose centres lie in the square (columns 1-2 of rows 0-1) are erased.

@@ -31,19 +31,19 @@ Public Class SurfaceRasterTests
         Dim sAfter As String = TestData.MakeRaster(IO.Path.Combine(dir, "after.tif"), 2, 2, New Double() {2, 2, 2, -9999})
 
         ' 10 m cells (100 m2) at 1, 2, 3, 4 against the level 2.5.
-        Dim outR As RasterFile = RasterOperations.RasterMgrToVolume(New RasterFile(sIn), IO.Path.Combine(dir, "both.tif"), "", 2.5, Nothing)
+        Dim outR As RasterFile = RasterOperations.RasterVolume(New RasterFile(sIn), IO.Path.Combine(dir, "both.tif"), "", 2.5, Nothing)
         Assert.True(Materializer.MsgToAnalyst(outR))
-        outR.CloseAndClean()
+        outR.Close()
         Assert.Equal(New Double() {-150, -50, 50, 150}, TestData.ReadRaster(IO.Path.Combine(dir, "both.tif")))
         Assert.Equal("200", Metadata(IO.Path.Combine(dir, "both.tif"), "VOLUME_ABOVE"))
         Assert.Equal("200", Metadata(IO.Path.Combine(dir, "both.tif"), "VOLUME_BELOW"))
         Assert.Equal(AppConstants.NotLicensedLabel, Metadata(IO.Path.Combine(dir, "both.tif"), "LIMITED"))
-        RasterOperations.RasterMgrToVolume(New RasterFile(sIn), IO.Path.Combine(dir, "above.tif"), "Above", 2.5, Nothing).CloseAndClean()
+        RasterOperations.RasterVolume(New RasterFile(sIn), IO.Path.Combine(dir, "above.tif"), "Above", 2.5, Nothing).Close()
         Assert.Equal(New Double() {0, 0, 50, 150}, TestData.ReadRaster(IO.Path.Combine(dir, "above.tif")))
-        RasterOperations.RasterMgrToVolume(New RasterFile(sIn), IO.Path.Combine(dir, "below.tif"), "below", 2.5, Nothing).CloseAndClean()
+        RasterOperations.RasterVolume(New RasterFile(sIn), IO.Path.Combine(dir, "below.tif"), "below", 2.5, Nothing).Close()
         Assert.Equal(New Double() {150, 50, 0, 0}, TestData.ReadRaster(IO.Path.Combine(dir, "below.tif")))
         ' Against the after raster the level is not read; its no-data cell gives no-data.
-        RasterOperations.RasterMgrToVolume(New RasterFile(sIn), IO.Path.Combine(dir, "ba.tif"), "", 1000, New RasterFile(sAfter)).CloseAndClean()
+        RasterOperations.RasterVolume(New RasterFile(sIn), IO.Path.Combine(dir, "ba.tif"), "", 1000, New RasterFile(sAfter)).Close()
         Assert.Equal(New Double() {-100, 0, 100, -9999}, TestData.ReadRaster(IO.Path.Combine(dir, "ba.tif")))
         Assert.Equal("100", Metadata(IO.Path.Combine(dir, "ba.tif"), "VOLUME_BELOW"))
     End Sub
@@ -61,8 +61,8 @@ Public Class SurfaceRasterTests
         Assert.Equal(1, _run.RasterCutFill(sIn, sOut, sPts, "Level"))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim pts As OgrLayerInfo = OgrLayerInfo.OpenLayerAndGetPoint(sPts, "Level", False)
-        RasterOperations.RasterMgrToCutFill(New RasterFile(sIn), sOut, pts, "Level").CloseAndClean()
+        Dim pts As OgrLayerInfo = OgrLayerInfo.Open(sPts, "Level", False)
+        RasterOperations.RasterCutFill(New RasterFile(sIn), sOut, pts, "Level").Close()
         ' Cell centres 500005 (nearest level 11), 500015 and 500025 (nearest level 13).
         Assert.Equal(New Double() {-1, -1, 1}, TestData.ReadRaster(sOut))
         Assert.Equal("100", Metadata(sOut, "CUT"))
@@ -83,9 +83,9 @@ Public Class SurfaceRasterTests
 
         Dim results As New List(Of Double)
         For Each c As Double() In New Double()() {New Double() {0, 0}, New Double() {20, 0}, New Double() {20, 25}}
-            Dim obs As OgrLayerInfo = OgrLayerInfo.OpenLayerAndGetPoint(sObs, "Eye", False)
+            Dim obs As OgrLayerInfo = OgrLayerInfo.Open(sObs, "Eye", False)
             Dim s As String = IO.Path.Combine(dir, "v" & results.Count & ".tif")
-            ViewshedRunner.RasterMgrToViewshed(obs, New RasterFile(sIn), s, c(0), False, 0, 1, c(1)).CloseAndClean()
+            ViewshedRunner.Viewshed(obs, New RasterFile(sIn), s, c(0), False, 0, 1, c(1)).Close()
             obs.DataSource.Dispose()
             results.AddRange(TestData.ReadRaster(s))
         Next
@@ -99,8 +99,8 @@ Public Class SurfaceRasterTests
         Dim sIn As String = TestData.MakeRaster(IO.Path.Combine(dir, "in.tif"), 5, 1, New Double() {0, 0, 10, -9999, 0})
         Dim sObs As String = TestData.MakeLayer(IO.Path.Combine(dir, "o.shp"), OSGeo.OGR.wkbGeometryType.wkbPoint,
             New String() {"POINT (500005 3999995)", "POINT (500045 3999995)", "POINT (400000 3999995)"})
-        Dim obs As OgrLayerInfo = OgrLayerInfo.OpenLayerAndGetPoint(sObs, "", False)
-        ViewshedRunner.RasterMgrToViewshed(obs, New RasterFile(sIn), IO.Path.Combine(dir, "two.tif"), 0, False, 0, 1, 0).CloseAndClean()
+        Dim obs As OgrLayerInfo = OgrLayerInfo.Open(sObs, "", False)
+        ViewshedRunner.Viewshed(obs, New RasterFile(sIn), IO.Path.Combine(dir, "two.tif"), 0, False, 0, 1, 0).Close()
         ' Each ground observer sees up to the wall; the third stands off the raster.
         Assert.Equal(New Double() {1, 1, 2, -9999, 1}, TestData.ReadRaster(IO.Path.Combine(dir, "two.tif")))
 
@@ -109,11 +109,11 @@ Public Class SurfaceRasterTests
         Dim sFlat As String = TestData.MakeRaster(IO.Path.Combine(dir, "flat.tif"), 5, 1, New Double() {0, 0, 0, 0, 0}, 1000, 500000 - 1000)
         obs.DataSource.Dispose()
         Dim sOne As String = TestData.MakeLayer(IO.Path.Combine(dir, "one.shp"), OSGeo.OGR.wkbGeometryType.wkbPoint, New String() {"POINT (499500 3999995)"})
-        obs = OgrLayerInfo.OpenLayerAndGetPoint(sOne, "", False)
+        obs = OgrLayerInfo.Open(sOne, "", False)
         Dim results As New List(Of Double)
         For Each dRefraction As Double In New Double() {0, 1}
             Dim s As String = IO.Path.Combine(dir, "c" & dRefraction & ".tif")
-            ViewshedRunner.RasterMgrToViewshed(obs, New RasterFile(sFlat), s, 0, True, dRefraction, 1, 0).CloseAndClean()
+            ViewshedRunner.Viewshed(obs, New RasterFile(sFlat), s, 0, True, dRefraction, 1, 0).Close()
             results.AddRange(TestData.ReadRaster(s))
         Next
         Assert.Equal(New Double() {1, 1, 0, 0, 0, 1, 1, 1, 1, 1}, results.ToArray())
@@ -130,7 +130,7 @@ Public Class SurfaceRasterTests
             v(i) = 100 + (i Mod 4) * 10
         Next
         Dim sIn As String = TestData.MakeRaster(IO.Path.Combine(dir, "plane.tif"), 4, 3, v)
-        Dim info As OgrLayerInfo = BufferSettings.RasterMgrToPolyline(New RasterFile(sIn), IO.Path.Combine(dir, "l.shp"), 5, 10, 0, True)
+        Dim info As OgrLayerInfo = BufferSettings.RasterContours(New RasterFile(sIn), IO.Path.Combine(dir, "l.shp"), 5, 10, 0, True)
         info.Layer.Dispose()
         info.DataSource.Dispose()
         Dim levels As List(Of Double) = Nothing
@@ -159,7 +159,7 @@ Public Class SurfaceRasterTests
         Dim smooth As List(Of String) = Nothing
         For Each iSmooth As Integer In New Integer() {0, 1}
             Dim s As String = IO.Path.Combine(dir, "s" & iSmooth & ".shp")
-            Dim info As OgrLayerInfo = BufferSettings.RasterMgrToPolyline(New RasterFile(sIn), s, 15, 100, iSmooth, False)
+            Dim info As OgrLayerInfo = BufferSettings.RasterContours(New RasterFile(sIn), s, 15, 100, iSmooth, False)
             info.DataSource.Dispose()
             If iSmooth = 0 Then rough = TestData.ReadLayer(s) Else smooth = TestData.ReadLayer(s)
         Next
@@ -176,7 +176,7 @@ Public Class SurfaceRasterTests
             Assert.Equal((g0.GetX(i - 1) + 2 * g0.GetX(i) + g0.GetX(i + 1)) / 4, g1.GetX(i), 6)
             Assert.Equal((g0.GetY(i - 1) + 2 * g0.GetY(i) + g0.GetY(i + 1)) / 4, g1.GetY(i), 6)
         Next
-        Assert.Null(BufferSettings.RasterMgrToPolyline(New RasterFile(sIn), IO.Path.Combine(dir, "z.shp"), 0, 0, 0, False))
+        Assert.Null(BufferSettings.RasterContours(New RasterFile(sIn), IO.Path.Combine(dir, "z.shp"), 0, 0, 0, False))
     End Sub
 
     <Fact>
@@ -196,8 +196,8 @@ Public Class SurfaceRasterTests
         Assert.Equal(1, _run.FeaturesTo3DRaster(sLines, sOut, sIn, 10))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim lines As OgrLayerInfo = OgrLayerInfo.OpenLayerAndGetPoint(sLines, String.Empty, False)
-        Dim info As OgrLayerInfo = DensityRasterBuilder.FeaturesToIPointFeatures(lines, sOut, New RasterFile(sIn), 10)
+        Dim lines As OgrLayerInfo = OgrLayerInfo.Open(sLines, String.Empty, False)
+        Dim info As OgrLayerInfo = DensityRasterBuilder.FeaturesTo3DPoints(lines, sOut, New RasterFile(sIn), 10)
         info.Layer.Dispose()
         info.DataSource.Dispose()
         ' Every 10 m from the start, then the end; the second line lies off the raster.
@@ -212,14 +212,14 @@ Public Class SurfaceRasterTests
         Dim sFeat As String = TestData.MakeLayer(IO.Path.Combine(dir, "g.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon,
             New String() {"POLYGON ((500005 3999985,500005 3999995,500015 3999995,500015 3999985,500005 3999985))"})
         Dim f As OgrLayerInfo = OgrLayerInfo.Open(sFeat, "", False)
-        Dim info As OgrLayerInfo = DensityRasterBuilder.FeaturesToIPointFeatures(f, IO.Path.Combine(dir, "p.shp"), New RasterFile(sIn), 10)
+        Dim info As OgrLayerInfo = DensityRasterBuilder.FeaturesTo3DPoints(f, IO.Path.Combine(dir, "p.shp"), New RasterFile(sIn), 10)
         info.DataSource.Dispose()
         ' Along the ring every 10 m, its corners here; the one on the no-data cell is left out, and
         ' the closing end falls on a step, so it is not added twice.
         Assert.Equal(New String() {"POINT (500005 3999985 3)", "POINT (500005 3999995 1)", "POINT (500015 3999995 2)", "POINT (500005 3999985 3)"},
                      TestData.ReadLayer(IO.Path.Combine(dir, "p.shp")).ToArray())
         Dim sPts As String = TestData.MakeLayer(IO.Path.Combine(dir, "pt.shp"), OSGeo.OGR.wkbGeometryType.wkbPoint, New String() {"POINT (500012 3999992)"})
-        info = DensityRasterBuilder.FeaturesToIPointFeatures(OgrLayerInfo.Open(sPts, "", False), IO.Path.Combine(dir, "q.shp"), New RasterFile(sIn), 5)
+        info = DensityRasterBuilder.FeaturesTo3DPoints(OgrLayerInfo.Open(sPts, "", False), IO.Path.Combine(dir, "q.shp"), New RasterFile(sIn), 5)
         info.DataSource.Dispose()
         Assert.Equal(New String() {"POINT (500012 3999992 2)"}, TestData.ReadLayer(IO.Path.Combine(dir, "q.shp")).ToArray())
     End Sub
@@ -241,13 +241,13 @@ Public Class SurfaceRasterTests
         For Each v As Double() In New Double()() {bowl, ridge}
             Dim sIn As String = TestData.MakeRaster(IO.Path.Combine(dir, "s" & results.Count & ".tif"), 5, 5, v, 1)
             Dim sOut As String = IO.Path.Combine(dir, "o" & results.Count & ".tif")
-            RasterOperations.RasterMgrToPlanCurvature(New RasterFile(sIn), sOut, "Plan").CloseAndClean()
+            RasterOperations.PlanCurvature(New RasterFile(sIn), sOut, "Plan").Close()
             Dim outV As Double() = TestData.ReadRaster(sOut)
             results.AddRange(New Double() {outV(12), outV(13), outV(7)})
         Next
         ' Bowl: flat bottom 0, concave across the slope -2 (x 100); the ridge's crest is convex: +200;
         ' one cell off the crest G = 1, H = -2, E = -1: -200 (E G²) / (G² + H²) = 40.
         Assert.Equal(New Double() {0, -200, -200, 200, 200, 40}, results.ToArray())
-        Assert.Null(RasterOperations.RasterMgrToPlanCurvature(New RasterFile(IO.Path.Combine(dir, "s0.tif")), IO.Path.Combine(dir, "x.tif"), "Profile"))
+        Assert.Null(RasterOperations.PlanCurvature(New RasterFile(IO.Path.Combine(dir, "s0.tif")), IO.Path.Combine(dir, "x.tif"), "Profile"))
     End Sub
 End Class

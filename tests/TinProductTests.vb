@@ -94,8 +94,8 @@ Public Class TinProductTests
         Assert.Equal(1, job.TinToRaster(sTin, sOut, 2))
         Assert.False(IO.File.Exists(sOut))
 
-        Dim ras As RasterFile = TinOperations.NewFdoRaster(LoadTin(sTin), sOut, 2)
-        Assert.True(Materializer.SaveTinCopyInMemory(ras))
+        Dim ras As RasterFile = TinOperations.TinToRaster(LoadTin(sTin), sOut, 2)
+        Assert.True(Materializer.Materialize(ras))
         Assert.Equal(AppConstants.NotLicensedLabel, ras.Dataset.GetMetadataItem("LIMITED", ""))
         ras.Close()
         Dim w, h As Integer
@@ -188,7 +188,7 @@ Public Class TinProductTests
         Assert.Equal(1, job.PolygonZTinToTin(sPoly, sBack))
         Assert.False(IO.File.Exists(sBack))
 
-        Assert.NotNull(TinOperations.NewFdoTin(OgrLayerInfo.Open(sPoly, "", False), sBack, "", "", False))
+        Assert.NotNull(TinOperations.PolygonZTinToTin(OgrLayerInfo.Open(sPoly, "", False), sBack, "", "", False))
         Dim back As GridSettings = LoadTin(sBack)
         Assert.Equal(4, back.Samples.Count)
         Assert.Equal(2, back.Indices.Count \ 3)

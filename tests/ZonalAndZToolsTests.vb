@@ -32,8 +32,8 @@ Public Class ZonalAndZToolsTests
         Refused(p.ZonalStatistics(sZones, sOut, sRaster, "Z_"), sOut)
 
         Dim oRaster As New RasterFile(sRaster)
-        Dim oOut As OgrLayerInfo = RasterOperations.ZonalStatistics(OgrLayerInfo.ReturnLayerParams(sZones, "", False), sOut, oRaster, "Z_")
-        oRaster.ForceCloseAndDelete()
+        Dim oOut As OgrLayerInfo = RasterOperations.ZonalStatistics(OgrLayerInfo.Open(sZones, "", False), sOut, oRaster, "Z_")
+        oRaster.Close()
         oOut.DataSource.Dispose()
         Dim ids As List(Of Double) = Nothing
         Dim counts As List(Of Double) = Nothing
@@ -72,10 +72,10 @@ Public Class ZonalAndZToolsTests
         Refused(p.ZonalMinMaxPoints(sZones, sOut, sRaster), sOut)
 
         Dim oRaster As New RasterFile(sRaster)
-        RasterOperations.ZonalMinMaxPoints(OgrLayerInfo.ReturnLayerParams(sZones, "", False), sOut, oRaster, "").DataSource.Dispose()
+        RasterOperations.ZonalMinMaxPoints(OgrLayerInfo.Open(sZones, "", False), sOut, oRaster, "").DataSource.Dispose()
         Dim sMax As String = IO.Path.Combine(sDir, "max.shp")
-        RasterOperations.ZonalMinMaxPoints(OgrLayerInfo.ReturnLayerParams(sZones, "", False), sMax, oRaster, "Max").DataSource.Dispose()
-        oRaster.ForceCloseAndDelete()
+        RasterOperations.ZonalMinMaxPoints(OgrLayerInfo.Open(sZones, "", False), sMax, oRaster, "Max").DataSource.Dispose()
+        oRaster.Close()
         Dim zones As List(Of Double) = Nothing
         Assert.Equal({"POINT (500005 3999995 1)", "POINT (500015 3999965 14)", "POINT (500025 3999975 11)", "POINT (500035 3999965 16)"},
                      ReadLayer(sOut, "ZONE", zones))
@@ -98,7 +98,7 @@ Public Class ZonalAndZToolsTests
         Assert.Equal(1, p.OffsetFeatureZs(sIn, sFlat, -2.5))
         Refused(p.OffsetFeatureZs(sIn, sOut, -2.5), sOut)
 
-        DensityRasterBuilder.OffsetFeatureZs(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, -2.5).DataSource.Dispose()
+        DensityRasterBuilder.OffsetFeatureZs(OgrLayerInfo.Open(sIn, "", False), sOut, -2.5).DataSource.Dispose()
         Dim ids As List(Of Double) = Nothing
         Assert.Equal({"LINESTRING (0 0 7.5,10 0 17.5)", "LINESTRING (0 5 -3.5,5 5 -2.5,10 5 -1.5)"}, ReadLayer(sOut, "ID", ids))
         Assert.Equal({1.0, 2.0}, ids)
@@ -114,7 +114,7 @@ Public Class ZonalAndZToolsTests
         Assert.Equal(1, p.MultiplyFeatureZs(MakeLayer(IO.Path.Combine(sDir, "flat.shp"), OSGeo.OGR.wkbGeometryType.wkbPolygon, {"POLYGON ((0 0,0 1,1 1,0 0))"}), sOut, 2))
         Refused(p.MultiplyFeatureZs(sIn, sOut, 2), sOut)
 
-        DensityRasterBuilder.MultiplyFeatureZs(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, 2).DataSource.Dispose()
+        DensityRasterBuilder.MultiplyFeatureZs(OgrLayerInfo.Open(sIn, "", False), sOut, 2).DataSource.Dispose()
         Assert.Equal({"POLYGON ((0 0 2,0 10 4,10 10 6,0 0 2))"}, ReadLayer(sOut))
     End Sub
 
@@ -137,7 +137,7 @@ Public Class ZonalAndZToolsTests
         Refused(p.SplitPolylineZ(sIn, sOut, 2, 2, -1000000000, True, sRidges), sOut)
         Assert.False(IO.File.Exists(sRidges))
 
-        DensityRasterBuilder.SplitPolylineZ(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, 2, 2, -1000000000, True, sRidges).DataSource.Dispose()
+        DensityRasterBuilder.SplitPolylineZ(OgrLayerInfo.Open(sIn, "", False), sOut, 2, 2, -1000000000, True, sRidges).DataSource.Dispose()
         Dim ids, len2, len3, z0, z1, slopes As List(Of Double)
         Assert.Equal({"LINESTRING (0 0 0,10 0 10)", "LINESTRING (10 0 10,20 0 5,30 0 5)", "LINESTRING (30 0 5,40 0 8,50 0 -1000000000,60 0 12)"},
                      ReadLayer(sOut, "ID", ids))
@@ -160,7 +160,7 @@ Public Class ZonalAndZToolsTests
         oRidges.DataSource.Dispose()
         ' In degrees, with one decimal.
         Dim sDeg As String = IO.Path.Combine(sDir, "degrees.shp")
-        DensityRasterBuilder.SplitPolylineZ(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sDeg, 2, 1, -1000000000, False, "").DataSource.Dispose()
+        DensityRasterBuilder.SplitPolylineZ(OgrLayerInfo.Open(sIn, "", False), sDeg, 2, 1, -1000000000, False, "").DataSource.Dispose()
         ReadLayer(sDeg, "SLOPE", slopes)
         Assert.Equal({45.0, -14.0, 13.1}, slopes)
     End Sub
@@ -175,7 +175,7 @@ Public Class ZonalAndZToolsTests
         Assert.Equal(1, p.PolylineZCharacteristics(sIn, sIn))
         Refused(p.PolylineZCharacteristics(sIn, sOut), sOut)
 
-        DensityRasterBuilder.PolylineZCharacteristics(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, 2, 2, -1000000000).DataSource.Dispose()
+        DensityRasterBuilder.PolylineZCharacteristics(OgrLayerInfo.Open(sIn, "", False), sOut, 2, 2, -1000000000).DataSource.Dispose()
         Dim len2, len3, zMin, zMax, sMin, sMax, sAvg As List(Of Double)
         Assert.Equal(2, ReadLayer(sOut, "LENGTH2D", len2).Count)
         ReadLayer(sOut, "LENGTH3D", len3)
@@ -207,7 +207,7 @@ Public Class ZonalAndZToolsTests
         Assert.Equal(1, p.CleanContourGaps(sIn, sIn, "ELEV", 2))
         Refused(p.CleanContourGaps(sIn, sOut, "ELEV", 2), sOut)
 
-        DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.ReturnLayerParams(sIn, "", False), sOut, "ELEV", 2).DataSource.Dispose()
+        DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.Open(sIn, "", False), sOut, "ELEV", 2).DataSource.Dispose()
         Dim elev As List(Of Double) = Nothing
         ' The first two join across their 1 m gap; the 200 line nearby does not agree; the 300 line
         ' closes; the last 100 line lies 10 m off.
@@ -218,8 +218,8 @@ Public Class ZonalAndZToolsTests
         ' Two halves of a ring touching at both ends join into a ring closed once.
         Dim sRing As String = MakeLayer(IO.Path.Combine(sDir, "ring.shp"), Line3D, {"LINESTRING Z (0 0 5,10 0 5,10 10 5)", "LINESTRING Z (10 10 5,0 10 5,0 0 5)"},
                                         {"ELEV"}, {({5.0}), ({5.0})})
-        DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.ReturnLayerParams(sRing, "", False), IO.Path.Combine(sDir, "ring_out.shp"), "ELEV", 1).DataSource.Dispose()
+        DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.Open(sRing, "", False), IO.Path.Combine(sDir, "ring_out.shp"), "ELEV", 1).DataSource.Dispose()
         Assert.Equal({"LINESTRING (10 10 5,10 0 5,0 0 5,0 10 5,10 10 5)"}, ReadLayer(IO.Path.Combine(sDir, "ring_out.shp")))
-        Assert.Null(DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.ReturnLayerParams(sIn, "", False), IO.Path.Combine(sDir, "x.shp"), "NOPE", 2))
+        Assert.Null(DensityRasterBuilder.CleanContourGaps(OgrLayerInfo.Open(sIn, "", False), IO.Path.Combine(sDir, "x.shp"), "NOPE", 2))
     End Sub
 End Class

@@ -18,8 +18,8 @@ Namespace GeoData
         ''' quarter of each neighbour plus half of itself (the ends stay). The layer is held open.
         ''' Nothing when dInterval is not positive or the layer cannot be made.
         ''' </summary>
-        Friend Function RasterMgrToPolyline(ByVal raster As RasterFile, ByVal sOut As String, ByVal dBaseValue As Double,
-                                            ByVal dInterval As Double, ByVal iSmooth As Integer, ByVal bZ As Boolean) As OgrLayerInfo
+        Friend Function RasterContours(ByVal raster As RasterFile, ByVal sOut As String, ByVal dBaseValue As Double,
+                                       ByVal dInterval As Double, ByVal iSmooth As Integer, ByVal bZ As Boolean) As OgrLayerInfo
             If dInterval <= 0 Then Return Nothing
             Dim info As New OgrLayerInfo()
             If Not info.CreateLayer(sOut, raster.SpatialReference,

@@ -43,7 +43,7 @@ Friend Class BandInfo
         Catch ex As Exception
             Dim msg As String = ex.Message & Win32Helper.GetStackTrace()
             Dim msgTitle As String = ResourceLoader.GetString(11821)
-            Win32Helper.MsgBoxEX(msg, msgTitle, False)
+            Win32Helper.ShowMessage(msg, msgTitle, False)
         End Try
     End Sub
 

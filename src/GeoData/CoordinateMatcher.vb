@@ -27,11 +27,6 @@ Namespace GeoData
             Return IsSameReference(srFrom, srTo, ct)
         End Function
 
-        Friend Function mustProjectLayer(ByVal srFrom As OSGeo.OSR.SpatialReference, ByVal srTo As OSGeo.OSR.SpatialReference,
-                                         ByRef ct As OSGeo.OSR.CoordinateTransformation) As Boolean
-            Return IsSameReference(srFrom, srTo, ct)
-        End Function
-
         ''' <summary>
         ''' True when data in srTo can be brought into srFrom: the same reference, or one a
         ''' transformation reaches (then in ct).

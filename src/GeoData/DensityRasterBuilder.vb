@@ -200,8 +200,8 @@ Namespace GeoData
         ''' raster cell under it. Points off the raster or on no-data are left out. The layer is held
         ''' open. Nothing when dStep is not positive or the layer cannot be made.
         ''' </summary>
-        Friend Function FeaturesToIPointFeatures(ByVal features As OgrLayerInfo, ByVal sOut As String, ByVal raster As RasterFile,
-                                                 ByVal dStep As Double) As OgrLayerInfo
+        Friend Function FeaturesTo3DPoints(ByVal features As OgrLayerInfo, ByVal sOut As String, ByVal raster As RasterFile,
+                                           ByVal dStep As Double) As OgrLayerInfo
             If dStep <= 0 Then Return Nothing
             Dim info As New OgrLayerInfo()
             If Not info.CreateLayer(sOut, features.SpatialReference, OSGeo.OGR.wkbGeometryType.wkbPoint25D, 0) Then Return Nothing

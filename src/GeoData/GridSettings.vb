@@ -320,10 +320,6 @@ Friend Class GridSettings
     Return Load(sPath)
   End Function
 
-  Friend Function OpenTinIncludingAugment(ByVal sPath As String) As Boolean
-    Return Load(sPath)
-  End Function
-
   ''' <summary>
   ''' Writes the TIN as text, invariant culture: "TIN 9994 70001", "WKT " and the reference on one
   ''' line, "NODES n" and n lines "x y z", "TRIANGLES m" and m lines of three node indexes.

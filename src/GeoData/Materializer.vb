@@ -12,16 +12,6 @@ Namespace GeoData
             Return raster.Dataset.SetMetadataItem("LIMITED", AppConstants.NotLicensedLabel, "") = 0
         End Function
 
-#Region "TIN copies"
-        ''' <summary>
-        ''' Finishes a raster made from a TIN on the limited path: it is marked as the limited output
-        ''' (Materialize) while still open.
-        ''' </summary>
-        Friend Function SaveTinCopyInMemory(ByVal raster As RasterFile) As Boolean
-            Return Materialize(raster)
-        End Function
-#End Region
-
 #Region "Band buffers"
         ''' <summary>
         ''' Writes what the raster's band buffers hold to its file and marks it as the limited

@@ -60,18 +60,6 @@ Partial Friend Class OgrLayerInfo
         Return Open(sPath, sField, bUpdate)
     End Function
 
-    Friend Shared Function ReturnLayerParams(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
-        Return Open(sPath, sField, bUpdate)
-    End Function
-
-    Friend Shared Function CreateFromFeatureClass(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
-        Return Open(sPath, sField, bUpdate)
-    End Function
-
-    Friend Shared Function OpenLayerAndGetPoint(ByVal sPath As String, ByVal sField As String, ByVal bUpdate As Boolean) As OgrLayerInfo
-        Return Open(sPath, sField, bUpdate)
-    End Function
-
     ''' <summary>
     ''' True when something already stands at sPath (a file, a folder or a data source OGR opens),
     ''' so an output there would be written over. The driver name is not needed for the test.
@@ -98,10 +86,6 @@ Partial Friend Class OgrLayerInfo
     End Function
 
     Friend Shared Function IsFileExist(ByVal sPath As String, Optional ByVal sDriver As String = "") As Boolean
-        Return Exists(sPath, sDriver)
-    End Function
-
-    Friend Shared Function RegenerateFeatureClass(ByVal sPath As String, Optional ByVal sDriver As String = "") As Boolean
         Return Exists(sPath, sDriver)
     End Function
 

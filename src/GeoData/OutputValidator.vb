@@ -32,19 +32,11 @@ Namespace GeoData
             Return Validate(sPath, sErr)
         End Function
 
-        Friend Function OutputRasterSetup(ByVal sPath As String, ByRef sErr As String) As Boolean
-            Return Validate(sPath, sErr)
-        End Function
-
         Friend Function ValidateOutput(ByVal sPath As String, ByRef sErr As String) As Boolean
             Return Validate(sPath, sErr)
         End Function
 
         Friend Function ValidateOutputPath(ByVal sPath As String, ByRef sErr As String) As Boolean
-            Return Validate(sPath, sErr)
-        End Function
-
-        Friend Function CheckFileIfExist(ByVal sPath As String, ByRef sErr As String) As Boolean
             Return Validate(sPath, sErr)
         End Function
 

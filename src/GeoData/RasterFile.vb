@@ -150,14 +150,6 @@ Namespace GeoData
             Return Close()
         End Function
 
-        Friend Function CloseAndClean() As Boolean
-            Return Close()
-        End Function
-
-        Friend Function ForceCloseAndDelete() As Boolean
-            Return Close()
-        End Function
-
         ''' <summary>
         ''' The six GDAL geotransform coefficients: left, cell width, 0, top, 0, minus cell height.
         ''' </summary>
@@ -233,6 +225,5 @@ Namespace GeoData
             Return Create(sPath, template.Width, template.Height, template.GeoTransform, template.Dataset.GetProjectionRef(),
                           values, noData, dataType)
         End Function
-
     End Class
 End Namespace

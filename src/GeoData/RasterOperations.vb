@@ -195,7 +195,7 @@ Namespace GeoData
         ''' no-data (the source's, else -9999). GDAL burns the polygons, reprojecting them when the
         ''' layer's spatial reference differs from the raster's.
         ''' </summary>
-        Friend Function rasterFromFeature(ByVal src As RasterFile, ByVal sOut As String, ByVal layer As OgrLayerInfo) As RasterFile
+        Friend Function rasterErase(ByVal src As RasterFile, ByVal sOut As String, ByVal layer As OgrLayerInfo) As RasterFile
             Dim nd As Double = If(src.NoData(1), GridConstants.OutNoData)
             Dim ds As OSGeo.GDAL.Dataset = RasterFile.CreateDataset(sOut, src.Width, src.Height, src.GeoTransform,
                                                                     src.Dataset.GetProjectionRef(), src.ReadValues(1), nd, src.DataType)
@@ -582,8 +582,8 @@ Namespace GeoData
         ''' below (as positive values), any other name both. The totals above and below go into the
         ''' metadata items VOLUME_ABOVE and VOLUME_BELOW and to the analyst.
         ''' </summary>
-        Friend Function RasterMgrToVolume(ByVal raster As RasterFile, ByVal sOut As String, ByVal sOption As String,
-                                          ByVal dLevel As Double, ByVal after As RasterFile) As RasterFile
+        Friend Function RasterVolume(ByVal raster As RasterFile, ByVal sOut As String, ByVal sOption As String,
+                                     ByVal dLevel As Double, ByVal after As RasterFile) As RasterFile
             Dim values As Double() = raster.ReadValues(1)
             Dim afterValues As Double() = If(after Is Nothing, Nothing, after.ReadValues(1))
             Dim nd As Double? = raster.NoData(1)
@@ -616,8 +616,8 @@ Namespace GeoData
         ''' and fill volumes (depth x cell area) go into the metadata items CUT and FILL and to the
         ''' analyst. Nothing when the layer gives no point.
         ''' </summary>
-        Friend Function RasterMgrToCutFill(ByVal raster As RasterFile, ByVal sOut As String, ByVal points As OgrLayerInfo,
-                                           ByVal sElField As String) As RasterFile
+        Friend Function RasterCutFill(ByVal raster As RasterFile, ByVal sOut As String, ByVal points As OgrLayerInfo,
+                                      ByVal sElField As String) As RasterFile
             Dim pts As New List(Of Double())
             points.Layer.ResetReading()
             Dim f As OSGeo.OGR.Feature = points.Layer.GetNextFeature()
@@ -668,7 +668,7 @@ Namespace GeoData
         ''' concave, as in a valley) by Zevenbergen and Thorne's 3 x 3 method; 0 on flat cells. Edge and no-data neighbours take the centre
         ''' cell's height. sOption names the curvature: "Plan" (any case); Nothing for another name.
         ''' </summary>
-        Friend Function RasterMgrToPlanCurvature(ByVal raster As RasterFile, ByVal sOut As String, ByVal sOption As String) As RasterFile
+        Friend Function PlanCurvature(ByVal raster As RasterFile, ByVal sOut As String, ByVal sOption As String) As RasterFile
             If Not String.Equals(sOption, "Plan", StringComparison.OrdinalIgnoreCase) Then Return Nothing
             Dim w As Integer = raster.Width
             Dim h As Integer = raster.Height

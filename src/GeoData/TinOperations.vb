@@ -429,7 +429,7 @@ Namespace GeoData
         ''' A Float32 GeoTIFF over the TIN's bounds with cells of dCellSize, each holding the height
         ''' at its centre, linear in the triangle there; -9999 (no data) outside the TIN.
         ''' </summary>
-        Friend Function NewFdoRaster(ByVal tin As GridSettings, ByVal sOutRasterName As String, ByVal dCellSize As Double) As RasterFile
+        Friend Function TinToRaster(ByVal tin As GridSettings, ByVal sOutRasterName As String, ByVal dCellSize As Double) As RasterFile
             If dCellSize <= 0 OrElse tin.Indices.Count = 0 Then Return Nothing
             tin.UpdateBounds()
             Dim w As Integer, h As Integer
@@ -549,7 +549,7 @@ Namespace GeoData
         ''' polygon of three corners is a triangle, heights from the corners' Z; corners at the same
         ''' place are one node. sField, sTag and bLimited are not read. Saved at sOutTinName.
         ''' </summary>
-        Friend Function NewFdoTin(ByVal layer As OgrLayerInfo, ByVal sOutTinName As String, ByVal sField As String, ByVal sTag As String, ByVal bLimited As Boolean) As GridSettings
+        Friend Function PolygonZTinToTin(ByVal layer As OgrLayerInfo, ByVal sOutTinName As String, ByVal sField As String, ByVal sTag As String, ByVal bLimited As Boolean) As GridSettings
             Dim tin As New GridSettings()
             tin.SpatialReference = layer.SpatialReference
             tin.Wkt = layer.Projection

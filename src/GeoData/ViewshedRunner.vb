@@ -14,9 +14,9 @@ Namespace GeoData
         ''' when 0). With bCurv, heights drop by (1 - dRefraction) d² / (2 R), d the distance from
         ''' the observer, R the earth's radius times dRadio. Observers off the surface are skipped.
         ''' </summary>
-        Friend Function RasterMgrToViewshed(ByVal observers As OgrLayerInfo, ByVal raster As RasterFile, ByVal sOut As String,
-                                            ByVal dOffB As Double, ByVal bCurv As Boolean, ByVal dRefraction As Double,
-                                            ByVal dRadio As Double, ByVal dCutOff As Double) As RasterFile
+        Friend Function Viewshed(ByVal observers As OgrLayerInfo, ByVal raster As RasterFile, ByVal sOut As String,
+                                 ByVal dOffB As Double, ByVal bCurv As Boolean, ByVal dRefraction As Double,
+                                 ByVal dRadio As Double, ByVal dCutOff As Double) As RasterFile
             Dim w As Integer = raster.Width
             Dim h As Integer = raster.Height
             Dim gt As Double() = raster.GeoTransform

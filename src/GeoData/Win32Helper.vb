@@ -73,14 +73,6 @@ Namespace GeoData
             Return ShowMessage(sMsg, sTitle, bProgress)
         End Function
 
-        Friend Function WriteLog(ByVal sMsg As String, ByVal sTitle As String, ByVal bProgress As Boolean) As Boolean
-            Return ShowMessage(sMsg, sTitle, bProgress)
-        End Function
-
-        Friend Function MsgBoxEX(ByVal sMsg As String, ByVal sTitle As String, ByVal bProgress As Boolean) As Boolean
-            Return ShowMessage(sMsg, sTitle, bProgress)
-        End Function
-
         Friend Function GetLineBreak() As String
             Return Environment.NewLine
         End Function
@@ -94,10 +86,6 @@ Namespace GeoData
         End Function
 
         Friend Function spC() As String
-            Return GetLineBreak()
-        End Function
-
-        Friend Function RetMsg() As String
             Return GetLineBreak()
         End Function
 
@@ -186,10 +174,6 @@ Namespace GeoData
         End Function
 
         Friend Function LogTransformation(ByVal sFunction As String, ByVal sInput As String, ByVal sOutput As String, Optional ByVal sStatus As String = "", Optional ByVal sParameters As String = "", Optional ByVal sOther As String = "") As Boolean
-            Return LogOperation(sFunction, sInput, sOutput, sStatus, sParameters, sOther)
-        End Function
-
-        Friend Function ReturnCodePresets(ByVal sFunction As String, ByVal sInput As String, ByVal sOutput As String, Optional ByVal sStatus As String = "", Optional ByVal sParameters As String = "", Optional ByVal sOther As String = "") As Boolean
             Return LogOperation(sFunction, sInput, sOutput, sStatus, sParameters, sOther)
         End Function
 

@@ -25,7 +25,7 @@ Partial Public Class PrivoViaRun
 
             ' Input checks run before the licence check, so bad input is reported even when the
             ' run would later be refused.
-            layerInInfo = OgrLayerInfo.ReturnLayerParams(sLayerIn, String.Empty, False)
+            layerInInfo = OgrLayerInfo.Open(sLayerIn, String.Empty, False)
             If layerInInfo Is Nothing Then
                 Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -89,7 +89,7 @@ Partial Public Class PrivoViaRun
 
                 ' The raster is released before the result is checked, so it is closed on both the
                 ' success and the failure path.
-                importRaster.ForceCloseAndDelete()
+                importRaster.Close()
 
                 If layerApp Is Nothing Then
                     Win32Helper.DispMsg("Dataset not written." & vbCrLf & sErrInfo, sFuncArgs, True)
@@ -152,7 +152,7 @@ Partial Public Class PrivoViaRun
             sw.Reset()
             sw.Start()
 
-            layerInInfo = OgrLayerInfo.ReturnLayerParams(sLayerIn, String.Empty, False)
+            layerInInfo = OgrLayerInfo.Open(sLayerIn, String.Empty, False)
             If layerInInfo Is Nothing Then
                 Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -203,7 +203,7 @@ Partial Public Class PrivoViaRun
 
                 ' Released before the result is checked, as in ZonalStatistics, so both outcomes
                 ' close the raster.
-                importRaster.ForceCloseAndDelete()
+                importRaster.Close()
 
                 If layerApp Is Nothing Then
                     Win32Helper.DispMsg("Dataset not written." & vbCrLf & sErrInfo, sFuncArgs, True)
@@ -261,7 +261,7 @@ Partial Public Class PrivoViaRun
             sw.Reset()
             sw.Start()
 
-            layerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, "", False)
+            layerInfo = OgrLayerInfo.Open(sInFeatureName, "", False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -357,7 +357,7 @@ Partial Public Class PrivoViaRun
             sw.Reset()
             sw.Start()
 
-            layerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, String.Empty, False)
+            layerInfo = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -461,7 +461,7 @@ Partial Public Class PrivoViaRun
             ' The input must exist, and its DriverName must equal the string ExtraMethods returns
             ' for ARGeometryType.Line; any other value is refused before the feature count is
             ' taken.
-            layerInfo = OgrLayerInfo.ReturnLayerParams(sInDatasetName, "", False)
+            layerInfo = OgrLayerInfo.Open(sInDatasetName, "", False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -566,7 +566,7 @@ Partial Public Class PrivoViaRun
         Try
             sw.Reset()
             sw.Start()
-            layerInfo = OgrLayerInfo.ReturnLayerParams(sInDatasetName, "", False)
+            layerInfo = OgrLayerInfo.Open(sInDatasetName, "", False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1
@@ -664,7 +664,7 @@ Partial Public Class PrivoViaRun
         Try
             sw.Reset()
             sw.Start()
-            layerInfo = OgrLayerInfo.ReturnLayerParams(sInFeatureName, String.Empty, False)
+            layerInfo = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If layerInfo Is Nothing Then
                 Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
                 Return 1

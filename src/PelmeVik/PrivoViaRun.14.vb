@@ -27,7 +27,7 @@ Partial Public Class PrivoViaRun
             ' A missing input stops the run here, before the reference dataset is opened.
             pInf = GeoData.OgrLayerInfo.OpenLayer(sInDatasetName, "", False)
             If pInf Is Nothing Then
-                Call GeoData.Win32Helper.WriteLog("Could not open input dataset: " & GeoData.Win32Helper.GetErrorText(),
+                Call GeoData.Win32Helper.ShowMessage("Could not open input dataset: " & GeoData.Win32Helper.GetErrorText(),
                                sCaption, False)
                 Return 1
             End If
@@ -35,14 +35,14 @@ Partial Public Class PrivoViaRun
             ' An empty input layer counts as a failure, so an empty output layer is never created.
             Dim lCount As Long = pInf.Layer.GetFeatureCount(1)
             If lCount = 0 Then
-                Call GeoData.Win32Helper.WriteLog("Empty layer: " & GeoData.Win32Helper.GetErrorText(),
+                Call GeoData.Win32Helper.ShowMessage("Empty layer: " & GeoData.Win32Helper.GetErrorText(),
                                sCaption, False)
                 Return 1
             End If
 
             ' An existing output is never overwritten; the call returns 1 instead.
             If GeoData.OgrLayerInfo.OutputLayerExists(sOutFeatureName, GeoData.ResourceLoader.GetString(2077)) Then
-                Call GeoData.Win32Helper.WriteLog("Cannot create Output Layer: " & GeoData.Win32Helper.GetErrorText(),
+                Call GeoData.Win32Helper.ShowMessage("Cannot create Output Layer: " & GeoData.Win32Helper.GetErrorText(),
                                sCaption, False)
                 Return 1
             End If
@@ -56,12 +56,12 @@ Partial Public Class PrivoViaRun
             If Not pSet Is Nothing Then
                 pRefFeat = pSet.SpatialReference
                 If pRefFeat Is Nothing Then
-                    Call GeoData.Win32Helper.WriteLog("Cannot find shape reference: " & GeoData.Win32Helper.GetErrorText(),
+                    Call GeoData.Win32Helper.ShowMessage("Cannot find shape reference: " & GeoData.Win32Helper.GetErrorText(),
                                    sCaption, False)
                     Return 1
                 End If
             Else
-                Call GeoData.Win32Helper.WriteLog("Cannot open reference dataset: " & GeoData.Win32Helper.GetErrorText(),
+                Call GeoData.Win32Helper.ShowMessage("Cannot open reference dataset: " & GeoData.Win32Helper.GetErrorText(),
                                sCaption, False)
                 Return 1
             End If
@@ -104,7 +104,7 @@ Partial Public Class PrivoViaRun
             ' is logged below.
             If bIsLicensed Then
 
-                GeoData.Win32Helper.WriteLog("Project Function",
+                GeoData.Win32Helper.ShowMessage("Project Function",
                           sTitle, True)
 
                 pOutds = GeoData.DensityRasterBuilder.ProjectLayer(pInf,
@@ -122,29 +122,29 @@ Partial Public Class PrivoViaRun
                                   "",
                                   sReferenceDatasetName)
 
-                    GeoData.Win32Helper.WriteLog("Done...",
+                    GeoData.Win32Helper.ShowMessage("Done...",
                                    sTitle, True)
                     ' The empty entry separates this run from the next one in the log.
-                    GeoData.Win32Helper.WriteLog("",
+                    GeoData.Win32Helper.ShowMessage("",
                                    "", False)
                     Return 0
                 Else
-                    GeoData.Win32Helper.WriteLog("Error in the function: " & sError,
+                    GeoData.Win32Helper.ShowMessage("Error in the function: " & sError,
                                sTitle, True)
-                    GeoData.Win32Helper.WriteLog("",
+                    GeoData.Win32Helper.ShowMessage("",
                                "", False)
                     Return 1
                 End If
             Else
-                GeoData.Win32Helper.WriteLog("Error in the function: " & sError,
+                GeoData.Win32Helper.ShowMessage("Error in the function: " & sError,
                                    sTitle, True)
-                GeoData.Win32Helper.WriteLog("",
+                GeoData.Win32Helper.ShowMessage("",
                                "", False)
                 Return 1
             End If
 
         Catch ex As System.Exception
-            GeoData.Win32Helper.WriteLog("Internal Error: " & ex.Message & GeoData.Win32Helper.GetErrorText(),
+            GeoData.Win32Helper.ShowMessage("Internal Error: " & ex.Message & GeoData.Win32Helper.GetErrorText(),
                     sCaption, False)
             ' 1000098 is the exception code that every public function here returns.
             Return 1000098
@@ -178,12 +178,12 @@ Partial Public Class PrivoViaRun
     end function
 
     ''' <summary>
-    ''' Returns 0 whenever WriteLog does not throw, whatever WriteLog returns.
+    ''' Returns 0 whenever ShowMessage does not throw, whatever ShowMessage returns.
     ''' </summary>
     public function WriteLogEntry(sMessage As String, sFunction As String) as Integer
         try
             Dim bOk As Boolean
-            bOk = GeoData.Win32Helper.WriteLog(sMessage, sFunction, False)
+            bOk = GeoData.Win32Helper.ShowMessage(sMessage, sFunction, False)
 
             return 0
         Catch ex As Exception

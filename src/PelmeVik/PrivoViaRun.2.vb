@@ -37,7 +37,7 @@ Partial Public Class PrivoViaRun
             Dim oInTin As GridSettings = New GridSettings()
             ' The input is opened first so a bad name fails before any output work starts. Its
             ' sample count is also needed for the size limit below.
-            Dim bIsTin As Boolean = oInTin.OpenTinIncludingAugment(sInTINName)
+            Dim bIsTin As Boolean = oInTin.Load(sInTINName)
 
             If Not bIsTin Then
 
@@ -51,7 +51,7 @@ Partial Public Class PrivoViaRun
 
             ' A True result stops the run with the same message the other tools show when their
             ' output already exists, so nothing is written over.
-            If OgrLayerInfo.RegenerateFeatureClass(sOutFeatureName, ResourceLoader.HCH(2077)) Then
+            If OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.HCH(2077)) Then
 
                 sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
@@ -202,7 +202,7 @@ Partial Public Class PrivoViaRun
             oWatch.Start()
 
             Dim oInTin As GridSettings = New GridSettings()
-            Dim bIsTin As Boolean = oInTin.OpenTinIncludingAugment(sInTINName)
+            Dim bIsTin As Boolean = oInTin.Load(sInTINName)
 
             If Not bIsTin Then
 
@@ -215,7 +215,7 @@ Partial Public Class PrivoViaRun
             End If
 
             ' A True result ends the run before any licence check, just as for the edge tool.
-            If OgrLayerInfo.RegenerateFeatureClass(sOutFeatureName, ResourceLoader.HCH(2077)) Then
+            If OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.HCH(2077)) Then
 
                 sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
@@ -356,7 +356,7 @@ Partial Public Class PrivoViaRun
             oWatch.Start()
 
             Dim oInTin As GridSettings = New GridSettings()
-            Dim bIsTin As Boolean = oInTin.OpenTinIncludingAugment(sInTINName)
+            Dim bIsTin As Boolean = oInTin.Load(sInTINName)
 
             If Not bIsTin Then
 
@@ -418,7 +418,7 @@ Partial Public Class PrivoViaRun
                 sMsg = ResourceLoader.HCH(47202)
                 Call Win32Helper.AppProgressMsgAdd(sMsg, sTitle, True)
 
-                Dim oRas As RasterFile = TinOperations.NewFdoRaster(oInTin, sOutRasterName, dCellSize)
+                Dim oRas As RasterFile = TinOperations.TinToRaster(oInTin, sOutRasterName, dCellSize)
 
                 If Not oRas Is Nothing Then
 
@@ -426,11 +426,11 @@ Partial Public Class PrivoViaRun
                     ' is still open while it is saved.
                     If AppConstants._isLimited Then
 
-                        Dim bSaved As Boolean = Materializer.SaveTinCopyInMemory(oRas)
+                        Dim bSaved As Boolean = Materializer.Materialize(oRas)
 
                     End If
 
-                    ' The run counts as a success once NewFdoRaster returned an object; the value
+                    ' The run counts as a success once TinToRaster returned an object; the value
                     ' from Close does not change the return code.
                     Dim bClosed As Boolean = oRas.Close()
 
@@ -769,7 +769,7 @@ Partial Public Class PrivoViaRun
             oWatch.Start()
 
             Dim oInTin As GridSettings = New GridSettings()
-            Dim bIsTin As Boolean = oInTin.OpenTinIncludingAugment(sInTINName)
+            Dim bIsTin As Boolean = oInTin.Load(sInTINName)
 
             If Not bIsTin Then
 
@@ -783,7 +783,7 @@ Partial Public Class PrivoViaRun
 
             ' A True result ends the run before any shading work, with the shared already-exists
             ' message.
-            If OgrLayerInfo.RegenerateFeatureClass(sOutFeatureName, ResourceLoader.HCH(2077)) Then
+            If OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.HCH(2077)) Then
 
                 sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
@@ -916,7 +916,7 @@ Partial Public Class PrivoViaRun
             oWatch.Start()
             ' The input is a feature class, not a TIN; a Nothing result means it could not be
             ' opened.
-            oInFeatureClass = OgrLayerInfo.CreateFromFeatureClass(sInFeatureName, "", False)
+            oInFeatureClass = OgrLayerInfo.Open(sInFeatureName, "", False)
 
 
             If oInFeatureClass Is Nothing Then
@@ -993,7 +993,7 @@ Partial Public Class PrivoViaRun
 
                 ' The two text keys are fixed for every run; no caller option reaches the TIN
                 ' build.
-                Dim oTin3d As GridSettings = TinOperations.NewFdoTin(oInFeatureClass, sOutTinName, ResourceLoader.HCH(2092), ResourceLoader.HCH(49434), False)
+                Dim oTin3d As GridSettings = TinOperations.PolygonZTinToTin(oInFeatureClass, sOutTinName, ResourceLoader.HCH(2092), ResourceLoader.HCH(49434), False)
 
                 If Not oTin3d Is Nothing Then
 
@@ -1231,7 +1231,7 @@ Partial Public Class PrivoViaRun
             oWatch.Start()
 
             Dim oInTin As GridSettings = New GridSettings()
-            Dim bIsTin As Boolean = oInTin.OpenTinIncludingAugment(sInTinName)
+            Dim bIsTin As Boolean = oInTin.Load(sInTinName)
 
             If Not bIsTin Then
 

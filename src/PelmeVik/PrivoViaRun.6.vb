@@ -95,7 +95,7 @@ Partial Public Class PrivoViaRun
 
                 ' sErrorMessage is passed along with the path. The failure reports below append
                 ' whatever it holds afterwards.
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -110,7 +110,7 @@ Partial Public Class PrivoViaRun
                 sReport = ResourceLoader.GetString(47202)
                 retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ' A Nothing result means the operation failed and nothing is logged.
-                ioBandDest = RasterOperations.rasterFromFeature(ioBandSource, sRasterOut, eraseLayer)
+                ioBandDest = RasterOperations.rasterErase(ioBandSource, sRasterOut, eraseLayer)
 
                 ' The input is closed as soon as the operation returns, so it is released on both
                 ' the success path and the Nothing path.
@@ -135,7 +135,7 @@ Partial Public Class PrivoViaRun
                     Return 0
                 Else
                     ' All earlier checks passed on this path, so sErrorMessage holds only what
-                    ' OutputRasterSetup left in it. It may be empty.
+                    ' OutputValidator.Validate left in it. It may be empty.
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
                     retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                     sReport = ResourceLoader.GetString(47241)
@@ -243,7 +243,7 @@ Partial Public Class PrivoViaRun
             ' Configura gli output
             If (keepOnRunning) Then
 
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -371,7 +371,7 @@ Partial Public Class PrivoViaRun
             ' Configura gli output
             If (keepOnRunning) Then
 
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -508,7 +508,7 @@ Partial Public Class PrivoViaRun
             ' Configura gli output
             If (keepOnRunning) Then
 
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -637,7 +637,7 @@ Partial Public Class PrivoViaRun
             ' Configura gli output
             If (keepOnRunning) Then
 
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -782,7 +782,7 @@ Partial Public Class PrivoViaRun
             ' Configura gli output
             If (keepOnRunning) Then
 
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -926,7 +926,7 @@ Partial Public Class PrivoViaRun
             ' Configura gli output
             If (keepOnRunning) Then
 
-                If OutputValidator.OutputRasterSetup(sRasterOut, sErrorMessage) Then
+                If OutputValidator.Validate(sRasterOut, sErrorMessage) Then
                     keepOnRunning = True
                 Else
                     keepOnRunning = False
@@ -936,7 +936,7 @@ Partial Public Class PrivoViaRun
 
             ' The extent is worked out only after the licence, memory and output setup checks, and
             ' it runs even when keepOnRunning is already False. A Return 1 from the branches below
-            ' therefore comes after OutputRasterSetup has run, and it skips the failure report.
+            ' therefore comes after OutputValidator.Validate has run, and it skips the failure report.
             Dim extentOut As BoundingBox = ioBandSource.GetBounds()
 
             Dim envExtent As BoundingBox
@@ -969,10 +969,10 @@ Partial Public Class PrivoViaRun
 
                         Dim transf As OSGeo.OSR.CoordinateTransformation = Nothing
 
-                        ' When mustProjectLayer returns False, the reference bounds are projected
+                        ' When IsSameReference returns False, the reference bounds are projected
                         ' with transf into the raster's reference. False with no transform stops
                         ' the run. True leaves the bounds as they are.
-                        Dim projResult As Boolean = CoordinateMatcher.mustProjectLayer(spatRef, ioBandSource.SpatialReference, transf)
+                        Dim projResult As Boolean = CoordinateMatcher.IsSameReference(spatRef, ioBandSource.SpatialReference, transf)
 
                         If Not projResult Then
 

@@ -143,7 +143,7 @@ Partial Public Class PrivoViaRun
 
                ' Records the function, input, output and the parameters used (the reclass file and
                ' the NoData flag) for the caller.
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sRasterIn, sRasterOut,
+               Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
                                        sReclassFile.ToString() & ", " & bNoData.ToString(),
                                        "")
@@ -291,7 +291,7 @@ Partial Public Class PrivoViaRun
 
                ' No output name exists for this tool. The field name and the raster path are
                ' reported as the parameters instead.
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sLayerIn, "",
+               Call Win32Helper.LogOperation(sFunctionName, sLayerIn, "",
                                     ResourceLoader.GetString(47213),
                                     sFieldName,
                                     sRasterIn)
@@ -434,7 +434,7 @@ Partial Public Class PrivoViaRun
                ' leave the new feature class unwritten.
                oVectorFcOut.DataSource.Dispose()
 
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sRasterIn, sOutFeatureName,
+               Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sOutFeatureName,
                                       ResourceLoader.GetString(47213),
                                       "",
                                       "")
@@ -615,7 +615,7 @@ Partial Public Class PrivoViaRun
 
                ' The reported parameters are the factor and the aggregation type actually used.
                ' After a fallback, that is Sum rather than the name that was passed in.
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sRasterIn, sOutRasterName,
+               Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sOutRasterName,
                                  ResourceLoader.GetString(47213),
                                  cellFactor.ToString() & ", " & eAggType.ToString(),
                                  "")
@@ -765,7 +765,7 @@ Partial Public Class PrivoViaRun
 
                bCloseOk = oRasterFcOut.CloseRasterLayer()
 
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sRasterIn, sRasterOut,
+               Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
                                        bDegrees.ToString(),
                                        "")
@@ -905,7 +905,7 @@ Partial Public Class PrivoViaRun
 
                bCloseOk = oRasterFcOut.CloseRasterLayer()
 
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sRasterIn, sRasterOut,
+               Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
                                        "",
                                        "")
@@ -1047,7 +1047,7 @@ Partial Public Class PrivoViaRun
                oRasterFcOut.CloseRasterLayer()
 
                ' The azimuth and altitude are reported together as the run parameters.
-               Call Win32Helper.ReturnCodePresets(sFunctionName, sRasterIn, sRasterOut,
+               Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
                                        dAz.ToString() & ", " & dAlt.ToString(),
                                        "")

@@ -102,21 +102,21 @@ Partial Public Class PrivoViaRun
             If bOKRun Then
                 ' This second output check comes after licensing and can still refuse the run. Its
                 ' result alone decides whether the operation starts.
-                bOKRun = OutputValidator.CheckFileIfExist(sRasterOut, sRelFunc)
+                bOKRun = OutputValidator.Validate(sRasterOut, sRelFunc)
             End If
 
             If bOKRun Then
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
-                Dim smOut As RasterFile = RasterOperations.RasterMgrToVolume(sm, sRasterOut, sOption, dLevel, sp2)
+                Dim smOut As RasterFile = RasterOperations.RasterVolume(sm, sRasterOut, sOption, dLevel, sp2)
                 ' The input raster is closed as soon as the operation returns, whether or not it
                 ' produced an output.
-                sm.CloseAndClean()
+                sm.Close()
 
                 If Not (smOut Is Nothing) Then
                     If AppConstants._isLimited Then
                         Call Materializer.MsgToAnalyst(smOut)
                     End If
-                    smOut.CloseAndClean()
+                    smOut.Close()
                     ' The parameters are logged joined by the separator string in a fixed order:
                     ' level, option, after raster.
                     Win32Helper.subRunLogWriter(sFunc, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), _
@@ -166,7 +166,7 @@ Partial Public Class PrivoViaRun
             sw.Reset()
             sw.Start()
 
-            pt = OgrLayerInfo.OpenLayerAndGetPoint(sLayerIn, sElField, False)
+            pt = OgrLayerInfo.Open(sLayerIn, sElField, False)
             If pt Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(55988) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -243,7 +243,7 @@ Partial Public Class PrivoViaRun
             End If
 
             If bOKRun Then
-                bOKRun = OutputValidator.CheckFileIfExist(sRasterOut, sRelFunc)
+                bOKRun = OutputValidator.Validate(sRasterOut, sRelFunc)
             End If
 
             If bOKRun Then
@@ -251,11 +251,11 @@ Partial Public Class PrivoViaRun
                 ' The input raster is closed right after the operation, on both the success and
                 ' failure paths. The log records sElField as the parameter and sLayerIn as the
                 ' extra input.
-                Dim sh As RasterFile = RasterOperations.RasterMgrToCutFill(sm, sRasterOut, pt, sElField)
-                sm.CloseAndClean()
+                Dim sh As RasterFile = RasterOperations.RasterCutFill(sm, sRasterOut, pt, sElField)
+                sm.Close()
 
                 If Not (sh Is Nothing) Then
-                    sh.CloseAndClean()
+                    sh.Close()
                     Win32Helper.subRunLogWriter(sFunc, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), sElField, sLayerIn)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47222), sMsg, True)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47241), "", False)
@@ -303,7 +303,7 @@ Partial Public Class PrivoViaRun
             sw.Reset()
             sw.Start()
 
-            obsPt = OgrLayerInfo.OpenLayerAndGetPoint(sLayerIn, sOffsetFieldName, False)
+            obsPt = OgrLayerInfo.Open(sLayerIn, sOffsetFieldName, False)
             If obsPt Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -369,17 +369,17 @@ Partial Public Class PrivoViaRun
                 End If
             End If
 
-            ' There is no CheckFileIfExist step here, so the output is guarded only by the earlier
+            ' There is no OutputValidator.Validate step here, so the output is guarded only by the earlier
             ' existence check.
             If bOKRun Then
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
-                Dim smOut As RasterFile = ViewshedRunner.RasterMgrToViewshed(obsPt, sm, sRasterOut, dOffB, bCurv, dRefraction, dRadio, dCutOff)
+                Dim smOut As RasterFile = ViewshedRunner.Viewshed(obsPt, sm, sRasterOut, dOffB, bCurv, dRefraction, dRadio, dCutOff)
 
                 If Not (smOut Is Nothing) Then
                     If AppConstants._isLimited Then
                         Call Materializer.MsgToAnalyst(smOut)
                     End If
-                    smOut.CloseAndClean()
+                    smOut.Close()
                     ' The parameters are logged in the order offset field, offset, cut-off,
                     ' curvature flag, refraction, radio, each joined by the separator string. The
                     ' observer layer is logged as the extra input.
@@ -482,7 +482,7 @@ Partial Public Class PrivoViaRun
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
                 ' The contour path never sets _isLimited and never calls MsgToAnalyst, even when
                 ' it runs under the fallback licence branch.
-                Dim VectorMgr As OgrLayerInfo = BufferSettings.RasterMgrToPolyline(sm, sOutFeatureName, dBaseValue, dInterval, iSmooth, bZ)
+                Dim VectorMgr As OgrLayerInfo = BufferSettings.RasterContours(sm, sOutFeatureName, dBaseValue, dInterval, iSmooth, bZ)
                 If Not VectorMgr Is Nothing Then
                     ' The layer is disposed before its data source because the layer belongs to
                     ' that data source.
@@ -536,7 +536,7 @@ Partial Public Class PrivoViaRun
             sw.Start()
 
             ' An empty field name is passed, so no attribute field is required on the input layer.
-            pt = OgrLayerInfo.OpenLayerAndGetPoint(sInFeatureName, String.Empty, False)
+            pt = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If pt Is Nothing Then
                 Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.errMsg()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -612,7 +612,7 @@ Partial Public Class PrivoViaRun
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
                 ' The raster is not closed right after the operation, as in the volume, cut/fill
                 ' and curvature paths, but in Finally.
-                Dim ptOut As OgrLayerInfo = DensityRasterBuilder.FeaturesToIPointFeatures(pt, sOutFeatureName, sm, sampleDistance)
+                Dim ptOut As OgrLayerInfo = DensityRasterBuilder.FeaturesTo3DPoints(pt, sOutFeatureName, sm, sampleDistance)
                 If Not (ptOut Is Nothing) Then
                     ptOut.Layer.Dispose()
                     ptOut.DataSource.Dispose()
@@ -707,7 +707,7 @@ Partial Public Class PrivoViaRun
             If bOKRun Then
                 ' The run proceeds only when this output check passes after licensing. The reason
                 ' string goes into the failure log line.
-                If OutputValidator.CheckFileIfExist(sRasterOut, sRelFunc) Then
+                If OutputValidator.Validate(sRasterOut, sRelFunc) Then
                     bOKRun = True
                 Else
                     bOKRun = False
@@ -716,16 +716,16 @@ Partial Public Class PrivoViaRun
 
             If bOKRun Then
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
-                Dim smOut As RasterFile = RasterOperations.RasterMgrToPlanCurvature(sm, sRasterOut, ResourceLoader.GetString(57004))
+                Dim smOut As RasterFile = RasterOperations.PlanCurvature(sm, sRasterOut, ResourceLoader.GetString(57004))
                 ' The input raster is closed before the result is checked, so it is released on
                 ' both the success and failure paths.
-                sm.CloseAndClean()
+                sm.Close()
 
                 If Not (smOut Is Nothing) Then
                     If AppConstants._isLimited Then
                         Call Materializer.MsgToAnalyst(smOut)
                     End If
-                    smOut.CloseAndClean()
+                    smOut.Close()
                     Win32Helper.subRunLogWriter(sFunc, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), "", "")
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47222), sMsg, True)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47241), "", False)

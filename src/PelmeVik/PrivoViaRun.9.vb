@@ -39,7 +39,7 @@ Namespace PelmeVik
                 poRasterDSRaster = New RasterFile(sRasterIn)
 
                 If poRasterDSRaster Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(52820) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -53,7 +53,7 @@ Namespace PelmeVik
                     ' geographic and the run stops.
                     isProjected = poSpatRefRasterIn.IsGeographic()
                     If isProjected Then
-                        Call Win32Helper.LogMessage("Input raster is in geographic coordinate system. Projected coordinate system is required." & Win32Helper.RetMsg(), sFunRunName, False)
+                        Call Win32Helper.LogMessage("Input raster is in geographic coordinate system. Projected coordinate system is required." & Win32Helper.GetLineBreak(), sFunRunName, False)
                         Return 1
                     End If
                 End If
@@ -62,7 +62,7 @@ Namespace PelmeVik
                 If RasterFile.PathExists(sRasterOut) = True Then
                     ' An existing output path stops the run before any licence work, so nothing
                     ' already on disk is replaced.
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -149,7 +149,7 @@ Namespace PelmeVik
             Catch ex As Exception
                 ' Any exception, including one from opening the input, ends here with the distinct
                 ' code 1000098.
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If poRasterDSRaster IsNot Nothing Then poRasterDSRaster.Close()
@@ -184,7 +184,7 @@ Namespace PelmeVik
                 poRasterDSRaster = New RasterFile(sRasterIn)
 
                 If poRasterDSRaster Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(52820) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(52820) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -196,14 +196,14 @@ Namespace PelmeVik
                     ' reference is let through.
                     isProjected = poSpatRefRasterIn.IsGeographic()
                     If isProjected Then
-                        Call Win32Helper.LogMessage("Input raster is in geographic coordinate system. Projected coordinate system is required." & Win32Helper.RetMsg(), sFunRunName, False)
+                        Call Win32Helper.LogMessage("Input raster is in geographic coordinate system. Projected coordinate system is required." & Win32Helper.GetLineBreak(), sFunRunName, False)
                         Return 1
                     End If
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sRasterOut) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -269,7 +269,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If poRasterDSRaster IsNot Nothing Then poRasterDSRaster.Close()
@@ -308,7 +308,7 @@ Namespace PelmeVik
                 ' No attribute field is needed for distance, so an empty field name is passed.
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, String.Empty, False)
                 If oETSVecInFC Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -317,13 +317,13 @@ Namespace PelmeVik
                 lInFeatureCount = oETSVecInFC.Layer.GetFeatureCount(1)
 
                 If lInFeatureCount = 0 Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sOutRasterName) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -380,7 +380,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
@@ -412,7 +412,7 @@ Namespace PelmeVik
                 Dim lInFeatureCount As Long
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, String.Empty, False)
                 If oETSVecInFC Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -421,13 +421,13 @@ Namespace PelmeVik
                 lInFeatureCount = oETSVecInFC.Layer.GetFeatureCount(1)
 
                 If lInFeatureCount = 0 Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sOutRasterName) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -483,7 +483,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
@@ -518,20 +518,20 @@ Namespace PelmeVik
                 ' oETSVecInFC.
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, sValueField, False)
                 If oETSVecInFC Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 lInFeatureCount = oETSVecInFC.Layer.GetFeatureCount(1)
 
                 If lInFeatureCount = 0 Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sOutRasterName) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -587,7 +587,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
@@ -622,20 +622,20 @@ Namespace PelmeVik
                 ' separately below.
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, sValueField, False)
                 If oETSVecInFC Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 lInFeatureCount = oETSVecInFC.Layer.GetFeatureCount(1)
 
                 If lInFeatureCount = 0 Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sOutRasterName) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -693,7 +693,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
@@ -727,20 +727,20 @@ Namespace PelmeVik
                 ' through oETSVecInFC.
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, sWeightField, False)
                 If oETSVecInFC Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 lInFeatureCount = oETSVecInFC.Layer.GetFeatureCount(1)
 
                 If lInFeatureCount = 0 Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sOutRasterName) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -797,7 +797,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 Return 1000098
             Finally
                 If oETSVecInFC IsNot Nothing Then oETSVecInFC.DataSource.Dispose()
@@ -831,20 +831,20 @@ Namespace PelmeVik
                 ' call instead.
                 oETSVecInFC = OgrLayerInfo.OpenInFC(sInFeatureName, sValueField, False)
                 If oETSVecInFC Is Nothing Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(46949) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 lInFeatureCount = oETSVecInFC.Layer.GetFeatureCount(1)
 
                 If lInFeatureCount = 0 Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47018) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
                 'Output check
                 If RasterFile.PathExists(sOutRasterName) = True Then
-                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.RetMsg(), sFunRunName, False)
+                    Call Win32Helper.LogMessage(ResourceLoader.GetString(47091) & Win32Helper.GetLineBreak(), sFunRunName, False)
                     Return 1
                 End If
 
@@ -900,7 +900,7 @@ Namespace PelmeVik
                 Return 1
 
             Catch ex As Exception
-                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.RetMsg(), sLogFnName, False)
+                Call Win32Helper.LogMessage(ResourceLoader.GetString(13527) & ex.Message & Win32Helper.GetLineBreak(), sLogFnName, False)
                 ' A caught exception returns 1000098, which callers can tell apart from an
                 ' ordinary refusal (1).
                 Return 1000098
