@@ -41,10 +41,6 @@ Namespace GeoData
             Return True
         End Function
 
-        Friend Function brm(ByVal sMsg As String, ByVal sTitle As String, ByVal bProgress As Boolean) As Boolean
-            Return ShowMessage(sMsg, sTitle, bProgress)
-        End Function
-
         Friend Function LogMessage(ByVal sMsg As String, ByVal sTitle As String, ByVal bProgress As Boolean) As Boolean
             Return ShowMessage(sMsg, sTitle, bProgress)
         End Function
@@ -77,15 +73,7 @@ Namespace GeoData
             Return Environment.NewLine
         End Function
 
-        Friend Function brr() As String
-            Return GetLineBreak()
-        End Function
-
         Friend Function SysCrLf() As String
-            Return GetLineBreak()
-        End Function
-
-        Friend Function spC() As String
             Return GetLineBreak()
         End Function
 
@@ -110,14 +98,6 @@ Namespace GeoData
             Return GetLastErrorMessage()
         End Function
 
-        Friend Function errMsg() As String
-            Return GetLastErrorMessage()
-        End Function
-
-        Friend Function ReturnErrorReturnStr() As String
-            Return GetLastErrorMessage()
-        End Function
-
         Friend Function GetStackTrace() As String
             Return GetLineBreak() & Environment.StackTrace
         End Function
@@ -139,10 +119,6 @@ Namespace GeoData
             Catch ex As Exception
                 Return False
             End Try
-        End Function
-
-        Friend Function brt(ByVal sFunction As String, ByVal sInput As String, ByVal sOutput As String, Optional ByVal sStatus As String = "", Optional ByVal sParameters As String = "", Optional ByVal sOther As String = "") As Boolean
-            Return LogOperation(sFunction, sInput, sOutput, sStatus, sParameters, sOther)
         End Function
 
         Friend Function WriteToETSLogFile(ByVal sFunction As String, ByVal sInput As String, ByVal sOutput As String, Optional ByVal sStatus As String = "", Optional ByVal sParameters As String = "", Optional ByVal sOther As String = "") As Boolean

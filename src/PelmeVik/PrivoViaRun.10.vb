@@ -38,8 +38,8 @@ Partial Public Class PrivoViaRun
             'Verify input vector datasources are valid
             VectorDS1 = OgrLayerInfo.Open(sInFeatureName, "", False)
             If (VectorDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -48,8 +48,8 @@ Partial Public Class PrivoViaRun
             ' before any raster is opened.
             Dim lFeatureCount As Long = VectorDS1.Layer.GetFeatureCount(1)
             If lFeatureCount = 0 Then
-                Dim sMsg As String = ResourceLoader.hu(47018) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47018) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -60,7 +60,7 @@ Partial Public Class PrivoViaRun
             Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -68,8 +68,8 @@ Partial Public Class PrivoViaRun
             If RasterFile.Exists(sOutRasterName) Then
                 ' The tools never overwrite. An existing output returns 1 before any licence call
                 ' is made.
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -115,7 +115,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sOutRasterName, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     'Run cost distance operation on area of interest and cost raster layers
                     Dim RasterDS2 As RasterFile = FlowTables.CostDistance(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
                     ' Success is decided only by the operation returning a raster. The values
@@ -129,41 +129,41 @@ Partial Public Class PrivoViaRun
                         bPrereqError = RasterDS2.Close()
                         ' The cutoff is logged after substitution, so a call with dCutoff = 0
                         ' records Single.MaxValue as a Double, "3.40282346638529E+38".
-                        Call Win32Helper.brt(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), dCutoff.ToString, sCostRasterName)
+                        Call Win32Helper.LogOperation(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), dCutoff.ToString, sCostRasterName)
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         ' 0 is the only success code. All refused or failed runs return 1.
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 ' This failure path, and the two above it, log the same closing messages as a
                 ' success, with sPrereqErrMsg appended to the failure text.
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
             ' Any exception, including one thrown inside the operation itself, ends here. The
             ' distinct code 1000098 lets callers tell a crash apart from a refused run.
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If VectorDS1 IsNot Nothing Then VectorDS1.DataSource.Dispose()
@@ -207,15 +207,15 @@ Partial Public Class PrivoViaRun
             'Verify input vector datasources are valid
             VectorDS1 = OgrLayerInfo.Open(sInFeatureName, sValueField, False)
             If (VectorDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(46949) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             Dim lFeatureCount As Long = VectorDS1.Layer.GetFeatureCount(1)
             If lFeatureCount = 0 Then
-                Dim sMsg As String = ResourceLoader.hu(47018) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47018) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -224,14 +224,14 @@ Partial Public Class PrivoViaRun
             Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             'Also, make sure there is not already an existing output raster
             If RasterFile.Exists(sOutRasterName) Then
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -267,7 +267,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sOutRasterName, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     'Run cost allocation operation on area of interest and cost raster layers
                     Dim RasterDS2 As RasterFile = FlowTables.CostAllocation(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
                     If (Not RasterDS2 Is Nothing) Then
@@ -277,36 +277,36 @@ Partial Public Class PrivoViaRun
                         bPrereqError = RasterDS2.Close()
                         ' The value field and the cutoff are logged as one joined parameter,
                         ' separated by resource 10584.
-                        Call Win32Helper.brt(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), sValueField & ResourceLoader.hu(10584) & dCutoff.ToString, sCostRasterName)
+                        Call Win32Helper.LogOperation(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), sValueField & ResourceLoader.hu(10584) & dCutoff.ToString, sCostRasterName)
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If VectorDS1 IsNot Nothing Then VectorDS1.DataSource.Dispose()
@@ -352,22 +352,22 @@ Partial Public Class PrivoViaRun
             If (VectorDS1 Is Nothing) Then
                 ' Source and destination layers have separate messages for "cannot open" and "no
                 ' features", so a failure says which of the two layers is at fault.
-                Dim sMsg As String = ResourceLoader.hu(58739) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(58739) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             Dim lFeatureCount As Long = VectorDS1.Layer.GetFeatureCount(1)
             If lFeatureCount = 0 Then
-                Dim sMsg As String = ResourceLoader.hu(58810) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(58810) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             VectorDS2 = OgrLayerInfo.Open(sDestFeatureName, sDestIDField, False)
             If (VectorDS2 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(58885) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(58885) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -375,8 +375,8 @@ Partial Public Class PrivoViaRun
             ' rejected just like an empty source.
             lFeatureCount = VectorDS2.Layer.GetFeatureCount(1)
             If lFeatureCount = 0 Then
-                Dim sMsg As String = ResourceLoader.hu(58966) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(58966) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -385,15 +385,15 @@ Partial Public Class PrivoViaRun
             Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
             If interval <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
-                Call Win32Helper.brm(sMsg, ResourceLoader.hu(59051), False)
+                Call Win32Helper.ShowMessage(sMsg, ResourceLoader.hu(59051), False)
                 Return 1
             End If
 
             'Also, make sure there is not already an existing output layer
             If OgrLayerInfo.Exists(sOutLayer, ResourceLoader.hu(2077)) Then
                 ' Output existence is tested as a vector layer through OgrLayerInfo.Exists, not as a raster file.
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -437,7 +437,7 @@ Partial Public Class PrivoViaRun
                 ' This tool goes straight from the licence checks to the operation, with no
                 ' OutputValidator.Validate gate.
                 Dim sLogMsg As String = ResourceLoader.hu(47202)
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 'Run cost path operation on source, destination and cost raster layers
                 Dim ReturnLayer As OgrLayerInfo = FlowTables.CostPath(VectorDS1, VectorDS2, RasterDS1, sOutLayer, dCutoff)
                 ' Success is decided only by CostPath returning a layer; a Nothing result returns 1.
@@ -449,29 +449,29 @@ Partial Public Class PrivoViaRun
                     ReturnLayer.DataSource.Dispose()
                     ' Source ID field, destination ID field and cutoff are logged as one joined
                     ' parameter, separated by resource 10584.
-                    Call Win32Helper.brt(sRoutine, sInFeatureName, sOutLayer, ResourceLoader.hu(47213), sSourceIDField & ResourceLoader.hu(10584) & sDestIDField & ResourceLoader.hu(10584) & dCutoff.ToString, sDestFeatureName)
+                    Call Win32Helper.LogOperation(sRoutine, sInFeatureName, sOutLayer, ResourceLoader.hu(47213), sSourceIDField & ResourceLoader.hu(10584) & sDestIDField & ResourceLoader.hu(10584) & dCutoff.ToString, sDestFeatureName)
                     sLogMsg = ResourceLoader.hu(47222)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 0
                 Else
                     sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If VectorDS1 IsNot Nothing Then VectorDS1.DataSource.Dispose()
@@ -507,15 +507,15 @@ Partial Public Class PrivoViaRun
             'Open raster dataset
             RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             '...and confirm the output raster doesn't exist yet
             If RasterFile.Exists(sRasterOut) Then
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -547,7 +547,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
 
                     'Run Logical "No Flow" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = GridConstants.NoFlowAreas(RasterDS1, sRasterOut)
@@ -564,36 +564,36 @@ Partial Public Class PrivoViaRun
 
                         bPrereqError = RasterDS2.Close()
 
-                        Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
+                        Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If RasterDS1 IsNot Nothing Then RasterDS1.Close()
@@ -627,15 +627,15 @@ Partial Public Class PrivoViaRun
             'Open raster dataset
             RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             '...and confirm the output raster doesn't exist yet
             If RasterFile.Exists(sRasterOut) Then
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -665,7 +665,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
 
                     'Run "Fill Depressions" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = GridConstants.FillDepressions(RasterDS1, sRasterOut)
@@ -680,36 +680,36 @@ Partial Public Class PrivoViaRun
 
                         bPrereqError = RasterDS2.Close()
 
-                        Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
+                        Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If RasterDS1 IsNot Nothing Then RasterDS1.Close()
@@ -743,15 +743,15 @@ Partial Public Class PrivoViaRun
             'Open raster dataset
             RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             '...and confirm the output raster doesn't exist yet
             If RasterFile.Exists(sRasterOut) Then
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -782,7 +782,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
 
                     'Run "flow direction" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = D8Tables.FlowDirectionD8(RasterDS1, sRasterOut)
@@ -794,36 +794,36 @@ Partial Public Class PrivoViaRun
 
                         bPrereqError = RasterDS2.Close()
 
-                        Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
+                        Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If RasterDS1 IsNot Nothing Then RasterDS1.Close()
@@ -858,15 +858,15 @@ Partial Public Class PrivoViaRun
             'Open raster dataset
             RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             '...and confirm the output raster doesn't exist yet
             If RasterFile.Exists(sRasterOut) Then
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -896,7 +896,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
 
                     'Run "flow accumulation" operation on Flow Direction Raster
                     Dim RasterDS2 As RasterFile = D8Tables.FlowAccumulationD8(RasterDS1, sRasterOut)
@@ -910,36 +910,36 @@ Partial Public Class PrivoViaRun
 
                         bPrereqError = RasterDS2.Close()
 
-                        Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
+                        Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If RasterDS1 IsNot Nothing Then RasterDS1.Close()
@@ -974,15 +974,15 @@ Partial Public Class PrivoViaRun
             'Open raster dataset
             RasterDS1 = New RasterFile(sRasterIn)
             If (RasterDS1 Is Nothing) Then
-                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(52820) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
             '...and confirm the output raster doesn't exist yet
             If RasterFile.Exists(sRasterOut) Then
-                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.brr()
-                Call Win32Helper.brm(sMsg, sRoutine, False)
+                Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
+                Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
             End If
 
@@ -1012,7 +1012,7 @@ Partial Public Class PrivoViaRun
                 bPrereqError = OutputValidator.Validate(sRasterOut, sPrereqErrMsg)
                 If bPrereqError Then
                     Dim sLogMsg As String = ResourceLoader.hu(47202)
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
 
                     'Run operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = AngleTables.FlowDirectionDinf(RasterDS1, sRasterOut)
@@ -1025,36 +1025,36 @@ Partial Public Class PrivoViaRun
 
                         bPrereqError = RasterDS2.Close()
 
-                        Call Win32Helper.brt(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
+                        Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 0
                     Else
                         sLogMsg = ResourceLoader.hu(47332) & sPrereqErrMsg
-                        Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                        Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                         sLogMsg = ResourceLoader.hu(47241)
-                        Call Win32Helper.brm(sLogMsg, "", False)
+                        Call Win32Helper.ShowMessage(sLogMsg, "", False)
                         Return 1
                     End If
                 Else
                     Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                    Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                    Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     sLogMsg = ResourceLoader.hu(47241)
-                    Call Win32Helper.brm(sLogMsg, "", False)
+                    Call Win32Helper.ShowMessage(sLogMsg, "", False)
                     Return 1
                 End If
             Else
                 Dim sLogMsg As String = ResourceLoader.hu(47332) & sPrereqErrMsg
-                Call Win32Helper.brm(sLogMsg, sBoilerplate, True)
+                Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                 sLogMsg = ResourceLoader.hu(47241)
-                Call Win32Helper.brm(sLogMsg, "", False)
+                Call Win32Helper.ShowMessage(sLogMsg, "", False)
                 Return 1
             End If
         Catch ex As Exception
-            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.brr()
-            Call Win32Helper.brm(sMsg, sBoilerplate, False)
+            Dim sMsg As String = ResourceLoader.hu(13527) & ex.Message & Win32Helper.GetLineBreak()
+            Call Win32Helper.ShowMessage(sMsg, sBoilerplate, False)
             Return 1000098
         Finally
             If RasterDS1 IsNot Nothing Then RasterDS1.Close()

@@ -29,14 +29,14 @@ Partial Public Class PrivoViaRun
             inRaster = New RasterFile(sRasterIn)
             If (inRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(52820) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(52820) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -54,15 +54,15 @@ Partial Public Class PrivoViaRun
                 ' A False result from IsSameReference rejects the pair before any output is created.
                 If Not bTneq Then
                     Dim sRoutine As String
-                    sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
-                    Win32Helper.brm(sRoutine, sFunc, False)
+                    sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
+                    Win32Helper.ShowMessage(sRoutine, sFunc, False)
                     Return 1
                 End If
                 If Not (inRaster.OriginX = d8Raster.OriginX AndAlso inRaster.OriginY = d8Raster.OriginY AndAlso
                         inRaster.PixelWidth = d8Raster.PixelWidth AndAlso inRaster.PixelHeight = d8Raster.PixelHeight) Then
                     Dim sRoutine As String
-                    sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
-                    Win32Helper.brm(sRoutine, sFunc, False)
+                    sRoutine = ResourceLoader.hu(59900) + Win32Helper.GetLineBreak()
+                    Win32Helper.ShowMessage(sRoutine, sFunc, False)
                     Return 1
                 End If
             End If
@@ -106,7 +106,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 If (d8Raster Is Nothing) Then
                     outRaster = AngleTables.FlowAccumulationDinf(inRaster, sRasterOut)
@@ -124,33 +124,33 @@ Partial Public Class PrivoViaRun
                         Materializer.Materialize(outRaster)
                     End If
                     Dim bdel As Boolean = outRaster.Close()
-                    Win32Helper.brt(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), dThreshhold.ToString, sRasterD8)
+                    Win32Helper.LogOperation(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), dThreshhold.ToString, sRasterD8)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     ' sErrMsg can still be empty here, because the licence checks passed; the
                     ' logged message is then message 47332 alone.
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             ' The distinct code 1000098 lets callers tell a caught exception apart from an
             ' ordinary failed check, which returns 1.
             Return 1000098
@@ -184,16 +184,16 @@ Partial Public Class PrivoViaRun
             inRaster = New RasterFile(sRasterIn)
             If (inRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(52820) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(52820) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             ' An existing output feature set named sOutFeatureName stops the tool before any
             ' licence check or work.
             If (OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.hu(2077))) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -229,7 +229,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outFS As OgrLayerInfo
                 outFS = FlowLookup.ExtractOutlets(inRaster, sOutFeatureName)
 
@@ -240,31 +240,31 @@ Partial Public Class PrivoViaRun
                     ' OGR data source closes it and flushes the written features to the output.
                     outFS.Layer.Dispose()
                     outFS.DataSource.Dispose()
-                    Win32Helper.brt(sFunc, sRasterIn, sOutFeatureName, ResourceLoader.hu(47213), String.Empty, String.Empty)
+                    Win32Helper.LogOperation(sFunc, sRasterIn, sOutFeatureName, ResourceLoader.hu(47213), String.Empty, String.Empty)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             Return 1000098
         Finally
             If inRaster IsNot Nothing Then inRaster.Close()
@@ -291,14 +291,14 @@ Partial Public Class PrivoViaRun
             inRaster = New RasterFile(sRasterIn)
             If (inRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(52820) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(52820) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -332,7 +332,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.CreateStreamRaster(inRaster, sRasterOut, iThreshhold)
                 Dim bOpt As Boolean = inRaster.Close()
@@ -341,31 +341,31 @@ Partial Public Class PrivoViaRun
                         Materializer.Materialize(outRaster)
                     End If
                     outRaster.Close()
-                    Win32Helper.brt(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), iThreshhold.ToString, String.Empty)
+                    Win32Helper.LogOperation(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), iThreshhold.ToString, String.Empty)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             Return 1000098
         Finally
             If inRaster IsNot Nothing Then inRaster.Close()
@@ -394,8 +394,8 @@ Partial Public Class PrivoViaRun
             inStreamRaster = New RasterFile(streamRasterIn)
             If (inStreamRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(60370) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(60370) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             ' Opened only after the stream raster passes its check, so a bad stream path is
@@ -403,8 +403,8 @@ Partial Public Class PrivoViaRun
             inDirRaster = New RasterFile(dirRasterIn)
             If (inDirRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(60465) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(60465) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -415,15 +415,15 @@ Partial Public Class PrivoViaRun
             Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
             If Not bTneq Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             If Not (inStreamRaster.OriginX = inDirRaster.OriginX AndAlso inStreamRaster.OriginY = inDirRaster.OriginY AndAlso
                     inStreamRaster.PixelWidth = inDirRaster.PixelWidth AndAlso inStreamRaster.PixelHeight = inDirRaster.PixelHeight) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(59900) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -431,8 +431,8 @@ Partial Public Class PrivoViaRun
             ' and before the licence checks.
             If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -466,7 +466,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.StrahlerStreamOrder(inStreamRaster, inDirRaster, sRasterOut)
                 ' Both inputs are passed to Close before the result is checked, so this happens on
@@ -480,31 +480,31 @@ Partial Public Class PrivoViaRun
                     Dim bdel As Boolean = outRaster.Close()
                     ' The direction raster path goes in the last argument, and the parameter
                     ' argument is empty because this tool takes no threshold.
-                    Win32Helper.brt(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
+                    Win32Helper.LogOperation(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             Return 1000098
         Finally
             If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
@@ -533,15 +533,15 @@ Partial Public Class PrivoViaRun
             inStreamRaster = New RasterFile(streamRasterIn)
             If (inStreamRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(60370) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(60370) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             inDirRaster = New RasterFile(dirRasterIn)
             If (inDirRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(60465) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(60465) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -552,22 +552,22 @@ Partial Public Class PrivoViaRun
             Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
             If Not bTneq Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             If Not (inStreamRaster.OriginX = inDirRaster.OriginX AndAlso inStreamRaster.OriginY = inDirRaster.OriginY AndAlso
                     inStreamRaster.PixelWidth = inDirRaster.PixelWidth AndAlso inStreamRaster.PixelHeight = inDirRaster.PixelHeight) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(59900) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
             If (RasterFile.Exists(sRasterOut)) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -601,7 +601,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outRaster As RasterFile
                 ' The inputs stay open until this call returns, and only then are they passed to
                 ' Close.
@@ -613,31 +613,31 @@ Partial Public Class PrivoViaRun
                         Dim bMmExc As Boolean = Materializer.Materialize(outRaster)
                     End If
                     Dim bdel As Boolean = outRaster.Close()
-                    Win32Helper.brt(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
+                    Win32Helper.LogOperation(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             Return 1000098
         Finally
             If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
@@ -667,15 +667,15 @@ Partial Public Class PrivoViaRun
             inStreamRaster = New RasterFile(streamRasterIn)
             If (inStreamRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(60370) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(60370) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             inDirRaster = New RasterFile(dirRasterIn)
             If (inDirRaster Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(60465) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(60465) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -686,22 +686,22 @@ Partial Public Class PrivoViaRun
             Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
             If Not bTneq Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(59770) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             If Not (inStreamRaster.OriginX = inDirRaster.OriginX AndAlso inStreamRaster.OriginY = inDirRaster.OriginY AndAlso
                     inStreamRaster.PixelWidth = inDirRaster.PixelWidth AndAlso inStreamRaster.PixelHeight = inDirRaster.PixelHeight) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(59900) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(59900) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
             If (OgrLayerInfo.Exists(sStreamOut, ResourceLoader.hu(2077))) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
 
@@ -734,7 +734,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outFS As OgrLayerInfo
                 ' Both input rasters are passed to Close after this call, whether or not it returned
                 ' a result.
@@ -744,31 +744,31 @@ Partial Public Class PrivoViaRun
                 If (Not (outFS Is Nothing)) Then
                     outFS.Layer.Dispose()
                     outFS.DataSource.Dispose()
-                    Win32Helper.brt(sFunc, streamRasterIn, sStreamOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
+                    Win32Helper.LogOperation(sFunc, streamRasterIn, sStreamOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             Return 1000098
         Finally
             If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
@@ -797,8 +797,8 @@ Partial Public Class PrivoViaRun
             infs = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If (infs Is Nothing) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(46949) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(46949) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             Dim lCnt As Long
@@ -807,16 +807,16 @@ Partial Public Class PrivoViaRun
             lCnt = infs.Layer.GetFeatureCount(1)
             If (lCnt = 0) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47018) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47018) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             ' The output name is checked before the raster is opened, so an existing output is
             ' reported even when sInRasterName is bad.
             If (OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.hu(2077))) Then
                 Dim sRoutine As String
-                sRoutine = ResourceLoader.hu(47091) + Win32Helper.brr()
-                Win32Helper.brm(sRoutine, sFunc, False)
+                sRoutine = ResourceLoader.hu(47091) + Win32Helper.GetLineBreak()
+                Win32Helper.ShowMessage(sRoutine, sFunc, False)
                 Return 1
             End If
             ' The pixel limit on the limited path is measured on this raster, not on the point
@@ -849,7 +849,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 Dim outFS As OgrLayerInfo
                 ' Unlike the raster tools, no input is passed to Close here. Only the output layer
                 ' and data source are disposed, on success.
@@ -859,32 +859,32 @@ Partial Public Class PrivoViaRun
                     outFS.DataSource.Dispose()
                     ' sOption and dDistance are logged joined by a comma, for example "Snap,30".
                     ' The raster path goes in the last argument.
-                    Win32Helper.brt(sFunc, sInFeatureName, sOutFeatureName, ResourceLoader.hu(47213),
+                    Win32Helper.LogOperation(sFunc, sInFeatureName, sOutFeatureName, ResourceLoader.hu(47213),
                              sOption + "," + dDistance.ToString, sInRasterName)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.brm(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                     sRoutine = ResourceLoader.hu(47241)
-                    Win32Helper.brm(sRoutine, String.Empty, False)
+                    Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
                 End If
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.brm(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
                 sRoutine = ResourceLoader.hu(47241)
-                Win32Helper.brm(sRoutine, String.Empty, False)
+                Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
             End If
         Catch ex As Exception
             Dim sRoutine As String
-            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.brr()
-            Win32Helper.brm(sRoutine, sSubKey, False)
+            sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
+            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
             Return 1000098
         Finally
             If infs IsNot Nothing Then infs.DataSource.Dispose()

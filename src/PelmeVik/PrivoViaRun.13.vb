@@ -27,14 +27,14 @@ Partial Public Class PrivoViaRun
             ' run would later be refused.
             layerInInfo = OgrLayerInfo.Open(sLayerIn, String.Empty, False)
             If layerInInfo Is Nothing Then
-                Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
             ' Passing 1 for force makes OGR count the features even when the driver has to scan
             ' the layer to do it, so an empty layer is always caught here.
             Dim iFeatureCount As Long = layerInInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -42,14 +42,14 @@ Partial Public Class PrivoViaRun
             ' its width and height.
             importRaster = New RasterFile(sRasterIn)
             If importRaster Is Nothing Then
-                Win32Helper.DispMsg("Raster data could not be read. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Raster data could not be read. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             ' Checked before the builder runs, so an existing output layer stops the tool instead
             ' of being handed to RasterOperations.
             If OgrLayerInfo.LayerExists(sLayerOut) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -114,7 +114,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncArgs, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncArgs, False)
             ' A separate code lets callers tell an exception apart from an ordinary refusal, which
             ' returns 1.
             Return 1000098
@@ -154,23 +154,23 @@ Partial Public Class PrivoViaRun
 
             layerInInfo = OgrLayerInfo.Open(sLayerIn, String.Empty, False)
             If layerInInfo Is Nothing Then
-                Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
             Dim iFeatureCount As Long = layerInInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             importRaster = New RasterFile(sRasterIn)
             If importRaster Is Nothing Then
-                Win32Helper.DispMsg("Raster data could not be read. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Raster data could not be read. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             If OgrLayerInfo.LayerExists(sLayerOut) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -226,7 +226,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncArgs, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncArgs, False)
             Return 1000098
 
         Finally
@@ -263,23 +263,23 @@ Partial Public Class PrivoViaRun
 
             layerInfo = OgrLayerInfo.Open(sInFeatureName, "", False)
             If layerInfo Is Nothing Then
-                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
             ' The Z check comes before the feature count, so a layer without Z values is reported
             ' as such even when it is also empty.
             Dim bHasZ As Boolean = OutputValidator.HasZValues(layerInfo)
             If Not (bHasZ) Then
-                Win32Helper.DispMsg("Input layer must have a Z value. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer must have a Z value. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
             Dim iFeatureCount As Long = layerInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
             If OgrLayerInfo.LayerExists(sOutFeatureName) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -325,7 +325,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncArgs, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncArgs, False)
             Return 1000098
 
         Finally
@@ -359,24 +359,24 @@ Partial Public Class PrivoViaRun
 
             layerInfo = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If layerInfo Is Nothing Then
-                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             Dim bHasZ As Boolean = OutputValidator.HasZValues(layerInfo)
             If Not (bHasZ) Then
-                Win32Helper.DispMsg("Input layer must have a Z value. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer must have a Z value. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             Dim iFeatureCount As Long = layerInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             If OgrLayerInfo.LayerExists(sOutFeatureName) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -421,7 +421,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncArgs, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncArgs, False)
             Return 1000098
 
         Finally
@@ -463,24 +463,24 @@ Partial Public Class PrivoViaRun
             ' taken.
             layerInfo = OgrLayerInfo.Open(sInDatasetName, "", False)
             If layerInfo Is Nothing Then
-                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             'Check to see if input shapefile is a polyline feature, exit if not
             If layerInfo.DriverName <> ExtraMethods.ReturnEnumeration(ARGeometryType.Line) Then
-                Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             Dim iFeatureCount As Long = layerInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             If OgrLayerInfo.LayerExists(sOutFeatureName) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -530,7 +530,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncName, False)
             Return 1000098
 
         Finally
@@ -568,24 +568,24 @@ Partial Public Class PrivoViaRun
             sw.Start()
             layerInfo = OgrLayerInfo.Open(sInDatasetName, "", False)
             If layerInfo Is Nothing Then
-                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             'Check to see if input shapefile is a Polyline feature, exit if not
             If layerInfo.DriverName <> ExtraMethods.ReturnEnumeration(ARGeometryType.Line) Then
-                Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             Dim iFeatureCount As Long = layerInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             If OgrLayerInfo.LayerExists(sOutFeatureName) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -631,7 +631,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncName, False)
             Return 1000098
 
         Finally
@@ -666,24 +666,24 @@ Partial Public Class PrivoViaRun
             sw.Start()
             layerInfo = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If layerInfo Is Nothing Then
-                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset could not be found. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             'Check to see if input shapefile is a polyline feature, exit if not
             If layerInfo.DriverName <> ExtraMethods.ReturnEnumeration(ARGeometryType.Line) Then
-                Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             Dim iFeatureCount As Long = layerInfo.Layer.GetFeatureCount(1)
             If iFeatureCount = 0 Then
-                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Input layer has no features. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
             If OgrLayerInfo.LayerExists(sOutFeatureName) Then
-                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.ReturnErrorReturnStr(), sFuncName, False)
+                Win32Helper.DispMsg("Output layer already exists. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
 
@@ -738,7 +738,7 @@ Partial Public Class PrivoViaRun
             End If
 
         Catch ex As Exception
-            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.ReturnErrorReturnStr(), sFuncArgs, False)
+            Win32Helper.DispMsg("Error: " & ex.Message & Win32Helper.GetLastErrorMessage(), sFuncArgs, False)
             Return 1000098
 
         Finally

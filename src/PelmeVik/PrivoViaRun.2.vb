@@ -41,7 +41,7 @@ Partial Public Class PrivoViaRun
 
             If Not bIsTin Then
 
-                sMsg = ResourceLoader.HCH(45638) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(45638) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ExtractTinEdges = 1
 
@@ -53,7 +53,7 @@ Partial Public Class PrivoViaRun
             ' output already exists, so nothing is written over.
             If OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.HCH(2077)) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ExtractTinEdges = 1
 
@@ -158,7 +158,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 
             ' This code differs from the ordinary failure value 1, so callers can tell a thrown
@@ -206,7 +206,7 @@ Partial Public Class PrivoViaRun
 
             If Not bIsTin Then
 
-                sMsg = ResourceLoader.HCH(45638) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(45638) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ExtractTinPeaksAndSinks = 1
 
@@ -217,7 +217,7 @@ Partial Public Class PrivoViaRun
             ' A True result ends the run before any licence check, just as for the edge tool.
             If OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.HCH(2077)) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ExtractTinPeaksAndSinks = 1
 
@@ -314,7 +314,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
 
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 
@@ -360,7 +360,7 @@ Partial Public Class PrivoViaRun
 
             If Not bIsTin Then
 
-                sMsg = ResourceLoader.HCH(45638) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(45638) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 TinToRaster = 1
 
@@ -372,7 +372,7 @@ Partial Public Class PrivoViaRun
             ' shared already-exists message.
             If RasterFile.RasterExists(sOutRasterName) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 TinToRaster = 1
 
@@ -470,7 +470,7 @@ Partial Public Class PrivoViaRun
             Exit Function
 
         Catch exc As Exception
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
             TinToRaster = 1000098
 
@@ -512,7 +512,7 @@ Partial Public Class PrivoViaRun
             ' without touching licence state.
             If GridSettings.TinExists(sOutTinName) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 DecimateTin = 1
 
@@ -597,7 +597,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
 
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 
@@ -640,7 +640,7 @@ Partial Public Class PrivoViaRun
             ' name is checked up front.
             If GridSettings.TinExists(sOutTinName) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 DelineateTin = 1
 
@@ -727,7 +727,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 
             DelineateTin = 1000098
@@ -773,7 +773,7 @@ Partial Public Class PrivoViaRun
 
             If Not bIsTin Then
 
-                sMsg = ResourceLoader.HCH(45638) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(45638) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 TinToPolygonZTin = 1
 
@@ -785,7 +785,7 @@ Partial Public Class PrivoViaRun
             ' message.
             If OgrLayerInfo.Exists(sOutFeatureName, ResourceLoader.HCH(2077)) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 TinToPolygonZTin = 1
 
@@ -880,7 +880,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
             TinToPolygonZTin = 1000098
 
@@ -921,7 +921,7 @@ Partial Public Class PrivoViaRun
 
             If oInFeatureClass Is Nothing Then
 
-                sMsg = ResourceLoader.HCH(46949) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(46949) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 PolygonZTinToTin = 1
 
@@ -936,7 +936,7 @@ Partial Public Class PrivoViaRun
             ' An input with no features is refused before the output or licence checks.
             If lFeatureCount = 0 Then
 
-                sMsg = ResourceLoader.HCH(47018) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47018) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 PolygonZTinToTin = 1
 
@@ -947,7 +947,7 @@ Partial Public Class PrivoViaRun
             ' The output TIN is checked only after the input is known to hold features.
             If GridSettings.TinExists(sOutTinName) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 PolygonZTinToTin = 1
 
@@ -1034,7 +1034,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 
             PolygonZTinToTin = 1000098
@@ -1076,7 +1076,7 @@ Partial Public Class PrivoViaRun
             ' A missing file fails before the triangle count is read.
             If Not IO.File.Exists(sInLandXML) Then
 
-                sMsg = ResourceLoader.HCH(49578) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(49578) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ImportTinFromLandXML = 1
 
@@ -1090,7 +1090,7 @@ Partial Public Class PrivoViaRun
 
             If GridSettings.TinExists(sOutTinName) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ImportTinFromLandXML = 1
 
@@ -1193,7 +1193,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
 
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 
@@ -1235,7 +1235,7 @@ Partial Public Class PrivoViaRun
 
             If Not bIsTin Then
 
-                sMsg = ResourceLoader.HCH(45638) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(45638) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ExportTinToLandXML = 1
 
@@ -1247,7 +1247,7 @@ Partial Public Class PrivoViaRun
             ' the TIN or OGR helpers.
             If System.IO.File.Exists(sOutLandXML) Then
 
-                sMsg = ResourceLoader.HCH(47091) & Win32Helper.spC()
+                sMsg = ResourceLoader.HCH(47091) & Win32Helper.GetLineBreak()
                 Win32Helper.AppProgressMsgAdd(sMsg, sDestName, False)
                 ExportTinToLandXML = 1
 
@@ -1339,7 +1339,7 @@ Partial Public Class PrivoViaRun
 
         Catch exc As Exception
 
-            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.spC()
+            sMsg = ResourceLoader.HCH(13527) & exc.Message & Win32Helper.GetLineBreak()
 
             Win32Helper.AppProgressMsgAdd(sMsg, sTitle, False)
 

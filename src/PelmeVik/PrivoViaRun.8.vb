@@ -26,7 +26,7 @@ Partial Public Class PrivoViaRun
             sw.Start()
             sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -40,7 +40,7 @@ Partial Public Class PrivoViaRun
                 iIsGeo = sp.IsGeographic()
 
                 If iIsGeo <> 0 Then
-                    Dim sExtraInfo = ResourceLoader.GetString(55306) + Win32Helper.errMsg()
+                    Dim sExtraInfo = ResourceLoader.GetString(55306) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
@@ -49,7 +49,7 @@ Partial Public Class PrivoViaRun
             ' An existing output file ends the run here, before any licence work, so nothing is
             ' overwritten.
             If RasterFile.IsFileExist(sRasterOut) Then
-                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -64,7 +64,7 @@ Partial Public Class PrivoViaRun
                 Dim ct As CoordinateTransformation = Nothing
                 Dim bIsOK As Boolean = CoordinateMatcher.CheckCoorTransform(sp, sAfterRas, ct)
                 If Not bIsOK Then
-                    Dim sExtraInfo = ResourceLoader.GetString(55719) + Win32Helper.errMsg()
+                    Dim sExtraInfo = ResourceLoader.GetString(55719) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
@@ -135,7 +135,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
         Catch ex As Exception
-            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
+            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sMsg, False)
             Return 1000098
         Finally
             If sm IsNot Nothing Then sm.Close()
@@ -168,7 +168,7 @@ Partial Public Class PrivoViaRun
 
             pt = OgrLayerInfo.Open(sLayerIn, sElField, False)
             If pt Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(55988) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(55988) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -191,14 +191,14 @@ Partial Public Class PrivoViaRun
             ' point.
             Dim lPointFeatureCount As Long = pt.Layer.GetFeatureCount(1)
             If lPointFeatureCount = 0 Then
-                Dim sExtraInfo = ResourceLoader.GetString(56157) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(56157) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
 
             sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -209,14 +209,14 @@ Partial Public Class PrivoViaRun
                 iIsGeo = sp.IsGeographic()
 
                 If iIsGeo <> 0 Then
-                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.errMsg()
+                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
             End If
 
             If RasterFile.IsFileExist(sRasterOut) Then
-                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -271,7 +271,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
         Catch ex As Exception
-            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
+            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sMsg, False)
             Return 1000098
         Finally
             If pt IsNot Nothing Then pt.DataSource.Dispose()
@@ -305,7 +305,7 @@ Partial Public Class PrivoViaRun
 
             obsPt = OgrLayerInfo.Open(sLayerIn, sOffsetFieldName, False)
             If obsPt Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -319,14 +319,14 @@ Partial Public Class PrivoViaRun
             ' An observer layer with no features is rejected before the raster is opened.
             Dim lPointFeatureCount As Long = obsPt.Layer.GetFeatureCount(1)
             If lPointFeatureCount = 0 Then
-                Dim sExtraInfo = ResourceLoader.GetString(47018) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47018) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
 
             sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -337,14 +337,14 @@ Partial Public Class PrivoViaRun
                 iIsGeo = sp.IsGeographic()
 
                 If iIsGeo <> 0 Then
-                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.errMsg()
+                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
             End If
 
             If RasterFile.IsFileExist(sRasterOut) Then
-                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -401,7 +401,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
         Catch ex As Exception
-            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
+            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sMsg, False)
             Return 1000098
         Finally
             If obsPt IsNot Nothing Then obsPt.DataSource.Dispose()
@@ -432,7 +432,7 @@ Partial Public Class PrivoViaRun
 
             sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -443,7 +443,7 @@ Partial Public Class PrivoViaRun
                 iIsGeo = sp.IsGeographic()
 
                 If iIsGeo <> 0 Then
-                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.errMsg()
+                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
@@ -452,7 +452,7 @@ Partial Public Class PrivoViaRun
             ' The output is a vector file, so its existence is checked through OgrLayerInfo with
             ' the driver named by resource 2077, not through RasterFile.
             If OgrLayerInfo.IsFileExist(sOutFeatureName, ResourceLoader.GetString(2077)) Then
-                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -508,7 +508,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
         Catch ex As Exception
-            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
+            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sMsg, False)
             Return 1000098
         Finally
             If sm IsNot Nothing Then sm.Close()
@@ -538,13 +538,13 @@ Partial Public Class PrivoViaRun
             ' An empty field name is passed, so no attribute field is required on the input layer.
             pt = OgrLayerInfo.Open(sInFeatureName, String.Empty, False)
             If pt Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(46949) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
             Dim lPointFeatureCount As Long = pt.Layer.GetFeatureCount(1)
             If lPointFeatureCount = 0 Then
-                Dim sExtraInfo = ResourceLoader.GetString(47018) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47018) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -553,7 +553,7 @@ Partial Public Class PrivoViaRun
             If sm Is Nothing Then
                 ' This method uses its own message for a raster that cannot be opened, unlike the
                 ' other methods.
-                Dim sExtraInfo = ResourceLoader.GetString(56684) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(56684) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -564,14 +564,14 @@ Partial Public Class PrivoViaRun
                 iIsGeo = sp.IsGeographic()
 
                 If iIsGeo <> 0 Then
-                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.errMsg()
+                    Dim sExtraInfo As String = ResourceLoader.GetString(55306) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
             End If
 
             If OgrLayerInfo.IsFileExist(sOutFeatureName, ResourceLoader.GetString(2077)) Then
-                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -632,7 +632,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
         Catch ex As Exception
-            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
+            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sMsg, False)
             Return 1000098
         Finally
             If pt IsNot Nothing Then pt.DataSource.Dispose()
@@ -661,7 +661,7 @@ Partial Public Class PrivoViaRun
 
             sm = New RasterFile(sRasterIn)
             If sm Is Nothing Then
-                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(52820) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -672,14 +672,14 @@ Partial Public Class PrivoViaRun
                 iIsGeo = sp.IsGeographic()
 
                 If iIsGeo <> 0 Then
-                    Dim sExtraInfo = ResourceLoader.GetString(55306) + Win32Helper.errMsg()
+                    Dim sExtraInfo = ResourceLoader.GetString(55306) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                     Return 1
                 End If
             End If
 
             If RasterFile.IsFileExist(sRasterOut) Then
-                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.errMsg()
+                Dim sExtraInfo = ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage()
                 Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
                 Return 1
             End If
@@ -741,7 +741,7 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
         Catch ex As Exception
-            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.errMsg(), sMsg, False)
+            Win32Helper.subLogWriter(ResourceLoader.GetString(13527) + ex.Message + Win32Helper.GetLastErrorMessage(), sMsg, False)
             Return 1000098
         Finally
             If sm IsNot Nothing Then sm.Close()
