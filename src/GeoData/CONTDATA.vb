@@ -17,9 +17,9 @@ Friend Class BandInfo
     ''' Reads the band details once. Any failure is shown in a message box and not rethrown. Fields
     ''' read before the failure keep their values and the rest stay at defaults.
     ''' </summary>
-    Friend Sub New(ByRef dataset As OSGeo.GDAL.Band)
+    Friend Sub New(ByRef band As OSGeo.GDAL.Band)
         _hasMetadataFlag = False
-        _band = dataset
+        _band = band
         _dataType = _band.DataType
         Try
             ' _noDataFlag receives the GDAL has-value indicator. _noDataValue only means something
@@ -51,9 +51,9 @@ Friend Class BandInfo
     ''' Writes nodata to the band itself as well as to this object. _noDataFlag stays 0 here, and
     ''' the minimum, maximum and metadata flag are not read.
     ''' </summary>
-    Friend Sub New(ByRef dataset As OSGeo.GDAL.Band, ByVal nodata As Double)
+    Friend Sub New(ByRef band As OSGeo.GDAL.Band, ByVal nodata As Double)
         _hasMetadataFlag = False
-        _band = dataset
+        _band = band
         _dataType = _band.DataType
         _noDataValue = nodata
         _band.SetNoDataValue(nodata)
@@ -1489,7 +1489,7 @@ Friend Class RasterFile
     Protected _width As Integer
     Protected _height As Integer
     Protected _bandCount As Integer
-    Protected _description As String
+    Protected _projectionWkt As String
     Protected _geoTransform As Double() = New Double(5) {}
     Protected _spatialReference As OSGeo.OSR.SpatialReference
     Protected _originX As Double
@@ -1504,7 +1504,7 @@ Friend Class RasterFile
         _dataset = Nothing
         _bandCount = 0
         _name = String.Empty
-        _description = String.Empty
+        _projectionWkt = String.Empty
         _bands = New List(Of BandInfo)()
     End Sub
 
@@ -1553,12 +1553,12 @@ Friend Class RasterFile
         End Set
     End Property
 
-    Public Property Description() As String
+    Public Property ProjectionWkt() As String
         Get
-            Return _description
+            Return _projectionWkt
         End Get
         Set(ByVal value As String)
-            _description = value
+            _projectionWkt = value
         End Set
     End Property
 

@@ -28,7 +28,7 @@ Namespace GeoData
         End Function
 
         ''' <summary>
-        ''' True when data in srTo can be brought into srFrom: the same reference, or one a
+        ''' True when data in srFrom can be brought into srTo: the same reference, or one a
         ''' transformation reaches (then in ct).
         ''' </summary>
         Friend Function CheckCoorTransform(ByVal srFrom As OSGeo.OSR.SpatialReference, ByVal srTo As OSGeo.OSR.SpatialReference,

@@ -32,7 +32,7 @@ Friend Class FormSingleton
 
     Friend Sub Show(ByVal sMsg As String, ByVal sTitle As String)
         _dialog.Text = sTitle
-        _dialog.labDesctiption.Text = sMsg
+        _dialog.labDescription.Text = sMsg
         If Not _dialog.Visible Then _dialog.Show()
         System.Windows.Forms.Application.DoEvents()
     End Sub

@@ -47,7 +47,7 @@ Friend Class GridSettings
   Protected Digits As Integer = 11
   Protected Tolerance As Double = 0.00001
   ''' <summary>
-  ''' Field initializers run in order, so this is built from the default Tolerance (1e-10). Keep it
+  ''' Field initializers run in order, so this is the square of the default Tolerance (1e-10). Keep it
   ''' in step with Tolerance; the ToleranceValue setter updates both.
   ''' </summary>
   Protected ToleranceSquared As Double = Tolerance * Tolerance
@@ -73,16 +73,7 @@ Friend Class GridSettings
     HeaderCode = 9994
     ModelId = 70001
     Comment = String.Empty
-    ' The bytes are listed most significant first.
-    Dim b(3) As [Byte]
-    b(0) = &HFF
-    b(1) = &H7F
-    b(2) = &HFF
-    b(3) = &HFF
-    ' Reversing them is right only if BitConverter reads little-endian, which holds for the .NET
-    ' Framework on Windows.
-    Array.Reverse(b)
-    LowestFloat = BitConverter.ToSingle(b, 0)
+    LowestFloat = Single.MinValue
   End Sub
 #Region "Eigenschappen"
   Public ReadOnly Property MaxCells() As Long
@@ -219,10 +210,9 @@ Friend Class GridSettings
       Return Tolerance
     End Get
     Set(ByVal value As Double)
-      ' These are the largest absolute bound coordinates, not extents.
-      Dim BboxWidth As Double = Math.Max(Math.Abs(SouthBound), Math.Abs(WestBound))
-      Dim BboxHeight As Double = Math.Max(Math.Abs(NorthBound), Math.Abs(EastBound))
-      Dim maxBoxDimension As Double = Math.Max(BboxWidth, BboxHeight)
+      Dim maxAbsSouthWest As Double = Math.Max(Math.Abs(SouthBound), Math.Abs(WestBound))
+      Dim maxAbsNorthEast As Double = Math.Max(Math.Abs(NorthBound), Math.Abs(EastBound))
+      Dim maxBoxDimension As Double = Math.Max(maxAbsSouthWest, maxAbsNorthEast)
       ' For example, with bounds reaching 500000 the floor is 5e-8, so setting 1e-9 stores 5e-8.
       ' With all bounds at zero the floor is zero, and a zero or negative value is then stored as
       ' zero.

@@ -13,13 +13,13 @@ Friend Class Point
 #End Region
 
   ''' <summary>
-  ''' aX3 becomes the elevation and aX8 the weight. Index starts at 0 and Cell at Nothing.
+  ''' Index starts at 0 and Cell at Nothing.
   ''' </summary>
-  Friend Sub New(ByVal ax As Double, ByVal ay As Double, ByVal aX3 As Single, ByVal aX8 As Single)
+  Friend Sub New(ByVal ax As Double, ByVal ay As Double, ByVal elevation As Single, ByVal weight As Single)
     XCoord = ax
     YCoord = ay
-    ElevationValue = aX3
-    WeightValue = aX8
+    ElevationValue = elevation
+    WeightValue = weight
     IndexValue = 0
   End Sub
 #Region "Eigenschappen"

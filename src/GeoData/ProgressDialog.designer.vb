@@ -23,11 +23,11 @@ Partial Class ProgressDialog
     Private Sub InitializeComponent()
         Me.pBar = New System.Windows.Forms.ProgressBar()
         Me.labProgress = New System.Windows.Forms.Label()
-        Me.labDesctiption = New System.Windows.Forms.Label()
+        Me.labDescription = New System.Windows.Forms.Label()
         Me.cmdCancel = New System.Windows.Forms.Button()
         Me.SuspendLayout()
-        Me.labDesctiption.Location = New System.Drawing.Point(12, 9)
-        Me.labDesctiption.Size = New System.Drawing.Size(360, 40)
+        Me.labDescription.Location = New System.Drawing.Point(12, 9)
+        Me.labDescription.Size = New System.Drawing.Size(360, 40)
         Me.pBar.Location = New System.Drawing.Point(12, 56)
         Me.pBar.Size = New System.Drawing.Size(360, 20)
         Me.labProgress.Location = New System.Drawing.Point(12, 82)
@@ -36,7 +36,7 @@ Partial Class ProgressDialog
         Me.cmdCancel.Size = New System.Drawing.Size(75, 23)
         Me.cmdCancel.Text = "Cancel"
         Me.ClientSize = New System.Drawing.Size(384, 112)
-        Me.Controls.Add(Me.labDesctiption)
+        Me.Controls.Add(Me.labDescription)
         Me.Controls.Add(Me.pBar)
         Me.Controls.Add(Me.labProgress)
         Me.Controls.Add(Me.cmdCancel)
@@ -47,7 +47,7 @@ Partial Class ProgressDialog
 
     Friend WithEvents pBar As System.Windows.Forms.ProgressBar
     Friend WithEvents labProgress As System.Windows.Forms.Label
-    Friend WithEvents labDesctiption As System.Windows.Forms.Label
+    Friend WithEvents labDescription As System.Windows.Forms.Label
     Friend WithEvents cmdCancel As System.Windows.Forms.Button
 
 End Class

@@ -16,16 +16,16 @@ Namespace GeoData
             _width = _dataset.RasterXSize
             _height = _dataset.RasterYSize
             _bandCount = _dataset.RasterCount
-            _description = _dataset.GetProjectionRef()
+            _projectionWkt = _dataset.GetProjectionRef()
 
             ' An empty projection or one equal to _nullProjection gives no spatial reference and
             ' skips the projection-file step, so _sourcePath stays empty.
-            If _description = "" Then
+            If _projectionWkt = "" Then
                 _spatialReference = Nothing
-            ElseIf _description = AppConstants._nullProjection Then
+            ElseIf _projectionWkt = AppConstants._nullProjection Then
                 _spatialReference = Nothing
             Else
-                _spatialReference = New SpatialReference(_description)
+                _spatialReference = New SpatialReference(_projectionWkt)
                 If Not _spatialReference Is Nothing Then
                     ' MorphFromESRI converts ESRI-style WKT naming to the standard OGC form.
                     Call _spatialReference.MorphFromESRI()
@@ -33,17 +33,15 @@ Namespace GeoData
                 End If
 
                 '------------------------------------------------------------------
-                'write extent data to the output projection file
+                'create a temporary layer, so that its projection file is written
                 '------------------------------------------------------------------
 
                 Dim pInf As OgrLayerInfo = New OgrLayerInfo
                 ' This temporary point layer is created so that a projection file is written next
                 ' to it. That file's text becomes _sourcePath.
                 Dim sOutProjFile As String = PathHelper.GetTempFileName(ResourceLoader.GetString(1919), "")
-                Dim bIsOk As Boolean
-
-                bIsOk = pInf.CreateLayer(sOutProjFile, _spatialReference,
-                                            OSGeo.OGR.wkbGeometryType.wkbPoint, 0)
+                pInf.CreateLayer(sOutProjFile, _spatialReference,
+                                 OSGeo.OGR.wkbGeometryType.wkbPoint, 0)
                 ' Sync and dispose before the read below, so the projection file is on disk and no
                 ' handle is still open.
                 pInf.Layer.SyncToDisk()
@@ -51,10 +49,9 @@ Namespace GeoData
                 pInf.DataSource.Dispose()
 
                 '------------------------------------------------------------------
-                ' write the esri projection file
+                ' read the esri projection file
                 '------------------------------------------------------------------
 
-                Dim sSRSFile As String = ""
                 Dim sESRIProjFile As String = System.IO.Path.GetDirectoryName(sOutProjFile) _
                             & ResourceLoader.GetString(2018) & System.IO.Path.GetFileNameWithoutExtension(sOutProjFile) _
                             & ResourceLoader.GetString(2021)
@@ -72,7 +69,7 @@ Namespace GeoData
                 End If
                 ' The temporary data source is deleted only after the projection text has been
                 ' read.
-                bIsOk = pInf.DeleteDataSource()
+                pInf.DeleteDataSource()
 
             End If
 
@@ -96,7 +93,7 @@ Namespace GeoData
             Next
             ' Band 1's data type stands for the whole raster. A dataset with no bands throws here.
             _dataType = _bands(0).DataType
-            Debug.Print(ResourceLoader.GetString(13164) & _description)
+            Debug.Print(ResourceLoader.GetString(13164) & _projectionWkt)
             Debug.Print(ResourceLoader.GetString(13201) & _sourcePath)
 
         End Sub

@@ -119,8 +119,8 @@ Friend Class NestedBwList
 End Class
 
 ''' <summary>
-''' Holds GDAL/OGR objects and settings for one vector layer. This class never disposes the
-''' DataSource, Layer or other OGR objects; their release stays with whoever creates them.
+''' Holds GDAL/OGR objects and settings for one vector layer. Only DeleteDataSource disposes the
+''' DataSource; otherwise its release stays with whoever opens the layer.
 ''' </summary>
 Friend Class OgrLayerInfo
     Protected _path As String
@@ -151,7 +151,6 @@ Friend Class OgrLayerInfo
         ' Options starts as Nothing, not an empty dictionary, so callers must check before reading
         ' or adding.
         Me._options = Nothing
-        Me._outputPath = String.Empty
         Me._spatialRef = Nothing
     End Sub
 
