@@ -7,7 +7,7 @@ Imports System.IO
 Namespace Geospatial.Raster
 'Raster image management class
 Friend Class RasterReader
-    'public property of the full raster array 
+    'the geotransform, cell size and extent of the raster
     Friend GeoTransform(0 To 5) As Double, PixelSize As Double, MinX As Double, MaxX As Double, MinY As Double, MaxY As Double
     'The projection of the raster layer
     Friend Projection As SpatialReference
@@ -27,9 +27,9 @@ Friend Class RasterReader
     Friend FirstBand As Band
     'Raster image width
     Friend Width As Int32
-    'a height Raster images
+    'Raster image height
     Friend Height As Int32
-    'quantity of wave band
+    'number of bands
     Friend BandCount As Integer
 
     ''' <summary>
@@ -59,7 +59,7 @@ Friend Class RasterReader
             ' The empty-projection WKT constant is treated like a missing projection.
             Me.Projection = Nothing
         Else
-            'Initializing an object space coordinate reference
+            'the spatial reference of the projection
             Me.Projection = New SpatialReference(Me.ProjectionWkt)
             ' Converts ESRI-style WKT into the form OGR expects before it is written out.
             Me.Projection.MorphFromESRI()
@@ -97,7 +97,7 @@ Friend Class RasterReader
             Dim bDeletePrj As Boolean = prjhandle.DeleteFiles()
         End If
 
-        '**************** Array contains the top corner information along, etc. ******************
+        '**************** the top-left corner and the cell size ******************
         Me.RasterDataset.GetGeoTransform(Me.GeoTransform)
 
         'Image resolution
@@ -107,12 +107,12 @@ Friend Class RasterReader
         'The upper left corner y
         Me.MaxY = Me.GeoTransform(3)
 
-        'The position of the lower right corner of the x
+        'The lower right corner x
         Me.MaxX = Me.MinX + Me.Width * Me.PixelSize
-        'The position of the lower right corner of the y
+        'The lower right corner y
         Me.MinY = Me.MaxY - Me.Height * Me.PixelSize
 
-        'Band from left to right a list of objects
+        'The bands, in order
         Me.Bands = New List(Of BandInfo)
         ' GDAL numbers bands from 1, while Bands is indexed from 0.
         For i = 0 To Me.BandCount - 1
