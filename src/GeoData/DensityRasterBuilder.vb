@@ -150,7 +150,7 @@ Namespace GeoData
 
         Private Function IsLine(ByVal g As OSGeo.OGR.Geometry) As Boolean
             Dim t As Integer = (CInt(g.GetGeometryType()) And &H7FFFFFFF) Mod 1000
-            Return t = 2 OrElse t = 5
+            Return t = OSGeo.OGR.wkbGeometryType.wkbLineString OrElse t = OSGeo.OGR.wkbGeometryType.wkbMultiLineString
         End Function
 
         ''' <summary>

@@ -48,7 +48,7 @@ Namespace GeoData
                 If g IsNot Nothing Then
                     Dim env As New OSGeo.OGR.Envelope()
                     g.GetEnvelope(env)
-                    If (CInt(g.GetGeometryType()) And &HFF) = 1 Then
+                    If (CInt(g.GetGeometryType()) And &HFF) = OSGeo.OGR.wkbGeometryType.wkbPoint Then
                         Dim c As Integer = CInt(Math.Floor((env.MinX - gt(0)) / cs))
                         Dim r As Integer = CInt(Math.Floor((gt(3) - env.MaxY) / cs))
                         If c = w AndAlso env.MinX <= gt(0) + w * cs Then c = w - 1

@@ -14,7 +14,7 @@ Namespace GeoData
         ''' The OGR driver name that a layer must report (OgrLayerInfo.DriverName) to be taken as a
         ''' layer of this kind: the shapefile driver, whose line layers hold the polylines Z.
         ''' </summary>
-        Friend Function ReturnEnumeration(ByVal geometryType As ARGeometryType) As String
+        Friend Function DriverNameFor(ByVal geometryType As ARGeometryType) As String
             Return OgrLayerInfo.DriverFor(".shp")
         End Function
     End Module

@@ -468,7 +468,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Check to see if input shapefile is a polyline feature, exit if not
-            If layerInfo.DriverName <> ExtraMethods.ReturnEnumeration(ARGeometryType.Line) Then
+            If layerInfo.DriverName <> ExtraMethods.DriverNameFor(ARGeometryType.Line) Then
                 Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
@@ -573,7 +573,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Check to see if input shapefile is a Polyline feature, exit if not
-            If layerInfo.DriverName <> ExtraMethods.ReturnEnumeration(ARGeometryType.Line) Then
+            If layerInfo.DriverName <> ExtraMethods.DriverNameFor(ARGeometryType.Line) Then
                 Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
@@ -671,7 +671,7 @@ Partial Public Class PrivoViaRun
             End If
 
             'Check to see if input shapefile is a polyline feature, exit if not
-            If layerInfo.DriverName <> ExtraMethods.ReturnEnumeration(ARGeometryType.Line) Then
+            If layerInfo.DriverName <> ExtraMethods.DriverNameFor(ARGeometryType.Line) Then
                 Win32Helper.DispMsg("Input dataset must be a PolylineZ dataset. " & Win32Helper.GetLastErrorMessage(), sFuncName, False)
                 Return 1
             End If
