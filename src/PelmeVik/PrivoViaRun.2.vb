@@ -108,15 +108,15 @@ Partial Public Class PrivoViaRun
                 Call Win32Helper.AppProgressMsgAdd(sMsg, sTitle, True)
 
                 'Create features.
-                Dim oFeatureSelection As OgrLayerInfo = TinOperations.ExtractTinEdges(oInTin, sOutFeatureName, bZ, sOption)
+                Dim oOutLayer As OgrLayerInfo = TinOperations.ExtractTinEdges(oInTin, sOutFeatureName, bZ, sOption)
 
-                If Not oFeatureSelection Is Nothing Then
+                If Not oOutLayer Is Nothing Then
 
                     ' The layer is released before its data source because an OGR layer belongs to
                     ' the data source that opened it. Closing the data source is what flushes the
                     ' written features.
-                    oFeatureSelection.Layer.Dispose()
-                    oFeatureSelection.DataSource.Dispose()
+                    oOutLayer.Layer.Dispose()
+                    oOutLayer.DataSource.Dispose()
 
                     ' Only successful runs are logged. Both options are joined with a separator so
                     ' they land in one log field.
@@ -268,14 +268,14 @@ Partial Public Class PrivoViaRun
                 Call Win32Helper.AppProgressMsgAdd(sMsg, sTitle, True)
 
                 'Create features.
-                Dim oFeatureSelection As OgrLayerInfo = TinOperations.ExtractTinPeaksAndSinks(oInTin, sOutFeatureName, bZ, bNoFlat)
+                Dim oOutLayer As OgrLayerInfo = TinOperations.ExtractTinPeaksAndSinks(oInTin, sOutFeatureName, bZ, bNoFlat)
 
-                If Not oFeatureSelection Is Nothing Then
+                If Not oOutLayer Is Nothing Then
 
                     ' Layer first, then its data source, so the features are flushed by the final
                     ' close.
-                    oFeatureSelection.Layer.Dispose()
-                    oFeatureSelection.DataSource.Dispose()
+                    oOutLayer.Layer.Dispose()
+                    oOutLayer.DataSource.Dispose()
 
                     ' bNoFlat is logged beside bZ so the log shows whether flat nodes were left
                     ' out of the run.
@@ -422,17 +422,17 @@ Partial Public Class PrivoViaRun
 
                 If Not oRas Is Nothing Then
 
-                    ' The copy is saved only when the flag is set, and before Close so the raster
-                    ' is still open while it is saved.
+                    ' The output is marked as limited only when the flag is set, and before Close
+                    ' so the raster is still open while it is marked.
                     If AppConstants._isLimited Then
 
-                        Dim bSaved As Boolean = Materializer.Materialize(oRas)
+                        Materializer.Materialize(oRas)
 
                     End If
 
                     ' The run counts as a success once TinToRaster returned an object; the value
                     ' from Close does not change the return code.
-                    Dim bClosed As Boolean = oRas.Close()
+                    oRas.Close()
 
                     Win32Helper.WriteToETSLogFile(sDestName, sInTINName, sOutRasterName,
                                                   ResourceLoader.HCH(47213), dCellSize.ToString(), "")
@@ -833,14 +833,14 @@ Partial Public Class PrivoViaRun
                 Call Win32Helper.AppProgressMsgAdd(sMsg, sTitle, True)
 
                 'Create features.
-                Dim oFeatureSelection As OgrLayerInfo = TinOperations.TinToPolygonZTin(oInTin, sOutFeatureName, dAzimuth, dAltitude)
+                Dim oOutLayer As OgrLayerInfo = TinOperations.TinToPolygonZTin(oInTin, sOutFeatureName, dAzimuth, dAltitude)
 
-                If Not oFeatureSelection Is Nothing Then
+                If Not oOutLayer Is Nothing Then
 
                     ' Layer before data source, so the polygons are flushed when the data source
                     ' closes.
-                    oFeatureSelection.Layer.Dispose()
-                    oFeatureSelection.DataSource.Dispose()
+                    oOutLayer.Layer.Dispose()
+                    oOutLayer.DataSource.Dispose()
 
                     ' Azimuth and altitude are joined into one log field with the shared
                     ' separator.

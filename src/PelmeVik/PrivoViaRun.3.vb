@@ -24,10 +24,10 @@ Partial Public Class PrivoViaRun
         '------------------------------
         Dim pLTin As GridSettings
         Dim bRet As Boolean
-        ' sErr labels this tool's entries twice: as the heading of validation-failure history
+        ' sTitle labels this tool's entries twice: as the heading of validation-failure history
         ' messages and as the operation name in the operations log. sOpSuc is the heading for
         ' progress and result messages.
-        Dim sErr As String = ResourceLoader.GetText(49977)
+        Dim sTitle As String = ResourceLoader.GetText(49977)
         Dim sOpSuc As String = ResourceLoader.GetText(49994)
         Dim pOutFeat As OgrLayerInfo
         Dim sMsgNoNumber As String = String.Empty
@@ -56,7 +56,7 @@ Partial Public Class PrivoViaRun
             bRet = pLTin.OpenTin([sInTinName])
             If Not bRet Then
                 Dim sHistMsg As String = ResourceLoader.GetText(45638) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                 Return 1
             End If
             'Verify input TIN is projected
@@ -68,14 +68,14 @@ Partial Public Class PrivoViaRun
                 ' IsGeographic returns an Integer, and If treats any nonzero value as True.
                 If iRes Then
                     Dim sHistMsg As String = ResourceLoader.GetText(50013) & Win32Helper.GetErrorDetail()
-                    Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                    Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                     Return 1
                 End If
             End If
             'Verify the output feature is new
             If OgrLayerInfo.LayerExists([sOutFeatureName], ResourceLoader.GetText(2077)) Then
                 Dim sHistMsg As String = ResourceLoader.GetText(47091) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                 Return 1
             End If
 
@@ -107,7 +107,7 @@ Partial Public Class PrivoViaRun
             ' therefore reported with only the generic failure text.
             If bContinue Then
                 'update user
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
 
                 'Call the output Polygon function
                 pOutFeat = TinOperations.SlopeToPolygons(pLTin, [sOutFeatureName], [bPercent], sClassBreakFile)
@@ -117,10 +117,10 @@ Partial Public Class PrivoViaRun
                     'clean up
                     pOutFeat.Layer.Dispose() : pOutFeat.DataSource.Dispose()
                     'Write success to the operations log
-                    Call Win32Helper.WriteOperationLog(sErr, [sInTinName], [sOutFeatureName], ResourceLoader.GetText(47213), [bPercent].ToString(), "")
+                    Call Win32Helper.WriteOperationLog(sTitle, [sInTinName], [sOutFeatureName], ResourceLoader.GetText(47213), [bPercent].ToString(), "")
 
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
 
                     '-------------------------------
                     'Return success
@@ -132,7 +132,7 @@ Partial Public Class PrivoViaRun
                 Else
                     ' A Nothing result from SlopeToPolygons is the only failure signal here. No
                     ' exception detail is available on this path.
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                     '-------------------------------
                     'Return failure
@@ -148,7 +148,7 @@ Partial Public Class PrivoViaRun
                 '-------------------------------
                 'Return failure
                 '-------------------------------
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                 Return 1
             End If
 
@@ -156,7 +156,7 @@ Partial Public Class PrivoViaRun
             '-------------------------------
             'Return exception
             '-------------------------------
-            bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
+            Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
             ' A separate code from 1, so callers can tell an unexpected exception from a
             ' validation or licence refusal.
             Return 1000098
@@ -179,7 +179,6 @@ Partial Public Class PrivoViaRun
     ''' <param name="sOutFeatureName">Name/path of output vector feature</param>
     ''' <param name="sClassBreakFile">Name of output Tab file containing suggested class breaks for aspect values</param>
     ''' <returns>Error code</returns>
-    ''' <remarks>The bFlat option has been removed and combined with ETM003</remarks>
     Public Function TinAspect([sInTinName] As String, [sOutFeatureName] As String, Optional ByVal [sClassBreakFile] As String = "") As Integer
         '------------------------------
         'Dimension and populate variables
@@ -188,7 +187,7 @@ Partial Public Class PrivoViaRun
         ' The same open, projection, output-exists and licence sequence as TinSlope. Only the
         ' polygon routine and the log arguments differ.
         Dim bRet As Boolean
-        Dim sErr As String = ResourceLoader.GetText(50170)
+        Dim sTitle As String = ResourceLoader.GetText(50170)
         Dim sOpSuc As String = ResourceLoader.GetText(50189)
         Dim sMsgNoNumber As String = String.Empty
         Dim pOutFeat As OgrLayerInfo
@@ -212,7 +211,7 @@ Partial Public Class PrivoViaRun
             bRet = pLTin.OpenTin([sInTinName])
             If Not bRet Then
                 Dim sHistMsg As String = ResourceLoader.GetText(45638) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                 Return 1
             End If
             'Verify input TIN is projected
@@ -223,14 +222,14 @@ Partial Public Class PrivoViaRun
                 ' skips this check.
                 If iRes Then
                     Dim sHistMsg As String = ResourceLoader.GetText(50013) & Win32Helper.GetErrorDetail()
-                    Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                    Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                     Return 1
                 End If
             End If
             'Verify the output feature is new
             If OgrLayerInfo.LayerExists([sOutFeatureName], ResourceLoader.GetText(2077)) Then
                 Dim sHistMsg As String = ResourceLoader.GetText(47091) & Win32Helper.GetErrorDetail()
-                Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                 Return 1
             End If
 
@@ -271,10 +270,10 @@ Partial Public Class PrivoViaRun
                     'clean up
                     pOutFeat.Layer.Dispose() : pOutFeat.DataSource.Dispose()
                     'Write success to the operations log
-                    Call Win32Helper.WriteOperationLog(sErr, [sInTinName], [sOutFeatureName], ResourceLoader.GetText(47213), "", "")
+                    Call Win32Helper.WriteOperationLog(sTitle, [sInTinName], [sOutFeatureName], ResourceLoader.GetText(47213), "", "")
 
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
 
                     '-------------------------------
                     'Return success
@@ -283,21 +282,21 @@ Partial Public Class PrivoViaRun
                     ' Reached only after the output handles are disposed and the log is written.
                     Return 0
                 Else
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                     '-------------------------------
                     'Return failure
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     Return 1
                 End If
             Else
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                 '-------------------------------
                 'Return failure
                 '-------------------------------
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                 Return 1
             End If
 
@@ -305,7 +304,7 @@ Partial Public Class PrivoViaRun
             '-------------------------------
             'Return exception
             '-------------------------------
-            bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
+            Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
             ' Unhandled exceptions map to 1000098, distinct from ordinary failure code 1.
             Return 1000098
         Finally
@@ -334,7 +333,7 @@ Partial Public Class PrivoViaRun
         ' There is no output-exists check here, unlike the polygon tools. Results go to a text
         ' file that is created or appended to, so an existing file is expected.
         Dim bRet As Boolean
-        Dim sErr As String = ResourceLoader.GetText(50239)
+        Dim sTitle As String = ResourceLoader.GetText(50239)
         Dim sOpSuc As String = ResourceLoader.GetText(50258)
         Dim pOutMeta As AffineParameters
         Dim sMsgNoNumber As String = String.Empty
@@ -357,7 +356,7 @@ Partial Public Class PrivoViaRun
             bRet = pLTin.OpenTin([sInTinName])
             If Not bRet Then
                 Dim sHistMsg As String = ResourceLoader.GetText(45638) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                 Return 1
             End If
             'Verify input TIN is projected
@@ -368,7 +367,7 @@ Partial Public Class PrivoViaRun
                 iRes = pSR.IsGeographic
                 If iRes Then
                     Dim sHistMsg As String = ResourceLoader.GetText(50013) & Win32Helper.GetErrorDetail()
-                    Win32Helper.AddHistoryMessage(sHistMsg, sErr, False)
+                    Win32Helper.AddHistoryMessage(sHistMsg, sTitle, False)
                     Return 1
                 End If
             End If
@@ -427,9 +426,7 @@ Partial Public Class PrivoViaRun
                             sw.WriteLine(ResourceLoader.GetText(50427) & pOutMeta.Coefficient5)
                             sw.WriteLine(ResourceLoader.GetText(50458) & pOutMeta.Coefficient4)
                             sw.WriteLine(ResourceLoader.GetText(50483))
-                            sw.Close()
                         End Using
-                        fiTXT = New FileInfo([sOutFName])
                     Else
                         ' Appending leaves earlier results intact. Repeated runs on the same file
                         ' accumulate one block per run.
@@ -445,26 +442,25 @@ Partial Public Class PrivoViaRun
                             sw.WriteLine(ResourceLoader.GetText(50427) & pOutMeta.Coefficient5)
                             sw.WriteLine(ResourceLoader.GetText(50458) & pOutMeta.Coefficient4)
                             sw.WriteLine(ResourceLoader.GetText(50483))
-                            sw.Close()
                         End Using
                     End If
 
                     'Write success to the operations log
-                    Call Win32Helper.WriteOperationLog(sErr, [sInTinName], [sOutFName], ResourceLoader.GetText(47213), dLevel.ToString(), "")
+                    Call Win32Helper.WriteOperationLog(sTitle, [sInTinName], [sOutFName], ResourceLoader.GetText(47213), dLevel.ToString(), "")
 
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
 
                     '-------------------------------
                     'Return success
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     ' Reached only after the text file is closed and the operations log is
                     ' written.
                     Return 0
                 Else
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                     '-------------------------------
                     'Return failure
@@ -474,12 +470,12 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 'update user
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                 '-------------------------------
                 'Return failure
                 '-------------------------------
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                 Return 1
             End If
 
@@ -487,7 +483,7 @@ Partial Public Class PrivoViaRun
             '-------------------------------
             'Return exception
             '-------------------------------
-            bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
+            Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
             ' Unhandled exceptions, including file write errors, return 1000098 rather than 1.
             Return 1000098
 
@@ -517,7 +513,7 @@ Partial Public Class PrivoViaRun
         'Dimension and populate variables
         '------------------------------
         Dim pPolygonIn As OgrLayerInfo
-        Dim sErr As String = ResourceLoader.GetText(50573)
+        Dim sTitle As String = ResourceLoader.GetText(50573)
         Dim sOpSuc As String = ResourceLoader.GetText(50606)
         Dim pOutFeat As OgrLayerInfo
         Dim bRet As Boolean
@@ -540,7 +536,7 @@ Partial Public Class PrivoViaRun
             pPolygonIn = OgrLayerInfo.OpenLayer([sInFeatureName], String.Empty, False)
             If pPolygonIn Is Nothing Then
                 Dim sMsg As String = ResourceLoader.GetText(46949) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -549,7 +545,7 @@ Partial Public Class PrivoViaRun
             ' An empty polygon layer is refused, since no output features could be produced.
             If lCount = 0 Then
                 Dim sMsg As String = ResourceLoader.GetText(47018) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -560,7 +556,7 @@ Partial Public Class PrivoViaRun
             Dim bRet1 As Boolean = pLTin.OpenTin([sInTINName])
             If Not bRet1 Then
                 Dim sMsg As String = ResourceLoader.GetText(45638) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
             'Verify input TIN is projected
@@ -570,7 +566,7 @@ Partial Public Class PrivoViaRun
                 Dim iRes As Integer = pSR.IsGeographic
                 If iRes Then
                     Dim sMsg As String = ResourceLoader.GetText(50013) & Win32Helper.GetErrorDetail()
-                    Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                    Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                     Return 1
                 End If
             End If
@@ -578,7 +574,7 @@ Partial Public Class PrivoViaRun
             'Verify the output feature is new
             If OgrLayerInfo.LayerExists([sOutFeatureName], ResourceLoader.GetText(2077)) Then
                 Dim sMsg As String = ResourceLoader.GetText(47091) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -612,7 +608,7 @@ Partial Public Class PrivoViaRun
             ' sMsgNoNumber is empty on this path, so a Nothing result gets generic failure text.
             If bContinue Then
                 'update user
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
 
                 'call the output Polygon function
                 pOutFeat = TinOperations.PolygonVolume(pPolygonIn, [sOutFeatureName], pLTin, [sLevelField], [dLevel])
@@ -624,10 +620,10 @@ Partial Public Class PrivoViaRun
                     pOutFeat.Layer.Dispose()
                     pOutFeat.DataSource.Dispose()
                     'Write success to the operations log
-                    Call Win32Helper.WriteOperationLog(sErr, [sInFeatureName], [sOutFeatureName], ResourceLoader.GetText(47213), [sLevelField] & ResourceLoader.GetText(10584) & [dLevel].ToString(), [sInTINName])
+                    Call Win32Helper.WriteOperationLog(sTitle, [sInFeatureName], [sOutFeatureName], ResourceLoader.GetText(47213), [sLevelField] & ResourceLoader.GetText(10584) & [dLevel].ToString(), [sInTINName])
 
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
 
                     '-------------------------------
                     'Return success
@@ -643,12 +639,12 @@ Partial Public Class PrivoViaRun
                     '-------------------------------
                     'Return failure
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     Return 1
                 End If
             Else
                 'update user
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                 '-------------------------------
                 'Return failure
@@ -661,7 +657,7 @@ Partial Public Class PrivoViaRun
             '-------------------------------
             'Return exception
             '-------------------------------
-            bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
+            Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
             ' Unhandled exceptions return 1000098, separate from ordinary failure code 1.
             Return 1000098
 
@@ -694,7 +690,7 @@ Partial Public Class PrivoViaRun
         Dim pPolygonIn As OgrLayerInfo
         ' The same validation order as PolygonVolumeTin: polygons, feature count, TIN, projection,
         ' output, then licence.
-        Dim sErr As String = ResourceLoader.GetText(50686)
+        Dim sTitle As String = ResourceLoader.GetText(50686)
         Dim sOpSuc As String = ResourceLoader.GetText(50721)
         Dim pOutFeat As OgrLayerInfo
         Dim bRet As Boolean
@@ -717,7 +713,7 @@ Partial Public Class PrivoViaRun
             pPolygonIn = OgrLayerInfo.OpenLayer([sInFeatureName], String.Empty, False)
             If pPolygonIn Is Nothing Then
                 Dim sMsg As String = ResourceLoader.GetText(46949) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -725,7 +721,7 @@ Partial Public Class PrivoViaRun
             Dim lCount As Long = pPolygonIn.Layer.GetFeatureCount(1)
             If lCount = 0 Then
                 Dim sMsg As String = ResourceLoader.GetText(47018) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -734,7 +730,7 @@ Partial Public Class PrivoViaRun
             Dim bRet1 As Boolean = pLTin.OpenTin([sInTINName])
             If Not bRet1 Then
                 Dim sMsg As String = ResourceLoader.GetText(45638) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
             'Verify input TIN is projected
@@ -744,7 +740,7 @@ Partial Public Class PrivoViaRun
                 Dim iRes As Integer = pSR.IsGeographic
                 If iRes Then
                     Dim sMsg As String = ResourceLoader.GetText(50013) & Win32Helper.GetErrorDetail()
-                    Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                    Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                     Return 1
                 End If
             End If
@@ -752,7 +748,7 @@ Partial Public Class PrivoViaRun
             'Verify the output feature is new
             If OgrLayerInfo.LayerExists([sOutFeatureName], ResourceLoader.GetText(2077)) Then
                 Dim sMsg As String = ResourceLoader.GetText(47091) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -785,7 +781,7 @@ Partial Public Class PrivoViaRun
             ' generic failure text.
             If bContinue Then
                 'update user
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
 
                 'call the output Polygon function
                 pOutFeat = TinOperations.PolygonCutFill(pPolygonIn, [sOutFeatureName], pLTin, [sLevelField], [dLevel])
@@ -797,24 +793,24 @@ Partial Public Class PrivoViaRun
                     pOutFeat.Layer.Dispose()
                     pOutFeat.DataSource.Dispose()
                     'Write success to the operations log
-                    Call Win32Helper.WriteOperationLog(sErr, [sInFeatureName], [sOutFeatureName], ResourceLoader.GetText(47213), [sLevelField] & ResourceLoader.GetText(10584) & [dLevel].ToString(), [sInTINName])
+                    Call Win32Helper.WriteOperationLog(sTitle, [sInFeatureName], [sOutFeatureName], ResourceLoader.GetText(47213), [sLevelField] & ResourceLoader.GetText(10584) & [dLevel].ToString(), [sInTINName])
 
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
 
                     '-------------------------------
                     'Return success
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     Return 0
                 Else
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                     '-------------------------------
                     'Return failure
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     Return 1
                 End If
             Else
@@ -832,7 +828,7 @@ Partial Public Class PrivoViaRun
             '-------------------------------
             'Return exception
             '-------------------------------
-            bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
+            Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
             ' Unhandled exceptions return 1000098, not 1.
             Return 1000098
 
@@ -873,7 +869,7 @@ Partial Public Class PrivoViaRun
         Dim pObserver As OgrLayerInfo
         ' Observers, targets and TIN are each opened and checked in that order. The first failure
         ' returns 1 with its own message, so later inputs are not opened.
-        Dim sErr As String = ResourceLoader.GetText(50807)
+        Dim sTitle As String = ResourceLoader.GetText(50807)
         Dim sOpSuc As String = ResourceLoader.GetText(50834)
         Dim pOutFeat As OgrLayerInfo
         Dim bRet As Boolean
@@ -891,12 +887,12 @@ Partial Public Class PrivoViaRun
             oPerfTimer.Reset()
             oPerfTimer.Start()
 
-            'Open the observer polygon input file.  Observer is used
+            'Open the observer input file.  Observer is used
             ' in Try since some files may be defined but their file does not exist.
             pObserver = OgrLayerInfo.OpenLayer([sObserverName], String.Empty, False)
             If pObserver Is Nothing Then
                 Dim sMsg As String = ResourceLoader.GetText(50863) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -904,15 +900,15 @@ Partial Public Class PrivoViaRun
             Dim lCount As Long = pObserver.Layer.GetFeatureCount(1)
             If lCount = 0 Then
                 Dim sMsg As String = ResourceLoader.GetText(50938) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
-            'open the target polygon input file
+            'open the target input file
             pTarget = OgrLayerInfo.OpenLayer([sTargetName], String.Empty, False)
             If pTarget Is Nothing Then
                 Dim sMsg As String = ResourceLoader.GetText(51017) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
             ' lCount is reused for the target count. The observer count is not needed after its
@@ -920,7 +916,7 @@ Partial Public Class PrivoViaRun
             lCount = pTarget.Layer.GetFeatureCount(1)
             If lCount = 0 Then
                 Dim sMsg As String = ResourceLoader.GetText(51090) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -929,7 +925,7 @@ Partial Public Class PrivoViaRun
             Dim bRet1 As Boolean = pLTin.OpenTin([sInTINName])
             If Not bRet1 Then
                 Dim sMsg As String = ResourceLoader.GetText(45638) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
             'Verify input TIN is projected
@@ -939,7 +935,7 @@ Partial Public Class PrivoViaRun
                 Dim iRes As Integer = pSR.IsGeographic
                 If iRes Then
                     Dim sMsg As String = ResourceLoader.GetText(50013) & Win32Helper.GetErrorDetail()
-                    Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                    Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                     Return 1
                 End If
             End If
@@ -947,7 +943,7 @@ Partial Public Class PrivoViaRun
             'Verify the output feature is new
             If OgrLayerInfo.LayerExists([sOutFeatureName], ResourceLoader.GetText(2077)) Then
                 Dim sMsg As String = ResourceLoader.GetText(47091) & Win32Helper.GetErrorDetail()
-                Dim bHistOnly As Boolean = Win32Helper.AddHistoryMessage(sMsg, sErr, False)
+                Win32Helper.AddHistoryMessage(sMsg, sTitle, False)
                 Return 1
             End If
 
@@ -983,7 +979,7 @@ Partial Public Class PrivoViaRun
                 'update user
                 Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47202), sOpSuc, True)
 
-                'call the output Polygon function
+                'call the line-of-sight function
                 pOutFeat = TinOperations.LineOfSight(pObserver, pTarget, pLTin, [sOutFeatureName], [sObserverField], [sTargetField], [bCurv], [dRefraction], dRadio)
 
                 'check for successful output
@@ -992,26 +988,26 @@ Partial Public Class PrivoViaRun
                     ' data source closes the output.
                     pOutFeat.Layer.Dispose() : pOutFeat.DataSource.Dispose()
                     'Write success to the operations log
-                    Call Win32Helper.WriteOperationLog(sErr, [sInTINName], [sOutFeatureName], ResourceLoader.GetText(47213), [sTargetName] & ResourceLoader.GetText(10584) & [sObserverField] & ResourceLoader.GetText(10584) & [sTargetField], [sObserverName])
+                    Call Win32Helper.WriteOperationLog(sTitle, [sInTINName], [sOutFeatureName], ResourceLoader.GetText(47213), [sTargetName] & ResourceLoader.GetText(10584) & [sObserverField] & ResourceLoader.GetText(10584) & [sTargetField], [sObserverName])
 
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47222), sOpSuc, True)
 
                     '-------------------------------
                     'Return success
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     ' Reached only after the output is closed and the run is logged with target
                     ' name, both height fields and observer name.
                     Return 0
                 Else
                     'update user
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47332) & sMsgNoNumber, sOpSuc, True)
 
                     '-------------------------------
                     'Return failure
                     '-------------------------------
-                    bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                    Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                     Return 1
                 End If
             Else
@@ -1021,14 +1017,14 @@ Partial Public Class PrivoViaRun
                 '-------------------------------
                 'Return failure
                 '-------------------------------
-                bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
+                Win32Helper.AddHistoryMessage(ResourceLoader.GetText(47241), "", False)
                 Return 1
             End If
         Catch ex As Exception
             '-------------------------------
             'Return exception
             '-------------------------------
-            bRet = Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
+            Win32Helper.AddHistoryMessage(ResourceLoader.GetText(13527) & ex.Message & Win32Helper.GetErrorDetail(), sOpSuc, False)
             ' Unhandled exceptions return 1000098, distinct from failure code 1.
             Return 1000098
         Finally

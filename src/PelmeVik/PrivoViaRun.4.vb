@@ -18,7 +18,7 @@ Partial Public Class PrivoViaRun
         ' in a fixed order: input layer, feature count, TIN, spatial reference, output existence,
         ' licence.
         Dim sRunName As String = ResourceLoader.LoadText(51204)
-        Dim sErrTitle As String = ResourceLoader.LoadText(51235)
+        Dim sMsgTitle As String = ResourceLoader.LoadText(51235)
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
@@ -104,31 +104,31 @@ Partial Public Class PrivoViaRun
 
             If bSizeOK = True Then
                 sMsg = ResourceLoader.LoadText(47202)
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
-                Dim oQAFC As OgrLayerInfo = TinOperations.FeaturesTo3D(oFC, sOutFeatureName, oTIN, bVertex)
+                Dim oOutLayer As OgrLayerInfo = TinOperations.FeaturesTo3D(oFC, sOutFeatureName, oTIN, bVertex)
 
                 ' A Nothing result means the operation produced no output. On this path sErr is
                 ' still empty, so the failure message carries no extra reason.
-                If Not oQAFC Is Nothing Then
+                If Not oOutLayer Is Nothing Then
                     'Cleanup
-                    oQAFC.Layer.Dispose()
+                    oOutLayer.Layer.Dispose()
                     ' The layer belongs to its data source, so it is disposed first. Disposing the
                     ' data source first would leave the layer wrapper pointing at freed native
                     ' memory. The audit entry is written only after both are released, and only on
                     ' success.
-                    oQAFC.DataSource.Dispose()
+                    oOutLayer.DataSource.Dispose()
                     '*** Audit Trail Logging
                     Win32Helper.WriteAuditLog(sRunName, sInFeatureName, sOutFeatureName, ResourceLoader.LoadText(47213), bVertex.ToString(), sInTINName)
                     '*** Audit Trail Logging
                     sMsg = ResourceLoader.LoadText(47222)
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
                     Return 0
                 Else
                     sMsg = ResourceLoader.LoadText(47332) & sErr
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
@@ -136,7 +136,7 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 sMsg = ResourceLoader.LoadText(47332) & sErr
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                 sMsg = ResourceLoader.LoadText(47241)
                 Win32Helper.ShowMessage(sMsg, "", False)
@@ -144,7 +144,7 @@ Partial Public Class PrivoViaRun
             End If
         Catch ex As Exception
             sMsg = ResourceLoader.LoadText(13527) & ex.Message & Win32Helper.GetErrorDetails()
-            Win32Helper.ShowMessage(sMsg, sErrTitle, False)
+            Win32Helper.ShowMessage(sMsg, sMsgTitle, False)
             ' An exception gives 1000098, kept apart from 1 (refused input or failed operation)
             ' and 0 (success) so callers can tell them apart.
             Return 1000098
@@ -165,7 +165,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function InterplolateContoursTin(ByVal sInTINName As String, ByVal sOutFeatureName As String, ByVal dBaseValue As Double, ByVal dInterval As Double, Optional ByVal bZ As Boolean = False, Optional ByVal iSmooth As Integer = 0) As Integer
         Dim sRunName As String = ResourceLoader.LoadText(51323)
-        Dim sErrTitle As String = ResourceLoader.LoadText(51370)
+        Dim sMsgTitle As String = ResourceLoader.LoadText(51370)
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
@@ -222,28 +222,28 @@ Partial Public Class PrivoViaRun
 
             If bSizeOK = True Then
                 sMsg = ResourceLoader.LoadText(47202)
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
-                Dim oQAFC As OgrLayerInfo = TinOperations.CreateContours(oTIN, sOutFeatureName, dBaseValue, dInterval, bZ, iSmooth)
+                Dim oOutLayer As OgrLayerInfo = TinOperations.CreateContours(oTIN, sOutFeatureName, dBaseValue, dInterval, bZ, iSmooth)
 
-                If Not oQAFC Is Nothing Then
+                If Not oOutLayer Is Nothing Then
                     'Cleanup
-                    oQAFC.Layer.Dispose()
+                    oOutLayer.Layer.Dispose()
                     ' Layer before data source, for the same reason as in FeaturesTo3DTin. The
                     ' audit entry joins base value, interval, bZ and iSmooth into one field with
                     ' the separator text.
-                    oQAFC.DataSource.Dispose()
+                    oOutLayer.DataSource.Dispose()
                     '*** Audit Trail Logging
                     Win32Helper.WriteAuditLog(sRunName, sInTINName, sOutFeatureName, ResourceLoader.LoadText(47213), dBaseValue.ToString() & ResourceLoader.LoadText(10584) & dInterval.ToString() & ResourceLoader.LoadText(10584) & bZ.ToString() & ResourceLoader.LoadText(10584) & iSmooth.ToString(), "")
                     '*** Audit Trail Logging
                     sMsg = ResourceLoader.LoadText(47222)
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
                     Return 0
                 Else
                     sMsg = ResourceLoader.LoadText(47332) & sErr
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
@@ -251,7 +251,7 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 sMsg = ResourceLoader.LoadText(47332) & sErr
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                 sMsg = ResourceLoader.LoadText(47241)
                 Win32Helper.ShowMessage(sMsg, "", False)
@@ -260,7 +260,7 @@ Partial Public Class PrivoViaRun
             End If
         Catch ex As Exception
             sMsg = ResourceLoader.LoadText(13527) & ex.Message & Win32Helper.GetErrorDetails()
-            Win32Helper.ShowMessage(sMsg, sErrTitle, False)
+            Win32Helper.ShowMessage(sMsg, sMsgTitle, False)
             Return 1000098
         Finally
             swProc.Stop()
@@ -274,7 +274,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function Polygon3DCharacteristics(ByVal sInFeatureName As String, ByVal sOutFeatureName As String, ByVal sInTINName As String) As Integer
         Dim sRunName As String = ResourceLoader.LoadText(51488)
-        Dim sErrTitle As String = ResourceLoader.LoadText(51537)
+        Dim sMsgTitle As String = ResourceLoader.LoadText(51537)
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
@@ -347,28 +347,28 @@ Partial Public Class PrivoViaRun
 
             If bSizeOK = True Then
                 sMsg = ResourceLoader.LoadText(47202)
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
-                Dim oQAFC As OgrLayerInfo = TinOperations.PolygonCharacteristics(oFC, sOutFeatureName, oTIN)
+                Dim oOutLayer As OgrLayerInfo = TinOperations.PolygonCharacteristics(oFC, sOutFeatureName, oTIN)
 
-                If Not oQAFC Is Nothing Then
+                If Not oOutLayer Is Nothing Then
                     'Cleanup
-                    oQAFC.Layer.Dispose()
+                    oOutLayer.Layer.Dispose()
                     ' The layer is released before its data source. Only then is the audit entry
                     ' written.
-                    oQAFC.DataSource.Dispose()
+                    oOutLayer.DataSource.Dispose()
                     '*** Audit Trail Logging
                     Win32Helper.WriteAuditLog(sRunName, sInFeatureName, sOutFeatureName, ResourceLoader.LoadText(47213), "", sInTINName)
                     '*** Audit Trail Logging
 
                     sMsg = ResourceLoader.LoadText(47222)
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
                     Return 0
                 Else
                     sMsg = ResourceLoader.LoadText(47332) & sErr
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
@@ -376,7 +376,7 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 sMsg = ResourceLoader.LoadText(47332) & sErr
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                 sMsg = ResourceLoader.LoadText(47241)
                 Win32Helper.ShowMessage(sMsg, "", False)
@@ -384,7 +384,7 @@ Partial Public Class PrivoViaRun
             End If
         Catch ex As Exception
             sMsg = ResourceLoader.LoadText(13527) & ex.Message & Win32Helper.GetErrorDetails()
-            Win32Helper.ShowMessage(sMsg, sErrTitle, False)
+            Win32Helper.ShowMessage(sMsg, sMsgTitle, False)
             Return 1000098
         Finally
             If oFC IsNot Nothing Then oFC.DataSource.Dispose()
@@ -400,7 +400,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function FeaturesToRaster(ByVal sInFeatureName As String, ByVal sOutRasterName As String, ByVal dCellSize As Double, ByVal sValueField As String, Optional ByVal sPriorityField As String = "", Optional ByVal bThick As Boolean = False, Optional sReferenceDataset As String = "") As Integer
         Dim sRunName As String = ResourceLoader.LoadText(51649)
-        Dim sErrTitle As String = ResourceLoader.LoadText(51682)
+        Dim sMsgTitle As String = ResourceLoader.LoadText(51682)
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
@@ -454,17 +454,17 @@ Partial Public Class PrivoViaRun
                 End If
             End If
 
-            ' oRD becomes the extent of the output raster. It is the input extent when no
+            ' oOutExtent becomes the extent of the output raster. It is the input extent when no
             ' reference dataset is named, otherwise the reference bounds in the input's
-            ' coordinates. oID, the input extent, serves only the overlap test.
-            Dim oRD As BoundingBox = Nothing
-            Dim oID As BoundingBox = oFC.GetExtent()
+            ' coordinates. oInExtent, the input extent, serves only the overlap test.
+            Dim oOutExtent As BoundingBox = Nothing
+            Dim oInExtent As BoundingBox = oFC.GetExtent()
             If sReferenceDataset = String.Empty Then
-                oRD = oFC.GetExtent()
+                oOutExtent = oFC.GetExtent()
             Else
-                Dim oCR As LayerInfo = LayerInfo.Open(sReferenceDataset)
-                If oCR IsNot Nothing Then
-                    Dim oSR As SpatialReference = oCR.SpatialReference
+                Dim oRefLayer As LayerInfo = LayerInfo.Open(sReferenceDataset)
+                If oRefLayer IsNot Nothing Then
+                    Dim oSR As SpatialReference = oRefLayer.SpatialReference
                     Dim oCT As CoordinateTransformation = Nothing
                     ' oCT is read after this call. When the reference dataset and the input differ
                     ' in spatial reference, the reference bounds are moved into the input's
@@ -478,10 +478,10 @@ Partial Public Class PrivoViaRun
                             Return 1
                         Else
                             'Project
-                            oRD = oCR.Bounds.Transform(oCT)
+                            oOutExtent = oRefLayer.Bounds.Transform(oCT)
                         End If
                     Else
-                        oRD = oCR.Bounds
+                        oOutExtent = oRefLayer.Bounds
                     End If
                 Else
                     'Error message
@@ -492,8 +492,8 @@ Partial Public Class PrivoViaRun
                 ' Nothing here means the input extent and the reference extent don't overlap. A
                 ' raster over that extent would hold no input feature, so the run stops before
                 ' anything is written.
-                Dim oTestRD As BoundingBox = oID.Intersect(oRD)
-                If oTestRD Is Nothing Then
+                Dim oOverlap As BoundingBox = oInExtent.Intersect(oOutExtent)
+                If oOverlap Is Nothing Then
                     sMsg = ResourceLoader.LoadText(51804) & Win32Helper.GetErrorDetails()
                     Win32Helper.ShowMessage(sMsg, sRunName, False)
                     Return 1
@@ -513,27 +513,27 @@ Partial Public Class PrivoViaRun
 
             If bSizeOK = True Then
                 sMsg = ResourceLoader.LoadText(47202)
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
-                Dim oQAGRID As RasterFile = DensityRasterBuilder.RasterizeFeatures(oFC, sOutRasterName, dCellSize, oRD, sPriorityField, bThick)
+                Dim oOutRaster As RasterFile = DensityRasterBuilder.RasterizeFeatures(oFC, sOutRasterName, dCellSize, oOutExtent, sPriorityField, bThick)
 
                 ' Close releases the raster before the audit entry is written. No Materialize step
                 ' runs here, even when _isLimited was set above.
-                If Not oQAGRID Is Nothing Then
+                If Not oOutRaster Is Nothing Then
                     'Cleanup
-                    oQAGRID.Close()
+                    oOutRaster.Close()
                     '*** Audit Trail Logging
                     Win32Helper.WriteAuditLog(sRunName, sInFeatureName, sOutRasterName, ResourceLoader.LoadText(47213), dCellSize.ToString() & ResourceLoader.LoadText(10584) & sValueField & ResourceLoader.LoadText(10584) & sPriorityField & ResourceLoader.LoadText(10584) & bThick.ToString(), sReferenceDataset)
                     '*** Audit Trail Logging
 
                     sMsg = ResourceLoader.LoadText(47222)
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
                     Return 0
                 Else
                     sMsg = ResourceLoader.LoadText(47332) & sErr
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
@@ -541,7 +541,7 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 sMsg = ResourceLoader.LoadText(47332) & sErr
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                 sMsg = ResourceLoader.LoadText(47241)
                 Win32Helper.ShowMessage(sMsg, "", False)
@@ -549,7 +549,7 @@ Partial Public Class PrivoViaRun
             End If
         Catch ex As Exception
             sMsg = ResourceLoader.LoadText(13527) & ex.Message & Win32Helper.GetErrorDetails()
-            Win32Helper.ShowMessage(sMsg, sErrTitle, False)
+            Win32Helper.ShowMessage(sMsg, sMsgTitle, False)
             Return 1000098
         Finally
             If oFC IsNot Nothing Then oFC.DataSource.Dispose()
@@ -564,7 +564,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function ContoursToRaster(ByVal sInFeatureName As String, ByVal sOutRasterName As String, ByVal dCellSize As Double, ByVal sValueField As String) As Integer
         Dim sRunName As String = ResourceLoader.LoadText(51989)
-        Dim sErrTitle As String = ResourceLoader.LoadText(52022)
+        Dim sMsgTitle As String = ResourceLoader.LoadText(52022)
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
@@ -626,32 +626,32 @@ Partial Public Class PrivoViaRun
 
             If bSizeOK = True Then
                 sMsg = ResourceLoader.LoadText(47202)
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
-                Dim oQAGRID As RasterFile = DensityRasterBuilder.RasterizeContours(oFC, sOutRasterName, dCellSize)
+                Dim oOutRaster As RasterFile = DensityRasterBuilder.RasterizeContours(oFC, sOutRasterName, dCellSize)
 
                 ' Nothing means the rasterizer produced no grid. sErr may by now hold a reason
                 ' from CanWrite, which the message below shows.
-                If Not oQAGRID Is Nothing Then
+                If Not oOutRaster Is Nothing Then
                     'Cleanup
                     If AppConstants._isLimited = True Then
                         ' Materialize has to run while the grid is still open, so it comes before
                         ' Close. _isLimited is shared state on AppConstants, not a local of this
                         ' call.
-                        Materializer.Materialize(oQAGRID)
+                        Materializer.Materialize(oOutRaster)
                     End If
-                    oQAGRID.Close()
+                    oOutRaster.Close()
                     '*** Audit Trail Logging
                     Win32Helper.WriteAuditLog(sRunName, sInFeatureName, sOutRasterName, ResourceLoader.LoadText(47213), dCellSize.ToString() & ResourceLoader.LoadText(10584) & sValueField, "")
                     '*** Audit Trail Logging
                     sMsg = ResourceLoader.LoadText(47222)
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
                     Return 0
                 Else
                     sMsg = ResourceLoader.LoadText(47332) & sErr
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
@@ -659,7 +659,7 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 sMsg = ResourceLoader.LoadText(47332) & sErr
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                 sMsg = ResourceLoader.LoadText(47241)
                 Win32Helper.ShowMessage(sMsg, "", False)
@@ -667,7 +667,7 @@ Partial Public Class PrivoViaRun
             End If
         Catch ex As Exception
             sMsg = ResourceLoader.LoadText(13527) & ex.Message & Win32Helper.GetErrorDetails()
-            Win32Helper.ShowMessage(sMsg, sErrTitle, False)
+            Win32Helper.ShowMessage(sMsg, sMsgTitle, False)
             Return 1000098
         Finally
             If oFC IsNot Nothing Then oFC.DataSource.Dispose()
@@ -683,7 +683,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function IDW(ByVal sInFeatureName As String, ByVal sOutRasterName As String, ByVal dCellSize As Double, ByVal sValueField As String, ByVal dPower As Double, ByVal iNumPoints As Integer, Optional ByVal dCutoff As Double = 0) As Integer
         Dim sRunName As String = ResourceLoader.LoadText(52102)
-        Dim sErrTitle As String = ResourceLoader.LoadText(52102)
+        Dim sMsgTitle As String = ResourceLoader.LoadText(52102)
         Dim sMsg As String = String.Empty
 
         Dim swProc As New Stopwatch
@@ -746,30 +746,30 @@ Partial Public Class PrivoViaRun
 
             If bSizeOK = True Then
                 sMsg = ResourceLoader.LoadText(47202)
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
-                Dim oQAGRID As RasterFile = DensityRasterBuilder.InterpolateIdw(oFC, sOutRasterName, dCellSize, dPower, iNumPoints, dCutoff)
+                Dim oOutRaster As RasterFile = DensityRasterBuilder.InterpolateIdw(oFC, sOutRasterName, dCellSize, dPower, iNumPoints, dCutoff)
 
-                If Not oQAGRID Is Nothing Then
+                If Not oOutRaster Is Nothing Then
                     'Cleanup
                     If AppConstants._isLimited = True Then
                         ' Materialize must come before Close, while the grid is still open.
-                        Materializer.Materialize(oQAGRID)
+                        Materializer.Materialize(oOutRaster)
                     End If
                     ' After Close the audit entry lists cell size, value field, power, point count
                     ' and cutoff in that order, joined with the separator text.
-                    oQAGRID.Close()
+                    oOutRaster.Close()
                     '*** Audit Trail Logging
                     Win32Helper.WriteAuditLog(sRunName, sInFeatureName, sOutRasterName, ResourceLoader.LoadText(47213), dCellSize.ToString() & ResourceLoader.LoadText(10584) & sValueField & ResourceLoader.LoadText(10584) & dPower.ToString() & ResourceLoader.LoadText(10584) & iNumPoints.ToString() & ResourceLoader.LoadText(10584) & dCutoff.ToString(), "")
                     '*** Audit Trail Logging
                     sMsg = ResourceLoader.LoadText(47222)
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
                     Return 0
                 Else
                     sMsg = ResourceLoader.LoadText(47332) & sErr
-                    Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                    Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                     sMsg = ResourceLoader.LoadText(47241)
                     Win32Helper.ShowMessage(sMsg, "", False)
@@ -777,7 +777,7 @@ Partial Public Class PrivoViaRun
                 End If
             Else
                 sMsg = ResourceLoader.LoadText(47332) & sErr
-                Win32Helper.ShowMessage(sMsg, sErrTitle, True)
+                Win32Helper.ShowMessage(sMsg, sMsgTitle, True)
 
                 sMsg = ResourceLoader.LoadText(47241)
                 Win32Helper.ShowMessage(sMsg, "", False)
@@ -785,7 +785,7 @@ Partial Public Class PrivoViaRun
             End If
         Catch ex As Exception
             sMsg = ResourceLoader.LoadText(13527) & ex.Message & Win32Helper.GetErrorDetails()
-            Win32Helper.ShowMessage(sMsg, sErrTitle, False)
+            Win32Helper.ShowMessage(sMsg, sMsgTitle, False)
             Return 1000098
         Finally
             If oFC IsNot Nothing Then oFC.DataSource.Dispose()

@@ -81,18 +81,18 @@ Namespace PelmeVik
                     End If
                 End If
 
-                ' dExtentArea is the reciprocal of the unit factor for areaUnits. For example, a
+                ' dAreaFactor is the reciprocal of the unit factor for areaUnits. For example, a
                 ' factor of 10000 gives 0.0001. With no units it stays 1.0. A factor of 0 would
                 ' give infinity, so it falls back to 1.0.
-                Dim dExtentArea As Double = 1.0#
+                Dim dAreaFactor As Double = 1.0#
                 If areaUnits <> String.Empty Then
                     ' The factor is taken from the spatial reference of the input polygon layer.
                     Dim sExtentSpatialRef As SpatialReference = oInPoly.SpatialReference
-                    dExtentArea = OutputValidator.GetAreaUnitFactor(sExtentSpatialRef, areaUnits)
-                    If dExtentArea <> 0.0# Then
-                        dExtentArea = 1.0# / dExtentArea
+                    dAreaFactor = OutputValidator.GetAreaUnitFactor(sExtentSpatialRef, areaUnits)
+                    If dAreaFactor <> 0.0# Then
+                        dAreaFactor = 1.0# / dAreaFactor
                     Else
-                        dExtentArea = 1.0#
+                        dAreaFactor = 1.0#
                     End If
                 End If
 
@@ -115,7 +115,7 @@ Namespace PelmeVik
 
                     ' The builder gets the unit multiplier computed above. sValueField reaches it
                     ' only through oInPoly, which was opened with that field.
-                    Dim oRasterOut As RasterFile = DensityRasterBuilder.Build(oInPoly, sOutRasterName, dCellSize, dRadius, dExtentArea)
+                    Dim oRasterOut As RasterFile = DensityRasterBuilder.Build(oInPoly, sOutRasterName, dCellSize, dRadius, dAreaFactor)
 
                     If oRasterOut IsNot Nothing Then
                         ' In limited mode the result is materialized before it is closed. The
@@ -184,8 +184,8 @@ Namespace PelmeVik
                 oStopWatch.Start()
 
                 Dim oExtent As BoundingBox = Nothing
-                Dim sExtent As String = String.Empty
-                Dim oSpatialRef As LayerInfo = Nothing
+                Dim sExtentPath As String = String.Empty
+                Dim oExtentLayer As LayerInfo = Nothing
 
                 If RasterFile.Exists(sRasterOut) Then
                     sInError = ResourceLoader.GetString(47091) & Win32Helper.GetErrorDetail()
@@ -196,9 +196,9 @@ Namespace PelmeVik
                 ' In reference mode, both the bounds and the file path come from sExtentDataset.
                 If bExtentsFromReference Then
                     If sExtentDataset <> String.Empty Then
-                        oSpatialRef = LayerInfo.Open(sExtentDataset)
-                        sExtent = oSpatialRef.FilePath
-                        oExtent = oSpatialRef.Bounds
+                        oExtentLayer = LayerInfo.Open(sExtentDataset)
+                        sExtentPath = oExtentLayer.FilePath
+                        oExtent = oExtentLayer.Bounds
                     Else
                         sInError = ResourceLoader.GetString(52305) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
@@ -225,8 +225,8 @@ Namespace PelmeVik
                             ' In rectangle mode the reference dataset is optional and supplies
                             ' only its file path. Its bounds are not used.
                             If sExtentDataset <> String.Empty Then
-                                oSpatialRef = LayerInfo.Open(sExtentDataset)
-                                sExtent = oSpatialRef.FilePath
+                                oExtentLayer = LayerInfo.Open(sExtentDataset)
+                                sExtentPath = oExtentLayer.FilePath
                             End If
                         End If
                     End If
@@ -266,9 +266,9 @@ Namespace PelmeVik
                     sInError = ResourceLoader.GetString(47202)
                     Call Win32Helper.LogMessage(sInError, sGroupName, True)
 
-                    ' oExtent carries the rectangle and sExtent the reference path. sExtent stays
+                    ' oExtent carries the rectangle and sExtentPath the reference path. sExtentPath stays
                     ' empty when no reference dataset was named.
-                    Dim oRasterOut As RasterFile = RasterOperations.CreateConstantRaster(sRasterOut, outCellSize, outValue, sDataType, oExtent, sExtent)
+                    Dim oRasterOut As RasterFile = RasterOperations.CreateConstantRaster(sRasterOut, outCellSize, outValue, sDataType, oExtent, sExtentPath)
 
                     If oRasterOut IsNot Nothing Then
                         Call oRasterOut.Close()
@@ -321,8 +321,8 @@ Namespace PelmeVik
                 oStopWatch.Start()
 
                 Dim oExtent As BoundingBox = Nothing
-                Dim sExtent As String = String.Empty
-                Dim oSpatialRef As LayerInfo = Nothing
+                Dim sExtentPath As String = String.Empty
+                Dim oExtentLayer As LayerInfo = Nothing
 
                 If RasterFile.Exists(sRasterOut) Then
                     sInError = ResourceLoader.GetString(47091) & Win32Helper.GetErrorDetail()
@@ -332,9 +332,9 @@ Namespace PelmeVik
 
                 If bExtentsFromReference Then
                     If sExtentDataset <> String.Empty Then
-                        oSpatialRef = LayerInfo.Open(sExtentDataset)
-                        sExtent = oSpatialRef.FilePath
-                        oExtent = oSpatialRef.Bounds
+                        oExtentLayer = LayerInfo.Open(sExtentDataset)
+                        sExtentPath = oExtentLayer.FilePath
+                        oExtent = oExtentLayer.Bounds
                     Else
                         sInError = ResourceLoader.GetString(52305) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
@@ -353,8 +353,8 @@ Namespace PelmeVik
                         Else
                             oExtent = New BoundingBox(envXmin, envXmax, envYmin, envYmax)
                             If sExtentDataset <> String.Empty Then
-                                oSpatialRef = LayerInfo.Open(sExtentDataset)
-                                sExtent = oSpatialRef.FilePath
+                                oExtentLayer = LayerInfo.Open(sExtentDataset)
+                                sExtentPath = oExtentLayer.FilePath
                             End If
                         End If
                     End If
@@ -397,7 +397,7 @@ Namespace PelmeVik
 
                     ' The argument order here is cell size, min, max, then the extent pair. The
                     ' public method takes the two values before the cell size.
-                    Dim oRasterOut As RasterFile = RasterOperations.CreateRandomRaster(sRasterOut, outCellSize, minValue, maxValue, oExtent, sExtent)
+                    Dim oRasterOut As RasterFile = RasterOperations.CreateRandomRaster(sRasterOut, outCellSize, minValue, maxValue, oExtent, sExtentPath)
 
                     If oRasterOut IsNot Nothing Then
                         Call oRasterOut.Close()
@@ -449,8 +449,8 @@ Namespace PelmeVik
                 oStopWatch.Start()
 
                 Dim oExtent As BoundingBox = Nothing
-                Dim sExtent As String = String.Empty
-                Dim oSpatialRef As LayerInfo = Nothing
+                Dim sExtentPath As String = String.Empty
+                Dim oExtentLayer As LayerInfo = Nothing
 
                 If RasterFile.Exists(sRasterOut) Then
                     sInError = ResourceLoader.GetString(47091) & Win32Helper.GetErrorDetail()
@@ -460,9 +460,9 @@ Namespace PelmeVik
 
                 If bExtentsFromReference Then
                     If sExtentDataset <> String.Empty Then
-                        oSpatialRef = LayerInfo.Open(sExtentDataset)
-                        sExtent = oSpatialRef.FilePath
-                        oExtent = oSpatialRef.Bounds
+                        oExtentLayer = LayerInfo.Open(sExtentDataset)
+                        sExtentPath = oExtentLayer.FilePath
+                        oExtent = oExtentLayer.Bounds
                     Else
                         sInError = ResourceLoader.GetString(52305) & Win32Helper.GetErrorDetail()
                         Call Win32Helper.LogMessage(sInError, sProcName, False)
@@ -481,8 +481,8 @@ Namespace PelmeVik
                         Else
                             oExtent = New BoundingBox(envXmin, envXmax, envYmin, envYmax)
                             If sExtentDataset <> String.Empty Then
-                                oSpatialRef = LayerInfo.Open(sExtentDataset)
-                                sExtent = oSpatialRef.FilePath
+                                oExtentLayer = LayerInfo.Open(sExtentDataset)
+                                sExtentPath = oExtentLayer.FilePath
                             End If
                         End If
                     End If
@@ -522,7 +522,7 @@ Namespace PelmeVik
                     sInError = ResourceLoader.GetString(47202)
                     Call Win32Helper.LogMessage(sInError, sGroupName, True)
 
-                    Dim oRasterOut As RasterFile = RasterOperations.CreatePlaneRaster(sRasterOut, outCellSize, xCoor, yCoor, zValue, dSlope, dAzimuth, oExtent, sExtent)
+                    Dim oRasterOut As RasterFile = RasterOperations.CreatePlaneRaster(sRasterOut, outCellSize, xCoor, yCoor, zValue, dSlope, dAzimuth, oExtent, sExtentPath)
 
                     If oRasterOut IsNot Nothing Then
                         Call oRasterOut.Close()
@@ -625,15 +625,15 @@ Namespace PelmeVik
                 ' The reference extent must be in the input raster's spatial reference before it
                 ' is intersected with the raster bounds.
                 If bExtentsFromReference Then
-                    Dim oSpatialRef As LayerInfo = LayerInfo.Open(sExtentDataset)
-                    If oSpatialRef IsNot Nothing Then
-                        Dim sRefSpatRef As SpatialReference = oSpatialRef.SpatialReference
+                    Dim oExtentLayer As LayerInfo = LayerInfo.Open(sExtentDataset)
+                    If oExtentLayer IsNot Nothing Then
+                        Dim sRefSpatRef As SpatialReference = oExtentLayer.SpatialReference
                         Dim oTransform As CoordinateTransformation = Nothing
                         ' When the two references differ, oTransform as left by this call is the
                         ' only route for the reference bounds. If it is Nothing, the job ends with
                         ' 1.
                         Dim bIsSame As Boolean = CoordinateMatcher.IsSameSpatialReference(sRefSpatRef, oInRaster.SpatialReference, oTransform)
-                        Dim oEnv As BoundingBox = oSpatialRef.Bounds
+                        Dim oEnv As BoundingBox = oExtentLayer.Bounds
                         If bIsSame = False Then
                             If oTransform Is Nothing Then
                                 Dim sInError As String
@@ -673,10 +673,10 @@ Namespace PelmeVik
                 ' The clip rectangle is the overlap of the raster bounds and the requested extent.
                 ' For example, raster bounds 0..100 in x and an extent of 50..200 clip to 50..100.
                 Dim oRasterEnv As BoundingBox = oInRaster.GetBounds()
-                Dim oEnv24out As BoundingBox = oRasterEnv.Intersect(oExtent)
+                Dim oClipEnvelope As BoundingBox = oRasterEnv.Intersect(oExtent)
                 ' Nothing here means the extent does not overlap the raster, and the job ends with
                 ' 1 before anything is written.
-                If oEnv24out Is Nothing Then
+                If oClipEnvelope Is Nothing Then
                     Dim sInError As String
                     sInError = "Environmental limits are not established.  Unable to create extent polygon." & Win32Helper.GetErrorDetail()
                     Call Win32Helper.LogMessage(sInError, sProcName, False)
@@ -688,7 +688,7 @@ Namespace PelmeVik
                     sInError = ResourceLoader.GetString(47202)
                     Call Win32Helper.LogMessage(sInError, sGroupName, True)
 
-                    Dim oOutRaster As RasterFile = RasterOperations.ClipToEnvelope(oInRaster, sRasterOut, oEnv24out)
+                    Dim oOutRaster As RasterFile = RasterOperations.ClipToEnvelope(oInRaster, sRasterOut, oClipEnvelope)
                     ' On this path the input raster is closed right after the clip, whether or not
                     ' an output was produced.
                     oInRaster.Close()

@@ -120,15 +120,15 @@ Partial Public Class PrivoViaRun
                 ' A result of Nothing means the operation failed. sMsg is appended to the failure
                 ' message and stays empty unless a license branch filled it.
                 Dim ipTin As GridSettings = TinOperations.CreateTin(ipInputFeatureClass, sOutTinName, sZfield, sInterpolate, AppConstants._isLimited)
-                If ipTin Is Nothing = False Then
+                If ipTin IsNot Nothing Then
                     ' The parameter column holds sZfield and the cleaned sInterpolate, joined by
                     ' the resource separator.
                     Win32Helper.LogOperation(sTitle, sInFeatureName, sOutTinName, ResourceLoader.GetString(47213), sZfield & ResourceLoader.GetString(10584) & sInterpolate, "")
                     sMsg2 = ResourceLoader.GetString(47222)
                     Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
                     sMsg2 = ResourceLoader.GetString(47241)
-                    ' Each job ends with this message shown with an empty title, on both success
-                    ' and failure paths.
+                    ' Each job that reaches its run ends with this message shown with an empty title,
+                    ' on both success and failure paths.
                     Win32Helper.ShowMessage(sMsg2, "", False)
                     Return 0
                 Else
@@ -177,13 +177,13 @@ Partial Public Class PrivoViaRun
         Dim sMsgTitle As String = ResourceLoader.GetString(47388)
         Dim sMsg As String = String.Empty
         Dim bSkeletonsAllowed As Boolean
-        Dim swCreateTin As New Stopwatch
+        Dim swModifyTin As New Stopwatch
 
 
         Dim ipInputFeatureClassAdd As OgrLayerInfo = Nothing
         Try
-            swCreateTin.Reset()
-            swCreateTin.Start()
+            swModifyTin.Reset()
+            swModifyTin.Start()
 
             ' First check if TIN exists
             Dim inputTin1 As New GridSettings
@@ -252,7 +252,7 @@ Partial Public Class PrivoViaRun
                 sMsg2 = ResourceLoader.GetString(47202)
                 Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
                 Dim ipTin As GridSettings = TinOperations.ModifyTin(inputTin1, ipInputFeatureClassAdd, sOutTinName, sZfield, sInterpolate, AppConstants._isLimited)
-                If ipTin Is Nothing = False Then
+                If ipTin IsNot Nothing Then
                     ' Besides the field and interpolation, the log records AppConstants._isLimited
                     ' as text, so limited runs can be told apart afterwards.
                     Win32Helper.LogOperation(sTitle, sInTinName, sOutTinName, ResourceLoader.GetString(47213), sZfield & ResourceLoader.GetString(10584) & sInterpolate & ResourceLoader.GetString(10584) & AppConstants._isLimited, sInFeatureName)
@@ -284,9 +284,9 @@ Partial Public Class PrivoViaRun
             Return 1
         Finally
             If ipInputFeatureClassAdd IsNot Nothing Then ipInputFeatureClassAdd.DataSource.Dispose()
-            swCreateTin.Stop()
+            swModifyTin.Stop()
             GC.Collect()
-            Debug.Print(ResourceLoader.GetString(47347) & swCreateTin.ElapsedMilliseconds)
+            Debug.Print(ResourceLoader.GetString(47347) & swModifyTin.ElapsedMilliseconds)
         End Try
     End Function
 #End Region
@@ -302,13 +302,13 @@ Partial Public Class PrivoViaRun
         Dim sMsgTitle As String = ResourceLoader.GetString(47578)
         Dim sMsg As String = String.Empty
         Dim bSkeletonsAllowed As Boolean
-        Dim swCreateTin As New Stopwatch
+        Dim swClipTin As New Stopwatch
 
 
         Dim pClipPolygon As OgrLayerInfo = Nothing
         Try
-            swCreateTin.Reset()
-            swCreateTin.Start()
+            swClipTin.Reset()
+            swClipTin.Start()
 
             'check if input Tin even exists
             Dim inputTin As New GridSettings
@@ -379,7 +379,7 @@ Partial Public Class PrivoViaRun
                 sMsg2 = ResourceLoader.GetString(47202)
                 Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
                 Dim ipTin As GridSettings = TinOperations.ClipWithPolygons(inputTin, sOutTinName, pClipPolygon)
-                If ipTin Is Nothing = False Then
+                If ipTin IsNot Nothing Then
                     Win32Helper.LogOperation(sTitle, sInTinName, sOutTinName, ResourceLoader.GetString(47213), "", clipLayerName)
                     sMsg2 = ResourceLoader.GetString(47222)
                     Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
@@ -411,9 +411,9 @@ Partial Public Class PrivoViaRun
             Return 1000098
         Finally
             If pClipPolygon IsNot Nothing Then pClipPolygon.DataSource.Dispose()
-            swCreateTin.Stop()
+            swClipTin.Stop()
             GC.Collect()
-            Debug.Print(ResourceLoader.GetString(47792) & swCreateTin.ElapsedMilliseconds)
+            Debug.Print(ResourceLoader.GetString(47792) & swClipTin.ElapsedMilliseconds)
         End Try
     End Function
 
@@ -430,13 +430,13 @@ Partial Public Class PrivoViaRun
         Dim sMsgTitle As String = ResourceLoader.GetString(47882)
         Dim sMsg As String = String.Empty
         Dim bSkeletonsAllowed As Boolean
-        Dim swCreateTin As New Stopwatch
+        Dim swEraseTin As New Stopwatch
 
 
         Dim pEraserPolygon As OgrLayerInfo = Nothing
         Try
-            swCreateTin.Reset()
-            swCreateTin.Start()
+            swEraseTin.Reset()
+            swEraseTin.Start()
 
 
             'check if input Tin even exists
@@ -510,7 +510,7 @@ Partial Public Class PrivoViaRun
                 Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
 
                 Dim ipTin As GridSettings = TinOperations.EraseWithPolygons(inputTin, sOutTinName, pEraserPolygon)
-                If ipTin Is Nothing = False Then
+                If ipTin IsNot Nothing Then
                     Win32Helper.LogOperation(sTitle, sInTinName, sOutTinName, ResourceLoader.GetString(47213), "", eraseLayerName)
                     sMsg2 = ResourceLoader.GetString(47222)
                     Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
@@ -540,9 +540,9 @@ Partial Public Class PrivoViaRun
             Return 1000098
         Finally
             If pEraserPolygon IsNot Nothing Then pEraserPolygon.DataSource.Dispose()
-            swCreateTin.Stop()
+            swEraseTin.Stop()
             GC.Collect()
-            Debug.Print(ResourceLoader.GetString(47929) & swCreateTin.ElapsedMilliseconds)
+            Debug.Print(ResourceLoader.GetString(47929) & swEraseTin.ElapsedMilliseconds)
         End Try
     End Function
 
@@ -597,10 +597,10 @@ Partial Public Class PrivoViaRun
             '**********************************
             ' Check if reference layer has coordinate system or not
             '**********************************
-            Dim pSpatialRefenceFromLayer = pRefLayer.SpatialReference
+            Dim pRefSpatialReference = pRefLayer.SpatialReference
             ' A reference layer without a spatial reference gives Project no target, so the job
             ' stops here.
-            If pSpatialRefenceFromLayer Is Nothing Then
+            If pRefSpatialReference Is Nothing Then
                 Dim sMsg2 As String
                 sMsg2 = ResourceLoader.GetString(48119) & Win32Helper.GetLineBreak()
                 Win32Helper.ShowMessage(sMsg2, sTitle, False)
@@ -633,9 +633,9 @@ Partial Public Class PrivoViaRun
                 Dim sMsg2 As String
                 sMsg2 = ResourceLoader.GetString(47202)
                 Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
-                Dim pTinOut As GridSettings = TinOperations.Project(pInTin, sTinOut, pSpatialRefenceFromLayer)
-                If pTinOut Is Nothing = False Then 'see of the operation worked fine
-                    'report on the message board
+                Dim pTinOut As GridSettings = TinOperations.Project(pInTin, sTinOut, pRefSpatialReference)
+                If pTinOut IsNot Nothing Then 'see if the operation worked fine
+                    'write the operation log
                     Win32Helper.LogOperation(sTitle, sInTINName, sTinOut, ResourceLoader.GetString(47213), "", sRefLayerName)
                     sMsg2 = ResourceLoader.GetString(47222)
                     Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
@@ -689,12 +689,12 @@ Partial Public Class PrivoViaRun
         Dim sMsg As String = String.Empty
         Dim bSkeletonsAllowed As Boolean
 
-        Dim swCreateTin As New Stopwatch
+        Dim swTinDifference As New Stopwatch
 
 
         Try
-            swCreateTin.Reset()
-            swCreateTin.Start()
+            swTinDifference.Reset()
+            swTinDifference.Start()
             Dim inputTin1 As New GridSettings
             'check if input TIN even exists
             Dim bcheck = inputTin1.Load(sInTinName)
@@ -762,8 +762,8 @@ Partial Public Class PrivoViaRun
                 sMsg2 = ResourceLoader.GetString(47202)
                 Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
                 Dim ipOutputTin As GridSettings = TinOperations.Difference(inputTin1, differenceTin1, sOutTinName)
-                If ipOutputTin Is Nothing = False Then 'see of the operation worked fine
-                    'report on the message board
+                If ipOutputTin IsNot Nothing Then 'see if the operation worked fine
+                    'write the operation log
                     Win32Helper.LogOperation(sTitle, sInTinName, sOutTinName, ResourceLoader.GetString(47213), "", sDiffTinName)
                     sMsg2 = ResourceLoader.GetString(47222)
                     Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
@@ -792,9 +792,9 @@ Partial Public Class PrivoViaRun
             Win32Helper.ShowMessage(sMsg2, sMsgTitle, False)
             Return 1000098
         Finally
-            swCreateTin.Stop()
+            swTinDifference.Stop()
             GC.Collect()
-            Debug.Print(ResourceLoader.GetString(48575) & swCreateTin.ElapsedMilliseconds)
+            Debug.Print(ResourceLoader.GetString(48575) & swTinDifference.ElapsedMilliseconds)
         End Try
     End Function
 
@@ -873,8 +873,8 @@ Partial Public Class PrivoViaRun
                 ' A result of Nothing means no output layer was produced. The failure message then
                 ' carries sMsg, which is empty when licensing allowed the job.
                 Dim pFeatureClass As OgrLayerInfo = TinOperations.ExtractNodes(pInTin, sOutFeatureName, bZ)
-                If pFeatureClass Is Nothing = False Then 'see of the operation worked fine
-                    'report on the message board
+                If pFeatureClass IsNot Nothing Then 'see if the operation worked fine
+                    'write the operation log
                     pFeatureClass.Layer.Dispose()
                     pFeatureClass.DataSource.Dispose()
                     ' bZ is logged in the parameter column so the log shows whether heights were
