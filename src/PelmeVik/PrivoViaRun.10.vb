@@ -57,8 +57,8 @@ Partial Public Class PrivoViaRun
             RasterDS1 = New RasterFile(sCostRasterName)
             ' Only the first band of the cost raster is checked. A zero or negative value stops
             ' the tool before the output or the licence is looked at.
-            Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
-            If interval <= 0 Then
+            Dim dMinCost As Double = RasterDS1.Bands(0).ComputedMinimum
+            If dMinCost <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
                 Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
@@ -118,15 +118,15 @@ Partial Public Class PrivoViaRun
                     Call Win32Helper.ShowMessage(sLogMsg, sBoilerplate, True)
                     'Run cost distance operation on area of interest and cost raster layers
                     Dim RasterDS2 As RasterFile = FlowTables.CostDistance(VectorDS1, sOutRasterName, RasterDS1, dCutoff)
-                    ' Success is decided only by the operation returning a raster. The values
-                    ' later stored from Materialize and Close are not tested.
+                    ' Success is decided only by the operation returning a raster. The results
+                    ' of Materialize and Close are not tested.
                     If (Not RasterDS2 Is Nothing) Then
                         ' A limited run passes the output through Materialize before it is finished with
                         ' Close.
                         If AppConstants._isLimited Then
                             Materializer.Materialize(RasterDS2)
                         End If
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
                         ' The cutoff is logged after substitution, so a call with dCutoff = 0
                         ' records Single.MaxValue as a Double, "3.40282346638529E+38".
                         Call Win32Helper.LogOperation(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), dCutoff.ToString, sCostRasterName)
@@ -221,8 +221,8 @@ Partial Public Class PrivoViaRun
 
             'Verify cost raster parameters
             RasterDS1 = New RasterFile(sCostRasterName)
-            Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
-            If interval <= 0 Then
+            Dim dMinCost As Double = RasterDS1.Bands(0).ComputedMinimum
+            If dMinCost <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
                 Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
@@ -274,7 +274,7 @@ Partial Public Class PrivoViaRun
                         ' A limited run passes the output through Materialize before Close, as in
                         ' CostDistanceRaster.
                         If AppConstants._isLimited Then Materializer.Materialize(RasterDS2)
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
                         ' The value field and the cutoff are logged as one joined parameter,
                         ' separated by resource 10584.
                         Call Win32Helper.LogOperation(sRoutine, sInFeatureName, sOutRasterName, ResourceLoader.hu(47213), sValueField & ResourceLoader.hu(10584) & dCutoff.ToString, sCostRasterName)
@@ -382,8 +382,8 @@ Partial Public Class PrivoViaRun
 
             'Verify cost raster parameters and output datasource doesn't exist
             RasterDS1 = New RasterFile(sCostRasterName)
-            Dim interval As Double = CDbl(RasterDS1.Bands(0).ComputedMinimum)
-            If interval <= 0 Then
+            Dim dMinCost As Double = RasterDS1.Bands(0).ComputedMinimum
+            If dMinCost <= 0 Then
                 Dim sMsg As String = ResourceLoader.hu(58338)
                 Call Win32Helper.ShowMessage(sMsg, ResourceLoader.hu(59051), False)
                 Return 1
@@ -551,18 +551,18 @@ Partial Public Class PrivoViaRun
 
                     'Run Logical "No Flow" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = GridConstants.NoFlowAreas(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.Close()
+                    RasterDS1.Close()
 
                     ' Success is decided only by the operation returning a raster. The results of
-                    ' Close and Materialize overwrite one another and are not tested.
+                    ' Close and Materialize are not tested.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
                             ' A limited run passes the output through Materialize before Close, as in the
                             ' cost tools.
-                            bPrereqError = Materializer.Materialize(RasterDS2)
+                            Materializer.Materialize(RasterDS2)
                         End If
 
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
 
                         Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -669,16 +669,16 @@ Partial Public Class PrivoViaRun
 
                     'Run "Fill Depressions" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = GridConstants.FillDepressions(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.Close()
+                    RasterDS1.Close()
 
-                    ' Success is decided only by FillDepressions returning a raster, not by the values stored
-                    ' from Close or Materialize.
+                    ' Success is decided only by FillDepressions returning a raster, not by the results
+                    ' of Close or Materialize.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
-                            bPrereqError = Materializer.Materialize(RasterDS2)
+                            Materializer.Materialize(RasterDS2)
                         End If
 
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
 
                         Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -786,13 +786,13 @@ Partial Public Class PrivoViaRun
 
                     'Run "flow direction" operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = D8Tables.FlowDirectionD8(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.Close()
+                    RasterDS1.Close()
 
                     If (Not RasterDS2 Is Nothing) Then
                         ' A limited run passes the output through Materialize before Close.
-                        If AppConstants._isLimited Then bPrereqError = Materializer.Materialize(RasterDS2)
+                        If AppConstants._isLimited Then Materializer.Materialize(RasterDS2)
 
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
 
                         Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -900,15 +900,15 @@ Partial Public Class PrivoViaRun
 
                     'Run "flow accumulation" operation on Flow Direction Raster
                     Dim RasterDS2 As RasterFile = D8Tables.FlowAccumulationD8(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.Close()
+                    RasterDS1.Close()
 
                     ' Success is decided only by FlowAccumulationD8 returning a raster.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
-                            bPrereqError = Materializer.Materialize(RasterDS2)
+                            Materializer.Materialize(RasterDS2)
                         End If
 
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
 
                         Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)
@@ -1016,14 +1016,14 @@ Partial Public Class PrivoViaRun
 
                     'Run operation on Elevation Raster
                     Dim RasterDS2 As RasterFile = AngleTables.FlowDirectionDinf(RasterDS1, sRasterOut)
-                    bPrereqError = RasterDS1.Close()
+                    RasterDS1.Close()
 
-                    ' Success is decided only by FlowDirectionDinf returning a raster. The values stored from Materialize
+                    ' Success is decided only by FlowDirectionDinf returning a raster. The results of Materialize
                     ' and Close are not tested.
                     If (Not RasterDS2 Is Nothing) Then
-                        If AppConstants._isLimited Then bPrereqError = Materializer.Materialize(RasterDS2)
+                        If AppConstants._isLimited Then Materializer.Materialize(RasterDS2)
 
-                        bPrereqError = RasterDS2.Close()
+                        RasterDS2.Close()
 
                         Call Win32Helper.LogOperation(sRoutine, sRasterIn, sRasterOut, ResourceLoader.hu(47213), "", "")
                         sLogMsg = ResourceLoader.hu(47222)

@@ -17,7 +17,7 @@ Partial Public Class PrivoViaRun
     Public Function FlowAccumulationDinf(ByVal sRasterIn As String, ByVal sRasterOut As String,
                                 Optional ByVal dThreshhold As Integer = 0, Optional ByVal sRasterD8 As String = "") As Integer
         Dim sFunc As String = "FlowAccumulationDinf"
-        Dim sSubKey As String = "Flow Accumulation Dinf"
+        Dim sTitle As String = "Flow Accumulation Dinf"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -50,9 +50,9 @@ Partial Public Class PrivoViaRun
                 Dim sr1 As SpatialReference = inRaster.SpatialReference
                 Dim sr2 As SpatialReference = d8Raster.SpatialReference
                 Dim tx As CoordinateTransformation = Nothing
-                Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
+                Dim bSameReference As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
                 ' A False result from IsSameReference rejects the pair before any output is created.
-                If Not bTneq Then
+                If Not bSameReference Then
                     Dim sRoutine As String
                     sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
                     Win32Helper.ShowMessage(sRoutine, sFunc, False)
@@ -106,7 +106,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outRaster As RasterFile
                 If (d8Raster Is Nothing) Then
                     outRaster = AngleTables.FlowAccumulationDinf(inRaster, sRasterOut)
@@ -116,17 +116,17 @@ Partial Public Class PrivoViaRun
 
                 ' The input is passed to Close before the result is checked, so this happens whether
                 ' or not an output was produced.
-                Dim bOpt As Boolean = inRaster.Close()
+                inRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     ' In limited mode the output goes through Materializer.Materialize before
                     ' outRaster.Close, so that step sees the raster still open.
                     If (AppConstants._isLimited) Then
                         Materializer.Materialize(outRaster)
                     End If
-                    Dim bdel As Boolean = outRaster.Close()
+                    outRaster.Close()
                     Win32Helper.LogOperation(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), dThreshhold.ToString, sRasterD8)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
@@ -134,7 +134,7 @@ Partial Public Class PrivoViaRun
                     ' sErrMsg can still be empty here, because the licence checks passed; the
                     ' logged message is then message 47332 alone.
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -142,7 +142,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -150,7 +150,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             ' The distinct code 1000098 lets callers tell a caught exception apart from an
             ' ordinary failed check, which returns 1.
             Return 1000098
@@ -173,7 +173,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function ExtractOutlets(ByVal sRasterIn As String, ByVal sOutFeatureName As String) As Integer
         Dim sFunc As String = "ExtractOutlets"
-        Dim sSubKey As String = "Extract Outlets"
+        Dim sTitle As String = "Extract Outlets"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -229,7 +229,7 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outFS As OgrLayerInfo
                 outFS = FlowLookup.ExtractOutlets(inRaster, sOutFeatureName)
 
@@ -242,13 +242,13 @@ Partial Public Class PrivoViaRun
                     outFS.DataSource.Dispose()
                     Win32Helper.LogOperation(sFunc, sRasterIn, sOutFeatureName, ResourceLoader.hu(47213), String.Empty, String.Empty)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -256,7 +256,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -264,7 +264,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             Return 1000098
         Finally
             If inRaster IsNot Nothing Then inRaster.Close()
@@ -280,7 +280,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function CreateStreamRaster(ByVal sRasterIn As String, ByVal sRasterOut As String, ByVal iThreshhold As Integer) As Integer
         Dim sFunc As String = "CreateStreamRaster"
-        Dim sSubKey As String = "Create Stream Raster"
+        Dim sTitle As String = "Create Stream Raster"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -332,10 +332,10 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.CreateStreamRaster(inRaster, sRasterOut, iThreshhold)
-                Dim bOpt As Boolean = inRaster.Close()
+                inRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
                         Materializer.Materialize(outRaster)
@@ -343,13 +343,13 @@ Partial Public Class PrivoViaRun
                     outRaster.Close()
                     Win32Helper.LogOperation(sFunc, sRasterIn, sRasterOut, ResourceLoader.hu(47213), iThreshhold.ToString, String.Empty)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -357,7 +357,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -365,7 +365,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             Return 1000098
         Finally
             If inRaster IsNot Nothing Then inRaster.Close()
@@ -382,7 +382,7 @@ Partial Public Class PrivoViaRun
     Public Function StrahlerStreamOrder(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
                                         ByVal sRasterOut As String) As Integer
         Dim sFunc As String = "StrahlerStreamOrder"
-        Dim sSubKey As String = "Strahler Stream Order"
+        Dim sTitle As String = "Strahler Stream Order"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -412,8 +412,8 @@ Partial Public Class PrivoViaRun
             Dim sr1 As SpatialReference = inStreamRaster.SpatialReference
             Dim sr2 As SpatialReference = inDirRaster.SpatialReference
             Dim tx As CoordinateTransformation = Nothing
-            Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
-            If Not bTneq Then
+            Dim bSameReference As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
+            If Not bSameReference Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
                 Win32Helper.ShowMessage(sRoutine, sFunc, False)
@@ -466,29 +466,29 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.StrahlerStreamOrder(inStreamRaster, inDirRaster, sRasterOut)
                 ' Both inputs are passed to Close before the result is checked, so this happens on
                 ' both success and failure.
-                Dim bOpt As Boolean = inStreamRaster.Close()
-                bOpt = inDirRaster.Close()
+                inStreamRaster.Close()
+                inDirRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
                         Materializer.Materialize(outRaster)
                     End If
-                    Dim bdel As Boolean = outRaster.Close()
+                    outRaster.Close()
                     ' The direction raster path goes in the last argument, and the parameter
                     ' argument is empty because this tool takes no threshold.
                     Win32Helper.LogOperation(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -496,7 +496,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -504,7 +504,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             Return 1000098
         Finally
             If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
@@ -521,7 +521,7 @@ Partial Public Class PrivoViaRun
     Public Function StreamLink(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
                                     ByVal sRasterOut As String) As Integer
         Dim sFunc As String = "StreamLink"
-        Dim sSubKey As String = "Stream Link"
+        Dim sTitle As String = "Stream Link"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -549,8 +549,8 @@ Partial Public Class PrivoViaRun
             Dim sr1 As SpatialReference = inStreamRaster.SpatialReference
             Dim sr2 As SpatialReference = inDirRaster.SpatialReference
             Dim tx As CoordinateTransformation = Nothing
-            Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
-            If Not bTneq Then
+            Dim bSameReference As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
+            If Not bSameReference Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
                 Win32Helper.ShowMessage(sRoutine, sFunc, False)
@@ -601,27 +601,27 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outRaster As RasterFile
                 ' The inputs stay open until this call returns, and only then are they passed to
                 ' Close.
                 outRaster = FlowLookup.StreamLink(inStreamRaster, inDirRaster, sRasterOut)
-                Dim bOpt As Boolean = inStreamRaster.Close()
-                bOpt = inDirRaster.Close()
+                inStreamRaster.Close()
+                inDirRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     If (AppConstants._isLimited) Then
-                        Dim bMmExc As Boolean = Materializer.Materialize(outRaster)
+                        Materializer.Materialize(outRaster)
                     End If
-                    Dim bdel As Boolean = outRaster.Close()
+                    outRaster.Close()
                     Win32Helper.LogOperation(sFunc, streamRasterIn, sRasterOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -629,7 +629,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -637,7 +637,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             Return 1000098
         Finally
             If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
@@ -655,7 +655,7 @@ Partial Public Class PrivoViaRun
     Public Function StreamRasterToFeatures(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
                                            ByVal sStreamOut As String, Optional ByVal sNodeOut As String = "") As Integer
         Dim sFunc As String = "StreamRasterToFeatures"
-        Dim sSubKey As String = "Stream Raster to Feature"
+        Dim sTitle As String = "Stream Raster to Feature"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -683,8 +683,8 @@ Partial Public Class PrivoViaRun
             Dim sr1 As SpatialReference = inStreamRaster.SpatialReference
             Dim sr2 As SpatialReference = inDirRaster.SpatialReference
             Dim tx As CoordinateTransformation = Nothing
-            Dim bTneq As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
-            If Not bTneq Then
+            Dim bSameReference As Boolean = CoordinateMatcher.IsSameReference(sr1, sr2, tx)
+            If Not bSameReference Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(59770) + Win32Helper.GetLineBreak()
                 Win32Helper.ShowMessage(sRoutine, sFunc, False)
@@ -734,25 +734,25 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outFS As OgrLayerInfo
                 ' Both input rasters are passed to Close after this call, whether or not it returned
                 ' a result.
                 outFS = FlowLookup.StreamRasterToFeatures(inStreamRaster, inDirRaster, sStreamOut, sNodeOut)
-                Dim bOpt As Boolean = inStreamRaster.Close()
-                bOpt = inDirRaster.Close()
+                inStreamRaster.Close()
+                inDirRaster.Close()
                 If (Not (outFS Is Nothing)) Then
                     outFS.Layer.Dispose()
                     outFS.DataSource.Dispose()
                     Win32Helper.LogOperation(sFunc, streamRasterIn, sStreamOut, ResourceLoader.hu(47213), String.Empty, dirRasterIn)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -760,7 +760,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -768,7 +768,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             Return 1000098
         Finally
             If inStreamRaster IsNot Nothing Then inStreamRaster.Close()
@@ -785,7 +785,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     Public Function SnapPourPoints(ByVal sInFeatureName As String, ByVal sOutFeatureName As String, ByVal sInRasterName As String, ByVal sOption As String, ByVal dDistance As Double) As Integer
         Dim sFunc As String = "SnapPourPoints"
-        Dim sSubKey As String = "Snap Pour Points"
+        Dim sTitle As String = "Snap Pour Points"
         Dim sErrMsg As String = String.Empty
         Dim bMemExceed As Boolean
         Dim oStopWatch As New Stopwatch
@@ -849,10 +849,10 @@ Partial Public Class PrivoViaRun
             If (bMemExceed) Then
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47202)
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outFS As OgrLayerInfo
-                ' Unlike the raster tools, no input is passed to Close here. Only the output layer
-                ' and data source are disposed, on success.
+                ' Unlike the raster tools, no input is closed here; Finally releases them. The
+                ' output layer and data source are disposed on success.
                 outFS = FlowLookup.SnapPourPoints(infs, sOutFeatureName, sprRaster, sOption, dDistance)
                 If (Not (outFS Is Nothing)) Then
                     outFS.Layer.Dispose()
@@ -862,13 +862,13 @@ Partial Public Class PrivoViaRun
                     Win32Helper.LogOperation(sFunc, sInFeatureName, sOutFeatureName, ResourceLoader.hu(47213),
                              sOption + "," + dDistance.ToString, sInRasterName)
                     sRoutine = ResourceLoader.hu(47222)
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 0
                 Else
                     sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                    Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                    Win32Helper.ShowMessage(sRoutine, sTitle, True)
                     sRoutine = ResourceLoader.hu(47241)
                     Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                     Return 1
@@ -876,7 +876,7 @@ Partial Public Class PrivoViaRun
             Else
                 Dim sRoutine As String
                 sRoutine = ResourceLoader.hu(47332) + sErrMsg
-                Win32Helper.ShowMessage(sRoutine, sSubKey, True)
+                Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 sRoutine = ResourceLoader.hu(47241)
                 Win32Helper.ShowMessage(sRoutine, String.Empty, False)
                 Return 1
@@ -884,7 +884,7 @@ Partial Public Class PrivoViaRun
         Catch ex As Exception
             Dim sRoutine As String
             sRoutine = ResourceLoader.hu(13527) + ex.Message + Win32Helper.GetLineBreak()
-            Win32Helper.ShowMessage(sRoutine, sSubKey, False)
+            Win32Helper.ShowMessage(sRoutine, sTitle, False)
             Return 1000098
         Finally
             If infs IsNot Nothing Then infs.DataSource.Dispose()

@@ -15,7 +15,7 @@ Partial Public Class PrivoViaRun
         Dim bHasCustomOutput As Boolean
         Dim watch As New Stopwatch
         Dim objRasterIn As RasterFile = Nothing
-        Dim objEnclosingFeature As OgrLayerInfo = Nothing
+        Dim objOutletLayer As OgrLayerInfo = Nothing
         Try
             watch.Reset()
             watch.Start()
@@ -24,16 +24,16 @@ Partial Public Class PrivoViaRun
             ' The outlet layer is optional. When it is given, it must open and hold at least one
             ' feature.
             If sOutletFeature <> String.Empty Then
-                objEnclosingFeature = OgrLayerInfo.Open(sOutletFeature, sOutletFieldName, False)
-                If objEnclosingFeature Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(60977) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
+                objOutletLayer = OgrLayerInfo.Open(sOutletFeature, sOutletFieldName, False)
+                If objOutletLayer Is Nothing Then Win32Helper.ShowMessage(ResourceLoader.GetString(60977) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
                 ' Passing 1 forces OGR to count features even when the driver cannot report the
                 ' count cheaply. An empty outlet layer is then rejected here, not inside
                 ' CreateWatershed.
-                Dim lThisObjectFeatureCount As Long = objEnclosingFeature.Layer.GetFeatureCount(1)
-                If lThisObjectFeatureCount = 0 Then Win32Helper.ShowMessage(ResourceLoader.GetString(61048) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
+                Dim lOutletCount As Long = objOutletLayer.Layer.GetFeatureCount(1)
+                If lOutletCount = 0 Then Win32Helper.ShowMessage(ResourceLoader.GetString(61048) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             End If
-            ' An existing output aborts the run before any licence work. None of these methods
-            ' overwrites an existing output.
+            ' An existing output aborts the run before any licence work, so it is never
+            ' overwritten.
             If RasterFile.Exists(sRasterOut) Then Win32Helper.ShowMessage(ResourceLoader.GetString(47091) + Win32Helper.GetLastErrorMessage(), sModule, False) : Return 1
             LicenseManager.Initialize()
             ' The three entries of LookupTables._secondaryIndexes must sum to 10, with entry 5
@@ -71,7 +71,7 @@ Partial Public Class PrivoViaRun
                 Win32Helper.ShowMessage(sMessage2, sModuleInterface, True)
                 ' The input is closed as soon as CreateWatershed returns, whether or not a raster
                 ' came back.
-                Dim objRasterBasins As RasterFile = FlowLookup.CreateWatershed(objRasterIn, sRasterOut, objEnclosingFeature)
+                Dim objRasterBasins As RasterFile = FlowLookup.CreateWatershed(objRasterIn, sRasterOut, objOutletLayer)
                 objRasterIn.Close()
                 If objRasterBasins IsNot Nothing Then
                     ' Materialize runs on the open result, so it has to stay before Close.
@@ -105,7 +105,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
         Finally
             If objRasterIn IsNot Nothing Then objRasterIn.Close()
-            If objEnclosingFeature IsNot Nothing Then objEnclosingFeature.DataSource.Dispose()
+            If objOutletLayer IsNot Nothing Then objOutletLayer.DataSource.Dispose()
             watch.Stop()
             ' Finally also runs after the early Return 1 checks, so the timing line is printed and
             ' a full collection is forced even when nothing was processed.
@@ -156,7 +156,8 @@ Partial Public Class PrivoViaRun
             End If
 
             ' Unlike Watershed, this method shows no progress messages, writes no log entry and
-            ' does not materialize the result in limited mode. Only exceptions reach the user.
+            ' does not materialize the result in limited mode. Only the input checks and exceptions
+            ' reach the user.
             If bHasCustomOutput Then
                 Dim objRaster As RasterFile = FlowLookup.TraceFlow(objRasterIn, sRasterOut, xCoor, yCoor)
                 objRasterIn.Close()

@@ -85,21 +85,21 @@ Partial Public Class PrivoViaRun
 
             If bSafeToRun = True Then
                 Win32Helper.DispMsg("Writing features to new dataset:", sFuncArgs, True)
-                Dim layerApp As OgrLayerInfo = RasterOperations.ZonalStatistics(layerInInfo, sLayerOut, importRaster, sPrefix)
+                Dim layerOut As OgrLayerInfo = RasterOperations.ZonalStatistics(layerInInfo, sLayerOut, importRaster, sPrefix)
 
                 ' The raster is released before the result is checked, so it is closed on both the
                 ' success and the failure path.
                 importRaster.Close()
 
-                If layerApp Is Nothing Then
+                If layerOut Is Nothing Then
                     Win32Helper.DispMsg("Dataset not written." & vbCrLf & sErrInfo, sFuncArgs, True)
                     Win32Helper.DispMsg("", "", False)
                     Return 1
                 Else
                     ' The layer belongs to its data source, so it is released first; disposing the
                     ' data source closes the output dataset under OGR.
-                    layerApp.Layer.Dispose()
-                    layerApp.DataSource.Dispose()
+                    layerOut.Layer.Dispose()
+                    layerOut.DataSource.Dispose()
                     ' Logged only after the output has been closed, so a failed write leaves no
                     ' log entry. The skipped argument takes its default.
                     Win32Helper.WriteToPrivoViaLogFile(sFuncName, sLayerIn, sLayerOut, , sPrefix, sRasterIn)
@@ -199,20 +199,20 @@ Partial Public Class PrivoViaRun
 
             If bSafeToRun = True Then
                 Win32Helper.DispMsg("Writing features to new dataset:", sFuncArgs, True)
-                Dim layerApp As OgrLayerInfo = RasterOperations.ZonalMinMaxPoints(layerInInfo, sLayerOut, importRaster, sOption)
+                Dim layerOut As OgrLayerInfo = RasterOperations.ZonalMinMaxPoints(layerInInfo, sLayerOut, importRaster, sOption)
 
                 ' Released before the result is checked, as in ZonalStatistics, so both outcomes
                 ' close the raster.
                 importRaster.Close()
 
-                If layerApp Is Nothing Then
+                If layerOut Is Nothing Then
                     Win32Helper.DispMsg("Dataset not written." & vbCrLf & sErrInfo, sFuncArgs, True)
                     Win32Helper.DispMsg("", "", False)
                     Return 1
 
                 Else
-                    layerApp.Layer.Dispose()
-                    layerApp.DataSource.Dispose()
+                    layerOut.Layer.Dispose()
+                    layerOut.DataSource.Dispose()
                     Win32Helper.WriteToPrivoViaLogFile(sFuncName, sLayerIn, sLayerOut, , sOption, sRasterIn)
                     Win32Helper.DispMsg("Done writing locations to new dataset.", sFuncArgs, True)
                     Win32Helper.DispMsg("", "", False)
@@ -338,7 +338,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     '==================================================================================
-    'Encompassing routine because you can add or subtract using same function just by handling
+    'Encompassing routine because you can scale up or down using same function just by handling
     '  multiplication value (positive or negative)
     Public Function MultiplyFeatureZs(ByVal sInFeatureName As String,
                                       ByVal sOutFeatureName As String,
@@ -447,9 +447,6 @@ Partial Public Class PrivoViaRun
         Dim sFuncName As String = "ZChangeSplit"
         Dim sFuncArgs As String = sInDatasetName & "|" & sOutFeatureName & "|" & iLinearPrecision.ToString & "|" & iAngularPrecision.ToString & "|" & dNodata.ToString & "|" & bPercent.ToString & "|" & sOutRidgePoints
 
-        Dim sExpectedRunMode As String = ""               'The runmode required to call this Cmd.  Will be displayed if user gets erroneous command message
-        Dim bLayerChecked As Boolean = False
-        Dim bNoDataExists As Boolean = False
         Dim sErrInfo As String = String.Empty             'Additional error information, if needed.
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch
@@ -551,13 +548,10 @@ Partial Public Class PrivoViaRun
                                     Optional ByVal iAngularPrecision As Integer = 2,
                                     Optional ByVal dNodata As Double = -1000000000) As Integer
 
-        'This version will split features AND output values from breaks
+        'This version outputs values from breaks without splitting features
         Dim sFuncName As String = "PolylineZCharacteristics"
         Dim sFuncArgs As String = sInDatasetName & "|" & sOutFeatureName & "|" & iLinearPrecision.ToString & "|" & iAngularPrecision.ToString & "|" & dNodata.ToString
 
-        Dim sExpectedRunMode As String = ""               'The runmode required to call this Cmd.  Will be displayed if user gets erroneous command message
-        Dim bLayerChecked As Boolean = False
-        Dim bNoDataExists As Boolean = False
         Dim sErrInfo As String = String.Empty             'Additional error information, if needed.
         Dim bSafeToRun As Boolean                         'Whether it is okay to run this ETS Command, depending on licensing and user input
         Dim sw As New Stopwatch

@@ -47,15 +47,15 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim pRefFeat As OSGeo.OSR.SpatialReference = Nothing
-            Dim pSet As GeoData.LayerInfo
+            Dim srRef As OSGeo.OSR.SpatialReference = Nothing
+            Dim pRefLayer As GeoData.LayerInfo
 
             ' An unopenable reference dataset and one without a spatial reference both return 1,
             ' because the projection then has no target.
-            pSet = GeoData.LayerInfo.Open(sReferenceDatasetName)
-            If Not pSet Is Nothing Then
-                pRefFeat = pSet.SpatialReference
-                If pRefFeat Is Nothing Then
+            pRefLayer = GeoData.LayerInfo.Open(sReferenceDatasetName)
+            If Not pRefLayer Is Nothing Then
+                srRef = pRefLayer.SpatialReference
+                If srRef Is Nothing Then
                     Call GeoData.Win32Helper.ShowMessage("Cannot find shape reference: " & GeoData.Win32Helper.GetErrorText(),
                                    sCaption, False)
                     Return 1
@@ -109,7 +109,7 @@ Partial Public Class PrivoViaRun
 
                 pOutds = GeoData.DensityRasterBuilder.ProjectLayer(pInf,
                                   sOutFeatureName,
-                                  pRefFeat)
+                                  srRef)
                 If (Not pOutds Is Nothing) Then
                     ' The layer is disposed before the data source that owns it, so the output is
                     ' closed before success is logged.
@@ -182,8 +182,7 @@ Partial Public Class PrivoViaRun
     ''' </summary>
     public function WriteLogEntry(sMessage As String, sFunction As String) as Integer
         try
-            Dim bOk As Boolean
-            bOk = GeoData.Win32Helper.ShowMessage(sMessage, sFunction, False)
+            GeoData.Win32Helper.ShowMessage(sMessage, sFunction, False)
 
             return 0
         Catch ex As Exception
@@ -198,7 +197,7 @@ Partial Public Class PrivoViaRun
     public function SetTempFolder(sPath As String) as integer
         Try
 
-            Dim bool As Boolean
+            Dim bStored As Boolean
             if My.Computer.FileSystem.DirectoryExists(sPath) then
                 Dim dirInf As IO.DirectoryInfo
                 dirInf = My.Computer.FileSystem.GetDirectoryInfo(sPath)
@@ -206,16 +205,16 @@ Partial Public Class PrivoViaRun
                 ' setting.
                 If (dirInf.Attributes AND IO.FileAttributes.ReadOnly ) > 0 Then
                     msgbox ("The selected folder is read only")
-                    bool = GeoData.UserPrompt.SelectFolder()
+                    bStored = GeoData.UserPrompt.SelectFolder()
                 Else
-                    bool = GeoData.Win32Helper.SetSetting("TempDirectory", sPath)
+                    bStored = GeoData.Win32Helper.SetSetting("TempDirectory", sPath)
                 End If
             Else
                 msgbox ("The selected folder does not exist")
-                bool = GeoData.UserPrompt.SelectFolder()
+                bStored = GeoData.UserPrompt.SelectFolder()
             End If
 
-            If bool then
+            If bStored then
                 Return 0
             end If
 

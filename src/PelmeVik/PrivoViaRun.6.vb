@@ -661,7 +661,7 @@ Partial Public Class PrivoViaRun
                     End If
                     retval = ioBandDest.CloseDataset()
 
-                    Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), sType.ToString, "")
+                    Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), sType, "")
                     sReport = ResourceLoader.GetString(47222)
                     retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
@@ -759,7 +759,7 @@ Partial Public Class PrivoViaRun
             ' rasterProject receives both the reference layer's spatial reference and its file
             ' path.
             Dim spatRef As OSGeo.OSR.SpatialReference = refLayer.SpatialReference
-            Dim projStr As String = refLayer.FilePath
+            Dim sRefPath As String = refLayer.FilePath
 
             LicenseManager.Verify()
 
@@ -796,7 +796,7 @@ Partial Public Class PrivoViaRun
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
                 retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
-                ioBandDest = RasterOperations.rasterProject(ioBandSource, sRasterOut, spatRef, projStr)
+                ioBandDest = RasterOperations.rasterProject(ioBandSource, sRasterOut, spatRef, sRefPath)
 
                 retval = ioBandSource.CloseDataset()
 
@@ -942,19 +942,19 @@ Partial Public Class PrivoViaRun
             Dim envExtent As BoundingBox
             envExtent = Nothing
 
-            Dim qStr As String = Left(parExtentFrom, 1).ToUpper()
+            Dim sExtentFrom As String = Left(parExtentFrom, 1).ToUpper()
 
             ' Only the first character of parExtentFrom, upper-cased, picks the extent source, so
             ' any word starting with the same letter picks the same case. An empty value selects
             ' the first case, which is the source raster's own extent.
             If Not parExtentFrom = String.Empty Then
-                qStr = Left(parExtentFrom, 1).ToUpper()
+                sExtentFrom = Left(parExtentFrom, 1).ToUpper()
             Else
-                qStr = ResourceLoader.GetString(10553)
+                sExtentFrom = ResourceLoader.GetString(10553)
             End If
             ' There is no Case Else. A letter matching none of the three cases leaves envExtent as
             ' Nothing, and rasterResample receives Nothing.
-            Select Case qStr
+            Select Case sExtentFrom
                 Case ResourceLoader.GetString(10553)
                     envExtent = extentOut
                 Case ResourceLoader.GetString(54343)
@@ -972,9 +972,9 @@ Partial Public Class PrivoViaRun
                         ' When IsSameReference returns False, the reference bounds are projected
                         ' with transf into the raster's reference. False with no transform stops
                         ' the run. True leaves the bounds as they are.
-                        Dim projResult As Boolean = CoordinateMatcher.IsSameReference(spatRef, ioBandSource.SpatialReference, transf)
+                        Dim bSameReference As Boolean = CoordinateMatcher.IsSameReference(spatRef, ioBandSource.SpatialReference, transf)
 
-                        If Not projResult Then
+                        If Not bSameReference Then
 
                             If transf Is Nothing Then
                                 sReport = ResourceLoader.GetString(20380) & Win32Helper.GetLineBreak()

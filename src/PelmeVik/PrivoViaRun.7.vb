@@ -71,8 +71,8 @@ Partial Public Class PrivoViaRun
          'Create the recode table
          '---------------------------------------------------------------------
          Dim xCellSize As Double = oRasterFcIn.Bands(0).dXCellSize
-         ' The interval table is built with the cell size of the first band only. A multi-band
-         ' input is binned using that band's X cell size.
+         ' The interval table takes the first band's cell size as its base value; the binning
+         ' itself follows the ranges of the reclass file alone.
          Dim oBinObject As New IntervalCollection(xCellSize)
 
          Dim bResult As Boolean = oBinObject.ReadReclassFile(sReclassFile)
@@ -130,22 +130,22 @@ Partial Public Class PrivoViaRun
 
             ' The input is closed before the result is tested, so it is released on both the
             ' success and the failure path.
-            Dim bCloseOk As Boolean = oRasterFcIn.CloseRasterLayer()
+            oRasterFcIn.CloseRasterLayer()
 
             If Not oRasterOut Is Nothing Then
                ' In limited mode the output is materialized while it is still open. This must stay
                ' ahead of CloseRasterLayer.
                If AppConstants._isLimited Then
-                  Dim bMaterialized As Boolean = Materializer.Materialize(oRasterOut)
+                  Materializer.Materialize(oRasterOut)
                End If
 
-               bCloseOk = oRasterOut.CloseRasterLayer()
+               oRasterOut.CloseRasterLayer()
 
                ' Records the function, input, output and the parameters used (the reclass file and
                ' the NoData flag) for the caller.
                Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
-                                       sReclassFile.ToString() & ", " & bNoData.ToString(),
+                                       sReclassFile & ", " & bNoData.ToString(),
                                        "")
 
                Call Win32Helper.EchoMsgtoCaller(ResourceLoader.GetString(47222), sHistoryOutput, True)
@@ -177,8 +177,8 @@ Partial Public Class PrivoViaRun
          swFunctionTimer.Stop()
 
          ' Forces collection after every run, success or failure. GDAL/OGR wrappers that were not
-         ' closed explicitly then release their native handles before the next tool opens the same
-         ' files.
+         ' closed explicitly become eligible for finalization sooner, before the next tool opens
+         ' the same files.
          System.GC.Collect()
 
          System.Diagnostics.Debug.Print("ReclassifyRaster Elapsed Time (Ms): " & swFunctionTimer.ElapsedMilliseconds)
@@ -422,7 +422,7 @@ Partial Public Class PrivoViaRun
             ' closed on the next line either way.
             oVectorFcOut = RasterOperations.RasterToPolygons(oRasterFcIn, sOutFeatureName)
 
-            Dim bCloseOk As Boolean = oRasterFcIn.CloseRasterLayer()
+            oRasterFcIn.CloseRasterLayer()
 
             If Not oVectorFcOut Is Nothing Then
                '---------------------------------------------------------------------
@@ -483,7 +483,7 @@ Partial Public Class PrivoViaRun
                             Optional ByVal ignoreNoData As Boolean = True
                             ) As Int32
       '*******************************************************************************
-      'Purpose: Wrapper around GDAL function to increase raster pixel size
+      'Purpose: Increase raster pixel size
       'by an integer factor
       '*******************************************************************************
       Dim sFunctionName As String = "AggregateRaster"
@@ -599,19 +599,19 @@ Partial Public Class PrivoViaRun
             '---------------------------------------------------------------------
             Call Win32Helper.EchoMsgtoCaller(ResourceLoader.GetString(47202), sHistoryOutput, True)
 
-            Dim arrRasterOut As RasterFile = Nothing
+            Dim oRasterOut As RasterFile = Nothing
 
             ' cellFactor, the parsed enums and ignoreNoData are passed through unchecked. A
             ' Nothing result ends the run with return code 1.
-            arrRasterOut = RasterAggregator.AggregateRaster(oRasterFcIn, sOutRasterName, cellFactor, eAggType, eExtentType, ignoreNoData)
+            oRasterOut = RasterAggregator.AggregateRaster(oRasterFcIn, sOutRasterName, cellFactor, eAggType, eExtentType, ignoreNoData)
 
-            If Not arrRasterOut Is Nothing Then
+            If Not oRasterOut Is Nothing Then
                ' In limited mode the aggregated output is materialized before it is closed.
                If AppConstants._isLimited Then
-                  Dim bMaterialized As Boolean = Materializer.Materialize(arrRasterOut)
+                  Materializer.Materialize(oRasterOut)
                End If
 
-               Dim bCloseOk As Boolean = arrRasterOut.CloseRasterLayer()
+               oRasterOut.CloseRasterLayer()
 
                ' The reported parameters are the factor and the aggregation type actually used.
                ' After a fallback, that is Sum rather than the name that was passed in.
@@ -755,15 +755,15 @@ Partial Public Class PrivoViaRun
             ' has been written.
             oRasterFcOut = RasterOperations.SlopeRasterToDisk(oRasterFcIn, sRasterOut, bDegrees)
 
-            Dim bCloseOk As Boolean = oRasterFcIn.CloseRasterLayer()
+            oRasterFcIn.CloseRasterLayer()
 
             If Not oRasterFcOut Is Nothing Then
                ' The output is materialized while still open, and only in limited mode.
                If AppConstants._isLimited Then
-                  Dim bMaterialized As Boolean = Materializer.Materialize(oRasterFcOut)
+                  Materializer.Materialize(oRasterFcOut)
                End If
 
-               bCloseOk = oRasterFcOut.CloseRasterLayer()
+               oRasterFcOut.CloseRasterLayer()
 
                Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
@@ -896,14 +896,14 @@ Partial Public Class PrivoViaRun
             ' A Nothing result ends the run with return code 1. The input is closed on both paths.
             oRasterFcOut = RasterOperations.AspectRasterToDisk(oRasterFcIn, sRasterOut)
 
-            Dim bCloseOk As Boolean = oRasterFcIn.CloseRasterLayer()
+            oRasterFcIn.CloseRasterLayer()
 
             If Not oRasterFcOut Is Nothing Then
                ' In limited mode the output is materialized while it is still open, and the result
                ' is not checked.
                If AppConstants._isLimited Then Materializer.Materialize(oRasterFcOut)
 
-               bCloseOk = oRasterFcOut.CloseRasterLayer()
+               oRasterFcOut.CloseRasterLayer()
 
                Call Win32Helper.LogOperation(sFunctionName, sRasterIn, sRasterOut,
                                        ResourceLoader.GetString(47213),
@@ -1038,7 +1038,7 @@ Partial Public Class PrivoViaRun
             ' dAz and dAlt are passed to the operation without any range check in this method.
             oRasterFcOut = RasterOperations.HillShadeRasterToDisk(oRasterFcIn, sRasterOut, dAz, dAlt)
 
-            Dim bCloseOk As Boolean = oRasterFcIn.CloseRasterLayer()
+            oRasterFcIn.CloseRasterLayer()
 
             If Not oRasterFcOut Is Nothing Then
                ' In limited mode the output is materialized before it is closed.

@@ -20,7 +20,7 @@ Partial Public Class PrivoViaRun
         Dim bOKRun As Boolean
         Dim sw As Stopwatch = New Stopwatch()
         Dim sm As RasterFile = Nothing
-        Dim sp2 As RasterFile = Nothing
+        Dim smAfter As RasterFile = Nothing
         Try
             sw.Reset()
             sw.Start()
@@ -54,15 +54,15 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            ' sAfterRaster is optional. When it is empty, sp2 stays Nothing and is passed to the
+            ' sAfterRaster is optional. When it is empty, smAfter stays Nothing and is passed to the
             ' volume operation as Nothing. When it is given, its reference must be transformable
             ' from the input raster's reference, and the transformation object itself is not used
             ' afterwards.
             If sAfterRaster <> String.Empty Then
-                sp2 = New RasterFile(sAfterRaster)
-                Dim sAfterRas As SpatialReference = sp2.SpatialReference
+                smAfter = New RasterFile(sAfterRaster)
+                Dim spAfter As SpatialReference = smAfter.SpatialReference
                 Dim ct As CoordinateTransformation = Nothing
-                Dim bIsOK As Boolean = CoordinateMatcher.CheckCoorTransform(sp, sAfterRas, ct)
+                Dim bIsOK As Boolean = CoordinateMatcher.CheckCoorTransform(sp, spAfter, ct)
                 If Not bIsOK Then
                     Dim sExtraInfo = ResourceLoader.GetString(55719) + Win32Helper.GetLastErrorMessage()
                     Win32Helper.subLogWriter(sExtraInfo, sFunc, False)
@@ -107,7 +107,7 @@ Partial Public Class PrivoViaRun
 
             If bOKRun Then
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
-                Dim smOut As RasterFile = RasterOperations.RasterVolume(sm, sRasterOut, sOption, dLevel, sp2)
+                Dim smOut As RasterFile = RasterOperations.RasterVolume(sm, sRasterOut, sOption, dLevel, smAfter)
                 ' The input raster is closed as soon as the operation returns, whether or not it
                 ' produced an output.
                 sm.Close()
@@ -120,7 +120,7 @@ Partial Public Class PrivoViaRun
                     ' The parameters are logged joined by the separator string in a fixed order:
                     ' level, option, after raster.
                     Win32Helper.subRunLogWriter(sFunc, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), _
-                                 dLevel.ToString() + ResourceLoader.GetString(10584) + sOption.ToString() + ResourceLoader.GetString(10584) + sAfterRaster, "")
+                                 dLevel.ToString() + ResourceLoader.GetString(10584) + sOption + ResourceLoader.GetString(10584) + sAfterRaster, "")
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47222), sMsg, True)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47241), "", False)
                     Return 0
@@ -139,7 +139,7 @@ Partial Public Class PrivoViaRun
             Return 1000098
         Finally
             If sm IsNot Nothing Then sm.Close()
-            If sp2 IsNot Nothing Then sp2.Close()
+            If smAfter IsNot Nothing Then smAfter.Close()
             ' This runs on every exit, including the early validation returns. It stops the timer,
             ' forces a full garbage collection and prints the elapsed milliseconds to the debug
             ' output.
@@ -251,11 +251,11 @@ Partial Public Class PrivoViaRun
                 ' The input raster is closed right after the operation, on both the success and
                 ' failure paths. The log records sElField as the parameter and sLayerIn as the
                 ' extra input.
-                Dim sh As RasterFile = RasterOperations.RasterCutFill(sm, sRasterOut, pt, sElField)
+                Dim smOut As RasterFile = RasterOperations.RasterCutFill(sm, sRasterOut, pt, sElField)
                 sm.Close()
 
-                If Not (sh Is Nothing) Then
-                    sh.Close()
+                If Not (smOut Is Nothing) Then
+                    smOut.Close()
                     Win32Helper.subRunLogWriter(sFunc, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), sElField, sLayerIn)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47222), sMsg, True)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47241), "", False)

@@ -44,15 +44,14 @@ Namespace PelmeVik
                 End If
 
                 'Check if Input is Projected
-                Dim isProjected As Integer = 0
+                Dim iIsGeographic As Integer = 0
                 ' A raster with no spatial reference skips this test and is processed as if
                 ' projected.
                 Dim poSpatRefRasterIn As SpatialReference = poRasterDSRaster.SpatialReference
                 If Not poSpatRefRasterIn Is Nothing Then
-                    ' isProjected receives the IsGeographic result, so any nonzero value means
-                    ' geographic and the run stops.
-                    isProjected = poSpatRefRasterIn.IsGeographic()
-                    If isProjected Then
+                    ' Any nonzero IsGeographic result means geographic, and the run stops.
+                    iIsGeographic = poSpatRefRasterIn.IsGeographic()
+                    If iIsGeographic Then
                         Call Win32Helper.LogMessage("Input raster is in geographic coordinate system. Projected coordinate system is required." & Win32Helper.GetLineBreak(), sFunRunName, False)
                         Return 1
                     End If
@@ -116,7 +115,7 @@ Namespace PelmeVik
                         If AppConstants._isLimited = True Then
                             ' In limited mode the output's in-memory data is deleted before the
                             ' dataset is closed. The returned flag is not acted on.
-                            Dim bTemp As Boolean = Materializer.DeleteMemOutput(poRasterOut)
+                            Materializer.DeleteMemOutput(poRasterOut)
                         End If
 
                         ' Closed before the history update, so the history is written only after
@@ -189,13 +188,13 @@ Namespace PelmeVik
                 End If
 
                 'Check if Input is Projected
-                Dim isProjected As Integer = 0
+                Dim iIsGeographic As Integer = 0
                 Dim poSpatRefRasterIn As SpatialReference = poRasterDSRaster.SpatialReference
                 If Not poSpatRefRasterIn Is Nothing Then
                     ' Any nonzero IsGeographic result stops the run. A raster with no spatial
                     ' reference is let through.
-                    isProjected = poSpatRefRasterIn.IsGeographic()
-                    If isProjected Then
+                    iIsGeographic = poSpatRefRasterIn.IsGeographic()
+                    If iIsGeographic Then
                         Call Win32Helper.LogMessage("Input raster is in geographic coordinate system. Projected coordinate system is required." & Win32Helper.GetLineBreak(), sFunRunName, False)
                         Return 1
                     End If
@@ -247,7 +246,7 @@ Namespace PelmeVik
                         ' Limited mode deletes the in-memory output before closing, as in the
                         ' profile routine.
                         If AppConstants._isLimited = True Then
-                            Dim bTemp As Boolean = Materializer.DeleteMemOutput(poRasterOut)
+                            Materializer.DeleteMemOutput(poRasterOut)
                         End If
 
                         Call poRasterOut.CloseDS()
@@ -356,7 +355,7 @@ Namespace PelmeVik
 
                     If Not poRasterOut Is Nothing Then
                         If AppConstants._isLimited = True Then
-                            Dim bTemp As Boolean = Materializer.DeleteMemOutput(poRasterOut)
+                            Materializer.DeleteMemOutput(poRasterOut)
                         End If
 
                         Call poRasterOut.CloseDS()
@@ -459,7 +458,7 @@ Namespace PelmeVik
 
                     If Not poRasterOut Is Nothing Then
                         If AppConstants._isLimited = True Then
-                            Dim bTemp As Boolean = Materializer.DeleteMemOutput(poRasterOut)
+                            Materializer.DeleteMemOutput(poRasterOut)
                         End If
 
                         Call poRasterOut.CloseDS()
@@ -773,7 +772,7 @@ Namespace PelmeVik
 
                     If Not poRasterOut Is Nothing Then
                         If AppConstants._isLimited = True Then
-                            Dim bTemp As Boolean = Materializer.DeleteMemOutput(poRasterOut)
+                            Materializer.DeleteMemOutput(poRasterOut)
                         End If
 
                         Call poRasterOut.CloseDS()
@@ -876,7 +875,7 @@ Namespace PelmeVik
 
                     If Not poRasterOut Is Nothing Then
                         If AppConstants._isLimited = True Then
-                            Dim bTemp As Boolean = Materializer.DeleteMemOutput(poRasterOut)
+                            Materializer.DeleteMemOutput(poRasterOut)
                         End If
 
                         Call poRasterOut.CloseDS()
