@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Profile and general curvature, Euclidean distance, direction and allocation, weighted Voronoi,
-''' cost distance and allocation from sources (PrivoViaRun.9.vb): each job's input checks and
+''' cost distance and allocation from sources (PrivoViaRun.CurvatureAndDistance.vb): each job's input checks and
 ''' licence refusal, then its engine behind the gate on small inputs with values worked out by
 ''' hand, and the rules the engines rest on.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 7: features onto a TIN, TIN contours, polygon 3D characteristics, features to raster,
+''' Features onto a TIN, TIN contours, polygon 3D characteristics, features to raster,
 ''' contours to raster and IDW.
 ''' </summary>
 Public Class InterpolationTests

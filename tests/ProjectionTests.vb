@@ -1,5 +1,5 @@
 ''' <summary>
-''' PrivoViaRun.14.vb: reprojection of features behind the licence gate, then the settings, log and
+''' PrivoViaRun.ProjectionAndSettings.vb: reprojection of features behind the licence gate, then the settings, log and
 ''' licence functions of the same file.
 ''' </summary>
 Public Class ProjectionTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 8: density raster, constant / random / plane rasters, clipping rasters.
+''' Density raster, constant / random / plane rasters, clipping rasters.
 ''' </summary>
 Public Class RasterCreationTests
     Private Shared Function Seq(ByVal n As Integer) As Double()

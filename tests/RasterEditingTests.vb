@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 9: erasing, smoothing, inverting, cleaning boundaries, changing the type, projecting and
+''' Erasing, smoothing, inverting, cleaning boundaries, changing the type, projecting and
 ''' resampling rasters.
 ''' </summary>
 Public Class RasterEditingTests

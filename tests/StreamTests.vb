@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 14: D-infinity accumulation, outlets, stream raster, Strahler order, stream links, stream
+''' D-infinity accumulation, outlets, stream raster, Strahler order, stream links, stream
 ''' features and pour point snapping. The 3 x 3 network (10 m cells) drains to the south-east cell:
 ''' D8 codes 2 4 8 / 1 4 16 / 1 1 1, so the top row and the side cells of the middle row flow to the
 ''' centre, the centre and the south-west cell to the south cell, and that to the south-east cell.

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 11: raster volume, cut/fill, viewshed, raster contours, features to 3D from a raster, plan
+''' Raster volume, cut/fill, viewshed, raster contours, features to 3D from a raster, plan
 ''' curvature. Each job's public call for its input errors and its licence refusal, then the engine
 ''' it calls after the gate on small inputs, checked against values worked out by hand.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 10: reclassify, extract values, raster to polygons, aggregate, slope, aspect, hillshade.
+''' Reclassify, extract values, raster to polygons, aggregate, slope, aspect, hillshade.
 ''' Each job's public call for its input errors and its licence refusal, then the engine it calls
 ''' after the gate on small rasters, checked against values worked out by hand.
 ''' </summary>

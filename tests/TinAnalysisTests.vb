@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 6: TIN slope, aspect, volume, polygon volume and cut/fill, visibility (PrivoViaRun.3.vb).
+''' TIN slope, aspect, volume, polygon volume and cut/fill, visibility (PrivoViaRun.TinAnalysis.vb).
 ''' </summary>
 Public Class TinAnalysisTests
     ''' <summary>A 20 m square rising to the east, z = x / 2.</summary>

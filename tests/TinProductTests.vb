@@ -1,5 +1,5 @@
 ''' <summary>
-''' TIN products (PrivoViaRun.2.vb): each job's input checks and licence refusal, then the engine
+''' TIN products (PrivoViaRun.TinProducts.vb): each job's input checks and licence refusal, then the engine
 ''' behind the gate on small TINs, and the rules the products rest on.
 ''' </summary>
 Public Class TinProductTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 15: watersheds, flow trace, point watershed, streams and watershed from elevation, the
+''' Watersheds, flow trace, point watershed, streams and watershed from elevation, the
 ''' raster calculator, no-data replacement, focal and point statistics. The 3 x 3 D8 network (10 m
 ''' cells, top-left corner 500000, 4000000) is the one of StreamTests: 2 4 8 / 1 4 16 / 1 1 1.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 16: zonal statistics and min/max points, Z offset and multiply, split polyline Z,
+''' Zonal statistics and min/max points, Z offset and multiply, split polyline Z,
 ''' polyline Z characteristics, contour gaps.
 ''' </summary>
 Public Class ZonalAndZToolsTests
