@@ -337,10 +337,8 @@ Namespace PelmeVik.TGeometry
         Public Overrides Function ToString() As String
             ' Doubled braces are literal braces in String.Format, and the invariant culture keeps
             ' a period as the decimal point, giving for example {Start=1.5 2 End=3 4}.
-            Dim s As String = "{{Start={0} {1}"
-            s = (s + " End={2} {3}}}")
-            Return String.Format(Globalization.CultureInfo.InvariantCulture, s, New Object() {Start.X, Start.Y, [End].X, _
-             [End].Y})
+            Return String.Format(Globalization.CultureInfo.InvariantCulture, "{{Start={0} {1} End={2} {3}}}",
+                                 Start.X, Start.Y, [End].X, [End].Y)
         End Function
 
         Public Shared Operator =(ByVal left As LineD, ByVal right As LineD) As Boolean
@@ -348,7 +346,7 @@ Namespace PelmeVik.TGeometry
         End Operator
 
         Public Shared Operator <>(ByVal left As LineD, ByVal right As LineD) As Boolean
-            Return (left.HasSameEndpoints(right) = False)
+            Return Not left.HasSameEndpoints(right)
         End Operator
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean

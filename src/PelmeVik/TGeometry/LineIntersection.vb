@@ -13,7 +13,7 @@ Friend Structure LineIntersection
 
 #Region "Data members"
 
-    ''' <remarks>If lines are parallel, this point is null.</remarks>
+    ''' <remarks>If lines are parallel, or collinear with no shared point, this point is Nothing.</remarks>
     Public ReadOnly [Shared] As Nullable(Of PointD)
 
     ''' <remarks>If this parameter equals Undefined, lines are parallel or 
@@ -95,21 +95,21 @@ Friend Structure LineIntersection
                                    b2 As PointD) As LineIntersection
         ' The A and B deltas feed the cross products, the denominator and the final point.
         ' Changing one changes every classification below.
-        Dim axay As Double = a2.X - a1.X
-        Dim ayax As Double = a2.Y - a1.Y
+        Dim dxA As Double = a2.X - a1.X
+        Dim dyA As Double = a2.Y - a1.Y
 
-        Dim bxby As Double = b2.X - b1.X
-        Dim byby As Double = b2.Y - b1.Y
+        Dim dxB As Double = b2.X - b1.X
+        Dim dyB As Double = b2.Y - b1.Y
 
         ' dc1 and dc2 are cross products that place a1 and a2 against the line through B. The sign
         ' gives the side and zero means on the line. cd1 and cd2 do the same for b1 and b2 against
         ' the line through A. Example: A from (0,0) to (2,2) and B from (0,2) to (2,0) give dc1 =
         ' 4 and dc2 = -4, so A crosses B's line.
-        Dim dc1 As Double = (a1.X - b1.X) * byby - (a1.Y - b1.Y) * bxby
-        Dim dc2 As Double = (a2.X - b1.X) * byby - (a2.Y - b1.Y) * bxby
+        Dim dc1 As Double = (a1.X - b1.X) * dyB - (a1.Y - b1.Y) * dxB
+        Dim dc2 As Double = (a2.X - b1.X) * dyB - (a2.Y - b1.Y) * dxB
 
-        Dim cd1 As Double = (b1.X - a1.X) * ayax - (b1.Y - a1.Y) * axay
-        Dim cd2 As Double = (b2.X - a1.X) * ayax - (b2.Y - a1.Y) * axay
+        Dim cd1 As Double = (b1.X - a1.X) * dyA - (b1.Y - a1.Y) * dxA
+        Dim cd2 As Double = (b2.X - a1.X) * dyA - (b2.Y - a1.Y) * dxA
 
         Dim r1 As ModeFlags
         Dim r2 As ModeFlags
@@ -177,21 +177,19 @@ Friend Structure LineIntersection
             ' This is the cross product of the two direction vectors with its sign flipped. Near
             ' zero here means parallel, since the collinear case was taken above. In the example
             ' it is 8.
-            Dim denominator As Double = (bxby * ayax - axay * byby)
-            ' ReSharper disable CompareOfFloatsByEqualityOperator
+            Dim denominator As Double = (dxB * dyA - dxA * dyB)
             If Math.Abs(denominator) <= 1e-10 Then
-                ' ReSharper restore CompareOfFloatsByEqualityOperator
                 'parallel
                 Return New LineIntersection(ProcessingMode.Parallel)
             Else
                 ' This numerator works out to dc1, so ua is dc1 divided by the denominator: 0 at
                 ' a1 and 1 at a2. In the example ua = 4 / 8 = 0.5, giving the point (1,1).
-                Dim ua_numerator As Double = (a1.X * byby - a1.Y * bxby - b1.X * b2.Y + b1.Y * b2.X)
+                Dim ua_numerator As Double = (a1.X * dyB - a1.Y * dxB - b1.X * b2.Y + b1.Y * b2.X)
                 Dim ua As Double = ua_numerator / denominator
 
                 'find first relation
                 If (dc1 < 0 AndAlso dc2 < 0) OrElse (dc1 > 0 AndAlso dc2 > 0) Then
-                    'if it lies on outside (may lies on segment A if dc equals zero)
+                    'if it lies outside segment A
                     If ua < 0 Then
                         r1 = ModeFlags.Before
                     ElseIf ua > 1 Then
@@ -212,11 +210,11 @@ Friend Structure LineIntersection
                 End If
 
                 'find second relation
-                Dim ub_numerator As Double = (b1.Y * axay - b1.X * ayax + a1.X * a2.Y - a1.Y * a2.X)
+                Dim ub_numerator As Double = (b1.Y * dxA - b1.X * dyA + a1.X * a2.Y - a1.Y * a2.X)
                 Dim ub As Double = ub_numerator / denominator
 
                 If (cd1 < 0 AndAlso cd2 < 0) OrElse (cd1 > 0 AndAlso cd2 > 0) Then
-                    'if it lies on outside (may lies on segment B if dc equals zero)
+                    'if it lies outside segment B
                     If ub < 0 Then
                         r2 = ModeFlags.Before
                     ElseIf ub > 1 Then
@@ -235,7 +233,7 @@ Friend Structure LineIntersection
                 End If
 
                 'find intersection point
-                Dim p As New PointD(a1.X + ua * axay, a1.Y + ua * ayax)
+                Dim p As New PointD(a1.X + ua * dxA, a1.Y + ua * dyA)
                 Return New LineIntersection(p, r1, r2, ProcessingMode.Intersected)
             End If
         End If
@@ -252,17 +250,17 @@ Friend Structure LineIntersection
             tolerance = 1e-10
         End If
 
-        Dim axay As Double = a2.X - a1.X
-        Dim ayax As Double = a2.Y - a1.Y
+        Dim dxA As Double = a2.X - a1.X
+        Dim dyA As Double = a2.Y - a1.Y
 
-        Dim bxby As Double = b2.X - b1.X
-        Dim byby As Double = b2.Y - b1.Y
+        Dim dxB As Double = b2.X - b1.X
+        Dim dyB As Double = b2.Y - b1.Y
 
-        Dim dc1 As Double = (a1.X - b1.X) * byby - (a1.Y - b1.Y) * bxby
-        Dim dc2 As Double = (a2.X - b1.X) * byby - (a2.Y - b1.Y) * bxby
+        Dim dc1 As Double = (a1.X - b1.X) * dyB - (a1.Y - b1.Y) * dxB
+        Dim dc2 As Double = (a2.X - b1.X) * dyB - (a2.Y - b1.Y) * dxB
 
-        Dim cd1 As Double = (b1.X - a1.X) * ayax - (b1.Y - a1.Y) * axay
-        Dim cd2 As Double = (b2.X - a1.X) * ayax - (b2.Y - a1.Y) * axay
+        Dim cd1 As Double = (b1.X - a1.X) * dyA - (b1.Y - a1.Y) * dxA
+        Dim cd2 As Double = (b2.X - a1.X) * dyA - (b2.Y - a1.Y) * dxA
 
         Dim r1 As ModeFlags
         Dim r2 As ModeFlags
@@ -327,20 +325,18 @@ Friend Structure LineIntersection
             r1 = LocateContactWithTolerance(a1, a2, b2, tolerance)
             Return New LineIntersection(b2, r1, ModeFlags.AtEnd, ProcessingMode.Intersected)
         Else
-            Dim denominator As Double = (bxby * ayax - axay * byby)
-            ' ReSharper disable CompareOfFloatsByEqualityOperator
+            Dim denominator As Double = (dxB * dyA - dxA * dyB)
             If Math.Abs(denominator) <= tolerance Then
-                ' ReSharper restore CompareOfFloatsByEqualityOperator
                 'parallel
                 Return New LineIntersection(ProcessingMode.Parallel)
 
             Else
-                Dim ua_numerator As Double = (a1.X * byby - a1.Y * bxby - b1.X * b2.Y + b1.Y * b2.X)
+                Dim ua_numerator As Double = (a1.X * dyB - a1.Y * dxB - b1.X * b2.Y + b1.Y * b2.X)
                 Dim ua As Double = ua_numerator / denominator
 
                 'find first relation
                 If (dc1 < 0 AndAlso dc2 < 0) OrElse (dc1 > 0 AndAlso dc2 > 0) Then
-                    'if it lies on outside (may lies on segment A if dc equals zero)
+                    'if it lies outside segment A
                     If ua < 0 Then
                         r1 = ModeFlags.Before
                     ElseIf ua > 1 Then
@@ -361,11 +357,11 @@ Friend Structure LineIntersection
                 End If
 
                 'find second relation
-                Dim ub_numerator As Double = (b1.Y * axay - b1.X * ayax + a1.X * a2.Y - a1.Y * a2.X)
+                Dim ub_numerator As Double = (b1.Y * dxA - b1.X * dyA + a1.X * a2.Y - a1.Y * a2.X)
                 Dim ub As Double = ub_numerator / denominator
 
                 If (cd1 < 0 AndAlso cd2 < 0) OrElse (cd1 > 0 AndAlso cd2 > 0) Then
-                    'if it lies on outside (may lies on segment B if dc equals zero)
+                    'if it lies outside segment B
                     If ub < 0 Then
                         r2 = ModeFlags.Before
                     ElseIf ub > 1 Then
@@ -383,8 +379,8 @@ Friend Structure LineIntersection
                 End If
 
                 'find intersection point
-                Dim p As New PointD(a1.X + ua * axay,
-                                    a1.Y + ua * ayax)
+                Dim p As New PointD(a1.X + ua * dxA,
+                                    a1.Y + ua * dyA)
 
                 'fix relations due to tolerance
                 If PointD.IsEqualWithin(a1, p, tolerance) Then
@@ -512,7 +508,7 @@ Friend Structure LineIntersection
     End Function
 
     ''' <summary>
-    ''' Determines if point is equal to this point.
+    ''' Determines if other is equal to this intersection.
     ''' </summary>
     ''' <param name="other">Other object.</param>
     ''' <returns>True if is equal and false if not.</returns>
@@ -524,9 +520,9 @@ Friend Structure LineIntersection
     End Function
 
     ''' <summary>
-    ''' Determines if obj is equal to this object.
+    ''' Determines if the two intersections are equal.
     ''' </summary>
-    ''' <param name="p">Object that will be compared with this.</param>
+    ''' <param name="p">Object that will be compared with other.</param>
     ''' <returns>True if is equal and false if not.</returns>
     Public Shared Function MatchesValue(p As LineIntersection, other As LineIntersection) As Boolean
         Return p.MatchesValue(other)

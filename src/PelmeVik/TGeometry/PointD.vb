@@ -76,9 +76,7 @@ Friend Structure PointD
 #Region "Methods"
 
     Public Function Add(offset As PointD) As PointD
-        Dim result As New PointD(X + offset.X, Y + offset.Y)
-
-        Return result
+        Return New PointD(X + offset.X, Y + offset.Y)
     End Function
 
     ''' <summary>
@@ -127,8 +125,8 @@ Friend Structure PointD
     End Function
 
     ''' <summary>
-    ''' Returns a point which lies in straight throug this and given
-    ''' point, first one has given distance from this point.
+    ''' Returns the point on the straight line through this and the given point that lies the
+    ''' given distance from this point.
     ''' </summary>
     Public Function MoveToward(target As PointD, distance As Double) As PointD
         Dim newPoint As PointD
@@ -183,39 +181,35 @@ Friend Structure PointD
     Public Function Normalize() As PointD
         Dim a As Double = System.Math.Atan2(Y, X)
 
-        Dim nX As New PointD(System.Math.Cos(a), System.Math.Sin(a))
-
-        Return nX
+        Return New PointD(System.Math.Cos(a), System.Math.Sin(a))
     End Function
 
     ''' <summary>
     ''' Returns the nearest point inside the given rectangle.
     ''' </summary>
     Public Function Clamp(minx As Double, miny As Double, maxx As Double, maxy As Double) As PointD
-        Dim x_ As Double = Me.X
-        Dim y_ As Double = Me.Y
+        Dim cx As Double = Me.X
+        Dim cy As Double = Me.Y
 
         ' Expects minx <= maxx and miny <= maxy. Each axis is limited on its own.
-        If x_ < minx Then
-            x_ = minx
-        ElseIf x_ > maxx Then
-            x_ = maxx
+        If cx < minx Then
+            cx = minx
+        ElseIf cx > maxx Then
+            cx = maxx
         End If
 
-        If y_ < miny Then
-            y_ = miny
-        ElseIf y_ > maxy Then
-            y_ = maxy
+        If cy < miny Then
+            cy = miny
+        ElseIf cy > maxy Then
+            cy = maxy
         End If
 
-        Return New PointD(x_, y_)
+        Return New PointD(cx, cy)
     End Function
 
 
     Public Shared Function FromPolar(length As Double, angle As Double) As PointD
-        Dim result As New PointD(length * System.Math.Cos(angle), length * System.Math.Sin(angle))
-
-        Return result
+        Return New PointD(length * System.Math.Cos(angle), length * System.Math.Sin(angle))
     End Function
 
     Public Function IsCollinear(a As PointD, b As PointD) As Boolean
@@ -282,9 +276,9 @@ Friend Structure PointD
     End Function
 
     ''' <summary>
-    ''' Determines if obj is equal to this object.
+    ''' Determines if the two points are equal.
     ''' </summary>
-    ''' <param name="first">Object that will be compared with this.</param>
+    ''' <param name="first">Point that will be compared with other.</param>
     ''' <returns>True if is equal and false if not.</returns>
     Public Shared Function IsEqualTo(first As PointD, other As PointD) As Boolean
         Return first.IsEqualTo(other)
