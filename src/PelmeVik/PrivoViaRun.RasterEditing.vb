@@ -104,22 +104,21 @@ Partial Public Class PrivoViaRun
             End If
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ' A Nothing result means the operation failed and nothing is logged.
                 ioBandDest = RasterOperations.rasterErase(ioBandSource, sRasterOut, eraseLayer)
 
                 ' The input is closed as soon as the operation returns, so it is released on both
                 ' the success path and the Nothing path.
-                retval = ioBandSource.CloseDataset()
+                ioBandSource.CloseDataset()
                 If Not (ioBandDest Is Nothing) Then
                     If AppConstants._isLimited = True Then
                         ' In limited mode the result must go through BufferToOutput before the
                         ' dataset is closed. Keep this order.
-                        retval = Materializer.BufferToOutput(ioBandDest)
+                        Materializer.BufferToOutput(ioBandDest)
                     End If
                     ioBandDest.CloseDataset()
 
@@ -127,17 +126,17 @@ Partial Public Class PrivoViaRun
                     ' are closed.
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), "", eraseLayerName)
                     sReport = ResourceLoader.GetString(47222)
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 0
                 Else
                     ' All earlier checks passed on this path, so sErrorMessage holds only what
                     ' OutputValidator.Validate left in it. It may be empty.
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                     sReport = ResourceLoader.GetString(47241)
                     Win32Helper.ReportMessage(sReport, "", False)
 
@@ -252,45 +251,44 @@ Partial Public Class PrivoViaRun
             End If
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ioBandDest = RasterOperations.rasterSmooth(ioBandSource, sRasterOut, filterSize)
 
-                retval = ioBandSource.CloseDataset()
+                ioBandSource.CloseDataset()
                 If Not (ioBandDest Is Nothing) Then
                     ' Limited mode requires BufferToOutput before CloseDataset, as in
                     ' EraseRasterWithPolygons.
                     If AppConstants._isLimited = True Then
-                        retval = Materializer.BufferToOutput(ioBandDest)
+                        Materializer.BufferToOutput(ioBandDest)
                     End If
-                    retval = ioBandDest.CloseDataset()
+                    ioBandDest.CloseDataset()
 
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), filterSize.ToString, "")
                     sReport = ResourceLoader.GetString(47222)
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 0
                 Else
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 1
                 End If
 
             Else
                 sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 sReport = ResourceLoader.GetString(47241)
-                retval = Win32Helper.ReportMessage(sReport, "", False)
+                Win32Helper.ReportMessage(sReport, "", False)
 
                 Return 1
             End If
@@ -380,20 +378,19 @@ Partial Public Class PrivoViaRun
             End If
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ioBandDest = RasterOperations.rasterInvert(ioBandSource, sRasterOut)
 
-                retval = ioBandSource.CloseDataset()
+                ioBandSource.CloseDataset()
                 If Not (ioBandDest Is Nothing) Then
                     ' BufferToOutput must run before CloseDataset while limited mode is set.
                     If AppConstants._isLimited = True Then
-                        retval = Materializer.BufferToOutput(ioBandDest)
+                        Materializer.BufferToOutput(ioBandDest)
                     End If
-                    retval = ioBandDest.CloseDataset()
+                    ioBandDest.CloseDataset()
 
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), "", "")
                     sReport = ResourceLoader.GetString(47222)
@@ -408,16 +405,16 @@ Partial Public Class PrivoViaRun
                     Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 1
                 End If
 
             Else
                 sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 sReport = ResourceLoader.GetString(47241)
-                retval = Win32Helper.ReportMessage(sReport, "", False)
+                Win32Helper.ReportMessage(sReport, "", False)
 
                 Return 1
             End If
@@ -517,11 +514,10 @@ Partial Public Class PrivoViaRun
             End If
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ioBandDest = RasterOperations.rasterCleanBoundaries(ioBandSource, sRasterOut)
 
                 ioBandSource.CloseDataset()
@@ -532,29 +528,29 @@ Partial Public Class PrivoViaRun
                         Materializer.BufferToOutput(ioBandDest)
 
                     End If
-                    retval = ioBandDest.CloseDataset()
+                    ioBandDest.CloseDataset()
 
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), "", "")
                     sReport = ResourceLoader.GetString(47222)
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 0
                 Else
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 1
                 End If
 
             Else
                 sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 sReport = ResourceLoader.GetString(47241)
                 Win32Helper.ReportMessage(sReport, "", False)
 
@@ -646,32 +642,31 @@ Partial Public Class PrivoViaRun
             End If
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ioBandDest = RasterOperations.rasterChangeType(ioBandSource, sRasterOut, sType)
 
-                retval = ioBandSource.CloseDataset()
+                ioBandSource.CloseDataset()
                 If Not (ioBandDest Is Nothing) Then
                     ' BufferToOutput must run before CloseDataset while limited mode is set.
                     If AppConstants._isLimited = True Then
-                        retval = Materializer.BufferToOutput(ioBandDest)
+                        Materializer.BufferToOutput(ioBandDest)
                     End If
-                    retval = ioBandDest.CloseDataset()
+                    ioBandDest.CloseDataset()
 
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), sType, "")
                     sReport = ResourceLoader.GetString(47222)
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 0
                 Else
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
                     Win32Helper.ReportMessage(sReport, "", False)
@@ -791,26 +786,25 @@ Partial Public Class PrivoViaRun
             End If
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ioBandDest = RasterOperations.rasterProject(ioBandSource, sRasterOut, spatRef, sRefPath)
 
-                retval = ioBandSource.CloseDataset()
+                ioBandSource.CloseDataset()
 
                 If Not (ioBandDest Is Nothing) Then
 
                     ' BufferToOutput must run before CloseDataset while limited mode is set.
                     If AppConstants._isLimited = True Then
-                        retval = Materializer.BufferToOutput(ioBandDest)
+                        Materializer.BufferToOutput(ioBandDest)
                     End If
-                    retval = ioBandDest.CloseDataset()
+                    ioBandDest.CloseDataset()
 
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), "", sRefLayerName)
                     sReport = ResourceLoader.GetString(47222)
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
                     Win32Helper.ReportMessage(sReport, "", False)
@@ -818,19 +812,19 @@ Partial Public Class PrivoViaRun
                     Return 0
                 Else
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 1
                 End If
 
             Else
                 sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 sReport = ResourceLoader.GetString(47241)
-                retval = Win32Helper.ReportMessage(sReport, "", False)
+                Win32Helper.ReportMessage(sReport, "", False)
 
                 Return 1
             End If
@@ -1011,19 +1005,18 @@ Partial Public Class PrivoViaRun
             End Select
 
             Dim ioBandDest As RasterFile
-            Dim retval As Boolean
 
             If keepOnRunning Then
                 sReport = ResourceLoader.GetString(47202)
-                retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 ' envExtent is Nothing when the extent case found no layer or no letter matched.
                 ioBandDest = RasterOperations.rasterResample(ioBandSource, sRasterOut, outCellSize, envExtent, resampleAlg)
 
-                retval = ioBandSource.CloseDataset()
+                ioBandSource.CloseDataset()
                 If Not (ioBandDest Is Nothing) Then
                     ' BufferToOutput must run before CloseDataset while limited mode is set.
                     If AppConstants._isLimited = True Then
-                        retval = Materializer.BufferToOutput(ioBandDest)
+                        Materializer.BufferToOutput(ioBandDest)
                     End If
                     ioBandDest.CloseDataset()
 
@@ -1032,7 +1025,7 @@ Partial Public Class PrivoViaRun
                     ' raw parExtentFrom text.
                     Win32Helper.LogCommand(sFunctionName, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), outCellSize.ToString & ResourceLoader.GetString(10584) & parExtentFrom, sExtentDataset)
                     sReport = ResourceLoader.GetString(47222)
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
                     Win32Helper.ReportMessage(sReport, "", False)
@@ -1040,10 +1033,10 @@ Partial Public Class PrivoViaRun
                     Return 0
                 Else
                     sReport = ResourceLoader.GetString(47332) & sErrorMessage
-                    retval = Win32Helper.ReportMessage(sReport, sErrFuncName, True)
+                    Win32Helper.ReportMessage(sReport, sErrFuncName, True)
 
                     sReport = ResourceLoader.GetString(47241)
-                    retval = Win32Helper.ReportMessage(sReport, "", False)
+                    Win32Helper.ReportMessage(sReport, "", False)
 
                     Return 1
                 End If
@@ -1052,7 +1045,7 @@ Partial Public Class PrivoViaRun
                 sReport = ResourceLoader.GetString(47332) & sErrorMessage
                 Win32Helper.ReportMessage(sReport, sErrFuncName, True)
                 sReport = ResourceLoader.GetString(47241)
-                retval = Win32Helper.ReportMessage(sReport, "", False)
+                Win32Helper.ReportMessage(sReport, "", False)
 
                 Return 1
             End If
