@@ -89,11 +89,12 @@ Module AngleTables
   End Function
 
   ''' <summary>
-  ''' As FlowAccumulationDinf, but a cell whose accumulation reaches dThreshhold passes all of it to the neighbour of
-  ''' its D8 code (1 east, 2 south-east ... 128 north-east) in d8Raster, which must be as large.
+  ''' As FlowAccumulationDinf, but a cell whose accumulation reaches dThreshhold passes all of it to
+  ''' the neighbour of its D8 code (1 east, 2 south-east ... 128 north-east) in d8Raster, which
+  ''' must be as large.
   ''' </summary>
   Friend Function FlowAccumulationDinfWithD8(ByVal inRaster As RasterFile, ByVal sRasterOut As String, ByVal dThreshhold As Integer,
-                      ByVal d8Raster As RasterFile) As RasterFile
+                                             ByVal d8Raster As RasterFile) As RasterFile
     Return DinfAccumulation(inRaster, sRasterOut, dThreshhold, d8Raster)
   End Function
 
@@ -123,8 +124,9 @@ Module AngleTables
       If Not valid(i) Then Continue For
       If angles(i) >= 0 Then
         Dim f As Double = (angles(i) Mod (2 * Math.PI)) / facet
-        ' Float32 angles (as FlowDirectionDinf writes them) miss the eight directions by a hair; off by that, a
-        ' sliver would go to the next neighbour, which may lie uphill and close a cycle that stalls.
+        ' Float32 angles (as FlowDirectionDinf writes them) miss the eight directions by a hair; off
+        ' by that, a sliver would go to the next neighbour, which may lie uphill and close a cycle
+        ' that stalls.
         If Math.Abs(f - Math.Round(f)) < 0.000001 Then f = Math.Round(f)
         Dim k As Integer = Math.Min(CInt(Math.Floor(f)), 7)
         share(i, 1) = f - k : share(i, 0) = 1 - share(i, 1)

@@ -17,9 +17,9 @@ Friend Class BandInfo
     ''' Reads the band details once. Any failure is shown in a message box and not rethrown. Fields
     ''' read before the failure keep their values and the rest stay at defaults.
     ''' </summary>
-    Friend Sub New(ByRef band As OSGeo.GDAL.Band)
+    Friend Sub New(ByRef gdalBand As OSGeo.GDAL.Band)
         _hasMetadataFlag = False
-        _band = band
+        _band = gdalBand
         _dataType = _band.DataType
         Try
             ' _noDataFlag receives the GDAL has-value indicator. _noDataValue only means something
@@ -51,9 +51,9 @@ Friend Class BandInfo
     ''' Writes nodata to the band itself as well as to this object. _noDataFlag stays 0 here, and
     ''' the minimum, maximum and metadata flag are not read.
     ''' </summary>
-    Friend Sub New(ByRef band As OSGeo.GDAL.Band, ByVal nodata As Double)
+    Friend Sub New(ByRef gdalBand As OSGeo.GDAL.Band, ByVal nodata As Double)
         _hasMetadataFlag = False
-        _band = band
+        _band = gdalBand
         _dataType = _band.DataType
         _noDataValue = nodata
         _band.SetNoDataValue(nodata)

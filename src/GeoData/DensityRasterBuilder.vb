@@ -5,16 +5,16 @@ Namespace GeoData
     Friend Module DensityRasterBuilder
 #Region "Features, contours and points to rasters"
         ''' <summary>
-        ''' Burns the features into a new raster of square cells of dCellSize over oRD, each cell
-        ''' taking the value (oFC.FieldName) of the feature burnt last; features are burnt in the
-        ''' order of sPriorityField's values, the highest last, so it wins a shared cell. Polygons
-        ''' take the cells whose centres they hold, points their cell, lines one cell per step, or
-        ''' every cell they touch when bThick. Cells without a feature are no-data.
+        ''' Burns the features into a new raster of square cells of dCellSize over oOutExtent, each
+        ''' cell taking the value (oFC.FieldName) of the feature burnt last; features are burnt in
+        ''' the order of sPriorityField's values, the highest last, so it wins a shared cell.
+        ''' Polygons take the cells whose centres they hold, points their cell, lines one cell per
+        ''' step, or every cell they touch when bThick. Cells without a feature are no-data.
         ''' </summary>
         Friend Function RasterizeFeatures(ByVal oFC As OgrLayerInfo, ByVal sOutRasterName As String, ByVal dCellSize As Double,
-                                          ByVal oRD As BoundingBox, ByVal sPriorityField As String, ByVal bThick As Boolean) As RasterFile
+                                          ByVal oOutExtent As BoundingBox, ByVal sPriorityField As String, ByVal bThick As Boolean) As RasterFile
             Dim iCols, iRows As Integer
-            Dim gt As Double() = RasterOperations.GridOver(oRD, dCellSize, iCols, iRows, 0.000000001)
+            Dim gt As Double() = RasterOperations.GridOver(oOutExtent, dCellSize, iCols, iRows, 0.000000001)
             Dim items As New List(Of Tuple(Of Double, OSGeo.OGR.Geometry, Double))
             oFC.Layer.ResetReading()
             Dim f As OSGeo.OGR.Feature = oFC.Layer.GetNextFeature()

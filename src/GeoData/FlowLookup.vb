@@ -340,7 +340,7 @@ Module FlowLookup
   ''' Stream lines (and nodes when sNodeOut is named) from a stream raster and its D8 directions.
   ''' </summary>
   Friend Function StreamRasterToFeatures(ByVal inStreamRaster As RasterFile, ByVal inDirRaster As RasterFile, ByVal sStreamOut As String,
-                      ByVal sNodeOut As String) As OgrLayerInfo
+                                         ByVal sNodeOut As String) As OgrLayerInfo
     If inStreamRaster.Width <> inDirRaster.Width OrElse inStreamRaster.Height <> inDirRaster.Height Then Return Nothing
     Dim valid As Boolean() = Nothing
     Dim down As Integer() = DownstreamCells(inDirRaster, valid)
@@ -355,7 +355,7 @@ Module FlowLookup
   ''' sOption names, when the input has such a field.
   ''' </summary>
   Friend Function SnapPourPoints(ByVal infs As OgrLayerInfo, ByVal sOutFeatureName As String, ByVal sprRaster As RasterFile,
-                      ByVal sOption As String, ByVal dDistance As Double) As OgrLayerInfo
+                                 ByVal sOption As String, ByVal dDistance As Double) As OgrLayerInfo
     Dim valid As Boolean() = Nothing
     Dim acc As Double() = ReadGrid(sprRaster, valid)
     Dim gt As Double() = sprRaster.GeoTransform
@@ -400,8 +400,8 @@ Module FlowLookup
 
   ''' <summary>
   ''' Basins of a D8 direction raster: without an outlet layer, every cell where flow ends (see
-  ''' ExtractOutlets) starts a basin, numbered 1, 2 ... in row order; with one, each feature's point (the
-  ''' centroid of other geometries) is an outlet numbered by the integer value of the field the
+  ''' ExtractOutlets) starts a basin, numbered 1, 2 ... in row order; with one, each feature's point
+  ''' (the centroid of other geometries) is an outlet numbered by the integer value of the field the
   ''' layer was opened with, or else by its place in the layer, 1, 2 ... Each cell takes the basin
   ''' of the first outlet on its downstream path, 0 (no data) for none.
   ''' </summary>
@@ -463,8 +463,9 @@ Module FlowLookup
   ''' <summary>
   ''' Streams from an elevation raster: steepest-descent D8 flow; the cells whose upstream cell count
   ''' reaches dThreshhold (sOption "Area": dThreshhold is an area in map units, divided by the cell
-  ''' area) are streams, written as lines (and nodes) as by StreamRasterToFeatures. When sWatershedRaster is named, each
-  ''' cell there takes the id of the stream link it first drains into, 0 (no data) for none.
+  ''' area) are streams, written as lines (and nodes) as by StreamRasterToFeatures. When
+  ''' sWatershedRaster is named, each cell there takes the id of the stream link it first drains
+  ''' into, 0 (no data) for none.
   ''' </summary>
   Friend Function CreateStreams(ByVal elevRaster As RasterFile, ByVal sOutStream As String, ByVal sOption As String,
                                 ByVal dThreshhold As Double, ByVal sOutNode As String, ByVal sWatershedRaster As String) As OgrLayerInfo

@@ -123,10 +123,10 @@ Module FlowTables
 
   ''' <summary>
   ''' Cost path: for each destination feature, the least-cost path over the cost raster from the
-  ''' source feature it is reached from at least cost (as in CostDistance) to its cell of least accumulated
-  ''' cost, as a line through the cell centres, from source to destination. The new line layer at
-  ''' sOutLayer (held open) has the fields SourceID and DestID (the values of the fields the layers
-  ''' were opened with) and Cost; destinations not reached or beyond dCutoff get no line.
+  ''' source feature it is reached from at least cost (as in CostDistance) to its cell of least
+  ''' accumulated cost, as a line through the cell centres, from source to destination. The new line
+  ''' layer at sOutLayer (held open) has the fields SourceID and DestID (the values of the fields
+  ''' the layers were opened with) and Cost; destinations not reached or beyond dCutoff get no line.
   ''' </summary>
   Friend Function CostPath(ByVal sources As OgrLayerInfo, ByVal dests As OgrLayerInfo, ByVal costRaster As RasterFile, ByVal sOutLayer As String, ByVal dCutoff As Double) As OgrLayerInfo
       Dim w As Integer = costRaster.Width

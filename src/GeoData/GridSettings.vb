@@ -212,11 +212,11 @@ Friend Class GridSettings
     Set(ByVal value As Double)
       Dim maxAbsSouthWest As Double = Math.Max(Math.Abs(SouthBound), Math.Abs(WestBound))
       Dim maxAbsNorthEast As Double = Math.Max(Math.Abs(NorthBound), Math.Abs(EastBound))
-      Dim maxBoxDimension As Double = Math.Max(maxAbsSouthWest, maxAbsNorthEast)
+      Dim maxAbsCoordinate As Double = Math.Max(maxAbsSouthWest, maxAbsNorthEast)
       ' For example, with bounds reaching 500000 the floor is 5e-8, so setting 1e-9 stores 5e-8.
       ' With all bounds at zero the floor is zero, and a zero or negative value is then stored as
       ' zero.
-      Dim minResolution As Double = (maxBoxDimension * 0.0000000000001) ' recommended 1/10^13 of the bounding box
+      Dim minResolution As Double = (maxAbsCoordinate * 0.0000000000001) ' recommended 1/10^13 of the largest absolute coordinate
       ' A value equal to the floor takes the Else branch, which gives the same result.
       If value > minResolution Then
         Tolerance = value

@@ -15,11 +15,11 @@ Friend Class Point
   ''' <summary>
   ''' Index starts at 0 and Cell at Nothing.
   ''' </summary>
-  Friend Sub New(ByVal ax As Double, ByVal ay As Double, ByVal elevation As Single, ByVal weight As Single)
+  Friend Sub New(ByVal ax As Double, ByVal ay As Double, ByVal aElevation As Single, ByVal aWeight As Single)
     XCoord = ax
     YCoord = ay
-    ElevationValue = elevation
-    WeightValue = weight
+    ElevationValue = aElevation
+    WeightValue = aWeight
     IndexValue = 0
   End Sub
 #Region "Eigenschappen"

@@ -40,10 +40,11 @@ Namespace GeoData
 
         ''' <summary>
         ''' A raster of dValue in every cell, of the named data type, over the extent, in the
-        ''' spatial reference of the dataset at sExtent (none when empty). Nothing without an extent.
+        ''' spatial reference of the dataset at sExtentPath (none when empty). Nothing without an
+        ''' extent.
         ''' </summary>
         Friend Function CreateConstantRaster(ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal dValue As Double,
-                                             ByVal sDataType As String, ByVal oExtent As BoundingBox, ByVal sExtent As String) As RasterFile
+                                             ByVal sDataType As String, ByVal oExtent As BoundingBox, ByVal sExtentPath As String) As RasterFile
             If oExtent Is Nothing Then Return Nothing
             Dim iWidth, iHeight As Integer
             Dim gt As Double() = GridOver(oExtent, dCellSize, iWidth, iHeight)
@@ -51,7 +52,7 @@ Namespace GeoData
             For i As Integer = 0 To values.Length - 1
                 values(i) = dValue
             Next
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, GridConstants.OutNoData, DataTypeByName(sDataType))
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtentPath), values, GridConstants.OutNoData, DataTypeByName(sDataType))
         End Function
 
         ''' <summary>
@@ -59,7 +60,7 @@ Namespace GeoData
         ''' extent, as CreateConstantRaster; its no-data value is iMin - 1.
         ''' </summary>
         Friend Function CreateRandomRaster(ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal iMin As Integer, ByVal iMax As Integer,
-                                           ByVal oExtent As BoundingBox, ByVal sExtent As String) As RasterFile
+                                           ByVal oExtent As BoundingBox, ByVal sExtentPath As String) As RasterFile
             If oExtent Is Nothing Then Return Nothing
             Dim iWidth, iHeight As Integer
             Dim gt As Double() = GridOver(oExtent, dCellSize, iWidth, iHeight)
@@ -68,7 +69,7 @@ Namespace GeoData
             For i As Integer = 0 To values.Length - 1
                 values(i) = rnd.Next(iMin, iMax + 1)
             Next
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, CDbl(iMin) - 1, OSGeo.GDAL.DataType.GDT_Int32)
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtentPath), values, CDbl(iMin) - 1, OSGeo.GDAL.DataType.GDT_Int32)
         End Function
 
         ''' <summary>
@@ -77,7 +78,7 @@ Namespace GeoData
         ''' CreateConstantRaster.
         ''' </summary>
         Friend Function CreatePlaneRaster(ByVal sRasterOut As String, ByVal dCellSize As Double, ByVal x As Double, ByVal y As Double, ByVal z As Double,
-                                          ByVal dSlope As Double, ByVal dAzimuth As Double, ByVal oExtent As BoundingBox, ByVal sExtent As String) As RasterFile
+                                          ByVal dSlope As Double, ByVal dAzimuth As Double, ByVal oExtent As BoundingBox, ByVal sExtentPath As String) As RasterFile
             If oExtent Is Nothing Then Return Nothing
             Dim iWidth, iHeight As Integer
             Dim gt As Double() = GridOver(oExtent, dCellSize, iWidth, iHeight)
@@ -92,7 +93,7 @@ Namespace GeoData
                     values(r * iWidth + c) = z - dGrade * ((cx - x) * dEast + (cy - y) * dNorth)
                 Next
             Next
-            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtent), values, GridConstants.OutNoData)
+            Return RasterFile.Create(sRasterOut, iWidth, iHeight, gt, ReferenceWkt(sExtentPath), values, GridConstants.OutNoData)
         End Function
 
         ''' <summary>
