@@ -189,7 +189,7 @@ Friend Structure LineIntersection
 
                 'find first relation
                 If (dc1 < 0 AndAlso dc2 < 0) OrElse (dc1 > 0 AndAlso dc2 > 0) Then
-                    'if it lies outside segment A
+                    'if it lies outside
                     If ua < 0 Then
                         r1 = ModeFlags.Before
                     ElseIf ua > 1 Then
@@ -214,7 +214,7 @@ Friend Structure LineIntersection
                 Dim ub As Double = ub_numerator / denominator
 
                 If (cd1 < 0 AndAlso cd2 < 0) OrElse (cd1 > 0 AndAlso cd2 > 0) Then
-                    'if it lies outside segment B
+                    'if it lies outside
                     If ub < 0 Then
                         r2 = ModeFlags.Before
                     ElseIf ub > 1 Then
@@ -336,7 +336,7 @@ Friend Structure LineIntersection
 
                 'find first relation
                 If (dc1 < 0 AndAlso dc2 < 0) OrElse (dc1 > 0 AndAlso dc2 > 0) Then
-                    'if it lies outside segment A
+                    'if it lies outside
                     If ua < 0 Then
                         r1 = ModeFlags.Before
                     ElseIf ua > 1 Then
@@ -361,7 +361,7 @@ Friend Structure LineIntersection
                 Dim ub As Double = ub_numerator / denominator
 
                 If (cd1 < 0 AndAlso cd2 < 0) OrElse (cd1 > 0 AndAlso cd2 > 0) Then
-                    'if it lies outside segment B
+                    'if it lies outside
                     If ub < 0 Then
                         r2 = ModeFlags.Before
                     ElseIf ub > 1 Then
@@ -522,7 +522,7 @@ Friend Structure LineIntersection
     ''' <summary>
     ''' Determines if the two intersections are equal.
     ''' </summary>
-    ''' <param name="p">Object that will be compared with other.</param>
+    ''' <param name="p">Intersection that will be compared with other.</param>
     ''' <returns>True if is equal and false if not.</returns>
     Public Shared Function MatchesValue(p As LineIntersection, other As LineIntersection) As Boolean
         Return p.MatchesValue(other)

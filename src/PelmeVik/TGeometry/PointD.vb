@@ -126,7 +126,7 @@ Friend Structure PointD
 
     ''' <summary>
     ''' Returns the point on the straight line through this and the given point that lies the
-    ''' given distance from this point.
+    ''' given distance from this point, towards the given point (away from it when negative).
     ''' </summary>
     Public Function MoveToward(target As PointD, distance As Double) As PointD
         Dim newPoint As PointD
