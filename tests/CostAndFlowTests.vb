@@ -1,7 +1,8 @@
 ''' <summary>
-''' Cost rasters, cost path, no-flow areas, fill, D8 and D-infinity flow (PrivoViaRun.CostAndFlow.vb): each
-''' job's input checks and licence refusal, then its engine behind the gate on small rasters with
-''' values worked out by hand, and the rules the engines rest on.
+''' Cost rasters, cost path, no-flow areas, fill, D8 and D-infinity flow
+''' (PrivoViaRun.CostAndFlow.vb): each job's input checks and licence refusal, then its engine
+''' behind the gate on small rasters with values worked out by hand, and the rules the engines rest
+''' on.
 ''' </summary>
 Public Class CostAndFlowTests
     Private Const ND As Double = -9999

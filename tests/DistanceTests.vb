@@ -1,8 +1,8 @@
 ''' <summary>
 ''' Profile and general curvature, Euclidean distance, direction and allocation, weighted Voronoi,
-''' cost distance and allocation from sources (PrivoViaRun.CurvatureAndDistance.vb): each job's input checks and
-''' licence refusal, then its engine behind the gate on small inputs with values worked out by
-''' hand, and the rules the engines rest on.
+''' cost distance and allocation from sources (PrivoViaRun.CurvatureAndDistance.vb): each job's
+''' input checks and licence refusal, then its engine behind the gate on small inputs with values
+''' worked out by hand, and the rules the engines rest on.
 ''' </summary>
 Public Class DistanceTests
     Private Const ND As Double = -9999

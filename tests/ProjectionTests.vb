@@ -1,6 +1,6 @@
 ''' <summary>
-''' PrivoViaRun.ProjectionAndSettings.vb: reprojection of features behind the licence gate, then the settings, log and
-''' licence functions of the same file.
+''' PrivoViaRun.ProjectionAndSettings.vb: reprojection of features behind the licence gate, then the
+''' settings, log and licence functions of the same file.
 ''' </summary>
 Public Class ProjectionTests
     ' Web Mercator: x = R * longitude in radians, y = R * asinh(tan(latitude)), R = 6378137.

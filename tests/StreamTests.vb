@@ -35,8 +35,9 @@ Public Class StreamTests
         r.Close()
         ' Cell 1 gets half of cell 0 and all of cell 2; cell 4 the other half of 0, 1's 2.5 and 3.
         Assert.Equal(New Double() {0, 1.5, 0, 0, 4, 5}, TestData.ReadRaster(sOut))
-        ' South and north as FlowDirectionDinf stores them (Float32, a hair past): all of cell 0 goes south, all
-        ' of cell 3 north, with no sliver to each other that would close a cycle and stall both.
+        ' South and north as FlowDirectionDinf stores them (Float32, a hair past): all of cell 0
+        ' goes south, all of cell 3 north, with no sliver to each other that would close a cycle and
+        ' stall both.
         Dim r32 As New RasterFile(TestData.MakeRaster(Path.Combine(d, "f32.tif"), 2, 2, {CSng(3 * Math.PI / 2), -1, -1, CSng(Math.PI / 2)}))
         AngleTables.FlowAccumulationDinf(r32, Path.Combine(d, "f32acc.tif")).Close()
         r32.Close()

@@ -1,6 +1,6 @@
 ''' <summary>
-''' TIN products (PrivoViaRun.TinProducts.vb): each job's input checks and licence refusal, then the engine
-''' behind the gate on small TINs, and the rules the products rest on.
+''' TIN products (PrivoViaRun.TinProducts.vb): each job's input checks and licence refusal, then the
+''' engine behind the gate on small TINs, and the rules the products rest on.
 ''' </summary>
 Public Class TinProductTests
     ''' <summary>A TIN file of the points (x, y, z), triangulated, in UTM 33N.</summary>

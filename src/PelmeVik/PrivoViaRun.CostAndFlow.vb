@@ -121,8 +121,8 @@ Partial Public Class PrivoViaRun
                     ' Success is decided only by the operation returning a raster. The results
                     ' of Materialize and Close are not tested.
                     If (Not RasterDS2 Is Nothing) Then
-                        ' A limited run passes the output through Materialize before it is finished with
-                        ' Close.
+                        ' A limited run passes the output through Materialize before it is finished
+                        ' with Close.
                         If AppConstants._isLimited Then
                             Materializer.Materialize(RasterDS2)
                         End If
@@ -391,7 +391,8 @@ Partial Public Class PrivoViaRun
 
             'Also, make sure there is not already an existing output layer
             If OgrLayerInfo.Exists(sOutLayer, ResourceLoader.hu(2077)) Then
-                ' Output existence is tested as a vector layer through OgrLayerInfo.Exists, not as a raster file.
+                ' Output existence is tested as a vector layer through OgrLayerInfo.Exists, not as a
+                ' raster file.
                 Dim sMsg As String = ResourceLoader.hu(47091) & Win32Helper.GetLineBreak()
                 Call Win32Helper.ShowMessage(sMsg, sRoutine, False)
                 Return 1
@@ -557,8 +558,8 @@ Partial Public Class PrivoViaRun
                     ' Close and Materialize are not tested.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
-                            ' A limited run passes the output through Materialize before Close, as in the
-                            ' cost tools.
+                            ' A limited run passes the output through Materialize before Close, as
+                            ' in the cost tools.
                             Materializer.Materialize(RasterDS2)
                         End If
 
@@ -671,8 +672,8 @@ Partial Public Class PrivoViaRun
                     Dim RasterDS2 As RasterFile = GridConstants.FillDepressions(RasterDS1, sRasterOut)
                     RasterDS1.Close()
 
-                    ' Success is decided only by FillDepressions returning a raster, not by the results
-                    ' of Close or Materialize.
+                    ' Success is decided only by GridConstants.FillDepressions returning a raster, not
+                    ' by the results of Close or Materialize.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
                             Materializer.Materialize(RasterDS2)
@@ -902,7 +903,7 @@ Partial Public Class PrivoViaRun
                     Dim RasterDS2 As RasterFile = D8Tables.FlowAccumulationD8(RasterDS1, sRasterOut)
                     RasterDS1.Close()
 
-                    ' Success is decided only by FlowAccumulationD8 returning a raster.
+                    ' Success is decided only by D8Tables.FlowAccumulationD8 returning a raster.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then
                             Materializer.Materialize(RasterDS2)
@@ -951,9 +952,9 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' Runs the AngleTables.FlowDirectionDinf operation on the elevation raster sRasterIn and writes the result
-    ''' to sRasterOut. The checks, licence sequence and return codes are the same as in
-    ''' FindNoFlowAreas.
+    ''' Runs the AngleTables.FlowDirectionDinf operation on the elevation raster sRasterIn and
+    ''' writes the result to sRasterOut. The checks, licence sequence and return codes are the same
+    ''' as in FindNoFlowAreas.
     ''' </summary>
     Public Function FlowDirectionDinf( _
     ByVal sRasterIn As String, _
@@ -1018,8 +1019,8 @@ Partial Public Class PrivoViaRun
                     Dim RasterDS2 As RasterFile = AngleTables.FlowDirectionDinf(RasterDS1, sRasterOut)
                     RasterDS1.Close()
 
-                    ' Success is decided only by FlowDirectionDinf returning a raster. The results of Materialize
-                    ' and Close are not tested.
+                    ' Success is decided only by AngleTables.FlowDirectionDinf returning a raster. The
+                    ' results of Materialize and Close are not tested.
                     If (Not RasterDS2 Is Nothing) Then
                         If AppConstants._isLimited Then Materializer.Materialize(RasterDS2)
 

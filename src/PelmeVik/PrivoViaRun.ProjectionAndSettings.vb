@@ -47,15 +47,15 @@ Partial Public Class PrivoViaRun
                 Return 1
             End If
 
-            Dim srRef As OSGeo.OSR.SpatialReference = Nothing
+            Dim pRefSpatialReference As OSGeo.OSR.SpatialReference = Nothing
             Dim pRefLayer As GeoData.LayerInfo
 
             ' An unopenable reference dataset and one without a spatial reference both return 1,
             ' because the projection then has no target.
             pRefLayer = GeoData.LayerInfo.Open(sReferenceDatasetName)
             If Not pRefLayer Is Nothing Then
-                srRef = pRefLayer.SpatialReference
-                If srRef Is Nothing Then
+                pRefSpatialReference = pRefLayer.SpatialReference
+                If pRefSpatialReference Is Nothing Then
                     Call GeoData.Win32Helper.ShowMessage("Cannot find shape reference: " & GeoData.Win32Helper.GetErrorText(),
                                    sCaption, False)
                     Return 1
@@ -109,7 +109,7 @@ Partial Public Class PrivoViaRun
 
                 pOutds = GeoData.DensityRasterBuilder.ProjectLayer(pInf,
                                   sOutFeatureName,
-                                  srRef)
+                                  pRefSpatialReference)
                 If (Not pOutds Is Nothing) Then
                     ' The layer is disposed before the data source that owns it, so the output is
                     ' closed before success is logged.

@@ -266,8 +266,8 @@ Namespace PelmeVik
                     sInError = ResourceLoader.GetString(47202)
                     Call Win32Helper.LogMessage(sInError, sGroupName, True)
 
-                    ' oExtent carries the rectangle and sExtentPath the reference path. sExtentPath stays
-                    ' empty when no reference dataset was named.
+                    ' oExtent carries the rectangle and sExtentPath the reference path. sExtentPath
+                    ' stays empty when no reference dataset was named.
                     Dim oRasterOut As RasterFile = RasterOperations.CreateConstantRaster(sRasterOut, outCellSize, outValue, sDataType, oExtent, sExtentPath)
 
                     If oRasterOut IsNot Nothing Then

@@ -930,7 +930,7 @@ Partial Public Class PrivoViaRun
 
             ' The extent is worked out only after the licence, memory and output setup checks, and
             ' it runs even when keepOnRunning is already False. A Return 1 from the branches below
-            ' therefore comes after OutputValidator.Validate has run, and it skips the failure report.
+            ' therefore comes after those checks, and it skips the failure report.
             Dim extentOut As BoundingBox = ioBandSource.GetBounds()
 
             Dim envExtent As BoundingBox

@@ -41,8 +41,9 @@ Partial Public Class PrivoViaRun
             End If
 
             'Check spatial reference
-            ' An empty path means no D8 raster, and the work goes through FlowAccumulationDinf without the
-            ' threshold. Any other path is opened and compared with the input before FlowAccumulationDinfWithD8 is used.
+            ' An empty path means no D8 raster, and the work goes through
+            ' AngleTables.FlowAccumulationDinf without the threshold. Any other path is opened and
+            ' compared with the input before AngleTables.FlowAccumulationDinfWithD8 is used.
             If (sRasterD8 = String.Empty) Then
                 d8Raster = Nothing
             Else
@@ -114,8 +115,8 @@ Partial Public Class PrivoViaRun
                     outRaster = AngleTables.FlowAccumulationDinfWithD8(inRaster, sRasterOut, dThreshhold, d8Raster)
                 End If
 
-                ' The input is passed to Close before the result is checked, so this happens whether
-                ' or not an output was produced.
+                ' The input is closed before the result is checked, so this happens whether or not
+                ' an output was produced.
                 inRaster.Close()
                 If (outRaster IsNot Nothing) Then
                     ' In limited mode the output goes through Materializer.Materialize before
@@ -275,8 +276,8 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' Returns 0, 1 or 1000098 like the other tools. iThreshhold goes to CreateStreamRaster unchanged and is
-    ''' logged as text.
+    ''' Returns 0, 1 or 1000098 like the other tools. iThreshhold goes to
+    ''' FlowLookup.CreateStreamRaster unchanged and is logged as text.
     ''' </summary>
     Public Function CreateStreamRaster(ByVal sRasterIn As String, ByVal sRasterOut As String, ByVal iThreshhold As Integer) As Integer
         Dim sFunc As String = "CreateStreamRaster"
@@ -469,8 +470,8 @@ Partial Public Class PrivoViaRun
                 Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outRaster As RasterFile
                 outRaster = FlowLookup.StrahlerStreamOrder(inStreamRaster, inDirRaster, sRasterOut)
-                ' Both inputs are passed to Close before the result is checked, so this happens on
-                ' both success and failure.
+                ' Both inputs are closed before the result is checked, so this happens on both
+                ' success and failure.
                 inStreamRaster.Close()
                 inDirRaster.Close()
                 If (outRaster IsNot Nothing) Then
@@ -516,7 +517,8 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' Same input rules and return codes as StrahlerStreamOrder, but the work is done by StreamLink.
+    ''' Same input rules and return codes as StrahlerStreamOrder, but the work is done by
+    ''' FlowLookup.StreamLink.
     ''' </summary>
     Public Function StreamLink(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
                                     ByVal sRasterOut As String) As Integer
@@ -649,8 +651,8 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' sNodeOut defaults to an empty string and is passed to StreamRasterToFeatures unchanged. Only sStreamOut is
-    ''' checked for an existing output.
+    ''' sNodeOut defaults to an empty string and is passed to FlowLookup.StreamRasterToFeatures
+    ''' unchanged. Only sStreamOut is checked for an existing output.
     ''' </summary>
     Public Function StreamRasterToFeatures(ByVal streamRasterIn As String, ByVal dirRasterIn As String,
                                            ByVal sStreamOut As String, Optional ByVal sNodeOut As String = "") As Integer
@@ -736,8 +738,8 @@ Partial Public Class PrivoViaRun
                 sRoutine = ResourceLoader.hu(47202)
                 Win32Helper.ShowMessage(sRoutine, sTitle, True)
                 Dim outFS As OgrLayerInfo
-                ' Both input rasters are passed to Close after this call, whether or not it returned
-                ' a result.
+                ' Both input rasters are closed after this call, whether or not it returned a
+                ' result.
                 outFS = FlowLookup.StreamRasterToFeatures(inStreamRaster, inDirRaster, sStreamOut, sNodeOut)
                 inStreamRaster.Close()
                 inDirRaster.Close()
@@ -780,8 +782,9 @@ Partial Public Class PrivoViaRun
     End Function
 
     ''' <summary>
-    ''' sOption and dDistance are passed to SnapPourPoints unchanged. Returns 1 for a missing or empty input
-    ''' layer, an existing output, or a failed run, and 1000098 on a caught exception.
+    ''' sOption and dDistance are passed to FlowLookup.SnapPourPoints unchanged. Returns 1 for a
+    ''' missing or empty input layer, an existing output, or a failed run, and 1000098 on a caught
+    ''' exception.
     ''' </summary>
     Public Function SnapPourPoints(ByVal sInFeatureName As String, ByVal sOutFeatureName As String, ByVal sInRasterName As String, ByVal sOption As String, ByVal dDistance As Double) As Integer
         Dim sFunc As String = "SnapPourPoints"

@@ -120,7 +120,7 @@ Partial Public Class PrivoViaRun
                     ' The parameters are logged joined by the separator string in a fixed order:
                     ' level, option, after raster.
                     Win32Helper.subRunLogWriter(sFunc, sRasterIn, sRasterOut, ResourceLoader.GetString(47213), _
-                                 dLevel.ToString() + ResourceLoader.GetString(10584) + sOption + ResourceLoader.GetString(10584) + sAfterRaster, "")
+                                 dLevel.ToString() + ResourceLoader.GetString(10584) + sOption.ToString() + ResourceLoader.GetString(10584) + sAfterRaster, "")
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47222), sMsg, True)
                     Win32Helper.subLogWriter(ResourceLoader.GetString(47241), "", False)
                     Return 0
@@ -369,8 +369,8 @@ Partial Public Class PrivoViaRun
                 End If
             End If
 
-            ' There is no OutputValidator.Validate step here, so the output is guarded only by the earlier
-            ' existence check.
+            ' There is no OutputValidator.Validate step here, so the output is guarded only by the
+            ' earlier existence check.
             If bOKRun Then
                 Win32Helper.subLogWriter(ResourceLoader.GetString(47202), sMsg, True)
                 Dim smOut As RasterFile = ViewshedRunner.Viewshed(obsPt, sm, sRasterOut, dOffB, bCurv, dRefraction, dRadio, dCutOff)

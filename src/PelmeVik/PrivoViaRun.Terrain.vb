@@ -176,9 +176,9 @@ Partial Public Class PrivoViaRun
          If oRasterFcIn IsNot Nothing Then oRasterFcIn.Close()
          swFunctionTimer.Stop()
 
-         ' Forces collection after every run, success or failure. GDAL/OGR wrappers that were not
-         ' closed explicitly become eligible for finalization sooner, before the next tool opens
-         ' the same files.
+         ' Forces collection after every run, success or failure, so GDAL/OGR wrappers that were
+         ' not closed explicitly have their finalizers queued before the next tool opens the same
+         ' files.
          System.GC.Collect()
 
          System.Diagnostics.Debug.Print("ReclassifyRaster Elapsed Time (Ms): " & swFunctionTimer.ElapsedMilliseconds)

@@ -430,8 +430,8 @@ Partial Public Class PrivoViaRun
 
                     End If
 
-                    ' The run counts as a success once TinToRaster returned an object; the value
-                    ' from Close does not change the return code.
+                    ' The run counts as a success once TinOperations.TinToRaster returned an object;
+                    ' the value from Close does not change the return code.
                     oRas.Close()
 
                     Win32Helper.WriteToETSLogFile(sDestName, sInTINName, sOutRasterName,

@@ -338,7 +338,7 @@ Partial Public Class PrivoViaRun
     End Function
 
     '==================================================================================
-    'Encompassing routine because you can scale up or down using same function just by handling
+    'Encompassing routine because you can scale or flip using same function just by handling
     '  multiplication value (positive or negative)
     Public Function MultiplyFeatureZs(ByVal sInFeatureName As String,
                                       ByVal sOutFeatureName As String,
@@ -548,7 +548,7 @@ Partial Public Class PrivoViaRun
                                     Optional ByVal iAngularPrecision As Integer = 2,
                                     Optional ByVal dNodata As Double = -1000000000) As Integer
 
-        'This version outputs values from breaks without splitting features
+        'This version outputs each line's figures without splitting features
         Dim sFuncName As String = "PolylineZCharacteristics"
         Dim sFuncArgs As String = sInDatasetName & "|" & sOutFeatureName & "|" & iLinearPrecision.ToString & "|" & iAngularPrecision.ToString & "|" & dNodata.ToString
 

@@ -127,8 +127,8 @@ Partial Public Class PrivoViaRun
                     sMsg2 = ResourceLoader.GetString(47222)
                     Win32Helper.ShowMessage(sMsg2, sMsgTitle, True)
                     sMsg2 = ResourceLoader.GetString(47241)
-                    ' Each job that reaches its run ends with this message shown with an empty title,
-                    ' on both success and failure paths.
+                    ' Each job ends with this message shown with an empty title once its input checks
+                    ' have passed, whether it then succeeds, fails or is refused.
                     Win32Helper.ShowMessage(sMsg2, "", False)
                     Return 0
                 Else
@@ -874,7 +874,7 @@ Partial Public Class PrivoViaRun
                 ' carries sMsg, which is empty when licensing allowed the job.
                 Dim pFeatureClass As OgrLayerInfo = TinOperations.ExtractNodes(pInTin, sOutFeatureName, bZ)
                 If pFeatureClass IsNot Nothing Then 'see if the operation worked fine
-                    'write the operation log
+                    'release the output layer, then write the operation log
                     pFeatureClass.Layer.Dispose()
                     pFeatureClass.DataSource.Dispose()
                     ' bZ is logged in the parameter column so the log shows whether heights were
